@@ -1,0 +1,4 @@
+Partial Public Class BasicSys
+    Inherits System.Windows.Controls.Page
+
+End Class

@@ -1,0 +1,63 @@
+Imports System.Windows
+Imports System.Data.Wpf.Sqlite
+
+Public Class ChildImage
+
+    Public w As C1.WPF.C1Window
+
+    Private Sub ChildImage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' Detaching the handler limits loading to the first Loaded event, which fires again
+        ' whenever the control re-enters the visual tree.
+        RemoveHandler Loaded, AddressOf ChildImage_Loaded
+
+        LoadImage()
+    End Sub
+
+    Private Sub LoadImage()
+        ClearCmdB()
+        CmdB.CommandText = "SELECT PID,IMAGENAME FROM SYS_IMAGE WHERE IMAGEDATA IS NULL ORDER BY IMAGENAME"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        Dim Result1 As DbCommandExecuteResult = CmdB.Execute
+        ' An empty ErrMsg means success; on error the list keeps its previous items.
+        If Result1.ErrMsg = "" Then
+            ImageList.Items.Clear()
+            ' The counter is 1-based while Rows is 0-based, hence i - 1.
+            For i As Integer = 1 To Result1.ReaderResult.Rows.Count
+                Dim item1 As New C1.WPF.C1ListBoxItem
+                item1.Content = Result1.ReaderResult.Rows(i - 1).Item("IMAGENAME")
+                ' The PID in Tag lets deletion target the row by key, not by displayed name.
+                item1.Tag = Result1.ReaderResult.Rows(i - 1).Item("PID")
+                ImageList.Items.Add(item1)
+            Next
+            Result1.ReaderResult = Nothing
+            Result1 = Nothing
+            GC.Collect()
+        Else
+            C1.WPF.C1MessageBox.Show(Result1.ErrMsg, MsgT3 & "E4059", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+        End If
+    End Sub
+
+    Private Sub B_Add_Click(sender As Object, e As RoutedEventArgs) Handles B_Add.Click
+
+    End Sub
+
+    Private Sub B_Del_Click(sender As Object, e As RoutedEventArgs) Handles B_Del.Click
+        ' Without a selection, reading SelectedItem.Tag below would fail.
+        If ImageList.SelectedItem Is Nothing Then
+            C1.WPF.C1MessageBox.Show("没有选择需要删除的图片名称！", MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+
+        ClearCmdB()
+        CmdB.CommandText = "DELETE FROM SYS_IMAGE WHERE PID='" & ImageList.SelectedItem.Tag.ToString.Replace("'", "''") & "'"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.NonQuery
+        Dim Result1 As DbCommandExecuteResult = CmdB.Execute
+        If Result1.ErrMsg = "" Then
+            LoadImage()
+        Else
+            C1.WPF.C1MessageBox.Show(Result1.ErrMsg, MsgT3 & "E4061", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+        End If
+    End Sub
+End Class

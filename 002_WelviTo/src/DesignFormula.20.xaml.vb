@@ -1,0 +1,4 @@
+Partial Public Class DesignFormula
+    Inherits System.Windows.Controls.UserControl
+
+End Class
