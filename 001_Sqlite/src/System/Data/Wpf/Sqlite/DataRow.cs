@@ -8,7 +8,7 @@ namespace System.Data.Wpf.Sqlite
     /// <summary>
     /// 数据行
     /// </summary>
-    public sealed class DataRow : IEnumerable, INotifyPropertyChanged
+    public sealed class DataRow : IEnumerable, INotifyPropertyChanged, ICustomTypeDescriptor
     {
         /// <summary>
         /// The owner table for this row.
@@ -109,6 +109,65 @@ namespace System.Data.Wpf.Sqlite
         {
             // Yields values in column order, including the null placeholders.
             return this.values.GetEnumerator();
+        }
+        #endregion
+
+        #region ICustomTypeDescriptor
+        // Exposes each column of the owner table as a property of the row, so a binding path such
+        // as {Binding TID} and a grid's auto-generated columns see the columns by name. Everything
+        // else is the default description of the type.
+        PropertyDescriptorCollection ICustomTypeDescriptor.GetProperties()
+        {
+            PropertyDescriptor[] properties = new PropertyDescriptor[this.ownerTable.Columns.Count];
+            for (int index = 0; index < properties.Length; ++index)
+            {
+                properties[index] = new DataColumnPropertyDescriptor(this.ownerTable.Columns[index], index);
+            }
+            return new PropertyDescriptorCollection(properties);
+        }
+        PropertyDescriptorCollection ICustomTypeDescriptor.GetProperties(Attribute[] attributes)
+        {
+            return ((ICustomTypeDescriptor)this).GetProperties();
+        }
+        AttributeCollection ICustomTypeDescriptor.GetAttributes()
+        {
+            return TypeDescriptor.GetAttributes(this, true);
+        }
+        string ICustomTypeDescriptor.GetClassName()
+        {
+            return TypeDescriptor.GetClassName(this, true);
+        }
+        string ICustomTypeDescriptor.GetComponentName()
+        {
+            return TypeDescriptor.GetComponentName(this, true);
+        }
+        TypeConverter ICustomTypeDescriptor.GetConverter()
+        {
+            return TypeDescriptor.GetConverter(this, true);
+        }
+        EventDescriptor ICustomTypeDescriptor.GetDefaultEvent()
+        {
+            return TypeDescriptor.GetDefaultEvent(this, true);
+        }
+        PropertyDescriptor ICustomTypeDescriptor.GetDefaultProperty()
+        {
+            return null;
+        }
+        object ICustomTypeDescriptor.GetEditor(Type editorBaseType)
+        {
+            return TypeDescriptor.GetEditor(this, editorBaseType, true);
+        }
+        EventDescriptorCollection ICustomTypeDescriptor.GetEvents()
+        {
+            return TypeDescriptor.GetEvents(this, true);
+        }
+        EventDescriptorCollection ICustomTypeDescriptor.GetEvents(Attribute[] attributes)
+        {
+            return TypeDescriptor.GetEvents(this, attributes, true);
+        }
+        object ICustomTypeDescriptor.GetPropertyOwner(PropertyDescriptor pd)
+        {
+            return this;
         }
         #endregion
     }

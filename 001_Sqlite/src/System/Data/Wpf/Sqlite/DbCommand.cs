@@ -1,0 +1,366 @@
+using System.Collections.Generic;
+using System.Data.SQLite;
+using System.Text;
+using System.Text.RegularExpressions;
+
+namespace System.Data.Wpf.Sqlite
+{
+    /// <summary>
+    /// 数据库命令：在程序唯一打开的 SQLite 连接上执行
+    /// </summary>
+    public sealed class DbCommand
+    {
+        #region Member
+        /// <summary>
+        /// The program's one connection. It stays open between commands, so a BEGIN TRANSACTION
+        /// sent in one command and the COMMIT sent in a later one, or a temporary table, span calls.
+        /// </summary>
+        private static SQLiteConnection connection;
+        private string commandText;
+        private DbCommandType commandType;
+        private DbExecuteType executeType;
+        private DbCommandParameterCollection parameters = new DbCommandParameterCollection();
+        private List<TransactionItem> transaction = new List<TransactionItem>();
+
+        private const RegexOptions Options = RegexOptions.IgnoreCase | RegexOptions.CultureInvariant | RegexOptions.Singleline;
+        // SQL Server forms in the program's SQL that SQLite rejects, each with the SQLite form it
+        // becomes. They run on text whose literals are blanked (Mask), so quoted text is never changed.
+        private static readonly Regex Backup = new Regex(@"^\s*BACKUP\s+DATABASE\s+\S+\s+TO\s+DISK\s*=\s*", Options);
+        private static readonly Regex SelectInto = new Regex(@"^\s*SELECT\s+((?:(?!\bFROM\b).)*?)\s+INTO\s+(\[[^\]]*\]|[^\s(]+)\s+(?=FROM\b)", Options);
+        private static readonly Regex InsertWithoutInto = new Regex(@"\bINSERT\s+(?!INTO\b|OR\b)", Options);
+        private static readonly Regex OwnerPrefix = new Regex(@"\bdbo\.(?=\w+\s*\()", Options);
+        private static readonly Regex LeftRight = new Regex(@"\b(LEFT|RIGHT)\s*\(", Options);
+        private static readonly Regex KeywordArgument = new Regex(@"\b(DATEADD|DATEDIFF|DATEPART|CONVERT)\s*\(\s*([A-Z]+(?:\s*\([^()]*\))?)\s*,", Options);
+        private static readonly Regex Top = new Regex(@"\bSELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Options);
+        private static readonly Regex IfExists = new Regex(@"^\s*IF\s+(NOT\s+)?EXISTS\s*\(", Options);
+        private static readonly Regex CaseWord = new Regex(@"\(|\)|\b(?:CASE|END|ELSE)\b", Options);
+        #endregion
+
+        #region Property
+        /// <summary>
+        /// 命令文本，可含多条以 ; 分隔的语句
+        /// </summary>
+        public string CommandText
+        {
+            get
+            {
+                return this.commandText;
+            }
+            set
+            {
+                this.commandText = value;
+            }
+        }
+        /// <summary>
+        /// 命令类型，默认为 Text
+        /// </summary>
+        public DbCommandType CommandType
+        {
+            get
+            {
+                return this.commandType;
+            }
+            set
+            {
+                this.commandType = value;
+            }
+        }
+        /// <summary>
+        /// 执行类型，默认为 NonQuery
+        /// </summary>
+        public DbExecuteType ExecuteType
+        {
+            get
+            {
+                return this.executeType;
+            }
+            set
+            {
+                this.executeType = value;
+            }
+        }
+        /// <summary>
+        /// 命令参数，名称不区分大小写
+        /// </summary>
+        public DbCommandParameterCollection Parameters
+        {
+            get
+            {
+                return this.parameters;
+            }
+        }
+        /// <summary>
+        /// 事务项列表
+        /// </summary>
+        public List<TransactionItem> Transaction
+        {
+            get
+            {
+                return this.transaction;
+            }
+        }
+        #endregion
+
+        #region Method
+        /// <summary>
+        /// 打开程序的 SQLite 数据库连接（先关闭已打开的连接），并注册 Sqlite_UDF.cs 中的函数
+        /// </summary>
+        /// <param name="fileName">数据库文件</param>
+        public static void Open(string fileName)
+        {
+            if (connection != null) connection.Dispose();
+            connection = new SQLiteConnection(new SQLiteConnectionStringBuilder { DataSource = fileName }.ConnectionString);
+            connection.Open();
+            foreach (Type type in typeof(DbCommand).Assembly.GetTypes())
+            {
+                foreach (SQLiteFunctionAttribute attribute in type.GetCustomAttributes(typeof(SQLiteFunctionAttribute), false))
+                {
+                    connection.BindFunction(attribute, (SQLiteFunction)Activator.CreateInstance(type));
+                }
+            }
+        }
+
+        /// <summary>
+        /// 执行命令；出错时不抛出异常，错误信息在结果的 ErrMsg 中
+        /// </summary>
+        public DbCommandExecuteResult Execute()
+        {
+            DbCommandExecuteResult result = new DbCommandExecuteResult();
+            try
+            {
+                if (this.executeType == DbExecuteType.Transaction || this.transaction.Count > 0)
+                {
+                    // Queued items run as one whatever ExecuteType says; CommandText is then only a
+                    // placeholder. A savepoint also nests inside a BEGIN TRANSACTION sent earlier.
+                    Run("SAVEPOINT DbCommandTransaction", null, null);
+                    try
+                    {
+                        foreach (TransactionItem item in this.transaction)
+                        {
+                            Run(item.CommandText, item.Parameters, null);
+                        }
+                    }
+                    catch
+                    {
+                        Run("ROLLBACK TO DbCommandTransaction", null, null);
+                        Run("RELEASE DbCommandTransaction", null, null);
+                        throw;
+                    }
+                    Run("RELEASE DbCommandTransaction", null, null);
+                }
+                else if (this.executeType == DbExecuteType.NonQuery)
+                {
+                    Run(this.commandText, this.parameters, null);
+                }
+                else
+                {
+                    DataTableCollection tables = new DataTableCollection();
+                    Run(this.commandText, this.parameters, tables);
+                    result.ReaderDataSet = tables;
+                    result.ReaderResult = tables.Count > 0 ? tables[0] : null;
+                    if (result.ReaderResult != null && result.ReaderResult.Rows.Count > 0) result.ScalarResult = result.ReaderResult.Rows[0][0];
+                }
+            }
+            catch (Exception exception)
+            {
+                result.ErrMsg = exception.Message;
+            }
+            return result;
+        }
+
+        /// <summary>
+        /// Runs each ;-separated statement of text in order; with tables given, each statement that
+        /// returns columns adds one table.
+        /// </summary>
+        private static void Run(string text, DbCommandParameterCollection parameters, DataTableCollection tables)
+        {
+            if (text == null) return;
+            string masked = Mask(text);
+            int start = 0;
+            for (int index = 0; index <= text.Length; ++index)
+            {
+                if (index < text.Length && masked[index] != ';') continue;
+                string statement = text.Substring(start, index - start);
+                if (statement.Trim().Length > 0) RunStatement(Rewrite(statement), parameters, tables);
+                start = index + 1;
+            }
+        }
+
+        /// <summary>
+        /// Runs one statement. IF [NOT] EXISTS (query) statement [ELSE statement] is carried out
+        /// here: the query is tested first, then the chosen statement runs.
+        /// </summary>
+        private static void RunStatement(string sql, DbCommandParameterCollection parameters, DataTableCollection tables)
+        {
+            string masked = Mask(sql);
+            Match condition = IfExists.Match(masked);
+            if (condition.Success)
+            {
+                int open = condition.Index + condition.Length;
+                int close = ScopeEnd(masked, open);
+                string query = "SELECT EXISTS(" + sql.Substring(open, close - open) + ")";
+                bool exists;
+                using (SQLiteCommand command = new SQLiteCommand(query, connection))
+                {
+                    if (parameters != null) parameters.Bind(command, Mask(query));
+                    exists = Convert.ToInt64(command.ExecuteScalar()) != 0;
+                }
+                if (condition.Groups[1].Success) exists = !exists;
+                string rest = sql.Substring(close + 1);
+                int otherwise = ElseIndex(Mask(rest));
+                string chosen = exists ? (otherwise < 0 ? rest : rest.Substring(0, otherwise)) : (otherwise < 0 ? "" : rest.Substring(otherwise + 4));
+                if (chosen.Trim().Length > 0) RunStatement(chosen, parameters, tables);
+                return;
+            }
+            using (SQLiteCommand command = new SQLiteCommand(sql, connection))
+            {
+                if (parameters != null) parameters.Bind(command, masked);
+                if (tables == null)
+                {
+                    command.ExecuteNonQuery();
+                    return;
+                }
+                using (SQLiteDataReader reader = command.ExecuteReader())
+                {
+                    if (reader.FieldCount > 0) tables.Add(Read(reader));
+                }
+            }
+        }
+
+        /// <summary>
+        /// Reads the rows into a table whose column types come from the declared column types
+        /// (BIT/BOOLEAN as Boolean, BLOB as Byte[], DATETIME as DateTime, ...); NULL becomes DBNull.
+        /// </summary>
+        private static DataTable Read(SQLiteDataReader reader)
+        {
+            DataTable table = new DataTable();
+            for (int index = 0; index < reader.FieldCount; ++index)
+            {
+                table.Columns.Add(new DataColumn(reader.GetName(index), reader.GetFieldType(index)));
+            }
+            while (reader.Read())
+            {
+                DataRow row = table.NewRow();
+                for (int index = 0; index < reader.FieldCount; ++index)
+                {
+                    try
+                    {
+                        row[index] = reader.GetValue(index);
+                    }
+                    catch (FormatException)
+                    {
+                        // Text that is no date in a DATETIME column: '' is read as NULL, other
+                        // text as it is stored.
+                        string text = reader.GetString(index);
+                        row[index] = text.Length == 0 ? (object)DBNull.Value : text;
+                    }
+                }
+                table.Rows.Add(row);
+            }
+            return table;
+        }
+
+        /// <summary>
+        /// Turns the SQL Server forms the program's SQL uses into SQLite's: Backup Database ... to
+        /// disk=X into VACUUM INTO X, SELECT ... INTO T FROM into CREATE TABLE T AS SELECT ... FROM,
+        /// INSERT T into INSERT INTO T, dbo.F( into F(, LEFT( and RIGHT( into the functions LEFTS
+        /// and RIGHTS, the bare first argument of DATEADD, DATEDIFF, DATEPART and CONVERT into text
+        /// for their functions, and SELECT TOP n into SELECT ... LIMIT n.
+        /// </summary>
+        private static string Rewrite(string sql)
+        {
+            sql = Replace(sql, Backup, "VACUUM INTO ");
+            sql = Replace(sql, SelectInto, "CREATE TABLE $2 AS SELECT $1 ");
+            sql = Replace(sql, InsertWithoutInto, "INSERT INTO ");
+            sql = Replace(sql, OwnerPrefix, "");
+            sql = Replace(sql, LeftRight, "$1S(");
+            sql = Replace(sql, KeywordArgument, "$1('$2',");
+            Match top;
+            while ((top = Top.Match(Mask(sql))).Success)
+            {
+                // LIMIT goes at the end of the SELECT's own scope: the closing parenthesis of a
+                // subquery, or the end of the statement.
+                int end = ScopeEnd(Mask(sql), top.Index + top.Length);
+                sql = sql.Substring(0, top.Index) + "SELECT " + top.Groups[1].Value
+                    + sql.Substring(top.Index + top.Length, end - top.Index - top.Length).TrimEnd()
+                    + " LIMIT " + top.Groups[2].Value + sql.Substring(end);
+            }
+            return sql;
+        }
+
+        /// <summary>
+        /// Replaces each match of pattern found in the masked text; $n in replacement stands for
+        /// group n taken from the original text at the same place.
+        /// </summary>
+        private static string Replace(string sql, Regex pattern, string replacement)
+        {
+            StringBuilder builder = new StringBuilder();
+            int last = 0;
+            foreach (Match match in pattern.Matches(Mask(sql)))
+            {
+                builder.Append(sql, last, match.Index - last);
+                builder.Append(Regex.Replace(replacement, @"\$(\d)", reference =>
+                {
+                    Group group = match.Groups[int.Parse(reference.Groups[1].Value)];
+                    return sql.Substring(group.Index, group.Length);
+                }));
+                last = match.Index + match.Length;
+            }
+            return builder.Append(sql, last, sql.Length - last).ToString();
+        }
+
+        /// <summary>
+        /// The text with the inside of every '...', "...", `...` and [...] blanked, same length, so
+        /// positions found in it hold for the original.
+        /// </summary>
+        private static string Mask(string sql)
+        {
+            char[] masked = sql.ToCharArray();
+            char quote = '\0';
+            for (int index = 0; index < masked.Length; ++index)
+            {
+                char c = masked[index];
+                if (quote != '\0')
+                {
+                    if (c == quote) quote = '\0'; else masked[index] = ' ';
+                }
+                else if (c == '\'' || c == '"' || c == '`') quote = c;
+                else if (c == '[') quote = ']';
+            }
+            return new string(masked);
+        }
+
+        /// <summary>
+        /// Position of the parenthesis that closes the scope start lies in, or the text's length.
+        /// </summary>
+        private static int ScopeEnd(string masked, int start)
+        {
+            int depth = 0;
+            for (int index = start; index < masked.Length; ++index)
+            {
+                if (masked[index] == '(') ++depth;
+                else if (masked[index] == ')' && depth-- == 0) return index;
+            }
+            return masked.Length;
+        }
+
+        /// <summary>
+        /// Position of the ELSE of an IF outside parentheses and CASE ... END, or -1.
+        /// </summary>
+        private static int ElseIndex(string masked)
+        {
+            int depth = 0, cases = 0;
+            foreach (Match word in CaseWord.Matches(masked))
+            {
+                string value = word.Value.ToUpperInvariant();
+                if (value == "(") ++depth;
+                else if (value == ")") --depth;
+                else if (value == "CASE") ++cases;
+                else if (value == "END") --cases;
+                else if (depth == 0 && cases == 0) return word.Index;
+            }
+            return -1;
+        }
+        #endregion
+    }
+}
