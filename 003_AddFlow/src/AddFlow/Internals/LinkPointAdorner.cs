@@ -335,7 +335,7 @@ namespace AddFlow.Internals
             }
             // While auto-scroll is running the tick handler moves the link, so the drag point is
             // used only when no scrolling is taking place.
-            if (!this.parentFlow.AutoScrollManager.bx(this.parentFlow,
+            if (!this.parentFlow.AutoScrollManager.TryAutoScroll(this.parentFlow,
                     new EventHandler(this.TimerScrollOnTick)))
             {
                 this.np(this.parentFlow, p);
@@ -357,7 +357,7 @@ namespace AddFlow.Internals
             if (this.parentFlow.IsStretching)
             {
                 bool autoHorizontalScroll = true;
-                Point autoScroll = this.parentFlow.AutoScrollManager.bz(this.parentFlow, autoHorizontalScroll);
+                Point autoScroll = this.parentFlow.AutoScrollManager.GetScrollDelta(this.parentFlow, autoHorizontalScroll);
                 // The link is moved to the stretch start point plus the scroll offset.
                 Point p = new Point(beginStretchPoint.X + autoScroll.X, beginStretchPoint.Y + autoScroll.Y);
 

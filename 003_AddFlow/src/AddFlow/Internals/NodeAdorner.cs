@@ -236,7 +236,7 @@ namespace AddFlow.Internals
 
                         // While auto-scroll is active the timer tick applies the resize; otherwise
                         // the resize would be applied twice for one move.
-                        if (!addFlow.AutoScrollManager.bx(addFlow, this.TimerScrollOnTick))
+                        if (!addFlow.AutoScrollManager.TryAutoScroll(addFlow, this.TimerScrollOnTick))
                         {
                             pa(addFlow, point, (HandleIndex)thumbs.IndexOf(thumb));
                         }
@@ -277,7 +277,7 @@ namespace AddFlow.Internals
         {
             if (addFlow.IsResizing)
             {
-                Point delta = addFlow.AutoScrollManager.bz(addFlow, true);
+                Point delta = addFlow.AutoScrollManager.GetScrollDelta(addFlow, true);
                 var point = new Point(mousePosition.X + delta.X, mousePosition.Y + delta.Y);
                 pa(addFlow, point, (HandleIndex)thumbs.IndexOf(currentThumb));
             }

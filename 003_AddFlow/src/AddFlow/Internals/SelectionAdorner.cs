@@ -79,7 +79,7 @@ namespace AddFlow.Internals {
         endPoint = e.GetPosition(this);
         // When auto scrolling starts, the timer tick resizes the box and selects, so this call
         // skips both.
-        if (!addflow.AutoScrollManager.AutoScroll (addflow, new EventHandler (TimerScrollOnTick))) {
+        if (!addflow.AutoScrollManager.TryAutoScroll (addflow, new EventHandler (TimerScrollOnTick))) {
           // Call the adjust rectangle method
           AdjustRectangle();
           // Drag function
@@ -128,7 +128,7 @@ namespace AddFlow.Internals {
     private void TimerScrollOnTick (Object sender, EventArgs args)
     {
       // Calculs new Vertical/Horizontal jump
-      Point point = addflow.AutoScrollManager.Scroll (addflow, false);
+      Point point = addflow.AutoScrollManager.GetScrollDelta (addflow, false);
       // Update adorner dimension
       AdjustRectangle();
       // Selection of the items

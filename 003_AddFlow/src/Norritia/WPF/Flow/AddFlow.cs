@@ -91,7 +91,7 @@ namespace Norritia.WPF.Flow
     /// Class inheriting from the Canvas class for manipulating a part of flow.
     /// </summary>
     [LicenseProvider(typeof(AddFlowLicenseProvider))]
-    public class AddFlow : Canvas, IScrollInfo
+    public partial class AddFlow : Canvas, IScrollInfo
     {
         #region fields
         private int savedTaskCount;
@@ -738,7 +738,7 @@ namespace Norritia.WPF.Flow
         /// Raises the DstChanging event
         /// </summary>
         /// <param name="e"></param>
-        protected virtual void OnDstChanging(DstChangingEventArgs e)
+        protected virtual void OnDstChanging(DstChangedEventArgs e)
         {
             if (DstChanging != null)
             {
@@ -748,7 +748,7 @@ namespace Norritia.WPF.Flow
 
         internal bool ConfirmDstChange(Link link, Node node)
         {
-            DstChangingEventArgs dstChangingEventArgs = new DstChangingEventArgs(link, node);
+            DstChangedEventArgs dstChangingEventArgs = new DstChangedEventArgs(link, node);
             OnDstChanging(dstChangingEventArgs);
             // Returns true when a handler cancelled the change, not when it approved it. The other
             // Confirm methods work the same way.
@@ -758,7 +758,7 @@ namespace Norritia.WPF.Flow
         /// Raises the OrgChanging event
         /// </summary>
         /// <param name="e"></param>
-        protected virtual void OnOrgChanging(OrgChangingEventArgs e)
+        protected virtual void OnOrgChanging(OrgChangedEventArgs e)
         {
             if (OrgChanging != null)
             {
@@ -768,7 +768,7 @@ namespace Norritia.WPF.Flow
 
         internal bool ConfirmOrgChange(Link link, Node node)
         {
-            OrgChangingEventArgs orgChangingEventArgs = new OrgChangingEventArgs(link, node);
+            OrgChangedEventArgs orgChangingEventArgs = new OrgChangedEventArgs(link, node);
             OnOrgChanging(orgChangingEventArgs);
             return orgChangingEventArgs.Cancel.Cancel;
         }
@@ -1811,17 +1811,17 @@ namespace Norritia.WPF.Flow
             ReleaseLicense();
         }
         // further implementation of rendering and layout Virtual functions
-        // draw container
+        // draw container first, then the elements of Children
         protected override int VisualChildrenCount
         {
             get
             {
-                return 1;
+                return 1 + base.VisualChildrenCount;
             }
         }
         protected override Visual GetVisualChild(int index)
         {
-            return Visual;
+            return index == 0 ? Visual : base.GetVisualChild(index - 1);
         }
 
         protected override void OnMouseLeave(MouseEventArgs e)
@@ -1887,9 +1887,15 @@ namespace Norritia.WPF.Flow
             {
                 DrawGrid(dc, rect);
             }
+            DrawBorder(dc, rect);
         }
         protected override Size MeasureOverride(Size availableSize)
         {
+            // In a row layout the control is sized by the elements of Children alone.
+            if (LayoutMode == LayoutMode.Horizontal)
+            {
+                return MeasureRow();
+            }
             Size result = base.MeasureOverride(availableSize);
             // The available size becomes the viewport size. IScrollInfo reads it through
             // ViewportWidth and ViewportHeight, and the scroll clamps, paging and
@@ -2543,7 +2549,6 @@ namespace Norritia.WPF.Flow
                 {
                     this.TaskManager.EndAction();
                 }
-                this.TaskManager.EndAction();
             }
         }
         internal void SendSelectionToBack()
@@ -2569,7 +2574,6 @@ namespace Norritia.WPF.Flow
                 {
                     this.TaskManager.EndAction();
                 }
-                this.TaskManager.EndAction();
             }
         }
         internal void SendSelectionBackward()
@@ -2614,7 +2618,6 @@ namespace Norritia.WPF.Flow
                 {
                     this.TaskManager.EndAction();
                 }
-                this.TaskManager.EndAction();
             }
         }
         internal void BringSelectionForward()
@@ -2657,7 +2660,6 @@ namespace Norritia.WPF.Flow
                 {
                     this.TaskManager.EndAction();
                 }
-                this.TaskManager.EndAction();
             }
         }
 
@@ -3104,7 +3106,6 @@ namespace Norritia.WPF.Flow
                 {
                     this.TaskManager.EndAction();
                 }
-                this.TaskManager.EndAction();
             }
         }
         internal void SelectAllItems()

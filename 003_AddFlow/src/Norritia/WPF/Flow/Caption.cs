@@ -102,7 +102,7 @@ namespace Norritia.WPF.Flow
                     {
                         // The previous owner is recorded before any change is made, so undoing
                         // restores the caption to its earlier owner.
-                        if (AddFlow.TaskManager.submitTasks)
+                        if (AddFlow.TaskManager.IsRecording)
                             AddFlow.TaskManager.SubmitTask(new CaptionOwnerTask(this, owner));            
 
                         // Removing caption from item owner collection
@@ -158,20 +158,19 @@ namespace Norritia.WPF.Flow
                         bool transaction = false;
                         TaskManager tm=AddFlow.TaskManager;
 
-                        // If a transaction is already open, BeginTransaction returns false and a
-                        // separate item-layout transaction is opened here instead. In either case,
-                        // the call to EndTransaction below closes it.
-                        if (tm.submitTasks)
+                        // If an action is already open, the layout task joins it. Otherwise an
+                        // item-layout action is opened here, and the EndAction below closes it.
+                        if (tm.IsRecording)
                         {
-                            transaction = tm.BeginTransaction();
-                            if (!transaction) tm.BeginTransaction(Action.ItemLayout);
+                            transaction = tm.IsActionStarted();
+                            if (!transaction) tm.StartAction(Action.ItemLayout);
                         }
 
-                        if (tm.submitTasks)
+                        if (tm.IsRecording)
                             tm.SubmitTask(new CaptionLayoutTask(this, oldRect));
 
                         Refresh();
-                        if (IsSelected && adorner != null) adorner.Update(AddFlow);
+                        if (IsSelected && adorner != null) adorner.Reposition(AddFlow);
 
                         // This is the distance moved. For example, moving from x = 100 to x = 130
                         // gives offset_x = 30; if the right edge then lies beyond GraphRect, the
@@ -186,7 +185,7 @@ namespace Norritia.WPF.Flow
                                  (offset_y <= 0 && Bounds.Bottom - offset_y >= AddFlow.GraphRect.Bottom))
                             AddFlow.RefreshGraphBounds(); //less width or height needed
 
-                        AddFlow.TaskManager.EndTransaction();
+                        if (tm.IsRecording && !transaction) tm.EndAction();
                     }
                 }
             }
@@ -222,11 +221,11 @@ namespace Norritia.WPF.Flow
                     if (AddFlow!=null)
                     {
 
-                        if (AddFlow.TaskManager.submitTasks)
+                        if (AddFlow.TaskManager.IsRecording)
                             AddFlow.TaskManager.SubmitTask(new CaptionLayoutTask(this, oldRect));
 
                         Refresh();
-                        if (IsSelected && adorner != null) adorner.Update(AddFlow);
+                        if (IsSelected && adorner != null) adorner.Reposition(AddFlow);
                     
                         // A change of size leaves Left and Top the same, so both offsets are
                         // always 0 here. Only the "less width or height needed" branch can run,
@@ -264,15 +263,15 @@ namespace Norritia.WPF.Flow
                     {
                         // Every rotation opens its own transaction using the node-rotate action,
                         // and it is closed after the refresh.
-                        AddFlow.TaskManager.BeginTransaction(Action.NodeRotate);
+                        AddFlow.TaskManager.StartAction(Action.NodeRotate);
 
-                        if (AddFlow.TaskManager.submitTasks)
+                        if (AddFlow.TaskManager.IsRecording)
                             AddFlow.TaskManager.SubmitTask(new CaptionRotateTask(this,oldRotationAngle));
 
                         Refresh();
-                        if (IsSelected && adorner != null) adorner.Update(AddFlow);
+                        if (IsSelected && adorner != null) adorner.Reposition(AddFlow);
 
-                        AddFlow.TaskManager.EndTransaction();
+                        AddFlow.TaskManager.EndAction();
                     }
 
                 

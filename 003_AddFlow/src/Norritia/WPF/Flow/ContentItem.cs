@@ -434,7 +434,7 @@ namespace Norritia.WPF.Flow
 			DrawingContext context = Visual.RenderOpen();
 
 			// push rotation, if required.
-			Point ptCenter = GeometryPointExtractor.RectCenter(rcBounds);
+			Point ptCenter = GeometryPointExtractor.GetCenter(rcBounds);
 			// Rotation is about the centre of the bounds. Outline and content are drawn in
 			// unrotated coordinates, and this transform turns them together.
 			RotateTransform rotation = new RotateTransform(RotationAngle, ptCenter.X, ptCenter.Y);

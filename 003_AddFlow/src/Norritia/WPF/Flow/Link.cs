@@ -19,6 +19,7 @@ namespace Norritia.WPF.Flow
         private int m_intPinDstIndex = -1;
         internal List<LinkSegmentPoint>[] SegmentCrossings;
         internal bool IsLayoutDirty;
+        internal bool IsDeferredRemoval;
         internal LinkAdorner LinkAdorner;
         Node m_Org;
         Node m_Dst;
@@ -27,6 +28,7 @@ namespace Norritia.WPF.Flow
         double m_RoundedCornerSize = 0;
         double m_JumpSize = 3;
         TextPlacementMode m_TextPlacementMode = TextPlacementMode.MiddleLine;
+        BackMode m_BackMode = BackMode.Transparent;
         Geometry m_ArrowGeometryDst;
         Geometry m_ArrowGeometryOrg;
         Geometry m_ArrowGeometryMid;
@@ -98,7 +100,7 @@ namespace Norritia.WPF.Flow
                     // or undo happens.
                     if (AddFlow != null)
                     {
-                        if (AddFlow.TaskManager.RecordingIsOn)
+                        if (AddFlow.TaskManager.IsRecording)
                         {
                             // The old node is recorded before the reattach so that undo can
                             // restore it.
@@ -181,7 +183,7 @@ namespace Norritia.WPF.Flow
                 {
                     if (AddFlow != null)
                     {
-                        if (AddFlow.TaskManager.RecordingIsOn)
+                        if (AddFlow.TaskManager.IsRecording)
                         {
                             AddFlow.TaskManager.SubmitTask(new LinkDstChangeTask(this, m_Dst));
                         }
@@ -267,7 +269,7 @@ namespace Norritia.WPF.Flow
                         {
                             if (AddFlow != null)
                             {
-                                if (AddFlow.TaskManager.RecordingIsOn)
+                                if (AddFlow.TaskManager.IsRecording)
                                 {
                                     AddFlow.TaskManager.SubmitTask(new LinkPinOrgIndexTask(this, Old));
                                 }
@@ -332,7 +334,7 @@ namespace Norritia.WPF.Flow
                         {
                             if (AddFlow != null)
                             {
-                                if (AddFlow.TaskManager.RecordingIsOn)
+                                if (AddFlow.TaskManager.IsRecording)
                                 {
                                     AddFlow.TaskManager.SubmitTask(new LinkPinDstIndexTask(this, Old));
                                 }
@@ -441,7 +443,7 @@ namespace Norritia.WPF.Flow
                     m_lineStyle = value;
                     if (AddFlow != null)
                     {
-                        if (AddFlow.TaskManager.RecordingIsOn)
+                        if (AddFlow.TaskManager.IsRecording)
                         {
                             AddFlow.TaskManager.SubmitTask(new LinkStyleTask(this, oldValue));
                         }
@@ -522,6 +524,24 @@ namespace Norritia.WPF.Flow
             }
         }
         /// <summary>
+        /// Returns/sets whether the text of the link is drawn over a white box.
+        /// </summary>
+        [Category("Appearance")]
+        [DefaultValue(BackMode.Transparent)]
+        [Description("Returns/sets whether the text of the link is drawn over a white box.")]
+        public BackMode BackMode
+        {
+            get { return m_BackMode; }
+            set
+            {
+                if (m_BackMode != value)
+                {
+                    m_BackMode = value;
+                    Refresh();
+                }
+            }
+        }
+        /// <summary>
         /// Returns/sets the geometry of the link destination arrow head.
         /// </summary>
         [Category("Appearance")]
@@ -595,6 +615,15 @@ namespace Norritia.WPF.Flow
                     (Dst.InConnectionMode == ConnectionMode.LinkDecision && !IsAdjustDst));
             }
         }
+        /// <summary>
+        /// True when the destination end is derived from the node (NoDefaultDstConnectionPoint):
+        /// the undo steps of a node then need not keep it
+        /// </summary>
+        internal bool zo { get { return NoDefaultDstConnectionPoint; } }
+        /// <summary>
+        /// The same for the origin end (NoDefaultOrgConnectionPoint)
+        /// </summary>
+        internal bool zn { get { return NoDefaultOrgConnectionPoint; } }
         internal bool IsFirstSegmentHorizontal
         {
             get { return m_blnFirstSegmentHorizontal; }
@@ -629,7 +658,7 @@ namespace Norritia.WPF.Flow
             if (!IsPolylineOrSpline) throw new AddFlowException(Messages.ChangePointsError);
             if (pt.X < 0 || pt.Y < 0) throw new AddFlowException(Messages.OutOfArea);
             if (AddFlow == null) return;
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 AddFlow.TaskManager.SubmitTask(new LinkStretchTask(this));
             }
@@ -655,7 +684,7 @@ namespace Norritia.WPF.Flow
             // accepted.
             if (Points == null || index <= 0 || index >= Points.Count - 1) throw new IndexOutOfRangeException();
             if (AddFlow == null) return;
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 AddFlow.TaskManager.SubmitTask(new LinkStretchTask(this));
             }
@@ -674,7 +703,7 @@ namespace Norritia.WPF.Flow
         {
             if (!IsPolylineOrSpline) throw new AddFlowException(Messages.ChangePointsError);
             if (AddFlow == null) return;
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 AddFlow.TaskManager.SubmitTask(new LinkStretchTask(this));
             }
@@ -713,7 +742,7 @@ namespace Norritia.WPF.Flow
                 if (Dst.InConnectionMode == ConnectionMode.Center) throw new AddFlowException(Messages.AdjustDestinationPointError);
             }
             if (AddFlow == null) return;
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 AddFlow.TaskManager.SubmitTask(new LinkStretchTask(this));
             }
@@ -722,7 +751,7 @@ namespace Norritia.WPF.Flow
             if (Dst.InConnectionMode == ConnectionMode.Center) SnapDstToBounds();
             // The adorner is invalidated instead of recreated because the point count does not
             // change.
-            if (IsSelected && LinkAdorner != null) LinkAdorner.InvalidateAll(AddFlow);
+            if (IsSelected && LinkAdorner != null) LinkAdorner.Reposition(AddFlow);
             AddFlow.jumpsDirty = true;
             Refresh();
         }
@@ -748,14 +777,14 @@ namespace Norritia.WPF.Flow
         {
             bool Recording = false;
             if (AddFlow == null) return;
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 // A Reverse action is opened only if no action is already in progress. Otherwise
                 // this change joins the outer action.
-                Recording = AddFlow.TaskManager.IsActionInProgress();
-                if (!Recording) AddFlow.TaskManager.AddFlowFormatChanged(Action.Reverse);
+                Recording = AddFlow.TaskManager.IsActionStarted();
+                if (!Recording) AddFlow.TaskManager.StartAction(Action.Reverse);
             }
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 AddFlow.TaskManager.SubmitTask(new LinkReverseTask(this));
             }
@@ -763,8 +792,10 @@ namespace Norritia.WPF.Flow
             Dst.Links.Remove(this);
             Node tmp = Org;
             Node tmp2 = Dst;
-            Org = tmp2;
-            Dst = tmp;
+            // The fields are swapped, not the properties: the setters would move the link between
+            // the nodes' Links themselves and record an end change of their own.
+            m_Org = tmp2;
+            m_Dst = tmp;
             int n = Points.Count;
             // The points are reversed in place. With an odd count the middle point stays where it
             // is.
@@ -784,18 +815,18 @@ namespace Norritia.WPF.Flow
             if (Org.OutConnectionMode == ConnectionMode.Center) SnapOrgToBounds();
             if (Dst.InConnectionMode == ConnectionMode.Center) SnapDstToBounds();
             AddFlow.jumpsDirty = true;
+            Refresh();
             if (IsSelected)
             {
                 DetachAdorner(AddFlow);
                 AttachAdorner(AddFlow);
             }
-            if (AddFlow.TaskManager.RecordingIsOn)
+            if (AddFlow.TaskManager.IsRecording)
             {
                 if (!Recording)
                 {
-                    AddFlow.TaskManager.AddFlowSaved();
+                    AddFlow.TaskManager.EndAction();
                 }
-                AddFlow.TaskManager.AddFlowSaved();
             }
         }
         internal override void Render()
@@ -985,8 +1016,8 @@ namespace Norritia.WPF.Flow
             Figure.StartPoint = Points[0];
             for (var i = 0; i < Points.Count - 2; i++)
             {
-                Point current = NearPointAtStart(i, RSize);
-                Point next = NearPointAtEnd(i, RSize);
+                Point current = NearPointAtStart(Points, i, RSize);
+                Point next = NearPointAtEnd(Points, i, RSize);
                 if (current.X == 0 && current.Y == 0 || next.X == 0 && next.Y == 0)
                 {
                     LineSegment lineSegment = new LineSegment();
@@ -1140,11 +1171,11 @@ namespace Norritia.WPF.Flow
                     }
                 }
                 // Rounding only applies to segments that end at an inner corner.
-                if (RoundedCornerSize > 0 && Pts.Length > 2 && i < Pts.Length - 2)
+                if (RoundedCornerSize > 0 && PointsCount > 2 && i < PointsCount - 2)
                 {
                     Size RSize = new Size(RoundedCornerSize, RoundedCornerSize);
-                    Point current = NearPointAtStart(i, RSize);
-                    Point next = NearPointAtEnd(i, RSize);
+                    Point current = NearPointAtStart(Pts, i, RSize);
+                    Point next = NearPointAtEnd(Pts, i, RSize);
                     if (current.X == 0 && current.Y == 0 || next.X == 0 && next.Y == 0)
                     {
                         LineSegment lineSegment = new LineSegment();
@@ -1208,7 +1239,7 @@ namespace Norritia.WPF.Flow
             }
             return n;
         }
-        Point NearPointAtStart(int number, Size a)
+        Point NearPointAtStart(IList<Point> Points, int number, Size a)
         {
             double dx, dy, d, sinx, cosy;
             Point p;
@@ -1228,7 +1259,7 @@ namespace Norritia.WPF.Flow
             // line instead of a curve.
             return new Point(0, 0);
         }
-        Point NearPointAtEnd(int number, Size a)
+        Point NearPointAtEnd(IList<Point> Points, int number, Size a)
         {
             double dx, dy, d, sinx, cosy;
             Point p;
@@ -1442,8 +1473,8 @@ namespace Norritia.WPF.Flow
             int count = Points.Count;
             // When the end has no fixed connection point, the node centre is used, so the segment
             // lines up with the middle of the node.
-            Point ptOrg = !NoDefaultOrgConnectionPoint ? Points[0] : GeometryPointExtractor.GetRelativePoint(Org.Bounds);
-            Point ptDst = !NoDefaultDstConnectionPoint ? Points[count - 1] : GeometryPointExtractor.GetRelativePoint(Dst.Bounds);
+            Point ptOrg = !NoDefaultOrgConnectionPoint ? Points[0] : GeometryPointExtractor.GetCenter(Org.Bounds);
+            Point ptDst = !NoDefaultDstConnectionPoint ? Points[count - 1] : GeometryPointExtractor.GetCenter(Dst.Bounds);
             switch (LineStyle)
             {
                 case LineStyle.HV:
@@ -1538,8 +1569,8 @@ namespace Norritia.WPF.Flow
             {
                 Points[count - 1] = AddFlow.GetPinPoint(Dst, m_intPinDstIndex);
             }
-            Point ptOrg = NoDefaultOrgConnectionPoint ? GeometryPointExtractor.GetRelativePoint(Org.Bounds) : Points[0];
-            Point ptDst = NoDefaultDstConnectionPoint ? GeometryPointExtractor.GetRelativePoint(Dst.Bounds) : Points[count - 1];
+            Point ptOrg = NoDefaultOrgConnectionPoint ? GeometryPointExtractor.GetCenter(Org.Bounds) : Points[0];
+            Point ptDst = NoDefaultDstConnectionPoint ? GeometryPointExtractor.GetCenter(Dst.Bounds) : Points[count - 1];
             // The orientation chosen when the route was created decides which axis each end corner
             // shares.
             if (IsFirstSegmentHorizontal)
@@ -1557,8 +1588,8 @@ namespace Norritia.WPF.Flow
         }
         internal void AlignDatabaseEnds()
         {
-            Point ptOrg = !NoDefaultOrgConnectionPoint ? Points[0] : GeometryPointExtractor.GetRelativePoint(Org.Bounds);
-            Point ptDst = !NoDefaultDstConnectionPoint ? Points[3] : GeometryPointExtractor.GetRelativePoint(Dst.Bounds);
+            Point ptOrg = !NoDefaultOrgConnectionPoint ? Points[0] : GeometryPointExtractor.GetCenter(Org.Bounds);
+            Point ptDst = !NoDefaultDstConnectionPoint ? Points[3] : GeometryPointExtractor.GetCenter(Dst.Bounds);
             // The stubs stay horizontal by taking the Y of their ends.
             Points[1] = new Point(Points[1].X, ptOrg.Y);
             Points[2] = new Point(Points[2].X, ptDst.Y);
@@ -1694,7 +1725,7 @@ namespace Norritia.WPF.Flow
             else
             {
                 Rect rc = Org.Bounds;
-                Points[0] = GeometryPointExtractor.GetRelativePoint(rc);
+                Points[0] = GeometryPointExtractor.GetCenter(rc);
                 Points[1] = new Point(rc.Right + rc.Width / 2, Points[1].Y);
                 Points[2] = new Point(rc.Left + rc.Width / 2, Points[2].Y);
                 // A loop is drawn above the node when there is one node height of room above it;
@@ -1735,7 +1766,7 @@ namespace Norritia.WPF.Flow
             Points.Add(new Point(0, 0));
             Points.Add(new Point(0, 0));
             Rect rc = Org.Bounds;
-            Points[0] = GeometryPointExtractor.GetRelativePoint(rc);
+            Points[0] = GeometryPointExtractor.GetCenter(rc);
             Points[1] = new Point(rc.Left + rc.Width + rc.Width / 2, Points[1].Y);
             Points[2] = new Point(rc.Left + rc.Width / 2, Points[2].Y);
             if (rc.Top - rc.Height >= 0)
@@ -1762,8 +1793,8 @@ namespace Norritia.WPF.Flow
             if (no == null || nd == null) return;
             Rect ro = no.Bounds;
             Rect rd = nd.Bounds;
-            Point ptOrg = NoDefaultOrgConnectionPoint ? GeometryPointExtractor.GetRelativePoint(ro) : Points[0];
-            Point ptCenter = GeometryPointExtractor.GetRelativePoint(rd);
+            Point ptOrg = NoDefaultOrgConnectionPoint ? GeometryPointExtractor.GetCenter(ro) : Points[0];
+            Point ptCenter = GeometryPointExtractor.GetCenter(rd);
             // An empty node rect has no border to hit, so the end goes to the centre.
             if (rd.IsEmpty)
             {
@@ -1803,8 +1834,8 @@ namespace Norritia.WPF.Flow
             if (no == null || nd == null) return;
             Rect ro = no.Bounds;
             Rect rd = nd.Bounds;
-            Point ptCenter = GeometryPointExtractor.GetRelativePoint(ro);
-            Point ptDst = NoDefaultDstConnectionPoint ? GeometryPointExtractor.GetRelativePoint(rd) : Points[Points.Count - 1];
+            Point ptCenter = GeometryPointExtractor.GetCenter(ro);
+            Point ptDst = NoDefaultDstConnectionPoint ? GeometryPointExtractor.GetCenter(rd) : Points[Points.Count - 1];
             if (ro.IsEmpty)
             {
                 Points[0] = ptCenter;
@@ -2147,8 +2178,8 @@ namespace Norritia.WPF.Flow
             else ro = Org.Bounds;
             if (!NoDefaultDstConnectionPoint) rd = new Rect(Points[Points.Count - 1], Points[Points.Count - 1]);
             else rd = Dst.Bounds;
-            Point po = GeometryPointExtractor.GetRelativePoint(ro);
-            Point pd = GeometryPointExtractor.GetRelativePoint(rd);
+            Point po = GeometryPointExtractor.GetCenter(ro);
+            Point pd = GeometryPointExtractor.GetCenter(rd);
             Point[] p = null;
             switch (LineStyle)
             {
@@ -2268,7 +2299,7 @@ namespace Norritia.WPF.Flow
                     // node size.
                     if (rd.Contains(p[3]))
                     {
-                        if (p[4].Y == rd.Right)
+                        if (p[4].X == rd.Right)
                         {
                             p[3].X = p[4].X + rd.Width;
                         }
@@ -2366,7 +2397,7 @@ namespace Norritia.WPF.Flow
                     break;
                 case LineStyle.HVHVHV:
                     p = new Point[7];
-                    p[0].X = pd.X > po.X ? ro.Right : ro.Top;
+                    p[0].X = pd.X > po.X ? ro.Right : ro.Left;
                     p[0].Y = po.Y;
                     p[6].X = pd.X;
                     p[6].Y = pd.Y > po.Y ? rd.Bottom : rd.Top;

@@ -161,16 +161,17 @@ namespace Norritia.WPF.Flow
             // Task update
             bool hasnotbeenadded = false;
             TaskManager taskmanager = AddFlow.TaskManager;
-            // Inside a locked modification, only the first of a run of layout changes resets the
-            // latest code.
-            if (taskmanager.ModificationLock) {
-              hasnotbeenadded = taskmanager.IsLatestTaskNotEqualTo();
+            // While recording, a run of layout changes of the node keeps only the task of its
+            // first change, which undoes the whole run: the latest task, when it is a layout task,
+            // is set aside here, and PopTaskFromQueue below merges the new one into it.
+            if (taskmanager.IsRecording) {
+              hasnotbeenadded = taskmanager.IsLatestTaskNotEqualTo(Action.ItemLayout);
               if (!hasnotbeenadded)
                 taskmanager.SetLatestCodeNone(Action.ItemLayout);
             }
 
             // Task update
-            if (taskmanager.ModificationLock)
+            if (taskmanager.IsRecording)
               taskmanager.SubmitTask(new NodeLayoutTask(this, rectold));
 
             // Each link endpoint follows the node, so routes and bounds are rebuilt before
@@ -210,7 +211,7 @@ namespace Norritia.WPF.Flow
                      (dy <= 0 && (Bounds.Bottom - dy >= AddFlow.GraphRect.Bottom)))
               AddFlow.RefreshGraphBounds();
 
-            // Launch one task
+            // End the merge of a run of changes (see above)
             taskmanager.PopTaskFromQueue();
           }
         }
@@ -240,7 +241,7 @@ namespace Norritia.WPF.Flow
 
           if (AddFlow != null) {
             // Task update
-            if (AddFlow.TaskManager.ModificationLock)
+            if (AddFlow.TaskManager.IsRecording)
               AddFlow.TaskManager.SubmitTask(new NodeLayoutTask(this, rectold));
 
             // Recalculation of the links
@@ -297,7 +298,7 @@ namespace Norritia.WPF.Flow
           if (AddFlow != null) {
             // Task update
             AddFlow.TaskManager.SetLatestCodeNone(Action.NodeRotate);
-            if (AddFlow.TaskManager.ModificationLock)
+            if (AddFlow.TaskManager.IsRecording)
               AddFlow.TaskManager.SubmitTask(new NodeRotateTask(this, oldangle));
 
             // Update coordinates of the connection points
@@ -334,7 +335,7 @@ namespace Norritia.WPF.Flow
             if (IsSelected && adorner != null)
               adorner.Reposition(AddFlow);
 
-            // Launch one task
+            // End the merge of a run of changes (see above)
             AddFlow.TaskManager.PopTaskFromQueue();
           }
         }

@@ -3,6 +3,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Input;
+using System.Windows.Media;
 using System.Windows.Shapes;
 using Norritia.WPF.Flow;
 
@@ -46,8 +47,7 @@ namespace Norritia.WPF.Flow
                     BorderBrush = graph.PinStroke;
                     Background = graph.PinFill;
 
-                    // With any other shape Content stays unset and Pin_SizeChanged would then work
-                    // on a null shape.
+                    // Every shape sets Content, which Pin_SizeChanged sizes and paints.
                     switch (graph.PinShape)
                     {
                         case PinShape.Circle:
@@ -56,8 +56,18 @@ namespace Norritia.WPF.Flow
                                 break;
                             }
                         case PinShape.Square:
+                        case PinShape.Rectangle:
                             {
                                 Content = new Rectangle();
+                                break;
+                            }
+                        case PinShape.Triangle:
+                            {
+                                // A unit triangle, pointing up, stretched over the pin.
+                                Polygon triangle = new Polygon();
+                                triangle.Points = new PointCollection(new Point[] { new Point(0, 1), new Point(0.5, 0), new Point(1, 1) });
+                                triangle.Stretch = Stretch.Fill;
+                                Content = triangle;
                                 break;
                             }
                         default:
@@ -239,7 +249,7 @@ namespace Norritia.WPF.Flow
             // (110, 45) before the point is rotated by the node's angle.
             var R = Node.Bounds;
 
-            var R2 = global::AddFlow.Internals.GeometryPointExtractor.ke(R);
+            var R2 = global::AddFlow.Internals.GeometryPointExtractor.GetCenter(R);
             var rotAngle = Node.RotationAngle;
             var x = R.Left + R.Width / 100.0 * Position.X;
             var y = R.Top + R.Height / 100.0 * Position.Y;
