@@ -27,7 +27,7 @@ Class Application
             e.Handled = True
             BannerSel(sender, 1)
             Dim win As New C1Window
-            Dim page As New ErrorWindow(e.Exception)
+            Dim page As New ChildError(e.Exception)
             win.Style = Application.Current.Resources("C1WindowStyle")
             win.Header = CStr(Application.Current.Resources("C_Msg_Abnormal"))
             page.W = win

@@ -4,6 +4,23 @@ Imports System.Windows.Controls, C1.WPF
 Partial Public Class ChildError
     Inherits System.Windows.Controls.UserControl
     Public W As C1.WPF.C1Window
+
+    ''' <summary>
+    ''' ChildErrorShow fills ErrorTtile, ErrorContents and SQLContents itself.
+    ''' </summary>
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    ''' <summary>
+    ''' An unhandled exception: its type, its message, and its full text behind Details.
+    ''' </summary>
+    Public Sub New(ByVal ex As Exception)
+        Me.New()
+        ErrorTtile.Text = ex.GetType.FullName
+        ErrorContents.Text = ex.Message
+        SQLContents.Text = ex.ToString
+    End Sub
     Private Sub ChildError_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' SQLContents must be filled before the control loads, or Details stays disabled.
         If SQLContents.Text = "" Then detail.IsEnabled = False
