@@ -13,6 +13,8 @@ Partial Public Class BasicSys
     Friend WithEvents R_A As RadioButton
     Friend WithEvents DataOnline As C1DataGrid
     Friend WithEvents DataBackup As C1DataGrid
+    Friend WithEvents TB_ID As TextBox
+    Friend WithEvents TcN_Main As TabItem
 
 #Region "在线用户"
     ''' <summary>
@@ -31,7 +33,7 @@ Partial Public Class BasicSys
         ' selection still builds IN('0').
         CmdB.CommandText = "DELETE FROM SYS_ONLINE WHERE ID IN(" + ids + "'0')"
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Execute
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim re As DbCommandExecuteResult = CmdB.Execute
         If re.ErrMsg = "" Then
             LoadOnline()
@@ -78,7 +80,7 @@ Partial Public Class BasicSys
             End If
         End If
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Execute
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim re As DbCommandExecuteResult = CmdB.Execute
         If re.ErrMsg = "" Then
             ' Only the log view is reloaded. Clearing delegation records shows just the message.
@@ -124,7 +126,7 @@ Partial Public Class BasicSys
         Me.DataBackup.IsLoading = True
         CmdB.CommandText = "KBDelTempTable"
         CmdB.CommandType = DbCommandType.StoredProcedure
-        CmdB.ExecuteType = DbExecuteType.Execute
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim re As DbCommandExecuteResult = CmdB.Execute
         If re.ErrMsg = "" Then
             Me.DataBackup.IsLoading = False

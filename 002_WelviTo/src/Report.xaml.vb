@@ -52,6 +52,40 @@ Partial Public Class Report
         InitializeComponent()
     End Sub
 
+    ''' <summary>
+    ''' Set once the markup is loaded, so a second InitializeComponent call returns early.
+    ''' </summary>
+    Private _contentLoaded As Boolean
+
+    <System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")>  _
+    Public Sub InitializeComponent() Implements System.Windows.Markup.IComponentConnector.InitializeComponent
+        If _contentLoaded Then
+            Return
+        End If
+        _contentLoaded = True
+        Dim resourceLocater As System.Uri = New System.Uri("/WelviTo;component/report.xaml", System.UriKind.Relative)
+        System.Windows.Application.LoadComponent(Me, resourceLocater)
+    End Sub
+
+    ''' <summary>
+    ''' Called by LoadComponent once for each named element of Report.xaml, with its place in
+    ''' document order as the connection id.
+    ''' </summary>
+    <System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0"),  _
+     System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)>  _
+    Public Sub Connect(ByVal connectionId As Integer, ByVal target As Object) Implements System.Windows.Markup.IComponentConnector.Connect
+        Select Case connectionId
+            Case 1 : Me.LayoutRoot = CType(target, System.Windows.Controls.Grid)
+            Case 2 : Me.SP3 = CType(target, System.Windows.Controls.ColumnDefinition)
+            Case 3 : Me.GridGT = CType(target, System.Windows.Controls.Grid)
+            Case 4 : Me.SP2 = CType(target, System.Windows.Controls.GridSplitter)
+            Case 5 : Me.GridQY = CType(target, System.Windows.Controls.Grid)
+            Case Else : Me._contentLoaded = True
+        End Select
+    End Sub
+
     Private Sub Report_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         InitializeTree(True)
     End Sub

@@ -90,4 +90,28 @@ Partial Public Class ReportCopy
     '''修改字段的可访问性或将字段类型从“字段”更改为“属性”可能会损坏这些修改。
     '''</remarks>
     Friend WithEvents Cancel As Global.System.Windows.Controls.Button
+
+    Private _contentLoaded As Boolean
+
+    '''<summary>
+    '''InitializeComponent: loads the markup, then fills the fields above by name.
+    '''</summary>
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
+    Public Sub InitializeComponent()
+        If _contentLoaded Then
+            Return
+        End If
+        _contentLoaded = True
+        Global.System.Windows.Application.LoadComponent(Me, New Global.System.Uri("/WelviTo;component/reportcopy.xaml", Global.System.UriKind.Relative))
+        Me.LayoutRoot = CType(Me.FindName("LayoutRoot"), Global.System.Windows.Controls.Grid)
+        Me.IsExcel = CType(Me.FindName("IsExcel"), Global.System.Windows.Controls.CheckBox)
+        Me.IsPW = CType(Me.FindName("IsPW"), Global.System.Windows.Controls.CheckBox)
+        Me.IsTF = CType(Me.FindName("IsTF"), Global.System.Windows.Controls.CheckBox)
+        Me.IsFA = CType(Me.FindName("IsFA"), Global.System.Windows.Controls.CheckBox)
+        Me.IsWK = CType(Me.FindName("IsWK"), Global.System.Windows.Controls.CheckBox)
+        Me.T_NUMBER = CType(Me.FindName("T_NUMBER"), Global.C1.WPF.C1TextBoxBase)
+        Me.T_NAME = CType(Me.FindName("T_NAME"), Global.C1.WPF.C1TextBoxBase)
+        Me.OKButton = CType(Me.FindName("OKButton"), Global.System.Windows.Controls.Button)
+        Me.Cancel = CType(Me.FindName("Cancel"), Global.System.Windows.Controls.Button)
+    End Sub
 End Class

@@ -6,6 +6,11 @@ Imports Newtonsoft.Json
 Partial Public Class ReportCopy
     Public W As C1Window
     Public TempType As Integer
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Private Sub ReportCopy_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
         RemoveHandler Me.Loaded, AddressOf ReportCopy_Loaded
         ClearCmdB()
