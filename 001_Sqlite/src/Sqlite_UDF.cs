@@ -290,7 +290,7 @@ public sealed class GETPYM : SQLiteFunction
 /// 当前日期时间
 /// </summary>
 [SQLiteFunction(Name = "GETDATE", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class GETDATE : SQLiteFunction
+internal sealed class GETDATE : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -301,7 +301,7 @@ public sealed class GETDATE : SQLiteFunction
 /// DATEADD('日期部分', n, 日期)
 /// </summary>
 [SQLiteFunction(Name = "DATEADD", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class DATEADD : SQLiteFunction
+internal sealed class DATEADD : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -312,7 +312,7 @@ public sealed class DATEADD : SQLiteFunction
 /// DATEDIFF('日期部分', 开始, 结束)
 /// </summary>
 [SQLiteFunction(Name = "DATEDIFF", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class DATEDIFF : SQLiteFunction
+internal sealed class DATEDIFF : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -323,7 +323,7 @@ public sealed class DATEDIFF : SQLiteFunction
 /// DATEPART('日期部分', 日期)
 /// </summary>
 [SQLiteFunction(Name = "DATEPART", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class DATEPART : SQLiteFunction
+internal sealed class DATEPART : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -334,7 +334,7 @@ public sealed class DATEPART : SQLiteFunction
 /// CONVERT('类型', 值[, 样式])
 /// </summary>
 [SQLiteFunction(Name = "CONVERT", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class CONVERT : SQLiteFunction
+internal sealed class CONVERT : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -345,7 +345,7 @@ public sealed class CONVERT : SQLiteFunction
 /// GETDF(n, 日期)：1 年份 yyyy，2 年月 yyyy-MM，3 日期 yyyy-MM-dd
 /// </summary>
 [SQLiteFunction(Name = "GETDF", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class GETDF : SQLiteFunction
+internal sealed class GETDF : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -358,7 +358,7 @@ public sealed class GETDF : SQLiteFunction
 /// LEN(文本)：不计末尾空格的字符数
 /// </summary>
 [SQLiteFunction(Name = "LEN", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class LEN : SQLiteFunction
+internal sealed class LEN : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -370,7 +370,7 @@ public sealed class LEN : SQLiteFunction
 /// CHARINDEX(查找文本, 文本[, 开始位置])：从 1 起的位置，未找到为 0，不区分大小写
 /// </summary>
 [SQLiteFunction(Name = "CHARINDEX", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class CHARINDEX : SQLiteFunction
+internal sealed class CHARINDEX : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {
@@ -384,7 +384,7 @@ public sealed class CHARINDEX : SQLiteFunction
 /// RIGHTS(文本, n)：右边 n 个字符，即 RIGHT(文本, n)
 /// </summary>
 [SQLiteFunction(Name = "RIGHTS", Arguments = -1, FuncType = FunctionType.Scalar)]
-public sealed class RIGHTS : SQLiteFunction
+internal sealed class RIGHTS : SQLiteFunction
 {
     public override object Invoke(object[] args)
     {

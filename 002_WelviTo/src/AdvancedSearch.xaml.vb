@@ -47,7 +47,7 @@ Public Class AdvancedSearch
 
         '执行子查询，用户设置过的查询条件
         ClearCmdB()
-        CmdB.CommandText = "SELECT FIELD,OP,VALUE,LO FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(Me.Uid) & "' ORDER BY SEQ"
+        CmdB.CommandText = "SELECT FIELD,OP,VALUE,LO FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "' ORDER BY SEQ"
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim DBCR2 As DbCommandExecuteResult
@@ -91,7 +91,7 @@ Public Class AdvancedSearch
             CmdB.ExecuteType = 3
 
             Dim TI As New TransactionItem
-            TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(Me.Uid) & "'"
+            TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "'"
             CmdB.Transaction.Add(TI)
 
             For i = 1 To ADS.Children.Count
@@ -110,7 +110,7 @@ Public Class AdvancedSearch
                     End If
 
                     TI = New TransactionItem
-                    TI.CommandText = "INSERT SYS_USER_QUERY(UUID,RID,FIELD,OP,VALUE,LO,SEQ) VALUES('" + SqlText(Me.Uid) + "','" + SqlText(RID) + "','" + SqlText(C1A.SelectedItem.Content) + "','" + SqlText(C1B.SelectedItem.Content) + "','" + TB1.Text.Replace("'", "''") + "','" + SqlText(C1C.SelectedItem.Content) + "'," + i.ToString + ")"
+                    TI.CommandText = "INSERT SYS_USER_QUERY(UUID,RID,FIELD,OP,VALUE,LO,SEQ) VALUES('" + SqlText(UUID) + "','" + SqlText(RID) + "','" + SqlText(C1A.SelectedItem.Content) + "','" + SqlText(C1B.SelectedItem.Content) + "','" + TB1.Text.Replace("'", "''") + "','" + SqlText(C1C.SelectedItem.Content) + "'," + i.ToString + ")"
                     CmdB.Transaction.Add(TI)
 
                     If C1A.SelectedItem.TabIndex = 1 Or C1A.SelectedItem.TabIndex = 2 Then
@@ -184,7 +184,7 @@ Public Class AdvancedSearch
             CmdB.ExecuteType = 3
 
             Dim TI As New TransactionItem
-            TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(Me.Uid) & "'"
+            TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "'"
             CmdB.Transaction.Add(TI)
 
             For i = 1 To ADS.Children.Count
@@ -196,7 +196,7 @@ Public Class AdvancedSearch
                 If C1A.SelectedIndex > -1 Then
                     Dim F0 As String = C1A.SelectedItem.Content
                     TI = New TransactionItem
-                    TI.CommandText = "INSERT SYS_USER_QUERY(UUID,RID,FIELD,OP,VALUE,LO,SEQ) VALUES('" + SqlText(Me.Uid) + "','" + SqlText(RID) + "','" + SqlText(C1A.SelectedItem.Content) + "','" + SqlText(C1B.SelectedItem.Content) + "','" + TB1.Text.Replace("'", "''") + "','" + SqlText(C1C.SelectedItem.Content) + "'," + i.ToString + ")"
+                    TI.CommandText = "INSERT SYS_USER_QUERY(UUID,RID,FIELD,OP,VALUE,LO,SEQ) VALUES('" + SqlText(UUID) + "','" + SqlText(RID) + "','" + SqlText(C1A.SelectedItem.Content) + "','" + SqlText(C1B.SelectedItem.Content) + "','" + TB1.Text.Replace("'", "''") + "','" + SqlText(C1C.SelectedItem.Content) + "'," + i.ToString + ")"
                     CmdB.Transaction.Add(TI)
                     If C1A.SelectedItem.TabIndex = 1 Then
                         If C1B.SelectedItem.Tag = "LIKE" Or C1B.SelectedItem.Tag = "NOT LIKE" Then
@@ -241,7 +241,7 @@ Public Class AdvancedSearch
             CmdB.ExecuteType = 3
 
             Dim TI As New TransactionItem
-            TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(Me.Uid) & "'"
+            TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "'"
             CmdB.Transaction.Add(TI)
             For i = 1 To ADS.Children.Count
                 Dim SP As StackPanel = ADS.Children(i - 1)
@@ -252,7 +252,7 @@ Public Class AdvancedSearch
                 If C1A.SelectedIndex > -1 Then
                     Dim F0 As String = C1A.SelectedItem.Content
                     TI = New TransactionItem
-                    TI.CommandText = "INSERT SYS_USER_QUERY(UUID,RID,FIELD,OP,VALUE,LO,SEQ) VALUES('" + SqlText(Me.Uid) + "','" + SqlText(RID) + "','" + SqlText(C1A.SelectedItem.Content) + "','" + SqlText(C1B.SelectedItem.Content) + "','" + TB1.Text.Replace("'", "''") + "','" + SqlText(C1C.SelectedItem.Content) + "'," + i.ToString + ")"
+                    TI.CommandText = "INSERT SYS_USER_QUERY(UUID,RID,FIELD,OP,VALUE,LO,SEQ) VALUES('" + SqlText(UUID) + "','" + SqlText(RID) + "','" + SqlText(C1A.SelectedItem.Content) + "','" + SqlText(C1B.SelectedItem.Content) + "','" + TB1.Text.Replace("'", "''") + "','" + SqlText(C1C.SelectedItem.Content) + "'," + i.ToString + ")"
                     CmdB.Transaction.Add(TI)
                     If C1A.SelectedItem.TabIndex = 1 Then
                         If C1B.SelectedItem.Tag = "LIKE" Or C1B.SelectedItem.Tag = "NOT LIKE" Then
@@ -439,7 +439,7 @@ Public Class AdvancedSearch
 
             C1C.SelectedIndex = 0
 
-            Im1.Source = New BitmapImage(New Uri("/Mivabex;component/Theme/0501.png", UriKind.Relative))
+            Im1.Source = New BitmapImage(New Uri("/WelviTo;component/Theme/0501.png", UriKind.Relative))
             Im1.Margin = New Thickness(3, 0, 0, 0)
             Im1.Cursor = System.Windows.Input.Cursors.Hand
             Im1.Width = 16

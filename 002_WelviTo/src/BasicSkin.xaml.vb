@@ -160,9 +160,9 @@ Public Class BasicSkin
             CmdB.Parameters.Clear()
             CmdB.Parameters.AddWithValue("@SKIN", S)
             If Type = 1 Then CmdB.Parameters.AddWithValue("@UUID", UUID)
-            CmdB.CommandType = Data.Wpf.Sqlite.DbCommandType.Text
+            CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
             CmdB.ExecuteType = 0
-            Dim rev As Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
+            Dim rev As System.Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
             ' An empty ErrMsg is the only success signal. A reported error shows code E0003, and a
             ' thrown exception shows E0004.
             If rev.ErrMsg = "" Then

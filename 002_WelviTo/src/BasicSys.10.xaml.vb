@@ -254,7 +254,7 @@ Partial Public Class BasicSys
                 CmdB.CommandText = "Backup Database @DATABASENAME to disk=@DISK"
                 CmdB.Parameters.AddWithValue("@DISK", T_Backup.Tag + "" + T_Flies.Text)
             End If
-            CmdB.CommandType = DbCommandType.SqlText
+            CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.NonQuery
             Dim result As DbCommandExecuteResult
             result = CmdB.Execute
@@ -263,23 +263,23 @@ Partial Public Class BasicSys
             If result.ErrMsg = "" Then
                 ClearCmdB()
                 CmdB.CommandText = "A"
-                CmdB.CommandType = DbCommandType.SqlText
+                CmdB.CommandType = DbCommandType.Text
                 CmdB.ExecuteType = DbExecuteType.Transaction
                 Dim itemu As New TransactionItem
                 ' Single quotes are doubled so the typed text stays inside the SQL literal. The
                 ' entered database name goes to row 9 and the typed directory (always Text, even
                 ' online) to row 10.
                 itemu.CommandText = "UPDATE SYS_BASIS SET TITLE='" & Replace(T_Database.Text, "'", "''") & "' Where ID=9"
-                itemu.CommandType = DbCommandType.SqlText
+                itemu.CommandType = DbCommandType.Text
                 CmdB.Transaction.Add(itemu)
                 Dim itemi As New TransactionItem
                 itemi.CommandText = "UPDATE SYS_BASIS SET TITLE='" & Replace(T_Backup.Text, "'", "''") & "' Where ID=10"
-                itemi.CommandType = DbCommandType.SqlText
+                itemi.CommandType = DbCommandType.Text
                 CmdB.Transaction.Add(itemi)
                 CmdB.Execute()
                 ClearCmdB()
                 CmdB.CommandText = "INSERT INTO SYS_BACKUP(ID,DATABASENAME,BACKUPPATH,FILESNAME) VALUES(@ID,@DATABASENAME,@BACKUPPATH,@FILESNAME)"
-                CmdB.CommandType = DbCommandType.SqlText
+                CmdB.CommandType = DbCommandType.Text
                 CmdB.ExecuteType = DbExecuteType.NonQuery
                 CmdB.Parameters.Clear()
                 ' A new GUID per history row keeps repeated backups with the same file name as

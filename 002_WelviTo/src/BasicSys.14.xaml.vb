@@ -47,7 +47,7 @@ Partial Public Class BasicSys
                     ClearCmdB()
                     CmdB.CommandText = "DELETE FROM SYS_GROUP WHERE GID=@GID"
                     CmdB.CommandType = DbCommandType.Text
-                    CmdB.ExecuteType = DbExecuteType.NoneQuery
+                    CmdB.ExecuteType = DbExecuteType.NonQuery
                     CmdB.Parameters.Clear()
                     CmdB.Parameters.AddWithValue("@GID", PID)
                     RR = CmdB.Execute
@@ -82,7 +82,7 @@ Partial Public Class BasicSys
             ' not reloaded here, which is why the message asks for a refresh.
             CmdB.CommandText = "UPDATE SYS_GROUP SET ICO=@ICO"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             If GroupIco.Tag Is Nothing Then
                 ' New Byte(0) {} is one zero byte, not an empty array, because VB gives the upper
@@ -118,7 +118,7 @@ Partial Public Class BasicSys
             CmdB.CommandText = "UPDATE SYS_GROUP SET `PID`=@PID,`GROUPNUMBER`=@GROUPNUMBER,`GROUPNAME`=@GROUPNAME,`REMARK`=@REMARK,`ISEXPANDED`=@ISEXPANDED," _
                 & "`ISMODULE`=@ISMODULE,`ICO`=@ICO,`MAXID`=@MAXID WHERE GID=@GID"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             ' T_GroupNumber.Tag carries the GID of the group being edited. It is cleared after a
             ' successful save.
@@ -164,7 +164,7 @@ Partial Public Class BasicSys
             CmdB.CommandText = "INSERT INTO SYS_GROUP(GID,PID,GROUPNUMBER,GROUPNAME,REMARK,ISEXPANDED,ICO,MAXID,ISMODULE,ADDUID) " _
             & "VALUES(@GID,@PID,@GROUPNUMBER,@GROUPNAME,@REMARK,@ISEXPANDED,@ICO,@MAXNUM,@ISMODULE,@ADDUID)"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             ' Each new group gets a fresh GUID as its GID. The value of @MAXNUM goes into the
             ' MAXID column.
@@ -174,7 +174,7 @@ Partial Public Class BasicSys
             CmdB.Parameters.AddWithValue("@GROUPNAME", T_GroupName.Text)
             CmdB.Parameters.AddWithValue("@REMARK", T_GroupRemark.Text)
             CmdB.Parameters.AddWithValue("@MAXNUM", T_MaxNum.Value)
-            CmdB.Parameters.AddWithValue("@ADDUID", Uid)
+            CmdB.Parameters.AddWithValue("@ADDUID", UUID)
             CmdB.Parameters.AddWithValue("@ISEXPANDED", IsExpanded.IsChecked)
             CmdB.Parameters.AddWithValue("@ISMODULE", IsGModule.IsChecked)
             If GroupIco.Tag Is Nothing Then
@@ -259,7 +259,7 @@ Partial Public Class BasicSys
         If Type = 6 Then
             ClearCmdB()
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.CommandText = "UPDATE SYS_AGAINID SET ISLOCK='0' WHERE AID=@AID"
             CmdB.Parameters.Clear()
             ' This has no Try block. T_IDName.Tag must already hold an AID, or ToString throws. It
@@ -278,7 +278,7 @@ Partial Public Class BasicSys
         If Type = 6 Then
             ClearCmdB()
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             ' This removes every released number under the current AID, not just the selected row.
             CmdB.CommandText = "DELETE FROM SYS_AGAINID WHERE AID=@AID"
             CmdB.Parameters.Clear()
@@ -302,7 +302,7 @@ Partial Public Class BasicSys
                 ' shown as E1060.
                 CmdB.Parameters.AddWithValue("@AGAINID", DataAgain.SelectedItem.Item("AGAINID").ToString)
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.NoneQuery
+                CmdB.ExecuteType = DbExecuteType.NonQuery
                 Dim R As DbCommandExecuteResult = CmdB.Execute
                 If R.ErrMsg = "" Then
                     LoadAgainID(T_IDName.Tag)
@@ -329,7 +329,7 @@ Partial Public Class BasicSys
                 CmdB.Parameters.Clear()
                 CmdB.Parameters.AddWithValue("@AGAINID", DataAgain.SelectedItem.Item("AGAINID").ToString)
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.NoneQuery
+                CmdB.ExecuteType = DbExecuteType.NonQuery
                 Dim R As DbCommandExecuteResult = CmdB.Execute
                 If R.ErrMsg = "" Then
                     LoadAgainID(T_IDName.Tag)
@@ -347,7 +347,7 @@ Partial Public Class BasicSys
             ClearCmdB()
             CmdB.CommandText = "UPDATE SYS_DATATYPE SET DATATYPE=@DATATYPE,KEYWORD=@KEYWORD WHERE ID=@ID"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             CmdB.Parameters.AddWithValue("@DATATYPE", T_DataTypeName.Text)
             CmdB.Parameters.AddWithValue("@KEYWORD", T_KeyWord.Text)

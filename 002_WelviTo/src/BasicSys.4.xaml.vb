@@ -269,7 +269,7 @@ Partial Public Class BasicSys
             ' removed here.
             CmdB.CommandText = "DELETE FROM SYS_ONLINE WHERE DATEDIFF(MI,LASTTIME," & GetDateTimeFormat() & ") > 5 AND TYPE=1"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.None
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             ' The result of the delete is not checked. A failure only surfaces here if it throws.
             CmdB.Execute()
             ' The command is cleared again so that the select does not carry over anything from

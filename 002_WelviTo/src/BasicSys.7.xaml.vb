@@ -95,7 +95,7 @@ Partial Public Class BasicSys
                                 "CUSTOMINT1=@CUSTOMINT1,CUSTOMINT2=@CUSTOMINT2,CUSTOMDATE1=@CUSTOMDATE1,CUSTOMDATE2=@CUSTOMDATE2,ISRL=@ISRL,USERLOCK=@USERLOCK,ISAPP=@ISAPP,ISSYNC=@ISSYNC " & _
                                 "WHERE UUID=@UUID"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             CmdB.Parameters.AddWithValue("@DID", CType(TreeUser.SelectedItem, FrameworkElement).Tag)
             CmdB.Parameters.AddWithValue("@USERNAME", T_UserName.Text)
@@ -197,7 +197,7 @@ Partial Public Class BasicSys
         End Try
     End Sub
 
-    Private Sub DataUser_LoadedRowHeaderPresenter(sender As Object, e As DataGridRowEventArgs) Handles DataUser.LoadedRowHeaderPresenter
+    Private Sub DataUser_LoadedRowHeaderPresenter(sender As Object, e As C1.WPF.DataGrid.DataGridRowEventArgs) Handles DataUser.LoadedRowHeaderPresenter
         Dim l As New TextBlock
         ' Row indexes start at 0, so the header shows index plus one: the first row reads "1".
         l.Text = (e.Row.Index + 1).ToString

@@ -45,7 +45,7 @@ Partial Public Class BasicSys
             ' Only groups whose PID is '-2' get this icon. Applying it to every group goes through
             ' B_GA and ApplyIconToAllGroups.
             CmdB.CommandText = "UPDATE SYS_GROUP SET ICO=@ICO WHERE PID='-2'"
-            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteNonQuery
+            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             If GroupIco.Tag IsNot Nothing Then
                 CmdB.Parameters.AddWithValue("@ICO", GroupIco.Tag)
@@ -181,7 +181,7 @@ Partial Public Class BasicSys
         Try
             ClearCmdB()
             CmdB.CommandText = "A"
-            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteTransaction
+            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.Transaction
             Dim TI As New System.Data.Wpf.Sqlite.TransactionItem
             ' This update and the purge of SYS_AGAINID below are queued on CmdB.Transaction and
             ' run by one Execute call. This is why the edit prompt warns that discarded numbers
@@ -224,7 +224,7 @@ Partial Public Class BasicSys
             ' maximum plus one. For example, existing SEQ values 1, 2 and 5 give the new row 6.
             CmdB.CommandText = "INSERT INTO SYS_AUTOID(AID,NAME,IDSET,IDDATE,IDLEN,IDMAX,ISAGAIN,SEQ,ADDUID) VALUES(@AID,@NAME,@IDSET,@IDDATE,@IDLEN,@IDMAX,@ISAGAIN,(SELECT CASE WHEN MAX(SEQ) IS NULL THEN 1 ELSE MAX(SEQ) +1 END FROM SYS_AUTOID),@ADDUID)"
             CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
-            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteNonQuery
+            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
             ' Each new scheme gets a fresh GUID string as AID. Edits and deletes match on this
             ' value, never on NAME.
@@ -269,7 +269,7 @@ Partial Public Class BasicSys
                     If dy = MessageBoxResult.OK Then
                         ClearCmdB()
                         CmdB.CommandText = "A"
-                        CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteTransaction
+                        CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.Transaction
                         Dim TI As New System.Data.Wpf.Sqlite.TransactionItem
                         ' The scheme and its discarded numbers are removed in the same
                         ' transaction.

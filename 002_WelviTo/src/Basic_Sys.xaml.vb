@@ -21,7 +21,7 @@ Partial Public Class BasicSys
             Call ClearCmdB()
             CmdB.CommandText = "SELECT ID,SEQ,DATABASENAME,BACKUPPATH,FILESNAME FROM SYS_BACKUP ORDER BY SEQ DESC"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.Read
+            CmdB.ExecuteType = DbExecuteType.Reader
             Dim ret = CmdB.Execute
             DataBackup.ItemsSource = Nothing
             If ret.ErrMsg = "" Then

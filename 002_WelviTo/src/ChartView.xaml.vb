@@ -209,7 +209,7 @@ Partial Public Class ChartView
         ' matching row changes nothing.
         CmdB.CommandText = "UPDATE SYS_TEMPLATE_CHART Set ISSINGLE=@ISSINGLE,ISGRID=@ISGRID,ISPOS=@ISPOS,ISANGLE=@ISANGLE,ISVALUE=@ISVALUE,ISCDS=@ISCDS,LABELOFFSET=@LABELOFFSET,TYPEID=@TYPEID,PALETTEID=@PALETTEID,EXECSQL=@EXECSQL,CIN=@CIN,CDV=@CDV,CDS=@CDS,CTS=@CTS,ISDATA=@ISDATA,REMARK=@REMARK,ISTIP=@ISTIP,ISPERCENT=@ISPERCENT,ISVIEWVALUE=@ISVIEWVALUE,ISAS=@ISAS Where RID=@RID"
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Update
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         CmdB.Parameters.Clear()
         CmdB.Parameters.AddWithValue("@ISSINGLE", Not IsSingle.IsChecked)
         CmdB.Parameters.AddWithValue("@ISGRID", IsChartGrid.IsChecked)

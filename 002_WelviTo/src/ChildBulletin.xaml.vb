@@ -173,7 +173,7 @@ Public Class ChildBulletin
                                                                                                                                                       ' the SQL literal.
                                                                                                                                                       KBModule.CmdB.CommandText = "DELETE FROM SYS_BULLETIN WHERE ID LIKE'" & Replace(GridBulletin.SelectedItem.Item("ID").ToString, "'", "''") & "'"
                                                                                                                                                       KBModule.CmdB.CommandType = DbCommandType.Text
-                                                                                                                                                      KBModule.CmdB.ExecuteType = DbExecuteType.None
+                                                                                                                                                      KBModule.CmdB.ExecuteType = DbExecuteType.NonQuery
                                                                                                                                                       Dim R2 As DbCommandExecuteResult = KBModule.CmdB.Execute
                                                                                                                                                       If R2.ErrMsg = "" Then
                                                                                                                                                           ' The list reloads only after a successful delete.

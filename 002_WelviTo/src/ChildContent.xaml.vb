@@ -199,7 +199,7 @@ Public Class ChildContent
 
             KBModule.ClearCmdB()
             CmdB.CommandText = "SELECT NAME FROM SYS_AUTOID ORDER BY SEQ"
-            CmdB.ExecuteType = DbExecuteType.DataReader 'DataSet 改 DataReader
+            CmdB.ExecuteType = DbExecuteType.Reader 'DataSet 改 DataReader
             CmdB.CommandType = DbCommandType.Text
             Dim Res As DbCommandExecuteResult = CmdB.Execute()
             ' On failure the error is shown with code E4021 and 自动编号 stays as an empty group. The

@@ -15,7 +15,7 @@ Partial Public Class ChildDeptUser
         PBLoad.IsIndeterminate = True
         ClearCmdB()
         CmdB.CommandText = "SELECT UUID,USERNAME,DID FROM SYS_USER WHERE ISENABLE='1' ORDER BY SEQ"
-        CmdB.CommandType = DbCommandType.[Select]
+        CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim tdR As DbCommandExecuteResult = CmdB.Execute
         If tdR.ErrMsg = "" Then
@@ -27,7 +27,7 @@ Partial Public Class ChildDeptUser
 
         ClearCmdB()
         CmdB.CommandText = "SELECT * FROM SYS_DEPT ORDER BY DEPTNUMBER"
-        CmdB.CommandType = DbCommandType.[Select]
+        CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim tdR1 As DbCommandExecuteResult = CmdB.Execute
         If tdR1.ErrMsg = "" Then

@@ -17,7 +17,7 @@ Partial Public Class ChildEV
     Dim EV As DataTable
     Private Sub OK_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles OKButton.Click
         ClearCmdB()
-        CmdB.CommandText = "A" : CmdB.ExecuteType = DbExecuteType.Execute
+        CmdB.CommandText = "A" : CmdB.ExecuteType = DbExecuteType.Transaction
         Dim TR As New TransactionItem
         ' The delete runs first in the same transaction, so saving replaces every EDIT and VIEW
         ' row for this RID and FID. Saving with nothing checked leaves the field with no rows.

@@ -126,7 +126,7 @@ Public Class ChildHomeSet
                 Grid.SetColumn(s, GridCJ.Rows(i - 1).DataItem("COLS") - 1)
                 Grid.SetColumnSpan(s, GridCJ.Rows(i - 1).DataItem("COLC"))
                 G_Demo.Children.Add(s)
-                Threading.Thread.Sleep(50)
+                System.Threading.Thread.Sleep(50)
 
             End If
         Next
@@ -669,7 +669,7 @@ Public Class ChildHomeSet
                     ClearCmdB()
                     CmdB.CommandText = "UPDATE SYS_PLUGIN SET IID=@IID WHERE ID=@ID"
                     CmdB.CommandType = DbCommandType.Text
-                    CmdB.ExecuteType = DbExecuteType.Execute
+                    CmdB.ExecuteType = DbExecuteType.NonQuery
                     CmdB.Parameters.Clear()
                     CmdB.Parameters.AddWithValue("@IID", Left(st, st.Length - 1))
                     CmdB.Parameters.AddWithValue("@ID", GridCJ.SelectedItem.Item("ID"))
@@ -698,7 +698,7 @@ Public Class ChildHomeSet
                     ClearCmdB()
                     CmdB.CommandText = "UPDATE SYS_PLUGIN SET RID=@RID WHERE ID=@ID"
                     CmdB.CommandType = DbCommandType.Text
-                    CmdB.ExecuteType = DbExecuteType.Execute
+                    CmdB.ExecuteType = DbExecuteType.NonQuery
                     CmdB.Parameters.Clear()
                     CmdB.Parameters.AddWithValue("@RID", st)
                     CmdB.Parameters.AddWithValue("@ID", GridCJ.SelectedItem.Item("ID"))
@@ -729,7 +729,7 @@ Public Class ChildHomeSet
                     ClearCmdB()
                     CmdB.CommandText = "UPDATE SYS_PLUGIN SET IID=@IID WHERE ID=@ID"
                     CmdB.CommandType = DbCommandType.Text
-                    CmdB.ExecuteType = DbExecuteType.Execute
+                    CmdB.ExecuteType = DbExecuteType.NonQuery
                     CmdB.Parameters.Clear()
                     CmdB.Parameters.AddWithValue("@IID", Left(st, st.Length - 1))
                     CmdB.Parameters.AddWithValue("@ID", GridCJ.SelectedItem.Item("ID"))
@@ -757,7 +757,7 @@ Public Class ChildHomeSet
                     ClearCmdB()
                     CmdB.CommandText = "UPDATE SYS_PLUGIN SET RID=@RID WHERE ID=@ID"
                     CmdB.CommandType = DbCommandType.Text
-                    CmdB.ExecuteType = DbExecuteType.Execute
+                    CmdB.ExecuteType = DbExecuteType.NonQuery
                     CmdB.Parameters.Clear()
                     CmdB.Parameters.AddWithValue("@RID", st)
                     CmdB.Parameters.AddWithValue("@ID", GridCJ.SelectedItem.Item("ID"))
@@ -805,7 +805,7 @@ Public Class ChildHomeSet
                         ' ID. The SYS_PLUGIN row is left unchanged.
                         CmdB.CommandText = "UPDATE SYS_IMAGE SET IMAGEDATA=@IMAGEDATA WHERE PID=@PID"
                         CmdB.CommandType = DbCommandType.Text
-                        CmdB.ExecuteType = DbExecuteType.Execute
+                        CmdB.ExecuteType = DbExecuteType.NonQuery
                         CmdB.Parameters.Clear()
                         CmdB.Parameters.AddWithValue("@IMAGEDATA", imageData)
                         CmdB.Parameters.AddWithValue("@PID", s)

@@ -136,7 +136,7 @@ Partial Public Class ChildLogin
                                 ClearCmdB()
                                 CmdB.CommandText = "1"
                                 CmdB.CommandType = DbCommandType.Text
-                                CmdB.ExecuteType = DbExecuteType.ExecuteTransaction
+                                CmdB.ExecuteType = DbExecuteType.Transaction
                                 For Index = 0 To jsonP.Count - 1
                                     Dim jsonPC As IEnumerable(Of JToken) = jsonP(Index).Children
                                     For Each jsonpCc As JProperty In jsonPC

@@ -20,78 +20,78 @@ Partial Public Class ChildOutput
     Private Sub ChildOutput_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         If Type = 1 Then
             R_Out.IsChecked = True
-            R_In.Visibility = Windows.Visibility.Hidden
-            R_User.Visibility = Windows.Visibility.Hidden
-            R_Dept.Visibility = Windows.Visibility.Hidden
-            R_OutTemp.Visibility = Windows.Visibility.Hidden
-            R_InTemp.Visibility = Windows.Visibility.Hidden
-            Label2.Visibility = Windows.Visibility.Hidden
+            R_In.Visibility = System.Windows.Visibility.Hidden
+            R_User.Visibility = System.Windows.Visibility.Hidden
+            R_Dept.Visibility = System.Windows.Visibility.Hidden
+            R_OutTemp.Visibility = System.Windows.Visibility.Hidden
+            R_InTemp.Visibility = System.Windows.Visibility.Hidden
+            Label2.Visibility = System.Windows.Visibility.Hidden
             B_Preview.Content = CType(Application.Current.Resources("P_Output001"), String)
             OKButton.Content = CType(Application.Current.Resources("P_Output002"), String)
             GetTable()
         ElseIf Type = 2 Then
             R_In.IsChecked = True
-            R_Out.Visibility = Windows.Visibility.Hidden
-            R_User.Visibility = Windows.Visibility.Hidden
-            R_Dept.Visibility = Windows.Visibility.Hidden
-            R_OutTemp.Visibility = Windows.Visibility.Hidden
-            R_InTemp.Visibility = Windows.Visibility.Hidden
+            R_Out.Visibility = System.Windows.Visibility.Hidden
+            R_User.Visibility = System.Windows.Visibility.Hidden
+            R_Dept.Visibility = System.Windows.Visibility.Hidden
+            R_OutTemp.Visibility = System.Windows.Visibility.Hidden
+            R_InTemp.Visibility = System.Windows.Visibility.Hidden
             OKButton.IsEnabled = True
             B_Preview.Content = CType(Application.Current.Resources("C_Output009"), String)
             OKButton.Content = CType(Application.Current.Resources("C_Output010"), String)
             GetTable()
         ElseIf Type = 3 Then
             R_User.IsChecked = True
-            R_Out.Visibility = Windows.Visibility.Hidden
-            R_In.Visibility = Windows.Visibility.Hidden
-            R_Dept.Visibility = Windows.Visibility.Hidden
-            R_OutTemp.Visibility = Windows.Visibility.Hidden
-            R_InTemp.Visibility = Windows.Visibility.Hidden
+            R_Out.Visibility = System.Windows.Visibility.Hidden
+            R_In.Visibility = System.Windows.Visibility.Hidden
+            R_Dept.Visibility = System.Windows.Visibility.Hidden
+            R_OutTemp.Visibility = System.Windows.Visibility.Hidden
+            R_InTemp.Visibility = System.Windows.Visibility.Hidden
             Label2.Text = CType(Application.Current.Resources("C_Output011"), String)
-            Label1.Visibility = Windows.Visibility.Hidden
-            C_TableName.Visibility = Windows.Visibility.Hidden
+            Label1.Visibility = System.Windows.Visibility.Hidden
+            C_TableName.Visibility = System.Windows.Visibility.Hidden
             B_Preview.Content = CType(Application.Current.Resources("C_Output009"), String)
             OKButton.Content = CType(Application.Current.Resources("C_Output010"), String)
             GetDept()
         ElseIf Type = 4 Then
             R_Dept.IsChecked = True
-            R_Out.Visibility = Windows.Visibility.Hidden
-            R_In.Visibility = Windows.Visibility.Hidden
-            R_User.Visibility = Windows.Visibility.Hidden
-            R_OutTemp.Visibility = Windows.Visibility.Hidden
-            R_InTemp.Visibility = Windows.Visibility.Hidden
+            R_Out.Visibility = System.Windows.Visibility.Hidden
+            R_In.Visibility = System.Windows.Visibility.Hidden
+            R_User.Visibility = System.Windows.Visibility.Hidden
+            R_OutTemp.Visibility = System.Windows.Visibility.Hidden
+            R_InTemp.Visibility = System.Windows.Visibility.Hidden
             Label2.Text = CType(Application.Current.Resources("C_Output012"), String)
-            Label1.Visibility = Windows.Visibility.Hidden
-            C_TableName.Visibility = Windows.Visibility.Hidden
+            Label1.Visibility = System.Windows.Visibility.Hidden
+            C_TableName.Visibility = System.Windows.Visibility.Hidden
             B_Preview.Content = CType(Application.Current.Resources("C_Output009"), String)
             OKButton.Content = CType(Application.Current.Resources("C_Output010"), String)
             GetDept()
         ElseIf Type = 5 Then
             Label2.Text = ""
             R_OutTemp.IsChecked = True
-            R_Out.Visibility = Windows.Visibility.Hidden
-            R_In.Visibility = Windows.Visibility.Hidden
-            R_User.Visibility = Windows.Visibility.Hidden
-            R_Dept.Visibility = Windows.Visibility.Hidden
+            R_Out.Visibility = System.Windows.Visibility.Hidden
+            R_In.Visibility = System.Windows.Visibility.Hidden
+            R_User.Visibility = System.Windows.Visibility.Hidden
+            R_Dept.Visibility = System.Windows.Visibility.Hidden
             If GYN = "G" Then
                 Label2.Text = CType(Application.Current.Resources("C_Output025"), String)
-                R_OutTemp.Visibility = Windows.Visibility.Hidden
-                R_InTemp.Visibility = Windows.Visibility.Visible
+                R_OutTemp.Visibility = System.Windows.Visibility.Hidden
+                R_InTemp.Visibility = System.Windows.Visibility.Visible
                 R_InTemp.IsChecked = True
 
                 B_Preview.Content = CType(Application.Current.Resources("C_Output009"), String)
                 OKButton.Content = CType(Application.Current.Resources("C_Output010"), String)
             Else
-                R_OutTemp.Visibility = Windows.Visibility.Visible
-                R_InTemp.Visibility = Windows.Visibility.Hidden
+                R_OutTemp.Visibility = System.Windows.Visibility.Visible
+                R_InTemp.Visibility = System.Windows.Visibility.Hidden
                 R_OutTemp.IsChecked = True
 
                 B_Preview.Content = CType(Application.Current.Resources("P_Output001"), String)
                 OKButton.Content = CType(Application.Current.Resources("P_Output002"), String)
             End If
-            Label1.Visibility = Windows.Visibility.Hidden
-            C_TableName.Visibility = Windows.Visibility.Hidden
-            DataAddress.Visibility = Windows.Visibility.Hidden
+            Label1.Visibility = System.Windows.Visibility.Hidden
+            C_TableName.Visibility = System.Windows.Visibility.Hidden
+            DataAddress.Visibility = System.Windows.Visibility.Hidden
         End If
 
         WV.GetLock()

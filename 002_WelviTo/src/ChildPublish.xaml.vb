@@ -49,7 +49,7 @@ Public Class ChildPublish
                 CmdB.Parameters.AddWithValue("@BID", ID)
                 CmdB.Parameters.AddWithValue("@UUID", UUID)
                 CmdB.Parameters.AddWithValue("@USERNAME", UserName)
-                CmdB.ExecuteType = DbExecuteType.NoneQuery
+                CmdB.ExecuteType = DbExecuteType.NonQuery
                 CmdB.CommandType = DbCommandType.Text
                 CmdB.Execute()
 
@@ -63,7 +63,7 @@ Public Class ChildPublish
                 ' T_0 to return at least one row.
                 CmdB.CommandText = "SELECT date('now') As S,date('now','start of day','7 day') As E From T_0"
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.Query
+                CmdB.ExecuteType = DbExecuteType.Reader
                 Dim DR As DbCommandExecuteResult = CmdB.Execute
                 If DR.ErrMsg = "" Then
                     T_UserName.Text = UserName
@@ -80,7 +80,7 @@ Public Class ChildPublish
                 CmdB.CommandText = "SELECT * FROM SYS_VIEW_BULLETIN WHERE ID=@ID"
                 CmdB.Parameters.AddWithValue("@ID", ID)
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.Query
+                CmdB.ExecuteType = DbExecuteType.Reader
                 Dim DR As DbCommandExecuteResult = CmdB.Execute
                 If DR.ErrMsg = "" Then
                     T_UserName.Text = DR.ReaderResult.Rows(0)("USERNAME").ToString
@@ -184,7 +184,7 @@ Public Class ChildPublish
             ClearCmdB()
             CmdB.Parameters.Clear()
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             ' Only modes 1 and 2 reach this save path, because OKButton starts Collapsed in the
             ' XAML and is shown only when T is not 3.
             If T = 1 Then
@@ -217,7 +217,7 @@ Public Class ChildPublish
             ClearCmdB()
             CmdB.Parameters.Clear()
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.CommandText = "INSERT INTO SYS_NEWS(ID) VALUES(@ID)"
             CmdB.Parameters.AddWithValue("@ID", ID)
             Dim DR As DbCommandExecuteResult = CmdB.Execute

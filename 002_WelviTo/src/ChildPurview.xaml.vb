@@ -1,6 +1,5 @@
 Imports System
 Imports System.IO
-Imports System.Data
 Imports System.Collections.Generic
 Imports System.Windows.Media.Animation
 Imports System.Windows.Media.Effects
@@ -336,8 +335,8 @@ Partial Public Class ChildPurview
                         IsManage.Visibility = System.Windows.Visibility.Collapsed
                         IsBulletin.Visibility = System.Windows.Visibility.Collapsed
                         TI2.Visibility = System.Windows.Visibility.Collapsed
-                        ' Design is hidden when UserIsDesign is not set.
-                        If Not UserIsDesign Then
+                        ' Design is hidden when UserDesign is not set.
+                        If Not UserDesign Then
                             IsDesign.Visibility = System.Windows.Visibility.Collapsed
                         Else
                             If UGID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then

@@ -85,7 +85,7 @@ Partial Public Class ChildSQL
         If Type = 6 Then
             ClearCmdB()
             CmdB.CommandText = T_SQL.Text
-            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NoQuery
+            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NonQuery
             CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
             Dim dbres = CmdB.Execute()
             ' An empty ErrMsg means the statement succeeded. Any other message is shown with code

@@ -18,7 +18,7 @@ Public Class ChildShare
         '列出所有共享公式
         Call ClearCmdB()
         CmdB.CommandText = "SELECT * FROM SYS_VIEW_FORMULA_SHARE WHERE ISSHARE='1'"
-        CmdB.ExecuteType = DbExecuteType.ExecuteReader
+        CmdB.ExecuteType = DbExecuteType.Reader
         CmdB.CommandType = DbCommandType.Text
         Dim Res As DbCommandExecuteResult = CmdB.Execute
         ' On a failed query the dialog closes without a message.

@@ -17,8 +17,8 @@ Public Class ChildTaskAgent
         Call ClearCmdB()
         ' The batch returns two result sets. Index 0 is this user's agent row and index 1 is the
         ' other enabled users.
-        CmdB.CommandText = "SELECT * FROM SYS_AGENTTASK WHERE UUID='" & Replace(Uid, "'", "''") & "';"
-        CmdB.CommandText += "SELECT USERNAME,UUID FROM SYS_USER WHERE UUID <>'" & Replace(Uid, "'", "''") & "' AND ISENABLE='1' ORDER BY USERNAME"
+        CmdB.CommandText = "SELECT * FROM SYS_AGENTTASK WHERE UUID='" & Replace(UUID, "'", "''") & "';"
+        CmdB.CommandText += "SELECT USERNAME,UUID FROM SYS_USER WHERE UUID <>'" & Replace(UUID, "'", "''") & "' AND ISENABLE='1' ORDER BY USERNAME"
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim R1 = CmdB.Execute
@@ -50,7 +50,7 @@ Public Class ChildTaskAgent
 
     Private Sub Retrieve_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Retrieve.Click
         Call ClearCmdB()
-        CmdB.CommandText = "DELETE FROM SYS_AGENTTASK WHERE UUID ='" & Replace(Uid, "'", "''") & "'"
+        CmdB.CommandText = "DELETE FROM SYS_AGENTTASK WHERE UUID ='" & Replace(UUID, "'", "''") & "'"
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim R1 = CmdB.Execute
@@ -76,7 +76,7 @@ Public Class ChildTaskAgent
             Exit Sub
         End If
         Call ClearCmdB()
-        CmdB.CommandText = "INSERT INTO SYS_AGENTTASK(UUID,AUID,TYPE,NTC) VALUES('" & Replace(Uid, "'", "''") & "','" & Replace(Convert.ToString(C_UserList.SelectedItem.Tag), "'", "''") & "',1,0)"
+        CmdB.CommandText = "INSERT INTO SYS_AGENTTASK(UUID,AUID,TYPE,NTC) VALUES('" & Replace(UUID, "'", "''") & "','" & Replace(Convert.ToString(C_UserList.SelectedItem.Tag), "'", "''") & "',1,0)"
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim R1 = CmdB.Execute

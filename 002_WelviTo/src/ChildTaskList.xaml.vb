@@ -4,10 +4,10 @@ Imports System.Windows.Input
 Public Class ChildTaskList
     Public W As C1.WPF.C1Window, CRID As String, CRRID As String
     ''' <summary>
-    ''' In VB names are case-insensitive, so UUID and Uid in this class are the same member. The SQL
-    ''' column SYS_FLOWDETAIL.UUID is a different thing.
+    ''' UUID is the logged-in user's id (KBModule). The SQL column SYS_FLOWDETAIL.UUID is a different
+    ''' thing.
     ''' </summary>
-    Private SI As Integer, Ds As Data.Wpf.Sqlite.DataTableCollection
+    Private SI As Integer, Ds As System.Data.Wpf.Sqlite.DataTableCollection
 
     Private Sub ChildTaskList_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Detached so that loading the control again does not run the first LoadTask twice.
@@ -20,14 +20,14 @@ Public Class ChildTaskList
 
         ' The first load always shows the user's own unread tasks, matching R1's default
         ' IsChecked.
-        LoadTask(0, Uid)
+        LoadTask(0, UUID)
 
     End Sub
     Private Sub R1_Checked(sender As Object, e As RoutedEventArgs) Handles R1.Checked
         ' Column 9 is AGENTUSER. It is shown only on the done views, which fill it.
         If VerID = 3 Then GridTask.Columns(9).Visibility = Windows.Visibility.Collapsed
         If Not TabAgent.ShowSingleTab Then
-            LoadTask(0, Uid)
+            LoadTask(0, UUID)
         Else
             LoadTask(0, TabAgent.SelectedItem.Tag)
         End If
@@ -36,7 +36,7 @@ Public Class ChildTaskList
     Private Sub R2_Checked(sender As Object, e As RoutedEventArgs) Handles R2.Checked
         If VerID = 3 Then GridTask.Columns(9).Visibility = Windows.Visibility.Collapsed
         If Not TabAgent.ShowSingleTab Then
-            LoadTask(1, Uid)
+            LoadTask(1, UUID)
         Else
             LoadTask(1, TabAgent.SelectedItem.Tag)
         End If
@@ -45,7 +45,7 @@ Public Class ChildTaskList
     Private Sub R3_Checked(sender As Object, e As RoutedEventArgs) Handles R3.Checked
         If VerID = 3 Then GridTask.Columns(9).Visibility = Windows.Visibility.Visible
         If Not TabAgent.ShowSingleTab Then
-            LoadTask(2, Uid)
+            LoadTask(2, UUID)
         Else
             LoadTask(2, TabAgent.SelectedItem.Tag)
         End If
@@ -57,7 +57,7 @@ Public Class ChildTaskList
     Private Sub R4_Checked(sender As Object, e As RoutedEventArgs) Handles R4.Checked
         If VerID = 3 Then GridTask.Columns(9).Visibility = Windows.Visibility.Visible
         If Not TabAgent.ShowSingleTab Then
-            LoadTask(2, Uid)
+            LoadTask(2, UUID)
         Else
             LoadTask(2, TabAgent.SelectedItem.Tag)
         End If
@@ -68,7 +68,7 @@ Public Class ChildTaskList
     Private Sub R5_Checked(sender As Object, e As RoutedEventArgs) Handles R5.Checked
         If VerID = 3 Then GridTask.Columns(9).Visibility = Windows.Visibility.Collapsed
         If Not TabAgent.ShowSingleTab Then
-            LoadTask(0, Uid)
+            LoadTask(0, UUID)
         Else
             LoadTask(0, TabAgent.SelectedItem.Tag)
         End If
@@ -81,31 +81,31 @@ Public Class ChildTaskList
     Private Sub R6_Click(sender As Object, e As RoutedEventArgs) Handles R6.Click
         If R1.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(0, Uid)
+                LoadTask(0, UUID)
             Else
                 LoadTask(0, TabAgent.SelectedItem.Tag)
             End If
         ElseIf R2.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(1, Uid)
+                LoadTask(1, UUID)
             Else
                 LoadTask(1, TabAgent.SelectedItem.Tag)
             End If
         ElseIf R3.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(2, Uid)
+                LoadTask(2, UUID)
             Else
                 LoadTask(2, TabAgent.SelectedItem.Tag)
             End If
         ElseIf R4.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(2, Uid)
+                LoadTask(2, UUID)
             Else
                 LoadTask(2, TabAgent.SelectedItem.Tag)
             End If
         ElseIf R5.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(0, Uid)
+                LoadTask(0, UUID)
             Else
                 LoadTask(0, TabAgent.SelectedItem.Tag)
             End If
@@ -113,7 +113,7 @@ Public Class ChildTaskList
     End Sub
     Private Sub LoadTask(Type As Integer, TUID As String)
         Dim S1 As String = "", S2 As String = ""
-        Dim QTUID As String = SqlText(TUID), QUid As String = SqlText(Uid)
+        Dim QTUID As String = SqlText(TUID), QUid As String = SqlText(UUID)
         ' CRID Nothing means no flow filter. With CRRID set and R6 checked, the list also narrows
         ' to one flow instance.
         If CRID IsNot Nothing Then
@@ -124,13 +124,13 @@ Public Class ChildTaskList
             End If
         End If
 
-        If Uid <> "" Then
+        If UUID <> "" Then
             ClearCmdB()
             GridTask.IsLoading = True
             GridTask.ItemsSource = Nothing
             ' When showing a delegator's tasks (TUID is not the current user), only rows whose
             ' AUID is the current user are counted and listed.
-            If TUID <> Uid Then S1 = " AND AUID='" & QUid & "' "
+            If TUID <> UUID Then S1 = " AND AUID='" & QUid & "' "
             If R1.IsChecked Then
                 ' Unread rows match when TUID followed by a comma appears anywhere in the UUID
                 ' column, e.g. "u1,u2," matches u2. The counts below match TUID exactly instead.
@@ -181,7 +181,7 @@ Public Class ChildTaskList
             If VerID = 3 Then SQL &= "EXEC KBTaskUpdate '" & QUid & "';" '当前用户激活所有交办的任务
             SQL &= "SELECT U.UUID,U.USERNAME,A.NTC FROM SYS_AGENTTASK A LEFT JOIN SYS_USER U ON A.UUID=U.UUID WHERE A.AUID='" & QUid & "' AND TYPE=1"
             CmdB.CommandText = SQL
-            CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.DataReader
+            CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.Reader
             CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
             Dim CmdR As Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
             If CmdR.ErrMsg = "" Then
@@ -209,7 +209,7 @@ Public Class ChildTaskList
                     R4.Content = Application.Current.Resources("P_TASK019") & "(" & Ds.Item(3).Rows(0).Item(0).ToString & ")"
                     R5.Content = Application.Current.Resources("P_TASK028") & "(" & Ds.Item(4).Rows(0).Item(0).ToString & ")" '管理员
                     '=======================处理交办==========================
-                    If Ds.Item(6).Rows.Count > 0 And VerID = 3 And Uid = TUID Then
+                    If Ds.Item(6).Rows.Count > 0 And VerID = 3 And UUID = TUID Then
                         ' Row 0 starts at height 0, which hides the tab strip. ShowSingleTab also
                         ' acts as the flag the radio and refresh handlers check before taking the
                         ' user from the selected tab's Tag.
@@ -219,7 +219,7 @@ Public Class ChildTaskList
                         RemoveHandler TabAgent.SelectionChanged, AddressOf TabAgent_SelectionChanged : TabAgent.Items.Clear()
                         ' The first tab is tagged with the current user, so selecting it shows the
                         ' user's own tasks again.
-                        Dim MyT As New C1.WPF.C1TabItem With {.Tag = Uid, .Header = Application.Current.Resources("P_TASK001")}
+                        Dim MyT As New C1.WPF.C1TabItem With {.Tag = UUID, .Header = Application.Current.Resources("P_TASK001")}
                         TabAgent.Items.Add(MyT)
                         For I As Integer = 1 To Ds.Item(6).Rows.Count
                             ' The header shows the delegator's name followed by NTC in brackets.
@@ -334,8 +334,8 @@ Public Class ChildTaskList
         ClearCmdB()
         ' Records the current user as the locker. The unlock check below only lets that user, or
         ' the fixed UUID, clear the lock.
-        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET ISLOCK='" & SqlText(LockType) & "',LUID='" & SqlText(Uid) & "' WHERE ID='" & SqlText(FDID) & "'"
-        CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.Execute
+        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET ISLOCK='" & SqlText(LockType) & "',LUID='" & SqlText(UUID) & "' WHERE ID='" & SqlText(FDID) & "'"
+        CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.NonQuery
         CmdB.Execute()
     End Sub
 
@@ -385,7 +385,7 @@ Public Class ChildTaskList
             T2 = GridTask.SelectedItem.Item("ID").ToString
             ClearCmdB()
             CmdB.CommandText = "SELECT ISLOCK,USERNAME,LUID FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_USER.UUID = SYS_FLOWDETAIL.LUID WHERE ID='" & SqlText(T2) & "'"
-            CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.DataReader
+            CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.Reader
             CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
             Dim CmdR As Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
             If CmdR.ErrMsg = "" Then
@@ -408,7 +408,7 @@ Public Class ChildTaskList
                             ' new owner.
                             CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET ISLOCK='0',LUID='' WHERE ID='" & SqlText(T2) & "'"
                             CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
-                            CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.Execute
+                            CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.NonQuery
                             CmdR = CmdB.Execute()
                             If CmdR.ErrMsg = "" Then
                                 C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_TASK053"), MsgT1, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
@@ -457,25 +457,25 @@ Public Class ChildTaskList
         SI = GridTask.SelectedIndex
         If R1.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(0, Uid)
+                LoadTask(0, UUID)
             Else
                 LoadTask(0, TabAgent.SelectedItem.Tag)
             End If
         ElseIf R2.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(1, Uid)
+                LoadTask(1, UUID)
             Else
                 LoadTask(1, TabAgent.SelectedItem.Tag)
             End If
         ElseIf R5.IsChecked Then
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(0, Uid)
+                LoadTask(0, UUID)
             Else
                 LoadTask(0, TabAgent.SelectedItem.Tag)
             End If
         Else
             If Not TabAgent.ShowSingleTab Then
-                LoadTask(2, Uid)
+                LoadTask(2, UUID)
             Else
                 LoadTask(2, TabAgent.SelectedItem.Tag)
             End If

@@ -98,7 +98,7 @@ Public Class ChildTempType
         ' The increment works from the stored value, not the one read at load. A GID with no row
         ' updates nothing and reports no error.
         CmdB.CommandText = "UPDATE SYS_GROUP SET MAXID = MAXID + 1 WHERE GID='" & Replace(GID, "'", "''") & "'"
-        CmdB.CommandType = DbCommandType.Text : CmdB.ExecuteType = DbExecuteType.CommandText
+        CmdB.CommandType = DbCommandType.Text : CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim R As DbCommandExecuteResult = CmdB.Execute
         If R.ErrMsg <> "" Then C1.WPF.C1MessageBox.Show(R.ErrMsg, MsgT3 & "E3048")
         R = Nothing : GC.Collect()

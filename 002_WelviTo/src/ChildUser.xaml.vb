@@ -64,7 +64,7 @@ Partial Public Class ChildUser
             SQL += "SELECT RID,TEMPLATENAME FROM SYS_VIEW_TEMPLATE WHERE UUID LIKE '%" & Me.Uid & "%' AND RID<>'" & RID & "' ORDER BY TEMPLATENUMBER"
             With CmdB
                 .CommandText = SQL
-                .CommandType = DbCommandType.SqlText
+                .CommandType = DbCommandType.Text
                 .ExecuteType = DbExecuteType.Reader
                 '------------------------------------------------------
                 Dim ER As DbCommandExecuteResult = CmdB.Execute
@@ -95,7 +95,7 @@ Partial Public Class ChildUser
                     SQL &= "Select UGID,'FALSE' As 选择,USERSNAME As 用户姓名,USERSREMARK As 所属部门,'0' As 填报,0 As 修改,0 As 删除,0 As 查阅,'0' As 导出,'0' As 打印,'0' As 批量导出,'0' As 批量导入,'0' As 手动解锁,'0' As 手动加锁 from SYS_USERS Order by SEQ"
                     CmdB.CommandText = SQL
                     CmdB.ExecuteType = DbExecuteType.Reader
-                    .CommandType = DbCommandType.SqlText
+                    .CommandType = DbCommandType.Text
                     ER = CmdB.Execute
                     '------------------------------------------------------
                     If DT3 IsNot Nothing Then DT3 = Nothing
@@ -233,7 +233,7 @@ Partial Public Class ChildUser
         ClearCmdB()
         With CmdB
             .CommandText = "A"
-            .CommandType = DbCommandType.SqlText
+            .CommandType = DbCommandType.Text
             .ExecuteType = DbExecuteType.Transaction
             '------------------------------------------------------------------------------------------------------------------------------------------------------------
             Dim LI As New TransactionItem
@@ -241,7 +241,7 @@ Partial Public Class ChildUser
             ' checked users and groups are inserted again, so unchecking a row removes its rights
             ' when saved.
             LI.CommandText = "DELETE FROM SYS_PURVIEW WHERE RID=@RID"
-            LI.CommandType = DbCommandType.SqlText
+            LI.CommandType = DbCommandType.Text
             LI.Parameters.AddWithValue("@RID", RID)
             .Transaction.Add(LI)
             '----------------------------------------------------------------------------------------------------------------------------------------------------------------
@@ -250,7 +250,7 @@ Partial Public Class ChildUser
                 LI = New TransactionItem
                 ' TYPE 0 marks a user row.
                 LI.CommandText = "INSERT INTO SYS_PURVIEW(UUID,RID,REPORTADD,REPORTEDIT,REPORTDEL,REPORTVIEW,REPORTOUT,REPORTPRINT,BATCHEXPORT,BULKIMPORT,REPORTISLOCK,REPORTUNLOCK,TYPE) VALUES(@UUID,@RID,@REPORTADD,@REPORTEDIT,@REPORTDEL,@REPORTVIEW,@REPORTOUT,@REPORTPRINT,@BATCHEXPORT,@BULKIMPORT,@REPORTISLOCK,@REPORTUNLOCK,0)"
-                LI.CommandType = DbCommandType.SqlText
+                LI.CommandType = DbCommandType.Text
 
                 LI.Parameters.Clear()
                 LI.Parameters.AddWithValue("@UUID", ValueList(I - 1)("UUID"))
@@ -277,7 +277,7 @@ Partial Public Class ChildUser
                 ' TYPE 1 marks a group row. The group's UGID is stored in the UUID column, which
                 ' is why loading matches UUID against UGID.
                 LI.CommandText = "INSERT INTO SYS_PURVIEW(UUID,RID,REPORTADD,REPORTEDIT,REPORTDEL,REPORTVIEW,REPORTOUT,REPORTPRINT,BATCHEXPORT,BULKIMPORT,REPORTISLOCK,REPORTUNLOCK,TYPE) VALUES(@UUID,@RID,@REPORTADD,@REPORTEDIT,@REPORTDEL,@REPORTVIEW,@REPORTOUT,@REPORTPRINT,@BATCHEXPORT,@BULKIMPORT,@REPORTISLOCK,@REPORTUNLOCK,1)"
-                LI.CommandType = DbCommandType.SqlText
+                LI.CommandType = DbCommandType.Text
 
                 LI.Parameters.Clear()
                 LI.Parameters.AddWithValue("@UUID", GroupValueList(I - 1)("UGID"))
@@ -423,12 +423,12 @@ Partial Public Class ChildUser
             ClearCmdB()
             With CmdB
                 .CommandText = "A"
-                .CommandType = DbCommandType.SqlText
+                .CommandType = DbCommandType.Text
                 .ExecuteType = DbExecuteType.Transaction
                 '------------------------------------------------------------------------------------------------------------------------------------------------------------
                 Dim LI As New TransactionItem
                 LI.CommandText = "DELETE FROM SYS_PURVIEW WHERE RID=@RID"
-                LI.CommandType = DbCommandType.SqlText
+                LI.CommandType = DbCommandType.Text
                 LI.Parameters.AddWithValue("@RID", RID)
                 .Transaction.Add(LI)
 
@@ -437,7 +437,7 @@ Partial Public Class ChildUser
                 ' Adding, removing or reordering a table column changes which right each value
                 ' lands in.
                 LD.CommandText = "INSERT INTO SYS_PURVIEW SELECT UUID,@RID,REPORTADD,REPORTVIEW,REPORTEDIT,REPORTDEL,REPORTOUT,REPORTPRINT,BATCHEXPORT,BULKIMPORT,CUSTOMVIEW,REPORTISLOCK,REPORTUNLOCK,TYPE FROM SYS_PURVIEW WHERE RID=@SOURCERID"
-                LD.CommandType = DbCommandType.SqlText
+                LD.CommandType = DbCommandType.Text
                 LD.Parameters.AddWithValue("@RID", RID)
                 ' Tag holds the source template's RID, set when the list is filled.
                 LD.Parameters.AddWithValue("@SOURCERID", TempList.SelectedItem.Tag.ToString)

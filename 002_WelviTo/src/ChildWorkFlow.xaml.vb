@@ -11,6 +11,6 @@ Partial Public Class ChildWorkFlow
     ''' Any value other than 1 leaves the form and attachments hidden.
     ''' </summary>
     Public TP As Integer '只直接工作流（=1）显示流程表单、流程附件
-    Private T, L, U, D, S As Data.Wpf.Sqlite.DataTable
+    Private T, L, U, D, S As System.Data.Wpf.Sqlite.DataTable
 
 End Class

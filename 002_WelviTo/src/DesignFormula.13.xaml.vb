@@ -22,9 +22,9 @@ Partial Public Class DesignFormula
         ' again. FI6 is touched only here and in the VerID = 3 checks, so in any other edition its
         ' visibility is left unchanged.
         If VerID = 1 OrElse VerID = 2 OrElse VerID = 4 Then
-            IsProcedure.Visibility = Windows.Visibility.Collapsed
-            IsTP.Visibility = Windows.Visibility.Collapsed
-            FI6.Visibility = Windows.Visibility.Collapsed
+            IsProcedure.Visibility = System.Windows.Visibility.Collapsed
+            IsTP.Visibility = System.Windows.Visibility.Collapsed
+            FI6.Visibility = System.Windows.Visibility.Collapsed
         End If
 
         ' The branches are separate Ifs, not ElseIf. Because Type holds a single value, at most
@@ -83,21 +83,21 @@ Partial Public Class DesignFormula
             ' shows destination table.
             TabItem4.Header = "来源表"
             TVI1.Header = "来源表"
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
 
             ' Each branch selects and shows exactly one of FI1 to FI5 and collapses the other
             ' four: 1 uses FI1, 2, 3 and 4 use FI3, 5 uses FI2, 6 uses FI5, 8 uses FI4.
             FI1.IsSelected = True
-            FI1.Visibility = Windows.Visibility.Visible
-            FI2.Visibility = Windows.Visibility.Collapsed
-            FI3.Visibility = Windows.Visibility.Collapsed
-            FI4.Visibility = Windows.Visibility.Collapsed
-            FI5.Visibility = Windows.Visibility.Collapsed
+            FI1.Visibility = System.Windows.Visibility.Visible
+            FI2.Visibility = System.Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Collapsed
             ' FI6 is shown only for query (1) and permission check (8), and only in edition 3. In
             ' editions 1, 2 and 4 it was already collapsed at the top.
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Visible
+                FI6.Visibility = System.Windows.Visibility.Visible
             End If
         End If
         ' Entry disables the four Exec permission boxes and also clears them, so a check carried
@@ -156,17 +156,17 @@ Partial Public Class DesignFormula
             TabItem1.Header = "筛选并填充"
             TabItem4.Header = "目的表"
             TVI1.Header = "目的表"
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
 
             FI3.IsSelected = True
-            FI3.Visibility = Windows.Visibility.Visible
-            FI1.Visibility = Windows.Visibility.Collapsed
-            FI2.Visibility = Windows.Visibility.Collapsed
-            FI4.Visibility = Windows.Visibility.Collapsed
-            FI5.Visibility = Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Visible
+            FI1.Visibility = System.Windows.Visibility.Collapsed
+            FI2.Visibility = System.Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Collapsed
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Collapsed
+                FI6.Visibility = System.Windows.Visibility.Collapsed
             End If
         End If
         If Type = 3 Then '修改数据    
@@ -224,17 +224,17 @@ Partial Public Class DesignFormula
             TabItem1.Header = "筛选并填充"
             TabItem4.Header = "目的表"
             TVI1.Header = "目的表"
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
 
             FI3.IsSelected = True
-            FI3.Visibility = Windows.Visibility.Visible
-            FI1.Visibility = Windows.Visibility.Collapsed
-            FI2.Visibility = Windows.Visibility.Collapsed
-            FI4.Visibility = Windows.Visibility.Collapsed
-            FI5.Visibility = Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Visible
+            FI1.Visibility = System.Windows.Visibility.Collapsed
+            FI2.Visibility = System.Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Collapsed
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Collapsed
+                FI6.Visibility = System.Windows.Visibility.Collapsed
             End If
         End If
         If Type = 4 Then '移动数据
@@ -288,16 +288,16 @@ Partial Public Class DesignFormula
             TabItem1.Header = "筛选并填充"
             TabItem4.Header = "目的表"
             TVI1.Header = "目的表"
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
             FI3.IsSelected = True
-            FI3.Visibility = Windows.Visibility.Visible
-            FI1.Visibility = Windows.Visibility.Collapsed
-            FI2.Visibility = Windows.Visibility.Collapsed
-            FI4.Visibility = Windows.Visibility.Collapsed
-            FI5.Visibility = Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Visible
+            FI1.Visibility = System.Windows.Visibility.Collapsed
+            FI2.Visibility = System.Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Collapsed
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Collapsed
+                FI6.Visibility = System.Windows.Visibility.Collapsed
             End If
         End If
         ' Filter keeps ExecAdd and ExecEdit enabled with their checks unchanged, and disables and
@@ -360,16 +360,16 @@ Partial Public Class DesignFormula
             TVI1.Header = "来源表"
             ' The add and delete list buttons are shown only for the filter type. Every other
             ' branch collapses them.
-            B_AddList.Visibility = Windows.Visibility.Visible
-            B_DelList.Visibility = Windows.Visibility.Visible
+            B_AddList.Visibility = System.Windows.Visibility.Visible
+            B_DelList.Visibility = System.Windows.Visibility.Visible
             FI2.IsSelected = True
-            FI2.Visibility = Windows.Visibility.Visible
-            FI1.Visibility = Windows.Visibility.Collapsed
-            FI3.Visibility = Windows.Visibility.Collapsed
-            FI4.Visibility = Windows.Visibility.Collapsed
-            FI5.Visibility = Windows.Visibility.Collapsed
+            FI2.Visibility = System.Windows.Visibility.Visible
+            FI1.Visibility = System.Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Collapsed
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Collapsed
+                FI6.Visibility = System.Windows.Visibility.Collapsed
             End If
         End If
         If Type = 6 Then '提取数据
@@ -426,16 +426,16 @@ Partial Public Class DesignFormula
             TabItem1.Header = "条件"
             TabItem4.Header = "目的表"
             TVI1.Header = "目的表"
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
             FI5.IsSelected = True
-            FI5.Visibility = Windows.Visibility.Visible
-            FI1.Visibility = Windows.Visibility.Collapsed
-            FI2.Visibility = Windows.Visibility.Collapsed
-            FI3.Visibility = Windows.Visibility.Collapsed
-            FI4.Visibility = Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Visible
+            FI1.Visibility = System.Windows.Visibility.Collapsed
+            FI2.Visibility = System.Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Collapsed
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Collapsed
+                FI6.Visibility = System.Windows.Visibility.Collapsed
             End If
         End If
         If Type = 8 Then '验证填表人员   
@@ -491,20 +491,20 @@ Partial Public Class DesignFormula
             TabItem1.Header = "筛选并传递"
             TabItem4.Header = "目的表"
             TVI1.Header = "目的表"
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
             ' The edition check at the top may have collapsed IsProcedure, so this line shows it
             ' again in every edition under its relabelled text. It stays visible after a switch to
             ' another type until the next call in edition 1, 2 or 4 collapses it again.
-            IsProcedure.Visibility = Windows.Visibility.Visible
+            IsProcedure.Visibility = System.Windows.Visibility.Visible
             FI4.IsSelected = True
-            FI4.Visibility = Windows.Visibility.Visible
-            FI1.Visibility = Windows.Visibility.Collapsed
-            FI2.Visibility = Windows.Visibility.Collapsed
-            FI3.Visibility = Windows.Visibility.Collapsed
-            FI5.Visibility = Windows.Visibility.Collapsed
+            FI4.Visibility = System.Windows.Visibility.Visible
+            FI1.Visibility = System.Windows.Visibility.Collapsed
+            FI2.Visibility = System.Windows.Visibility.Collapsed
+            FI3.Visibility = System.Windows.Visibility.Collapsed
+            FI5.Visibility = System.Windows.Visibility.Collapsed
             If VerID = 3 Then
-                FI6.Visibility = Windows.Visibility.Visible
+                FI6.Visibility = System.Windows.Visibility.Visible
             End If
         End If
     End Sub

@@ -5,7 +5,6 @@ Imports C1.WPF.C1Chart
 Imports System.Windows
 Imports System.Windows.Threading
 Imports System.Windows.Controls
-Imports System.Data
 Imports C1.WPF.DataGrid
 Imports C1.WPF.RichTextBox
 Imports System.Data.Wpf
@@ -180,7 +179,7 @@ Partial Public Class DesignFormula
                     ' with the lowest TABLETYPE of each RID first. The first unconsumed row of a
                     ' RID group becomes the left side of the joins.
                     CmdB.CommandText = "SELECT TID,RID,TABLENAME,TABLEALIAS,TABLETYPE,'0' AS YN FROM SYS_TABLE WHERE TID IN (" + FSTR01 + ") ORDER BY RID,TABLETYPE,SEQ"
-                    CmdB.ExecuteType = DbExecuteType.ExecuteReader
+                    CmdB.ExecuteType = DbExecuteType.Reader
                     CmdB.CommandType = DbCommandType.Text
                     Dim RES = CmdB.Execute()
                     If RES.ErrMsg = "" Then
@@ -356,7 +355,7 @@ Partial Public Class DesignFormula
                     ' column supplies the ID of every inserted row, and the table is appended as
                     ' the last FROM entry.
                     CmdB.CommandText = "SELECT TABLENAME FROM SYS_TABLE WHERE TABLETYPE =1 AND  RID=(SELECT RID FROM SYS_TABLE WHERE  TID='" + Replace(TxtArr(0), "'", "''") + "')"
-                    CmdB.ExecuteType = DbExecuteType.ExecuteReader
+                    CmdB.ExecuteType = DbExecuteType.Reader
                     CmdB.CommandType = DbCommandType.Text
                     Dim RES = CmdB.Execute()
                     If RES.ErrMsg <> "" Then
@@ -429,7 +428,7 @@ Partial Public Class DesignFormula
                     If Right(TxtArr(0), 4) <> ".dbu" Then
                         ClearCmdB()
                         CmdB.CommandText = "SELECT TABLENAME FROM SYS_TABLE WHERE TABLETYPE =1 AND TID='" + Replace(TxtArr(0), "'", "''") + "'"
-                        CmdB.ExecuteType = DbExecuteType.ExecuteReader
+                        CmdB.ExecuteType = DbExecuteType.Reader
                         CmdB.CommandType = DbCommandType.Text
                         Dim RES = CmdB.Execute()
                         If RES.ErrMsg <> "" Then
@@ -605,7 +604,7 @@ Partial Public Class DesignFormula
 
                             ClearCmdB()
                             CmdB.CommandText = "SELECT TID,RID,TABLENAME,TABLEALIAS,TABLETYPE,'0' AS YN FROM SYS_TABLE WHERE TID IN (" + FSTR01 + ") ORDER BY RID,TABLETYPE,SEQ"
-                            CmdB.ExecuteType = DbExecuteType.ExecuteReader
+                            CmdB.ExecuteType = DbExecuteType.Reader
                             CmdB.CommandType = DbCommandType.Text
                             Dim RES = CmdB.Execute()
                             If RES.ErrMsg = "" Then

@@ -72,7 +72,7 @@ Partial Public Class DesignFormula
                         End If
                     End If
                     If FormulaType5.IsChecked = True Then '公式类型为直接赋值
-                        For x = 1 To F.Rows.Count
+                        For x As Integer = 1 To F.Rows.Count
 
                             F.Rows(x - 1)("SOURCE") = Replace(F.Rows(x - 1)("SOURCE"), ZDYWS_ZBID(1), ZDYWS_ZBID(0))
                         Next
@@ -114,7 +114,7 @@ Partial Public Class DesignFormula
                         End If
                     End If
                     If FormulaType5.IsChecked = True Then '公式类型为直接赋值
-                        For x = 1 To F.Rows.Count
+                        For x As Integer = 1 To F.Rows.Count
 
                             F.Rows(x - 1)("SOURCE") = Replace(F.Rows(x - 1)("SOURCE"), ZDYWS_ZBID(0), ZDYWS_ZBID(1))
                             F.Rows(x - 1)("FILLFIELD") = Replace(F.Rows(x - 1)("FILLFIELD"), ZDYWS_ZBID(0), ZDYWS_ZBID(1))
@@ -201,7 +201,7 @@ Partial Public Class DesignFormula
                         End If
                     End If
                     If FormulaType5.IsChecked = True Then '公式类型为直接赋值
-                        For x = 1 To F.Rows.Count
+                        For x As Integer = 1 To F.Rows.Count
 
                             F.Rows(x - 1)("SOURCE") = Replace(F.Rows(x - 1)("SOURCE"), ZDYWS_ZBID(1), "本报表." & ZDYWS_ZBID(0))
                             ' FILLFIELD takes the id without the "本报表." prefix, while SOURCE takes
@@ -264,7 +264,7 @@ Partial Public Class DesignFormula
                         End If
                     End If
                     If FormulaType5.IsChecked = True Then '公式类型为直接赋值
-                        For x = 1 To F.Rows.Count
+                        For x As Integer = 1 To F.Rows.Count
 
                             F.Rows(x - 1)("SOURCE") = Replace(F.Rows(x - 1)("SOURCE"), "本报表." & ZDYWS_ZBID(0), ZDYWS_ZBID(1))
                             F.Rows(x - 1)("FILLFIELD") = Replace(F.Rows(x - 1)("FILLFIELD"), ZDYWS_ZBID(0), ZDYWS_ZBID(1))
@@ -352,7 +352,7 @@ Partial Public Class DesignFormula
                         End If
                     End If
                     If FormulaType5.IsChecked = True Then '公式类型为直接赋值
-                        For x = 1 To F.Rows.Count
+                        For x As Integer = 1 To F.Rows.Count
 
                             F.Rows(x - 1)("SOURCE") = Replace(F.Rows(x - 1)("SOURCE"), ZDYWS_ZBID(1), ZDYWS_ZBID(0))
                             ' Unlike the current-report pass, the forward direction here converts
@@ -400,7 +400,7 @@ Partial Public Class DesignFormula
                         End If
                     End If
                     If FormulaType5.IsChecked = True Then '公式类型为直接赋值
-                        For x = 1 To F.Rows.Count
+                        For x As Integer = 1 To F.Rows.Count
 
                             F.Rows(x - 1)("SOURCE") = Replace(F.Rows(x - 1)("SOURCE"), ZDYWS_ZBID(0), ZDYWS_ZBID(1))
                             F.Rows(x - 1)("FILLFIELD") = Replace(F.Rows(x - 1)("FILLFIELD"), ZDYWS_ZBID(0), ZDYWS_ZBID(1))

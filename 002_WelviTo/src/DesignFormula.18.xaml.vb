@@ -99,9 +99,9 @@ Partial Public Class DesignFormula
             ' A red header shows that a grouping is stored for this formula, and black shows that
             ' none is.
             If FT.Rows.Count > 0 Then
-                HHT.Foreground = New SolidColorBrush(Color.FromArgb(255, 255, 0, 0))
+                HHT.Foreground = New SolidColorBrush(Media.Color.FromArgb(255, 255, 0, 0))
             Else
-                HHT.Foreground = New SolidColorBrush(Color.FromArgb(255, 0, 0, 0))
+                HHT.Foreground = New SolidColorBrush(Media.Color.FromArgb(255, 0, 0, 0))
             End If
             CER.ReaderResult = Nothing
             CER = Nothing
@@ -298,7 +298,7 @@ Partial Public Class DesignFormula
         ' written to the database here.
         If C_ONE.Text = "" And C_TWO.Text = "" Then
             Dim HHT As TextBlock = CType(C_ListType.Header, TextBlock)
-            HHT.Foreground = New SolidColorBrush(Color.FromArgb(255, 0, 0, 0))
+            HHT.Foreground = New SolidColorBrush(Media.Color.FromArgb(255, 0, 0, 0))
             FT.Rows.Clear()
         Else
             ' A second level without a first level is rejected.

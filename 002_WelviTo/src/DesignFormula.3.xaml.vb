@@ -53,7 +53,7 @@ Partial Public Class DesignFormula
         C2.Header = ST
         ' The Tag carries LYBH so handlers can identify the group without reading the header.
         C2.Tag = LYBH
-        C2.HorizontalAlignment = Windows.HorizontalAlignment.Left
+        C2.HorizontalAlignment = System.Windows.HorizontalAlignment.Left
         C2.IsExpanded = True
         C.Items.Add(C2)
     End Sub

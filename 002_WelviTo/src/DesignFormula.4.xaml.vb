@@ -74,7 +74,7 @@ Partial Public Class DesignFormula
         For n = 1 To F.Rows.Count
             Dim mb As String = F.Rows(n - 1)("SOURCEALIAS").ToString.Trim
             If mb <> "" Then
-                If F.Rows.Where(Function(r As DataRow) r("SOURCEALIAS").ToString.Trim = mb).Count > 1 Then
+                If F.Rows.Where(Function(d As DataRow) d("SOURCEALIAS").ToString.Trim = mb).Count > 1 Then
                     ListGrid.SelectedIndex = n - 1
                     C1.WPF.C1MessageBox.Show("显示别名不能重复！", MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                     Return False

@@ -161,7 +161,7 @@ Partial Public Class DesignFormula
             ClearCmdB()
 
             CmdB.CommandText = "A"
-            CmdB.CommandType = DbCommandType.Direct
+            CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.Transaction
 
             ' One UPDATE per grid row, all in a single transaction. With zero rows nothing is
@@ -170,7 +170,7 @@ Partial Public Class DesignFormula
                 Dim T1 As TransactionItem = New TransactionItem
 
                 T1.CommandText = "UPDATE SYS_FORMULA SET SEQ=@SEQ,ISENABLE=@ISENABLE,FORMULANAME=@FORMULANAME WHERE FID=@FID"
-                T1.CommandType = DbCommandType.Direct
+                T1.CommandType = DbCommandType.Text
                 T1.Parameters.Clear()
                 T1.Parameters.AddWithValue("@SEQ", FormulaList.Rows(I - 1).DataItem("SEQ"))
                 T1.Parameters.AddWithValue("@ISENABLE", FormulaList.Rows(I - 1).DataItem("ISENABLE"))

@@ -119,7 +119,7 @@ Partial Public Class DesignFormula
         Dim ti As TransactionItem
         ClearCmdB()
         CmdB.CommandText = "A"
-        CmdB.CommandType = DbCommandType.TextCommand
+        CmdB.CommandType = DbCommandType.Text
         ' The four DELETEs for one FID are grouped as a single transaction, so the formula, its
         ' list, table and fill rows are removed together.
         CmdB.ExecuteType = DbExecuteType.Transaction
@@ -128,19 +128,19 @@ Partial Public Class DesignFormula
         ' The row is found by the grid's SelectedIndex, which only works while the grid order
         ' matches Ds(0).Rows.
         ti.CommandText = "DELETE FROM SYS_FORMULA WHERE FID='" + Replace(Convert.ToString(Ds(0).Rows(FormulaList.SelectedIndex).Item("FID")), "'", "''") + "'"
-        ti.CommandType = DbCommandType.TextCommand
+        ti.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(ti)
         ti = New TransactionItem
         ti.CommandText = "DELETE FROM SYS_FORMULA_LIST WHERE FID='" + Replace(Convert.ToString(Ds(0).Rows(FormulaList.SelectedIndex).Item("FID")), "'", "''") + "'"
-        ti.CommandType = DbCommandType.TextCommand
+        ti.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(ti)
         ti = New TransactionItem
         ti.CommandText = "DELETE FROM SYS_FORMULA_TABLE WHERE FID='" + Replace(Convert.ToString(Ds(0).Rows(FormulaList.SelectedIndex).Item("FID")), "'", "''") + "'"
-        ti.CommandType = DbCommandType.TextCommand
+        ti.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(ti)
         ti = New TransactionItem
         ti.CommandText = "DELETE FROM SYS_FORMULA_FILL WHERE FID='" + Replace(Convert.ToString(Ds(0).Rows(FormulaList.SelectedIndex).Item("FID")), "'", "''") + "'"
-        ti.CommandType = DbCommandType.TextCommand
+        ti.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(ti)
         ri = CmdB.Execute
         ' An empty ErrMsg means success. Only then is the data reloaded and the formula count

@@ -27,7 +27,7 @@ Partial Public Class DesignFormula
         Call ClearCmdB()
         CmdB.CommandText = "A"
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Batch
+        CmdB.ExecuteType = DbExecuteType.Transaction
         Dim T As New TransactionItem
         If VerID = 1 Then
             ' The copy gets a fresh FID, takes its RID from this control's Tag, sequence 1000, a
@@ -93,7 +93,7 @@ Partial Public Class DesignFormula
     End Sub
 
 
-    Private Sub B_Move1_Click(sender As Object, e As Windows.RoutedEventArgs) Handles B_Move1.Click
+    Private Sub B_Move1_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Move1.Click
 
         ' A new item is built from the Content and Tag because a WPF element can have only one
         ' logical parent. It is added to ListHas before the original is removed from ListNot.
@@ -118,7 +118,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub B_Move2_Click(sender As Object, e As Windows.RoutedEventArgs) Handles B_Move2.Click
+    Private Sub B_Move2_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Move2.Click
         Dim C1 As Integer = ListNot.Items.Count
         ' The loop walks backwards so that each RemoveAt index stays valid. Inserting at 0 keeps
         ' the order: A,B,C are inserted as C, then B, then A, and end up as A,B,C at the top of
@@ -141,7 +141,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub B_Move3_Click(sender As Object, e As Windows.RoutedEventArgs) Handles B_Move3.Click
+    Private Sub B_Move3_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Move3.Click
         Dim I As New Controls.ListBoxItem
         If ListHas.SelectedItem IsNot Nothing Then
             I.Content = ListHas.SelectedItem.Content
@@ -160,7 +160,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub B_Move4_Click(sender As Object, e As Windows.RoutedEventArgs) Handles B_Move4.Click
+    Private Sub B_Move4_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Move4.Click
         Dim C4 As Integer = ListHas.Items.Count
         ' The same backward walk as the move-all to ListHas, in the other direction.
         For I4 As Integer = 1 To C4
@@ -179,7 +179,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub FormulaType1_Checked(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType1.Checked
+    Private Sub FormulaType1_Checked(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType1.Checked
         ' This checks that B_Edit is assigned before its Content is read, since the handler can
         ' fire while B_Edit is still Nothing.
         If IsNothing(B_Edit) = False Then
@@ -193,7 +193,7 @@ Partial Public Class DesignFormula
     End Sub
 
 
-    Private Sub FormulaType2_Checked(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType2.Checked
+    Private Sub FormulaType2_Checked(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType2.Checked
         If B_Edit.Content = "取消" Then
             Call FillSet(2)
             Call SetLocalList()
@@ -202,7 +202,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub FormulaType3_Checked(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType3.Checked
+    Private Sub FormulaType3_Checked(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType3.Checked
         If B_Edit.Content = "取消" Then
             Call FillSet(3)
             If SetTableList() = True Then
@@ -217,7 +217,7 @@ Partial Public Class DesignFormula
     ''' This handler uses Click rather than Checked, so it runs again when the box is clicked while
     ''' it is already checked.
     ''' </summary>
-    Private Sub FormulaType4_Click(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType4.Click
+    Private Sub FormulaType4_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType4.Click
         If B_Edit.Content = "取消" Then
             Call FillSet(4)
             If SetTableList() = True Then
@@ -228,7 +228,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub FormulaType5_Checked(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType5.Checked
+    Private Sub FormulaType5_Checked(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType5.Checked
         If B_Edit.Content = "取消" Then
             ' The list must be filled before FillSet(5) runs. New list formulas are set to run on
             ' both add and edit.
@@ -240,7 +240,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub FormulaType6_Checked(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType6.Checked
+    Private Sub FormulaType6_Checked(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType6.Checked
         If B_Edit.Content = "取消" Then
             Call FillSet(6)
             If SetTableList() = True Then
@@ -251,7 +251,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub FormulaType8_Click(sender As Object, e As Windows.RoutedEventArgs) Handles FormulaType8.Click
+    Private Sub FormulaType8_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles FormulaType8.Click
         Call FillSet(8)
         If SetTableList() = True Then
             Call SetLocalList()
@@ -265,65 +265,65 @@ Partial Public Class DesignFormula
         ' FI0 holds the SQL tools, and FI6 disables TVI1. The FI1 branch leaves B_AddList and
         ' B_DelList as they were.
         If FI1.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Visible
-            B_SQL.Visibility = Windows.Visibility.Collapsed
-            B_Alias.Visibility = Windows.Visibility.Collapsed
-            B_Up.Visibility = Windows.Visibility.Visible
-            B_Down.Visibility = Windows.Visibility.Visible
+            B_0.Visibility = System.Windows.Visibility.Visible
+            B_SQL.Visibility = System.Windows.Visibility.Collapsed
+            B_Alias.Visibility = System.Windows.Visibility.Collapsed
+            B_Up.Visibility = System.Windows.Visibility.Visible
+            B_Down.Visibility = System.Windows.Visibility.Visible
             TVI1.IsEnabled = True
         ElseIf FI0.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Collapsed
-            B_SQL.Visibility = Windows.Visibility.Visible
-            B_Alias.Visibility = Windows.Visibility.Visible
-            B_Up.Visibility = Windows.Visibility.Collapsed
-            B_Down.Visibility = Windows.Visibility.Collapsed
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
+            B_0.Visibility = System.Windows.Visibility.Collapsed
+            B_SQL.Visibility = System.Windows.Visibility.Visible
+            B_Alias.Visibility = System.Windows.Visibility.Visible
+            B_Up.Visibility = System.Windows.Visibility.Collapsed
+            B_Down.Visibility = System.Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
             TVI1.IsEnabled = True
         ElseIf FI2.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Visible
-            B_SQL.Visibility = Windows.Visibility.Collapsed
-            B_Alias.Visibility = Windows.Visibility.Collapsed
-            B_Up.Visibility = Windows.Visibility.Visible
-            B_Down.Visibility = Windows.Visibility.Visible
-            B_AddList.Visibility = Windows.Visibility.Visible
-            B_DelList.Visibility = Windows.Visibility.Visible
+            B_0.Visibility = System.Windows.Visibility.Visible
+            B_SQL.Visibility = System.Windows.Visibility.Collapsed
+            B_Alias.Visibility = System.Windows.Visibility.Collapsed
+            B_Up.Visibility = System.Windows.Visibility.Visible
+            B_Down.Visibility = System.Windows.Visibility.Visible
+            B_AddList.Visibility = System.Windows.Visibility.Visible
+            B_DelList.Visibility = System.Windows.Visibility.Visible
             TVI1.IsEnabled = True
         ElseIf FI3.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Visible
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
-            B_SQL.Visibility = Windows.Visibility.Collapsed
-            B_Alias.Visibility = Windows.Visibility.Collapsed
-            B_Up.Visibility = Windows.Visibility.Collapsed
-            B_Down.Visibility = Windows.Visibility.Collapsed
+            B_0.Visibility = System.Windows.Visibility.Visible
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
+            B_SQL.Visibility = System.Windows.Visibility.Collapsed
+            B_Alias.Visibility = System.Windows.Visibility.Collapsed
+            B_Up.Visibility = System.Windows.Visibility.Collapsed
+            B_Down.Visibility = System.Windows.Visibility.Collapsed
             TVI1.IsEnabled = True
         ElseIf FI4.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Visible
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
-            B_SQL.Visibility = Windows.Visibility.Collapsed
-            B_Alias.Visibility = Windows.Visibility.Collapsed
-            B_Up.Visibility = Windows.Visibility.Collapsed
-            B_Down.Visibility = Windows.Visibility.Collapsed
+            B_0.Visibility = System.Windows.Visibility.Visible
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
+            B_SQL.Visibility = System.Windows.Visibility.Collapsed
+            B_Alias.Visibility = System.Windows.Visibility.Collapsed
+            B_Up.Visibility = System.Windows.Visibility.Collapsed
+            B_Down.Visibility = System.Windows.Visibility.Collapsed
             TVI1.IsEnabled = True
         ElseIf FI5.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Visible
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
-            B_SQL.Visibility = Windows.Visibility.Collapsed
-            B_Alias.Visibility = Windows.Visibility.Collapsed
-            B_Up.Visibility = Windows.Visibility.Collapsed
-            B_Down.Visibility = Windows.Visibility.Collapsed
+            B_0.Visibility = System.Windows.Visibility.Visible
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
+            B_SQL.Visibility = System.Windows.Visibility.Collapsed
+            B_Alias.Visibility = System.Windows.Visibility.Collapsed
+            B_Up.Visibility = System.Windows.Visibility.Collapsed
+            B_Down.Visibility = System.Windows.Visibility.Collapsed
             TVI1.IsEnabled = True
         ElseIf FI6.IsSelected = True Then
-            B_0.Visibility = Windows.Visibility.Collapsed
-            B_AddList.Visibility = Windows.Visibility.Collapsed
-            B_DelList.Visibility = Windows.Visibility.Collapsed
-            B_SQL.Visibility = Windows.Visibility.Collapsed
-            B_Alias.Visibility = Windows.Visibility.Collapsed
-            B_Up.Visibility = Windows.Visibility.Collapsed
-            B_Down.Visibility = Windows.Visibility.Collapsed
+            B_0.Visibility = System.Windows.Visibility.Collapsed
+            B_AddList.Visibility = System.Windows.Visibility.Collapsed
+            B_DelList.Visibility = System.Windows.Visibility.Collapsed
+            B_SQL.Visibility = System.Windows.Visibility.Collapsed
+            B_Alias.Visibility = System.Windows.Visibility.Collapsed
+            B_Up.Visibility = System.Windows.Visibility.Collapsed
+            B_Down.Visibility = System.Windows.Visibility.Collapsed
             TVI1.IsEnabled = False
         End If
     End Sub
@@ -342,17 +342,17 @@ Partial Public Class DesignFormula
     End Sub
 
 
-    Private Sub IsSQL_Click(sender As Object, e As Windows.RoutedEventArgs) Handles IsSQL.Click
+    Private Sub IsSQL_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles IsSQL.Click
 
         ' Turning SQL on shows FI0 and selects it. Turning SQL off hides FI0 and returns to the
         ' tab for the checked type: 1 goes to FI1, 2 to 4 go to FI3, 5 goes to FI2, 6 goes to FI5,
         ' and 8 goes to FI4.
         If IsSQL.IsChecked = True Then
-            FI0.Visibility = Windows.Visibility.Visible
+            FI0.Visibility = System.Windows.Visibility.Visible
             FI0.IsSelected = True
             TabItem1.IsSelected = True
         Else
-            FI0.Visibility = Windows.Visibility.Collapsed
+            FI0.Visibility = System.Windows.Visibility.Collapsed
             FI0.IsSelected = False
             If FormulaType1.IsChecked = True Then
                 FI1.IsSelected = True
@@ -372,7 +372,7 @@ Partial Public Class DesignFormula
         End If
     End Sub
 
-    Private Sub IsLock_Click(sender As Object, e As Windows.RoutedEventArgs) Handles IsLock.Click
+    Private Sub IsLock_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles IsLock.Click
         Dim I As Integer = TQ.Rows.Count
         ' Every row of TQ gets the lock state, and when TQ is empty the loop does not run.
         For I1 As Integer = 1 To I
@@ -380,12 +380,12 @@ Partial Public Class DesignFormula
         Next
     End Sub
 
-    Private Sub B_SQL_Click(sender As Object, e As Windows.RoutedEventArgs) Handles B_SQL.Click
+    Private Sub B_SQL_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_SQL.Click
         Call AnalyticalFormula(True)
     End Sub
 
 
-    Private Sub B_Alias_Click(sender As Object, e As Windows.RoutedEventArgs) Handles B_Alias.Click
+    Private Sub B_Alias_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Alias.Click
         Call AnalyticalFormula(False)
     End Sub
 

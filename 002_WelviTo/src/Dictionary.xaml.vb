@@ -13,7 +13,7 @@ Imports System.Data.Wpf.Sqlite
 ''' </summary>
 Public Class Dictionary
     Public W As C1.WPF.C1Window
-    Dim TempTable, PurviewTable, GroupTable, TT, TF As data.wpf.sqlite.DataTable
+    Dim TempTable, PurviewTable, GroupTable, TT, TF As System.data.wpf.sqlite.DataTable
 
 
     Private Sub Dictionary_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

@@ -401,7 +401,7 @@ Partial Public Class Home
     End Sub
     '加载用户任务信息
     Private Sub LoadTask()
-        If Me.Uid <> "" Then
+        If UUID <> "" Then
             If Not PT Is Nothing Then
                 ClearCmdB()
                 ' UUID holds a comma-terminated list of ids, and the pattern includes the trailing
@@ -460,7 +460,7 @@ Partial Public Class Home
         ' Writes the lock flag and the current user as locker for this one detail row. No result
         ' is checked.
         CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET ISLOCK='" & SqlStr(LockType) & "',LUID='" & SqlStr(UUID) & "' WHERE ID='" & SqlStr(FDID) & "'" '同步修改节点锁定状态
-        CmdB.ExecuteType = DbExecuteType.NoQuery
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         CmdB.Execute()
     End Sub
     '编辑工作任务
@@ -507,7 +507,7 @@ Partial Public Class Home
                         UNAME = ReaderD(2).Rows(0).Item("USERNAME")
                         ' NT=1 blocks everyone except the handling user (TUID). NT=2 blocks
                         ' everyone. A missing status row also blocks.
-                        If NT = 1 And TUID <> Uid Then
+                        If NT = 1 And TUID <> UUID Then
                             C1.WPF.C1MessageBox.Show(CStr(Application.Current.Resources("C_HOME021")) & UNAME & CStr(Application.Current.Resources("C_HOME022")), MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
                             Return
                         ElseIf NT = 2 Then

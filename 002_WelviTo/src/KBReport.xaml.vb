@@ -130,7 +130,7 @@ Partial Public Class Report
 
         ClearCmdB()
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Execute
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         CmdB.CommandText = SQL
         Dim ExecResult As DbCommandExecuteResult = CmdB.Execute()
 

@@ -23,7 +23,7 @@ Partial Public Class Report
             ClearCmdB()
             CmdB.CommandText = S
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.D
+            CmdB.ExecuteType = DbExecuteType.Reader
             If Not D Then
                 DV.DataView.IsLoading = True
             Else
@@ -339,7 +339,7 @@ Partial Public Class Report
         SQL = "SELECT * FROM SYS_REPORT_GROUP WHERE UUID='" & Replace(UUID, "'", "''") & "' AND RID='" & Replace(RID, "'", "''") & "'"
         CmdB.CommandText = SQL
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.D
+        CmdB.ExecuteType = DbExecuteType.Reader
         Dim CR As DbCommandExecuteResult = CmdB.Execute()
         If CR.ErrMsg = "" Then
             ' On a query error, any earlier SYS_REPORT_GROUP table is kept.

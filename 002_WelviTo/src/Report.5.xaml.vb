@@ -49,7 +49,7 @@ Partial Public Class Report
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.ExecuteTransaction
+                CmdB.ExecuteType = DbExecuteType.Transaction
                 ' One UPDATE per selected row is queued in CmdB.Transaction, and the Execute after
                 ' the loop sends them all together.
                 For Rr As Integer = 1 To mDV.DataView.SelectedItems.Count
@@ -71,7 +71,7 @@ Partial Public Class Report
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.ExecuteTransaction
+                CmdB.ExecuteType = DbExecuteType.Transaction
                 For Rr As Integer = 1 To mDV.DataView.SelectedItems.Count
                     Dim mDI As New TransactionItem
                     mDV.DataView.SelectedItems(Rr - 1).item("LOCK") = ""
@@ -114,7 +114,7 @@ Partial Public Class Report
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.ExecuteTransaction
+                CmdB.ExecuteType = DbExecuteType.Transaction
                 For Rr As Integer = 1 To mDV.DataView.SelectedItems.Count
                     Dim mDI As New TransactionItem
                     ' The "[锁]" column shows this text for locked rows and an empty string after
@@ -134,7 +134,7 @@ Partial Public Class Report
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.ExecuteTransaction
+                CmdB.ExecuteType = DbExecuteType.Transaction
                 For Rr As Integer = 1 To mDV.DataView.SelectedItems.Count
                     Dim mDI As New TransactionItem
                     mDV.DataView.SelectedItems(Rr - 1).Item("LOCK") = "True"

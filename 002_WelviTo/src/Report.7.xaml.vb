@@ -108,11 +108,11 @@ Partial Public Class Report
                 C1MessageBox.Show(Application.Current.Resources("C_Report140"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Error) : Exit Sub
             End If
             ClearCmdB()
-            CmdB.CommandText = "A" : CmdB.CommandType = DbCommandType.Sql : CmdB.ExecuteType = DbExecuteType.Transaction : Dim Item As New TransactionItem
-            Item.CommandText = "DELETE FROM SYS_FLOWDETAIL WHERE RRID IN(" + ID + ")" : Item.CommandType = DbCommandType.Sql : CmdB.Transaction.Add(Item)
+            CmdB.CommandText = "A" : CmdB.CommandType = DbCommandType.Text : CmdB.ExecuteType = DbExecuteType.Transaction : Dim Item As New TransactionItem
+            Item.CommandText = "DELETE FROM SYS_FLOWDETAIL WHERE RRID IN(" + ID + ")" : Item.CommandType = DbCommandType.Text : CmdB.Transaction.Add(Item)
             For i As Integer = 1 To Ds.Tables("SYS_TABLE").Rows.Count
                 Item = New TransactionItem()
-                Item.CommandText = "DELETE FROM " + Ds.Tables("SYS_TABLE").Rows(i - 1)("TABLENAME").ToString() + " WHERE ID IN(" + ID + ")" : Item.CommandType = DbCommandType.Sql : CmdB.Transaction.Add(Item)
+                Item.CommandText = "DELETE FROM " + Ds.Tables("SYS_TABLE").Rows(i - 1)("TABLENAME").ToString() + " WHERE ID IN(" + ID + ")" : Item.CommandType = DbCommandType.Text : CmdB.Transaction.Add(Item)
             Next
             Dim Result As DbCommandExecuteResult = CmdB.Execute()
             If Result.ErrMsg <> "" Then
@@ -137,7 +137,7 @@ Partial Public Class Report
                     Str = Replace(Str, "[", "") : Str = Replace(Str, "]", "") : Str = Replace(Str, "本报表.", "")
                     ClearCmdB()
                     CmdB.CommandText = GetVar(Str, "", "", "") + " WHERE 1=1"
-                    CmdB.ExecuteType = DbExecuteType.Reader : CmdB.CommandType = DbCommandType.Sql
+                    CmdB.ExecuteType = DbExecuteType.Reader : CmdB.CommandType = DbCommandType.Text
                     Dim Result As DbCommandExecuteResult = CmdB.Execute()
                     If Result.ErrMsg = "" Then
                         Dim T = Result.ReaderResult
@@ -150,7 +150,7 @@ Partial Public Class Report
                                     Dim TheName As String = (T.Rows(0)(k - 1)).ToString
                                     ClearCmdB()
                                     CmdB.CommandText = "SELECT AID FROM SYS_AUTOID WHERE NAME='" + Replace(TheName, "'", "''") + "' AND ISAGAIN='1'"
-                                    CmdB.ExecuteType = DbExecuteType.Reader : CmdB.CommandType = DbCommandType.Sql
+                                    CmdB.ExecuteType = DbExecuteType.Reader : CmdB.CommandType = DbCommandType.Text
                                     Dim Result1 As DbCommandExecuteResult = CmdB.Execute()
                                     If Result1.ErrMsg = "" Then
                                         If Result1.ReaderResult.Rows.Count > 0 Then
@@ -167,7 +167,7 @@ Partial Public Class Report
                                                     Else
                                                         CmdB.CommandText = "INSERT INTO SYS_AGAINID(AID,AGAINID,AGAINDATE,ISLOCK) SELECT '" + TheAutoID + "'," + XA + "," + GetDateFormat() + ",'0' FROM " + TableName + " WHERE ID IN (" + ID + ") AND " + XA + "<>''"
                                                     End If
-                                                    CmdB.ExecuteType = DbExecuteType.Write : CmdB.CommandType = DbCommandType.Sql
+                                                    CmdB.ExecuteType = DbExecuteType.NonQuery : CmdB.CommandType = DbCommandType.Text
                                                     Dim Result2 As DbCommandExecuteResult = CmdB.Execute()
                                                     If Result2.ErrMsg <> "" Then
                                                         C1MessageBox.Show(Result2.ErrMsg, MsgT3 + "E3021", C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Return False

@@ -28,7 +28,7 @@ Partial Public Class Report
         ' Doubling quotes keeps RID inside the SQL string literal.
         CmdB.CommandText = "SELECT CUSTOMTAG FROM SYS_TABLE WHERE RID='" & Replace(RID, "'", "''") & "' AND TABLETYPE=1"
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.ExecuteReader
+        CmdB.ExecuteType = DbExecuteType.Reader
         Dim CmdResult As DbCommandExecuteResult = CmdB.Execute
 
         If CmdResult.ErrMsg = "" Then
@@ -190,7 +190,7 @@ Partial Public Class Report
             CmdB.CommandText = "UPDATE SYS_USER SET MODULEWIDTH = '" + Replace(KBModule.ModuleWidth, "'", "''") + "' WHERE UUID='" & Replace(KBModule.UUID, "'", "''") & "'"
         End If
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Execute
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         CmdResult = CmdB.Execute
 
         If CmdResult.ErrMsg <> "" Then

@@ -12,7 +12,7 @@ Partial Public Class ReportView
     Inherits System.Windows.Controls.UserControl
 
     '通用方法：关闭事件
-    Private Sub CloseEvent(MBB As Integer, CLS As Boolean)
+    Private Sub CloseEvent(MBB As Integer, Optional CLS As Boolean = False)
         ' This runs before the Test check, so it also runs in test mode.
         UnlockAgainID()
         If Test = True Then
@@ -124,7 +124,7 @@ Partial Public Class ReportView
                 we = CType(Me.Parent, Grid).Parent
                 ' The type is compared by its full name as a string, so renaming the class or
                 ' namespace silently changes which branch runs.
-                If we.Parent.GetType.ToString = "Mivabex.SCExcel" Then
+                If we.Parent.GetType.ToString = "WelviTo.SCExcel" Then
                     ' This walks fixed positions in the visual tree. Child index 6 and the parent
                     ' type chain must match the host layout, or a cast fails at run time.
                     Dim Ba As RadioButton = CType(CType(CType(CType(CType(CType(CType(we.Parent, SCExcel).Parent, Grid).Parent, Grid).Parent, Home).Parent, Frame).Parent, Grid).Children(6), StackPanel).Children(1)
@@ -144,7 +144,7 @@ Partial Public Class ReportView
                 Next
             Else
                 Dim R As Grid = CType(Me.Parent, Grid).Parent
-                If R.Parent.GetType.ToString = "Mivabex.Report" Then
+                If R.Parent.GetType.ToString = "WelviTo.Report" Then
                     T = CType(CType(CType(R.Parent, Report).Parent, Frame).Parent, Grid).Children(7)
                 Else
                     T = CType(CType(CType(CType(CType(CType(R.Parent, SCExcel).Parent, Grid).Parent, Grid).Parent, Home).Parent, Frame).Parent, Grid).Children(7)
@@ -158,7 +158,7 @@ Partial Public Class ReportView
     End Sub
 
     '通用方法：节点提交
-    Private Sub NodeSubmit(T As Integer, CLS As Boolean)                 '6.提交节点；7.保存节点
+    Private Sub NodeSubmit(T As Integer, Optional CLS As Boolean = True)                 '6.提交节点；7.保存节点
         If T = 6 Then
             IsHandle = True
             ' A new record is one with TYPE 1, no ID and no RRID yet.

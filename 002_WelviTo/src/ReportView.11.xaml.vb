@@ -169,7 +169,7 @@ Partial Public Class ReportView : Inherits UserControl
                         CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(AUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + ",AUID='" + Replace(Me.Uid, "'", "''") + "',AUNAME='" + Replace(UserName, "'", "''") + "' WHERE ID='" + Replace(FDID, "'", "''") + "'"
                     End If
                     CmdB.CommandType = DbCommandType.Text
-                    CmdB.ExecuteType = DbExecuteType.None
+                    CmdB.ExecuteType = DbExecuteType.NonQuery
                     Dim Re As DbCommandExecuteResult = CmdB.Execute()
                     If Re.ErrMsg <> "" Then
                         C1MessageBox.Show(CType(Application.Current.Resources("C_Add069"), String) + Re.ErrMsg, MsgT3 + "E2073", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
@@ -185,7 +185,7 @@ Partial Public Class ReportView : Inherits UserControl
                 CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(AUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + ",AUID='" + Replace(Me.Uid, "'", "''") + "',AUNAME='" + Replace(UserName, "'", "''") + "' WHERE ID='" + Replace(FDID, "'", "''") + "'"
             End If
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.None
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             Dim Re As DbCommandExecuteResult = CmdB.Execute()
             If Re.ErrMsg <> "" Then
                 C1MessageBox.Show(CType(Application.Current.Resources("C_Add069"), String) + Re.ErrMsg, MsgT3 + "E2074", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)

@@ -128,7 +128,7 @@ Partial Public Class ReportView
         ' the Execute at 496.
         CmdB.CommandText = "A"
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Empty
+        CmdB.ExecuteType = DbExecuteType.Transaction
         If EXECMODE = "会签" And UUID <> "" Then
             Dim tmpT As New TransactionItem
             ' PID grows into a comma list of predecessor detail IDs. For example, "f1" becomes
@@ -273,7 +273,7 @@ Partial Public Class ReportView
                     ' closed at 507. Other nodes start with NT 0 and no handler.
                     If NT = "传递" Then
                         tmpT.Parameters.AddWithValue("@NT", 2)
-                        tmpT.Parameters.AddWithValue("@TUID", Uid)
+                        tmpT.Parameters.AddWithValue("@TUID", KBModule.UUID)
                     Else
                         tmpT.Parameters.AddWithValue("@NT", 0)
                         tmpT.Parameters.AddWithValue("@TUID", "")
@@ -284,7 +284,7 @@ Partial Public Class ReportView
                     Else
                         tmpT.Parameters.AddWithValue("@UID", MySplit(i1 - 1) & ",")
                     End If
-                    tmpT.Parameters.AddWithValue("@PUID", Uid)
+                    tmpT.Parameters.AddWithValue("@PUID", KBModule.UUID)
                     tmpT.Parameters.AddWithValue("@RID", RID)
                     tmpT.Parameters.AddWithValue("@RRID", NextID)
                     tmpSplit = Split(Nodes(1), "=")
@@ -503,7 +503,7 @@ Partial Public Class ReportView
                             tmpT.Parameters.AddWithValue("@UID", MySplit(i1 - 1) & ",")
                         End If
                         tmpT.Parameters.AddWithValue("@TUID", "")
-                        tmpT.Parameters.AddWithValue("@PUID", Uid)
+                        tmpT.Parameters.AddWithValue("@PUID", KBModule.UUID)
                         tmpT.Parameters.AddWithValue("@RID", RIDOld)
                         ' RRID is a fresh GUID, so this task never shares an RRID with the current
                         ' request.
@@ -562,18 +562,18 @@ Partial Public Class ReportView
         ' AUID, and the acting user's ID and name go to AUID and AUNAME.
         If AUID = "" Then
             tmpU.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID=@TUID,TDATE=" & KBModule.GetDateTimeFormat() & " WHERE ID=@ID"
-            tmpU.Parameters.AddWithValue("@TUID", Uid)
+            tmpU.Parameters.AddWithValue("@TUID", KBModule.UUID)
         Else
             tmpU.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID=@TUID,TDATE=" & KBModule.GetDateTimeFormat() & ",AUID=@AUID,AUNAME=@AUNAME WHERE ID=@ID"
             tmpU.Parameters.AddWithValue("@TUID", AUID)
-            tmpU.Parameters.AddWithValue("@AUID", Uid)
+            tmpU.Parameters.AddWithValue("@AUID", KBModule.UUID)
             tmpU.Parameters.AddWithValue("@AUNAME", UserName)
         End If
         tmpU.CommandType = DbCommandType.Text
         tmpU.Parameters.AddWithValue("@ID", NextFDID)
         CmdB.Transaction.Add(tmpU)
         CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Empty
+        CmdB.ExecuteType = DbExecuteType.Transaction
         Dim CR1 As DbCommandExecuteResult
         CR1 = CmdB.Execute
 

@@ -1365,7 +1365,7 @@ Partial Public Class ReportView
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.None
+                CmdB.ExecuteType = DbExecuteType.Transaction
                 For I = 1 To Ds.Tables("SYS_TABLE").Rows.Count
                     If Ds.Tables("SYS_TABLE").Rows(I - 1)("TEMPNAME") <> "" Then
                         Dim TI As New TransactionItem

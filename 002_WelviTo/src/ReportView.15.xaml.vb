@@ -75,7 +75,7 @@ Partial Public Class ReportView
             If Test And VerID = 3 Then
                 DeBugText.Text = DeBugText.Text & "<<<<<<<<<<" & FNN & ">>>>>>>>>>" & Environment.NewLine & CmdB.CommandText & Environment.NewLine
             End If
-            CmdB.ExecuteType = DbExecuteType.[Get]
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.CommandType = DbCommandType.Text
             Dim dt As DbCommandExecuteResult = CmdB.Execute
             If dt.ErrMsg = "" Then
@@ -145,7 +145,7 @@ Partial Public Class ReportView
             End If
             ch = InsertAnalysis(ch)
             CmdB.CommandText = ch
-            CmdB.ExecuteType = DbExecuteType.[Get]
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.CommandType = DbCommandType.Text
             If Test And VerID = 3 Then
                 DeBugText.Text = DeBugText.Text & "<<<<<<<<<<" & FNN & ">>>>>>>>>>" & Environment.NewLine & CmdB.CommandText & Environment.NewLine
@@ -219,7 +219,7 @@ Partial Public Class ReportView
             End If
             ch = InsertAnalysis(ch)
             CmdB.CommandText = ch
-            CmdB.ExecuteType = DbExecuteType.[Get]
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.CommandType = DbCommandType.Text
             If Test And VerID = 3 Then
                 DeBugText.Text = DeBugText.Text & "<<<<<<<<<<" & FNN & ">>>>>>>>>>" & Environment.NewLine & CmdB.CommandText & Environment.NewLine
@@ -297,7 +297,7 @@ Partial Public Class ReportView
                 Return False
             End If
             CmdB.CommandText = ch
-            CmdB.ExecuteType = DbExecuteType.[Get]
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.CommandType = DbCommandType.Text
             If Test And VerID = 3 Then
                 DeBugText.Text = DeBugText.Text & "<<<<<<<<<<" & FNN & ">>>>>>>>>>" & Environment.NewLine & CmdB.CommandText & Environment.NewLine

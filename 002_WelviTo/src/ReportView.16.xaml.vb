@@ -70,7 +70,7 @@ Partial Public Class ReportView
                 SQL = "SELECT SYS_TEMPLATE.RID,SYS_TEMPLATE.TEMPLATENAME FROM SYS_TEMPLATE INNER JOIN SYS_TABLE ON SYS_TEMPLATE.RID = SYS_TABLE.RID WHERE TABLENAME='" & Replace(SelectStr, "'", "''") & "'"
                 ClearCmdB()
                 CmdB.CommandText = SQL
-                CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteReader
+                CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.Reader
                 CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
                 Dim Result As System.Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
                 If Result.ErrMsg = "" Then
@@ -82,7 +82,7 @@ Partial Public Class ReportView
                         If IsDistinct Then
                             ClearCmdB()
                             CmdB.CommandText = "SELECT PID FROM SYS_PURVIEW WHERE ((UUID='" & Replace(UUID, "'", "''") & "' AND REPORTADD='1') OR (UUID IN(SELECT UGID FROM SYS_USERS_LINK WHERE UUID='" & Replace(UUID, "'", "''") & "') AND REPORTADD='1' )) AND RID='" & Replace(HT, "'", "''") & "'"
-                            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteReader
+                            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.Reader
                             CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
                             Dim Result1 As System.Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
                             If Result1.ErrMsg = "" Then
@@ -119,7 +119,7 @@ Partial Public Class ReportView
                                 VC = GetVar(VC, "#当前报表状态", "'" & Application.Current.Resources("C_Add053").ToString() & "'", "")
                             End If
                             CmdB.CommandText = "SELECT F_0 FROM T_0 WHERE " & VC
-                            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.ExecuteReader
+                            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.Reader
                             CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
                             Dim ResultC As System.Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
                             If ResultC.ErrMsg = "" Then
@@ -195,7 +195,7 @@ Partial Public Class ReportView
                         DW.Style = Application.Current.Resources("C1WindowStyle")
                         RV.TYPE = "1"
                         RV.RID = HT '表单编号
-                        RV.B_Close.Visibility = Windows.Visibility.Collapsed
+                        RV.B_Close.Visibility = System.Windows.Visibility.Collapsed
                         RV.ID = "" '数据编号
                         RV.JM = "1" '加密状态
                         RV.TFV = SQLTC '传递的字段值

@@ -435,7 +435,7 @@ Partial Public Class ReportView
                             ClearCmdB()
                             CmdB.CommandText = "A"
                             CmdB.CommandType = DbCommandType.Text
-                            CmdB.ExecuteType = DbExecuteType.NoReader
+                            CmdB.ExecuteType = DbExecuteType.Transaction
                         End If
                         For jj = 1 To RS - (A.Length - 1)
                             If IDDATE = "无" Then

@@ -42,7 +42,7 @@ Partial Public Class ReportView
             "AID='" & Replace(AID, "'", "''") & "'" & _
            GetYMD(Date1) & " AND ISLOCK = '0' ORDER BY AGAINID LIMIT " & RS.ToString
 
-        CmdB.CommandType = DbCommandType.SqlText
+        CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         DBER = CmdB.Execute
         If DBER.ErrMsg = "" Then
@@ -58,8 +58,8 @@ Partial Public Class ReportView
             ' Setting ISLOCK to '1' keeps these numbers out of any later query that filters on
             ' ISLOCK = '0'.
             CmdB.CommandText = "UPDATE SYS_AGAINID SET ISLOCK = '1' WHERE AID='" & Replace(AID, "'", "''") & "'" & " AND AGAINID IN ('" & Replace(AgainTemp, ",", "','") & "')"
-            CmdB.CommandType = DbCommandType.SqlText
-            CmdB.ExecuteType = DbExecuteType.None
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.NonQuery
             CmdB.Execute()
         Else
             ' On a read error nothing is reserved and an empty string is returned.
@@ -74,8 +74,8 @@ Partial Public Class ReportView
     Private Sub SetAutoID(ByVal N As String, ByVal MaxID As Integer)
         ClearCmdB()
         CmdB.CommandText = "UPDATE SYS_AUTOID SET IDMAX=" & MaxID.ToString & ",ENDDATE=" & GetDateTimeFormat() & " WHERE NAME='" & Replace(N, "'", "''") & "'"
-        CmdB.CommandType = DbCommandType.SqlText
-        CmdB.ExecuteType = DbExecuteType.None
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim DBER As DbCommandExecuteResult = CmdB.Execute
         If Not DBER.ErrMsg = "" Then
             C1.WPF.C1MessageBox.Show(DBER.ErrMsg, MsgT3 & "E2046", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
@@ -85,7 +85,7 @@ Partial Public Class ReportView
     Private Sub DelAgainID()
         ClearCmdB()
         CmdB.CommandText = "A"
-        CmdB.CommandType = DbCommandType.SqlText
+        CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Transaction
 
         ' AIDList and AgainList are parallel 1-based collections; item i of each forms one AID and
@@ -93,7 +93,7 @@ Partial Public Class ReportView
         For i As Integer = 1 To AIDList.Count
             Dim TrItem As New TransactionItem()
             TrItem.CommandText = "DELETE FROM SYS_AGAINID WHERE AID='" & Replace(AIDList(i).ToString, "'", "''") & "' AND AGAINID='" & Replace(AgainList(i).ToString, "'", "''") & "'"
-            TrItem.CommandType = DbCommandType.SqlText
+            TrItem.CommandType = DbCommandType.Text
             CmdB.Transaction.Add(TrItem)
         Next
 
@@ -116,13 +116,13 @@ Partial Public Class ReportView
     Private Sub UnlockAgainID()
         ClearCmdB()
         CmdB.CommandText = "A"
-        CmdB.CommandType = DbCommandType.SqlText
+        CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Transaction
 
         For i As Integer = 1 To AIDList.Count
             Dim TrItem As New TransactionItem()
             TrItem.CommandText = "UPDATE SYS_AGAINID SET ISLOCK='0' WHERE AID='" & Replace(AIDList(i).ToString, "'", "''") & "' AND AGAINID='" & Replace(AgainList(i).ToString, "'", "''") & "'"
-            TrItem.CommandType = DbCommandType.SqlText
+            TrItem.CommandType = DbCommandType.Text
             CmdB.Transaction.Add(TrItem)
         Next
 
@@ -188,8 +188,8 @@ Partial Public Class ReportView
         ClearCmdB()
         ' Doubling single quotes keeps the value inside the SQL literal.
         CmdB.CommandText = "DELETE FROM SYS_REPORT_LOCK WHERE LID='" & Replace(LockID, "'", "''") & "';"
-        CmdB.CommandType = DbCommandType.SqlText
-        CmdB.ExecuteType = DbExecuteType.None
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim DBER As DbCommandExecuteResult = CmdB.Execute
         If Not DBER.ErrMsg = "" Then
             C1.WPF.C1MessageBox.Show(DBER.ErrMsg, MsgT3 & "E2104", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
@@ -204,8 +204,8 @@ Partial Public Class ReportView
     Private Sub LockTimeTick(ByVal sender As Object, ByVal e As EventArgs)
         ClearCmdB()
         CmdB.CommandText = "UPDATE SYS_REPORT_LOCK SET LASTTIME=GETDATE() WHERE LID='" & Replace(LockID, "'", "''") & "'"
-        CmdB.CommandType = DbCommandType.SqlText
-        CmdB.ExecuteType = DbExecuteType.None
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         CmdB.Execute()
     End Sub
 

@@ -406,7 +406,7 @@ Partial Public Class ReportView
         If UnRepeat.Count <> 0 Then
             For I = 1 To UnRepeat.Count
                 '执行公式
-                ExeFormula(1, 3, UnRepeat(I).ToString)
+                ExeFormula(1, 3, UnRepeat(I).ToString, "")
             Next
         End If
     End Sub

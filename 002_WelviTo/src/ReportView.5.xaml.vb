@@ -38,7 +38,7 @@ Partial Public Class ReportView
             ClearCmdB()
             CmdB.CommandText = "A"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = DbExecuteType.NoneQuery
+            CmdB.ExecuteType = DbExecuteType.Transaction
             LoadPB.IsIndeterminate = True
             ' TABLETYPE 1 is read as one row from the first cell of each field, 2 as one row per
             ' range row, and 4 as one row per grid cell. Other values are skipped. The checks are

@@ -1,6 +1,5 @@
 Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Data
 Imports C1.WPF
 Imports C1.WPF.Localization
 Imports C1.WPF.TileView

@@ -45,8 +45,8 @@ Partial Public Class SCDataView
         ' The splitter resizes SP9 and SP7, so SP7's height is the detail grid's height. Quotes in
         ' UUID are doubled to keep it inside the SQL literal.
         CmdB.CommandText = "UPDATE SYS_USER SET TREEHEIGHT = " & SP7.Height.Value.ToString & " Where UUID='" & Replace(UUID, "'", "''") & "'"
-        CmdB.CommandType = DbCommandType.SQL
-        CmdB.ExecuteType = DbExecuteType.WRITE
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.NonQuery
         Dim ResB As DbCommandExecuteResult = CmdB.Execute()
         If ResB.ErrMsg <> "" Then
             C1MessageBox.Show(ResB.ErrMsg, MsgT3 & "E3044", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)

@@ -1,9 +1,11 @@
+using System.Collections;
+
 namespace System.Data.Wpf.Sqlite
 {
     /// <summary>
     /// 数据表
     /// </summary>
-    public sealed class DataTable
+    public sealed class DataTable : IEnumerable
     {
         #region Member
         private string tableName;
@@ -74,6 +76,13 @@ namespace System.Data.Wpf.Sqlite
         public DataRow NewRow()
         {
             return new DataRow(this);
+        }
+        /// <summary>
+        /// 返回数据行的枚举数（表作为 ItemsSource 时列出其行）
+        /// </summary>
+        public IEnumerator GetEnumerator()
+        {
+            return this.rows.GetEnumerator();
         }
         #endregion
     }

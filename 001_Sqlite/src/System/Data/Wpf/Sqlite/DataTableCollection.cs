@@ -42,6 +42,10 @@ namespace System.Data.Wpf.Sqlite
             {
                 return this.tables[index];
             }
+            set
+            {
+                this.tables[index] = value;
+            }
         }
         /// <summary>
         /// 检索指定名称的数据表
@@ -53,6 +57,10 @@ namespace System.Data.Wpf.Sqlite
             {
                 // An unknown name gives -1, and the list indexer throws, as in DataColumnCollection.
                 return this.tables[this.IndexOf(tableName)];
+            }
+            set
+            {
+                this.tables[this.IndexOf(tableName)] = value;
             }
         }
         #endregion
