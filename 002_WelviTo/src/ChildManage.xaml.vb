@@ -1125,6 +1125,19 @@ Public Class ChildManage
     Private Sub CloseEvent(ByVal Type As Integer)
         SaveEvent(Type)
     End Sub
+    Private Shared KeyWords As List(Of String)
+    ''' <summary>
+    ''' True when the alias is a reserved word of the database (the list the SQLite provider gives).
+    ''' </summary>
+    Private Function GetAliasKeyword(ByVal FieldAlias As String) As Boolean
+        If KeyWords Is Nothing Then
+            Using Conn As New System.Data.SQLite.SQLiteConnection("Data Source=:memory:")
+                Conn.Open()
+                KeyWords = Conn.GetSchema("ReservedWords").Rows.Cast(Of System.Data.DataRow).Select(Function(R) R(0).ToString).ToList
+            End Using
+        End If
+        Return KeyWords.Contains(UCase(FieldAlias))
+    End Function
     '删除字段
     Private Sub B_DelField_Click(sender As Object, e As RoutedEventArgs) Handles B_DelField.Click
         C1MessageBox.Show("是否真的要删除选择的字段？删除后字段和数据不能恢复！", MsgT1, C1MessageBoxButton.YesNoCancel, C1MessageBoxIcon.Question, AddressOf DeleteFieldEvent)

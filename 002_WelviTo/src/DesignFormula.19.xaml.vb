@@ -53,6 +53,12 @@ Partial Public Class DesignFormula
             W.Close()
         End If
     End Sub
+    ''' <summary>
+    ''' The answer to the close question: Yes closes without saving; No and Cancel keep editing.
+    ''' </summary>
+    Private Sub gl(ByVal Result As MessageBoxResult)
+        If Result = MessageBoxResult.Yes Then W.Close()
+    End Sub
 
 
     Private Sub TreeTable_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles TreeTable.MouseDoubleClick

@@ -277,12 +277,12 @@ Partial Public Class DesignFormula
                 End If
             End If
 
-            ' SaveFormula runs only if the user confirms.
+            ' SaveEvent runs only if the user confirms.
             C1.WPF.C1MessageBox.Show("是否更新表间公式内容？", MsgT1,
                C1.WPF.C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, Sub(a)
                                                                                   If a = MessageBoxResult.OK Then
 
-                                                                                      SaveFormula()
+                                                                                      SaveEvent()
                                                                                   End If
                                                                               End Sub)
 

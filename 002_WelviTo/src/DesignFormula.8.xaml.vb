@@ -112,7 +112,7 @@ Partial Public Class DesignFormula
         End If
         ' Nothing is deleted here. Deletion happens only in the callback passed for the Yes/No
         ' answer.
-        C1.WPF.C1MessageBox.Show("是否真的要删除选中的表间公式？", KBModule.MsgT1, C1.WPF.C1MessageBoxButton.YesNo, C1.WPF.C1MessageBoxIcon.Question, AddressOf DelFormulaWin)
+        C1.WPF.C1MessageBox.Show("是否真的要删除选中的表间公式？", KBModule.MsgT1, C1.WPF.C1MessageBoxButton.YesNo, C1.WPF.C1MessageBoxIcon.Question, Sub(a) If a = MessageBoxResult.Yes Then DelFormula())
     End Sub
     Private Sub DelFormula()
         Dim ri As DbCommandExecuteResult
@@ -291,6 +291,25 @@ Partial Public Class DesignFormula
     End Sub
 
     Private Sub CopyShareFormula()
+        If X Then
+            C1MessageBox.Show("表间公式处于编辑状态，不能复制！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        ' ChildShare copies the ticked shared formulas into this template (RID); the list is
+        ' reloaded when it closes.
+        Dim C As New C1Window
+        Dim CS As New ChildShare
+        C.Style = Application.Current.Resources("C1WindowStyle")
+        CS.W = C
+        CS.RID = Me.Tag
+        C.Content = CS
+        C.Header = "复制共享公式"
+        C.ShowMaximizeButton = False
+        C.ShowMinimizeButton = False
+        C.IsResizable = False
+        C.CenterOnScreen()
+        AddHandler C.Closed, Sub(s1 As Object, e1 As EventArgs) ChildShareClose()
+        C.ShowModal()
     End Sub
     ''' <summary>
     ''' Reactivate the host window and reload after the child closes.

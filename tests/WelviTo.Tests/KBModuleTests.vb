@@ -1,0 +1,142 @@
+Imports System.IO
+Imports System.Data.Wpf.Sqlite
+Imports WelviTo
+Imports Xunit
+
+''' <summary>
+''' The global module through the built program. Each test opens its own copy of the shipped
+''' database through KBModule.ConnDB, as the program finds it after CreateDB: Data\Db.txt names the
+''' file in Data. The module's state is global, so these tests run one at a time.
+''' </summary>
+<Collection("KBModule")>
+Public Class KBModuleTests
+    Implements IDisposable
+
+    Private Const Admin As String = "0e6c2110-37a6-40e0-8fd9-a82edad11bae"
+    Private ReadOnly OldDir As String = Directory.GetCurrentDirectory()
+    Private ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "welvito-kbmodule-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(Home, "Data"))
+        File.Copy(Path.Combine(AppContext.BaseDirectory, "Data", "kbdb.db"), Path.Combine(Home, "Data", "1000000.db"))
+        File.WriteAllText(Path.Combine(Home, "Data", "Db.txt"), "1000000.db")
+        Directory.SetCurrentDirectory(Home)
+        KBModule.UUID = ""
+        KBModule.UserName = ""
+        KBModule.ConnDB()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.SetCurrentDirectory(OldDir)
+        Try
+            Directory.Delete(Home, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    Private Shared Function Read(ByVal Text As String) As DataTable
+        KBModule.ClearCmdB()
+        KBModule.CmdB.CommandText = Text
+        KBModule.CmdB.ExecuteType = DbExecuteType.Reader
+        Dim R As DbCommandExecuteResult = KBModule.CmdB.Execute()
+        Assert.Equal("", R.ErrMsg)
+        Return R.ReaderResult
+    End Function
+
+    <Fact>
+    Public Sub ConnDB_OpensTheFileDbTxtNames_AndCmdBReadsThroughIt()
+        ' Only the named copy is in Data, so any other file would be a new, empty database.
+        Dim T As DataTable = Read("SELECT MAXID FROM SYS_SYSTEM WHERE SID=3")
+        Assert.Equal(1, T.Rows.Count)
+        ' The shipped database holds the version this program expects, or the login upgrades or refuses it.
+        Assert.Equal(CLng(KBModule.VerNum), CLng(T.Rows(0)("MAXID")))
+    End Sub
+
+    <Fact>
+    Public Sub ClearCmdB_LeavesNoParametersOrItemsOfTheLastCommand()
+        KBModule.CmdB.Parameters.AddWithValue("@X", 1)
+        KBModule.CmdB.Transaction.Add(New TransactionItem With {.CommandText = "DELETE FROM SYS_BASIS"})
+        KBModule.ClearCmdB()
+        KBModule.CmdB.CommandText = "SELECT COUNT(*) AS N FROM SYS_BASIS"
+        KBModule.CmdB.ExecuteType = DbExecuteType.Reader
+        Dim R As DbCommandExecuteResult = KBModule.CmdB.Execute()
+        Assert.Equal("", R.ErrMsg)
+        Assert.Equal(24L, CLng(R.ReaderResult.Rows(0)("N")))
+    End Sub
+
+    <Fact>
+    Public Sub EncryptDecrypt_RoundTrip_AndAWrongKeyGivesNothingBack()
+        ' AES-256-CBC, key SHA-256 and IV MD5 of the key, Base64: the database helper stores the
+        ' administrator's password with the same algorithm.
+        Assert.Equal("KnMr+LewwFtn16wzVwfSdg==", KBModule.Encrypt("报表,1.0", "k"))
+        Assert.Equal("w/pBszD5X3OYyDtLOil/xQ==", KBModule.Encrypt("admin", ""))
+        Dim C As String = KBModule.Encrypt("0001,某公司", "YOUR_ENCRYPTION_KEY")
+        Assert.Equal(C, KBModule.Encrypt("0001,某公司", "YOUR_ENCRYPTION_KEY"))
+        Assert.Equal("0001,某公司", KBModule.Decrypt(C, "YOUR_ENCRYPTION_KEY"))
+        Assert.Equal("", KBModule.Decrypt(C, "another key"))
+        Assert.Equal("", KBModule.Decrypt("not base64!", "YOUR_ENCRYPTION_KEY"))
+        Assert.Equal("", KBModule.Decrypt("", "YOUR_ENCRYPTION_KEY"))
+        ' The login compares Encrypt(login name & password, "") with the stored USERPASS.
+        Dim Pass As String = CStr(Read("SELECT USERPASS FROM SYS_USER WHERE LOGINNAME='admin'").Rows(0)("USERPASS"))
+        Dim Plain As String = KBModule.Decrypt(Pass, "")
+        Assert.StartsWith("admin", Plain)
+        Assert.Equal(Pass, KBModule.Encrypt(Plain, ""))
+    End Sub
+
+    <Fact>
+    Public Sub UserLog_WritesTheRowTheLogPageReads()
+        KBModule.UserLog("登录", "no user")
+        KBModule.UUID = Admin
+        KBModule.UserName = "管理员"
+        KBModule.UserLog("登录", "detail 1")
+        Dim T As DataTable = Read("SELECT COMPUTERNAME,USERNAME,LOGTYPE,LOGDETAIL,date(LOGDATE)=date('now','localtime') AS TODAY FROM SYS_LOG")
+        Assert.Equal(1, T.Rows.Count)
+        Assert.Equal(Environment.MachineName, CStr(T.Rows(0)("COMPUTERNAME")))
+        Assert.Equal("管理员", CStr(T.Rows(0)("USERNAME")))
+        Assert.Equal("登录", CStr(T.Rows(0)("LOGTYPE")))
+        Assert.Equal("detail 1", CStr(T.Rows(0)("LOGDETAIL")))
+        Assert.Equal(1L, CLng(T.Rows(0)("TODAY")))
+    End Sub
+
+    <Fact>
+    Public Sub GetVar_ReplacesThePlaceholders()
+        KBModule.UUID = "u-1"
+        KBModule.UserName = "O'Neil"
+        KBModule.UserDeptID = "d-1"
+        KBModule.UserDeptName = "销售部"
+        KBModule.UserCustomInt1 = 7
+        ' One variable, with the value the caller quotes.
+        Assert.Equal("ID='x' AND #当前日期", KBModule.GetVar("ID=#传递ID AND #当前日期", "#传递ID", "'x'"))
+        ' All built-in ones, as SQL literals that SQLite runs.
+        Dim S As String = KBModule.GetVar("SELECT #当前用户ID AS A,#当前用户姓名 AS B,#当前用户部门 AS C,#当前用户部门ID AS D,#当前用户自定义数值1 AS E,#当前日期时间 AS F,#当前日期 AS G,#本月天数 AS H", "", "", "")
+        Assert.DoesNotContain("#", S)
+        Dim R As DataRow = Read(S).Rows(0)
+        Assert.Equal("u-1", CStr(R("A")))
+        Assert.Equal("O'Neil", CStr(R("B")))
+        Assert.Equal("销售部", CStr(R("C")))
+        Assert.Equal("d-1", CStr(R("D")))
+        Assert.Equal(7L, CLng(R("E")))
+        Assert.Equal(Date.Today, CDate(R("F")).Date)
+        Assert.Equal(Format(Date.Today, "yyyy-MM-dd"), CStr(R("G")))
+        Assert.Equal(CLng(Date.DaysInMonth(Date.Today.Year, Date.Today.Month)), CLng(R("H")))
+        ' A task handled for another user takes that user's fields.
+        Assert.Equal("'admin','" & Admin & "'", KBModule.GetVar("#当前用户姓名,#当前用户ID", "", "", Admin))
+    End Sub
+
+    <Fact>
+    Public Sub DateHelpers_GiveSQLThatRunsOnSqlite()
+        Dim R As DataRow = Read("SELECT " & KBModule.GetDateFormat() & " AS D," & KBModule.GetDateTimeFormat() & " AS T," &
+                                KBModule.GetFieldDateTimeFormat("'2024-03-05 06:07:08'") & " AS F").Rows(0)
+        Assert.Equal(Format(Date.Today, "yyyy-MM-dd"), CStr(R("D")))
+        Assert.True(Math.Abs((CDate(R("T")) - Date.Now).TotalMinutes) < 5)
+        Assert.Equal("2024-03-05 06:07:08", CStr(R("F")))
+        Assert.Equal(Format(Date.Today, "yyyy-MM-dd"), CStr(KBModule.GetServerDate()))
+        ' YEAR/MONTH/DAY become SQLite text, as the callers compare it ('2024', '03').
+        Dim Y As DataTable = Read(KBModule.GetYMD("SELECT YEAR('2024-03-05 10:00:00') AS Y,Month(date('2024-03-05')) AS M,DAY('2024-03-05') AS D,'TODAY(' AS K WHERE '2024'=YEAR('2024-03-05') AND '03'=MONTH('2024-03-05')"))
+        Assert.Equal(1, Y.Rows.Count)
+        Assert.Equal("2024", CStr(Y.Rows(0)("Y")))
+        Assert.Equal("03", CStr(Y.Rows(0)("M")))
+        Assert.Equal("05", CStr(Y.Rows(0)("D")))
+        Assert.Equal("TODAY(", CStr(Y.Rows(0)("K")))
+    End Sub
+End Class
