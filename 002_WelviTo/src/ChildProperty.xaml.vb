@@ -399,7 +399,7 @@ Partial Public Class ChildProperty
                 CB = Me.ULBox.Items(I - 1)
                 If CB.IsChecked Then Me.TUID &= CB.Tag & ","
             Next I
-            If Me.TUID = "" Then Me.TUID = Me.Uid
+            If Me.TUID = "" Then Me.TUID = UUID
             ' The 255-character cap applies to the joined string, trailing commas included.
             If Me.TUID.Length > 255 Then C1.WPF.C1MessageBox.Show("模板设计权限，不能分配过多人员！", "提示！", , C1.WPF.C1MessageBoxIcon.Exclamation) : Exit Sub
             If TempType = 1 Then

@@ -61,7 +61,7 @@ Partial Public Class ChildUser
             SQL = "SELECT * FROM SYS_PURVIEW WHERE RID='" & RID & "';"
             ' The copy source list leaves out the current template, so rights are never copied
             ' onto themselves.
-            SQL += "SELECT RID,TEMPLATENAME FROM SYS_VIEW_TEMPLATE WHERE UUID LIKE '%" & Me.Uid & "%' AND RID<>'" & RID & "' ORDER BY TEMPLATENUMBER"
+            SQL += "SELECT RID,TEMPLATENAME FROM SYS_VIEW_TEMPLATE WHERE UUID LIKE '%" & UUID & "%' AND RID<>'" & RID & "' ORDER BY TEMPLATENUMBER"
             With CmdB
                 .CommandText = SQL
                 .CommandType = DbCommandType.Text

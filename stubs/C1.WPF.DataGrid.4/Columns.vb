@@ -295,6 +295,10 @@ Namespace C1.WPF.DataGrid
         Friend Overrides Function CreateEditor(item As Object) As FrameworkElement
             Return If(CellEditingTemplate Is Nothing, Nothing, TryCast(CellEditingTemplate.LoadContent(), FrameworkElement))
         End Function
+        ''' <summary>A template cell has no binding of its own: its value is the row's item, which the template binds to.</summary>
+        Friend Overrides Function GetCellValue(item As Object) As Object
+            Return item
+        End Function
     End Class
 
     ''' <summary>A narrow column marking the selected row.</summary>
