@@ -26,7 +26,7 @@ Partial Public Class BasicSys
                 Return
             End If
             ' Nothing changes here. The Yes/No answer goes to the callback.
-            C1MessageBox.Show("是否删除此废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf en)
+            C1MessageBox.Show("是否删除此废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf DeleteAgainIDConfirm)
         End If
     End Sub
 
@@ -41,7 +41,7 @@ Partial Public Class BasicSys
                 C1MessageBox.Show("没有权限解锁废号！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
                 Return
             End If
-            C1MessageBox.Show("是否解锁此废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf ep)
+            C1MessageBox.Show("是否解锁此废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf UnlockAgainIDConfirm)
         End If
     End Sub
 
@@ -78,7 +78,7 @@ Partial Public Class BasicSys
             Return
         End If
         Try
-            C1MessageBox.Show("是否要修改匹配关键字信息？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf er)
+            C1MessageBox.Show("是否要修改匹配关键字信息？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf SaveDataTypeConfirm)
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1037", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
@@ -113,7 +113,7 @@ Partial Public Class BasicSys
             Return
         End If
         Try
-            C1MessageBox.Show("是否终止选中的在线用户？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf et)
+            C1MessageBox.Show("是否终止选中的在线用户？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(r As MessageBoxResult) If r = MessageBoxResult.Yes Then BB_UnOnline_Click(sender, e))
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1048", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
@@ -130,30 +130,38 @@ Partial Public Class BasicSys
 
 
     ''' <summary>
-    ''' R_D, R_M, R_Y and R_A pass 1, 2, 3 and 4 to LoadDataLog. They reload only while the
-    ''' operation log (R_L) is showing; the message log is not reloaded here.
+    ''' R_D, R_M, R_Y and R_A pass 1, 2, 3 and 4 to LoadDataLog while the operation log (R_L) is
+    ''' showing, otherwise to LoadMsgLog.
     ''' </summary>
     Private Sub R_D_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_D.Click
         If R_L.IsChecked.GetValueOrDefault Then
             LoadDataLog(1)
+        Else
+            LoadMsgLog(1)
         End If
     End Sub
 
     Private Sub R_M_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_M.Click
         If R_L.IsChecked.GetValueOrDefault Then
             LoadDataLog(2)
+        Else
+            LoadMsgLog(2)
         End If
     End Sub
 
     Private Sub R_Y_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_Y.Click
         If R_L.IsChecked.GetValueOrDefault Then
             LoadDataLog(3)
+        Else
+            LoadMsgLog(3)
         End If
     End Sub
 
     Private Sub R_A_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_A.Click
         If R_L.IsChecked.GetValueOrDefault Then
             LoadDataLog(4)
+        Else
+            LoadMsgLog(4)
         End If
     End Sub
 
@@ -172,37 +180,93 @@ Partial Public Class BasicSys
         If R_X.IsChecked.GetValueOrDefault Then
             DataLog.Visibility = Windows.Visibility.Collapsed
             MsgLog.Visibility = Windows.Visibility.Visible
-            ' The period resets to R_D, but no data is loaded for the message log.
+            ' Reset the period to R_D and load with 1, as R_L does for the operation log.
             R_D.IsChecked = True
+            LoadMsgLog(1)
         End If
     End Sub
 
     Private Sub B_Log_Refresh_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Log_Refresh.Click
         ' Checks run in the order D, M, Y. If none of them is checked, the value 4 is used.
-        ' Nothing loads unless R_L is checked.
+        ' R_L loads the operation log, otherwise the message log loads.
         If R_D.IsChecked.GetValueOrDefault Then
             If R_L.IsChecked.GetValueOrDefault Then
                 LoadDataLog(1)
+            Else
+                LoadMsgLog(1)
             End If
         ElseIf R_M.IsChecked.GetValueOrDefault Then
             If R_L.IsChecked.GetValueOrDefault Then
                 LoadDataLog(2)
+            Else
+                LoadMsgLog(2)
             End If
         ElseIf R_Y.IsChecked.GetValueOrDefault Then
             If R_L.IsChecked.GetValueOrDefault Then
                 LoadDataLog(3)
+            Else
+                LoadMsgLog(3)
             End If
         ElseIf R_L.IsChecked.GetValueOrDefault Then
             LoadDataLog(4)
+        Else
+            LoadMsgLog(4)
         End If
     End Sub
 
     Private Sub B_Log_Out_Click(sender As Object, e As RoutedEventArgs) Handles B_Log_Out.Click
+        If R_L.IsChecked.GetValueOrDefault Then OutputExcel(DataLog, "操作日志") Else OutputExcel(MsgLog, "消息日志")
+    End Sub
 
+    ''' <summary>
+    ''' Writes the grid's shown columns, a header row and then the loaded rows, to an Excel file the
+    ''' user picks, in the formats ChildOutput exports. The columns bind "[FIELD]" to the row.
+    ''' </summary>
+    Private Sub OutputExcel(DG As C1DataGrid, Name As String)
+        If DG.ItemsSource Is Nothing Then
+            C1MessageBox.Show("没有可导出的数据！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Return
+        End If
+        Dim ExcelFile As New Microsoft.Win32.SaveFileDialog()
+        ExcelFile.DefaultExt = "xlsx"
+        ExcelFile.Filter = CType(Application.Current.Resources("C_Output022"), String) + "(*.xls)|*.xls|" + CType(Application.Current.Resources("C_Output023"), String) + "(*.xlsx)|*.xlsx|" + CType(Application.Current.Resources("C_Output024"), String) + "(*.xlsm)|*.xlsm"
+        If ExcelFile.ShowDialog() = True Then
+            Try
+                Dim WB As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbookSet(System.Globalization.CultureInfo.CurrentCulture).Workbooks.Add()
+                Dim Cell As SpreadsheetGear.IRange = WB.ActiveWorksheet.Cells
+                Dim C As Integer = 0
+                For Each Col As C1.WPF.DataGrid.DataGridColumn In DG.Columns
+                    Dim BC As C1.WPF.DataGrid.DataGridBoundColumn = TryCast(Col, C1.WPF.DataGrid.DataGridBoundColumn)
+                    If BC IsNot Nothing AndAlso Col.Visibility = Windows.Visibility.Visible Then
+                        Dim Field As String = CType(BC.Binding, System.Windows.Data.Binding).Path.Path.Trim("["c, "]"c)
+                        Cell(0, C).Value = Col.Header.ToString
+                        Dim R As Integer = 1
+                        For Each Row As DataRow In DG.ItemsSource
+                            Cell(R, C).Value = Row(Field)
+                            R += 1
+                        Next
+                        C += 1
+                    End If
+                Next
+                Dim ExcelData() As Byte
+                If ExcelFile.FilterIndex = 1 Then
+                    ExcelData = WB.SaveToMemory(SpreadsheetGear.FileFormat.Excel8)
+                ElseIf ExcelFile.FilterIndex = 2 Then
+                    ExcelData = WB.SaveToMemory(SpreadsheetGear.FileFormat.OpenXMLWorkbook)
+                Else
+                    ExcelData = WB.SaveToMemory(SpreadsheetGear.FileFormat.OpenXMLWorkbookMacroEnabled)
+                End If
+                IO.File.WriteAllBytes(ExcelFile.FileName, ExcelData)
+                UserLog("导出", Name)
+                C1MessageBox.Show(CType(Application.Current.Resources("C_Output018"), String), MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
+            Catch ex As Exception
+                C1MessageBox.Show(ex.Message, MsgT3 & "E1113", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            End Try
+        End If
     End Sub
 
     Private Sub B_Log_Clear_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Log_Clear.Click
-        C1MessageBox.Show("是否真的要清除此类型的所有日志？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf ev)
+        C1MessageBox.Show("是否真的要清除此类型的所有日志？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(r As MessageBoxResult) If r = MessageBoxResult.Yes Then B_CLog_Click(sender, e))
     End Sub
 
 
@@ -328,7 +392,7 @@ Partial Public Class BasicSys
             Return
         End If
         ' Removing the history record leaves the backup file in place.
-        C1MessageBox.Show("是否真的要删除选择的备份记录？删除此记录并没有实际删除备份文件，以后还可以数据库中手工进行恢复！", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf ex)
+        C1MessageBox.Show("是否真的要删除选择的备份记录？删除此记录并没有实际删除备份文件，以后还可以数据库中手工进行恢复！", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(r As MessageBoxResult) If r = MessageBoxResult.Yes Then BB_BackupD_Click(sender, e))
     End Sub
 
     Private Sub B_Backup_Res_Click(sender As Object, e As RoutedEventArgs) Handles B_Backup_Res.Click
@@ -336,7 +400,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub B_Backup_Clear_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Backup_Clear.Click
-        C1MessageBox.Show("清除调试使用临时表有一定风险，请做好备份！是否立即清理？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Warning, AddressOf ez)
+        C1MessageBox.Show("清除调试使用临时表有一定风险，请做好备份！是否立即清理？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Warning, Sub(r As MessageBoxResult) If r = MessageBoxResult.Yes Then B_ClearTable_Click(sender, e))
     End Sub
 
 End Class

@@ -208,6 +208,37 @@ Partial Public Class BasicSys
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The message log (R_X): the e-mail and mobile messages queued in SYS_AGENT. Type 1 to 4 pick
+    ''' the period as in LoadDataLog, by the task date SYS_FLOWDETAIL.SDATE that B_CLog_Click clears
+    ''' them by; 4 is every message.
+    ''' </summary>
+    Private Sub LoadMsgLog(Type As Integer)
+        Call ClearCmdB()
+        Dim Period As String = "YEAR(SDATE) = YEAR(" & GetDateTimeFormat() & ")"
+        If Type <= 2 Then Period &= " And MONTH(SDATE)=MONTH(" & GetDateTimeFormat() & ")"
+        If Type = 1 Then Period &= " And DAY(SDATE)=DAY(" & GetDateTimeFormat() & ")"
+        SQL = "SELECT ID,DEST,TYPE,SUBJECT,RETRY,STATUS,GENERATETIME,SENDTIME FROM SYS_AGENT"
+        If Type < 4 Then SQL &= " WHERE FDID IN(SELECT ID FROM SYS_FLOWDETAIL WHERE " & Period & ")"
+        CmdB.CommandText = GetYMD(SQL & " ORDER BY GENERATETIME DESC")
+        CmdB.ExecuteType = DbExecuteType.Reader
+        MsgLog.IsLoading = True
+        Try
+            Dim CRe As DbCommandExecuteResult = CmdB.Execute
+            MsgLog.ItemsSource = Nothing
+            If CRe.ErrMsg = "" Then
+                MsgLog.ItemsSource = CRe.ReaderResult.Rows
+                T_Count.Text = "共：" & CRe.ReaderResult.Rows.Count.ToString & "条消息。"
+            Else
+                C1MessageBox.Show(CRe.ErrMsg, MsgT3 & "E1114", C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            End If
+            MsgLog.IsLoading = False
+        Catch ex As Exception
+            MsgLog.IsLoading = False
+            C1MessageBox.Show(ex.Message, MsgT3 & "E1114", C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
     Private Sub LoadUsers()
         ' This returns quietly if the grid has not been created yet.
         If DataUsers Is Nothing Then Exit Sub

@@ -285,8 +285,8 @@ Partial Public Class BasicSys
             C1MessageBox.Show("没有权限修改选择的部门！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
         End If
-        ' Nothing is written here. The update depends on the answer passed to EditDeptCallback.
-        C1MessageBox.Show("是否真的要修改选中的部门？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf EditDeptCallback)
+        ' Nothing is written here. The update depends on the answer passed to DeptEditReturnResult.
+        C1MessageBox.Show("是否真的要修改选中的部门？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf DeptEditReturnResult)
     End Sub
     Private Sub EditDpet()
         Try
@@ -361,6 +361,33 @@ Partial Public Class BasicSys
             wWindow.CenterOnScreen()
             wWindow.ShowModal()
         End If
+    End Sub
+
+    Private Sub B_Dept_Input_Click(sender As Object, e As RoutedEventArgs) Handles B_Dept_Input.Click
+        ShowInput(4, "导入部门")
+    End Sub
+
+    ''' <summary>
+    ''' Opens the Excel import window: Type 3 imports users (ChildOutput.InputUser), 4 departments
+    ''' (InputDept). The window returns at once, so the list is reloaded when it closes.
+    ''' </summary>
+    Private Sub ShowInput(Type As Integer, Header As String)
+        Dim W As New C1.WPF.C1Window
+        Dim OT As New ChildOutput
+        W.Style = Application.Current.Resources("C1WindowStyle")
+        OT.Type = Type
+        OT.W = W
+        W.Width = 768
+        W.Height = 450
+        W.Content = OT
+        W.ShowMaximizeButton = True
+        W.ShowMinimizeButton = False
+        W.Header = Header
+        AddHandler W.Closed, Sub(s1 As Object, e1 As EventArgs)
+                                 If Type = 3 Then LoadUser() Else LoadDept()
+                             End Sub
+        W.CenterOnScreen()
+        W.ShowModal()
     End Sub
 #End Region
 #Region "用户管理"

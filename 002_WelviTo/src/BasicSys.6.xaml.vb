@@ -167,8 +167,8 @@ Partial Public Class BasicSys
             Exit Sub
         End If
         Try
-            ' Deletion itself happens in the dl callback once the question is answered.
-            C1MessageBox.Show("是否真的要删除选中的用户组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf dl)
+            ' Deletion itself happens in UsersDeleteReturnResult once the question is answered.
+            C1MessageBox.Show("是否真的要删除选中的用户组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf UsersDeleteReturnResult)
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 + "E1111", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try

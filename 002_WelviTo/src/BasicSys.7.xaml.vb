@@ -190,8 +190,8 @@ Partial Public Class BasicSys
             Return
         End If
         Try
-            ' The deletion itself happens in dr, and only after the user confirms.
-            C1MessageBox.Show("是否真的要删除选中的用户？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf dr)
+            ' The deletion itself happens in UserDeleteReturnResult, and only after the user confirms.
+            C1MessageBox.Show("是否真的要删除选中的用户？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf UserDeleteReturnResult)
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1069", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try

@@ -98,7 +98,7 @@ Partial Public Class BasicSys
         Return y
     End Function
     Private Sub B_User_Input_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_User_Input.Click
-
+        ShowInput(3, "导入人员")
     End Sub
     Private Sub B_User_Purview_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_User_Purview.Click
         If DataUser.SelectedItem Is Nothing Then C1MessageBox.Show("请选择设置权限的用户！", MsgT2, 0, 2) : Exit Sub
@@ -111,6 +111,7 @@ Partial Public Class BasicSys
                                                              End Sub : W.ShowModal()
     End Sub
     Private Sub B_User_Data_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_User_Data.Click
+        OutputExcel(DataUser, "用户")
     End Sub
     Private Sub T_Find_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles T_Find.KeyDown
         If e.Key = System.Windows.Input.Key.Enter Then
@@ -145,7 +146,7 @@ Partial Public Class BasicSys
         If DataGroup.SelectedItem Is Nothing Then C1MessageBox.Show("选择需要删除的分组！", MsgT2, 0, 2) : Exit Sub
         If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" And T_GroupName.Tag <> UUID And B_Group_Refresh.Tag IsNot Nothing Then C1MessageBox.Show("没有权限删除选择的分组！", MsgT2, 0, 2) : Exit Sub
         Try
-            C1MessageBox.Show("是否要删除选中的分组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(x) dw(x))
+            C1MessageBox.Show("是否要删除选中的分组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(x) DeleteGroupConfirm(x))
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1073", 0, 1)
         End Try

@@ -43,7 +43,7 @@ Partial Public Class BasicSys
         Try
             ClearCmdB()
             ' Only groups whose PID is '-2' get this icon. Applying it to every group goes through
-            ' B_GA and ApplyIconToAllGroups.
+            ' B_GA and ResetGroupIcoConfirm.
             CmdB.CommandText = "UPDATE SYS_GROUP SET ICO=@ICO WHERE PID='-2'"
             CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NonQuery
             CmdB.Parameters.Clear()
@@ -67,7 +67,7 @@ Partial Public Class BasicSys
     '所有分组并使用此图标
     Private Sub B_GA_Click(sender As Object, e As RoutedEventArgs) Handles B_GA.Click
         Try
-            C1MessageBox.Show("是否将当前图标应用到所有分组？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ApplyIconToAllGroups)
+            C1MessageBox.Show("是否将当前图标应用到所有分组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf ResetGroupIcoConfirm)
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1078", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
@@ -94,7 +94,7 @@ Partial Public Class BasicSys
             Return
         End If
         Try
-            C1MessageBox.Show("是否要修改分组信息？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ConfirmEditGroup)
+            C1MessageBox.Show("是否要修改分组信息？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf SaveGroupConfirm)
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1080", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
@@ -107,7 +107,7 @@ Partial Public Class BasicSys
             Return
         End If
         Try
-            C1MessageBox.Show("是否要添加以下信息为新分组？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ConfirmAddGroup)
+            C1MessageBox.Show("是否要添加以下信息为新分组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf AddGroupConfirm)
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E1082", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
@@ -159,7 +159,7 @@ Partial Public Class BasicSys
             C1MessageBox.Show("自动编号名称不能为空！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Return
         End If
-        C1MessageBox.Show("是否添加此自动编号？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ConfirmAddAutoID)
+        C1MessageBox.Show("是否添加此自动编号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf NewAutoIDConfirm)
     End Sub
     '修改自动编号
     Private Sub B_ID_Edit_Click(sender As Object, e As RoutedEventArgs) Handles B_ID_Edit.Click
@@ -173,8 +173,8 @@ Partial Public Class BasicSys
             C1MessageBox.Show("没有权限编辑选择的自动编号！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Return
         End If
-        ' Saving goes through ConfirmEditAutoID only after the user confirms.
-        C1MessageBox.Show("是否修改此自动编号,修改自动编号将清除废号？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ConfirmEditAutoID)
+        ' Saving goes through SaveAutoIDConfirm only after the user confirms.
+        C1MessageBox.Show("是否修改此自动编号,修改自动编号将清除废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf SaveAutoIDConfirm)
     End Sub
     '保存自动编号
     Private Sub SaveAutoID()
@@ -319,7 +319,7 @@ Partial Public Class BasicSys
             C1MessageBox.Show("没有权限解锁废号！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
         End If
-        C1MessageBox.Show("是否解锁全部废号？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ConfirmUnlockAllAgain)
+        C1MessageBox.Show("是否解锁全部废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf UnlockAllAgainIDConfirm)
     End Sub
     '删除全部废号
     Private Sub B_ID_AllDel_Click(sender As Object, e As RoutedEventArgs) Handles B_ID_AllDel.Click
@@ -338,7 +338,7 @@ Partial Public Class BasicSys
             C1MessageBox.Show("没有权限删除废号！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
         End If
-        C1MessageBox.Show("是否删除全部废号？", MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf ConfirmDeleteAllAgain)
+        C1MessageBox.Show("是否删除全部废号？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, AddressOf DeleteAllAgainIDConfirm)
     End Sub
 
     '编号设置

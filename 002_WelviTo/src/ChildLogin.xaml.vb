@@ -424,6 +424,28 @@ Partial Public Class ChildLogin
 
     '审批流一键执行
     Private Sub AddButton_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles AddButton.Click
+        ' GetFRL's Tag: RID, TEMPLATENAME, ISMAXWINDOW, WINDOWW, WINDOWH of the FRL template, whose
+        ' form opens here for a new record (TYPE 1), sized as the template sets (900 x 600 when 0 x 0).
+        Dim A() As String = Split(AddButton.Tag.ToString, ",")
+        Dim C As New C1.WPF.C1Window
+        Dim RV As New ReportView
+        C.Style = Application.Current.Resources("C1WindowStyle")
+        RV.TYPE = "1"
+        RV.RID = A(0)
+        RV.ID = ""
+        RV.FDID = ""
+        RV.JM = "1"
+        RV.B_Close.Visibility = Visibility.Collapsed
+        RV.W = C
+        C.Content = RV
+        C.Width = If(Val(A(3)) = 0 And Val(A(4)) = 0, 900, Val(A(3)))
+        C.Height = If(Val(A(3)) = 0 And Val(A(4)) = 0, 600, Val(A(4)))
+        C.ShowMaximizeButton = A(2).ToUpper = "TRUE" Or A(2) = "1"
+        C.IsResizable = C.ShowMaximizeButton
+        C.ShowMinimizeButton = False
+        C.Header = Application.Current.Resources("C_Report033") & "-" & A(1)
+        C.CenterOnScreen()
+        C.ShowModal()
     End Sub
 
     '退出按钮

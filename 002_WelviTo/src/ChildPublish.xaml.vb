@@ -129,8 +129,14 @@ Public Class ChildPublish
             Try
                 Dim WC As New System.Net.WebClient
                 ' ID becomes part of the URL path. If the Uri cannot be built, the exception is
-                ' caught below and the window stays open with an empty body.
-                Dim URL As String = "http://www.publisher.example:9373/news/xm/" & ID & ".html"
+                ' caught below and the window stays open with an empty body. The page is <ID>.html
+                ' beside the news list that the setting NewsUrl in Config.txt names (GetNews reads
+                ' it), or under this machine's address without it.
+                Dim URL As String = "http://localhost:9373/news/xm/" & ID & ".html"
+                If IO.File.Exists("Config.txt") Then
+                    Dim J As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText("Config.txt"))
+                    If J("NewsUrl") IsNot Nothing AndAlso CStr(J("NewsUrl")) <> "" Then URL = New Uri(New Uri(CStr(J("NewsUrl"))), ID & ".html").ToString
+                End If
                 WC.Encoding = System.Text.Encoding.UTF8
                 ' DownloadStringAsync started on the UI thread raises this handler on that thread,
                 ' so the controls can be set directly here.

@@ -607,7 +607,35 @@ Public Class Dictionary
             C1MessageBox.Show(Application.Current.Resources("C_Dict014"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
             Exit Sub
         End If
-
-
+        ' The view's name is asked for; OK creates it over the SQL as it stands and closes the
+        ' prompt, an error keeps the prompt open.
+        Dim CW As New C1Window
+        Dim PP As New Prompt
+        CW.Style = Application.Current.Resources("C1WindowStyle")
+        CW.Header = MsgT1
+        PP.W = CW
+        PP.Type = 1
+        PP.BT = "视图名称："
+        PP.NR = ""
+        AddHandler PP.OKButton.Click, Sub(s1 As Object, e1 As RoutedEventArgs)
+                                          If PP.T_NR.Text.Trim = "" Then Exit Sub
+                                          ClearCmdB()
+                                          CmdB.CommandText = "CREATE VIEW """ & Replace(PP.T_NR.Text.Trim, """", """""") & """ AS " & T_SQL.Text
+                                          CmdB.CommandType = DbCommandType.Text
+                                          CmdB.ExecuteType = DbExecuteType.NonQuery
+                                          Dim Rs As DbCommandExecuteResult = CmdB.Execute
+                                          If Rs.ErrMsg = "" Then
+                                              CW.Close()
+                                              C1MessageBox.Show("视图创建完成！", MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
+                                          Else
+                                              C1MessageBox.Show(Rs.ErrMsg, MsgT3 & "E0020", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                                          End If
+                                      End Sub
+        CW.Content = PP
+        CW.ShowMaximizeButton = False
+        CW.ShowMinimizeButton = False
+        CW.IsResizable = False
+        CW.CenterOnScreen()
+        CW.ShowModal()
     End Sub
 End Class

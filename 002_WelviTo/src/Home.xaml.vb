@@ -636,6 +636,67 @@ Partial Public Class Home
 #Region "统计图"
     '加载图表
     Private Sub LoadChart(ByVal SC As SCChart, ByVal RID As String)
+        Try
+            ClearCmdB()
+            ' As in LoadData, the first set checks the user's REPORTADD right on the chart; the
+            ' second holds its SQL, category field (CIN), series fields (CDV) and series names (CDS).
+            SQL = "SELECT * FROM SYS_PURVIEW WHERE RID=@RID AND UUID=@UUID AND REPORTADD='1';"
+            SQL &= "SELECT TEMPLATENAME,EXECSQL,CIN,CDV,CDS FROM SYS_TEMPLATE_CHART WHERE RID=@RID;"
+            CmdB.CommandText = SQL
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.Reader
+            CmdB.Parameters.AddWithValue("@RID", RID)
+            CmdB.Parameters.AddWithValue("@UUID", UUID)
+            Dim cmdR As DbCommandExecuteResult = CmdB.Execute
+            If cmdR.ErrMsg = "" Then
+                If cmdR.ReaderDataSet(0).Rows.Count > 0 Then
+                    Dim CT As DataTable = cmdR.ReaderDataSet(1)
+                    cmdR.ReaderDataSet = Nothing
+                    If CT.Rows.Count > 0 Then
+                        SC.Title.Text = CT.Rows(0).Item("TEMPLATENAME").ToString '获取图表标题
+                        If CT.Rows(0).Item("EXECSQL").ToString <> "" Then
+                            ClearCmdB()
+                            ' EXECSQL from the template is executed as stored text.
+                            CmdB.CommandText = CT.Rows(0).Item("EXECSQL").ToString
+                            CmdB.CommandType = DbCommandType.Text
+                            CmdB.ExecuteType = DbExecuteType.Reader
+                            cmdR = CmdB.Execute
+                            If cmdR.ErrMsg = "" Then
+                                ' One category per row, named by the CIN column; one series per
+                                ' CDV column (comma list), labelled by the same place in CDS.
+                                Dim DT2 As DataTable = cmdR.ReaderResult
+                                Dim SF() As String = Split(CT.Rows(0).Item("CDV").ToString, ",")
+                                Dim SA() As String = Split(CT.Rows(0).Item("CDS").ToString, ",")
+                                SC.CI.BeginUpdate()
+                                SC.CI.Data.Children.Clear()
+                                SC.CI.Data.ItemNames = (From R In DT2.Rows Select N = R(CT.Rows(0).Item("CIN").ToString).ToString).ToArray
+                                For i As Integer = 1 To SF.Length
+                                    Dim DS As New DataSeries
+                                    DS.Label = If(i <= SA.Length, SA(i - 1), SF(i - 1))
+                                    Dim F As String = SF(i - 1).Trim
+                                    DS.ValuesSource = (From R In DT2.Rows Select V = Val(R(F).ToString)).ToArray
+                                    SC.CI.Data.Children.Add(DS)
+                                Next
+                                SC.CI.EndUpdate()
+                                ' A widget of a chart group starts collapsed and shows once drawn.
+                                SC.Visibility = Visibility.Visible
+                            Else
+                                C1.WPF.C1MessageBox.Show(cmdR.ErrMsg, MsgT3 & "E0030", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                            End If
+                        End If
+                    End If
+                    CT = Nothing
+                Else
+                    If SC.Parent.GetType.ToString = "System.Windows.Controls.StackPanel" Then DirectCast(SC.Parent, StackPanel).Children.Remove(SC) Else SC.IsEnabled = False : SC.Title.Text = Application.Current.Resources("C_HOME017")
+                End If
+            Else
+                C1.WPF.C1MessageBox.Show(cmdR.ErrMsg, MsgT3 & "E0032", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            End If
+            cmdR.ReaderResult = Nothing
+            GC.Collect()
+        Catch ex As Exception
+            C1.WPF.C1MessageBox.Show(ex.Message, MsgT3 & "E0033", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        End Try
     End Sub
     Private Sub Chart_B_Max_MouseLeftButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         Dim NewWindow As New C1.WPF.C1Window
@@ -862,6 +923,7 @@ Partial Public Class Home
                         SC.CC3.Tag = SQL.Rows(i - 1).Item("EXECSQL")
                         SC.CI.Visibility = Visibility.Collapsed
                         SC.CC3.Visibility = Visibility.Visible
+                        SC.Visibility = Visibility.Visible
                         SC.CC3.IsLoading = True
                         ClearCmdB()
                         ' EXECSQL from the template is executed as stored text.

@@ -151,10 +151,11 @@ Public Class MainWindow
                                  DQYH = CurrentUser
                                  '检查是否有可用的快报
                                  If VerID > 2 And UserModule Then
-                                     ' A non-Nothing Tag on the login window turns on the module
-                                     ' tabs.
-                                     If sender.tag IsNot Nothing Then
-                                         TT = sender.tag
+                                     ' A non-Nothing Tag on the login control (its module groups)
+                                     ' turns on the module tabs.
+                                     If CP.Tag IsNot Nothing Then
+                                         TT = CP.Tag
+                                         LoadModule()
                                          M_Module.Visibility = Windows.Visibility.Visible
                                          ' The top margin of 26 matches the 26-high M_Module
                                          ' strip, so the frame sits below the tabs.
@@ -525,6 +526,45 @@ Public Class MainWindow
         C.Header = CStr(Application.Current.Resources("C_HOME007"))
         C.CenterOnScreen()
         C.ShowModal()
+    End Sub
+
+    Private Sub Desktop_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles Desktop.MouseLeftButtonDown
+        ' Shows the desktop: the main window goes to the taskbar.
+        WindowState = WindowState.Minimized
+    End Sub
+
+    ''' <summary>
+    ''' One tab per module group of TT (GID, GROUPNAME), between M_HOME and M_OTHER. The tabs of an
+    ''' earlier login are dropped first.
+    ''' </summary>
+    Private Sub LoadModule()
+        For i = M_Module.Items.Count To 1 Step -1
+            If M_Module.Items(i - 1) IsNot M_HOME AndAlso M_Module.Items(i - 1) IsNot M_OTHER Then M_Module.Items.RemoveAt(i - 1)
+        Next
+        For i = 1 To TT.Rows.Count
+            Dim MT As New C1TabItem
+            MT.Header = TT.Rows(i - 1)("GROUPNAME").ToString
+            MT.Tag = TT.Rows(i - 1)("GID").ToString
+            M_Module.Items.Insert(M_Module.Items.IndexOf(M_OTHER), MT)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' M_HOME shows the home page; a module tab shows the report page rooted at its group (MGID),
+    ''' M_OTHER the whole tree. No selection (-1, set by Settings and Report) navigates nothing.
+    ''' </summary>
+    Private Sub M_Module_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles M_Module.SelectionChanged
+        Dim MT As C1TabItem = M_Module.SelectedItem
+        If MT Is Nothing Then Exit Sub
+        If MT Is M_HOME Then
+            ' HomeBtn_Click selects M_HOME itself; RB is HomeBtn then, so it isn't run twice.
+            If RB IsNot HomeBtn Then HomeBtn_Click(HomeBtn, New RoutedEventArgs)
+        Else
+            BannerSel(ReportBtn, 1)
+            Dim P As New Report
+            P.MGID = MT.Tag & ""
+            MainFrame.Navigate(P)
+        End If
     End Sub
 
     Private Sub Login_MouseLeftButtonDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs) Handles Login.MouseLeftButtonDown
