@@ -78,10 +78,12 @@ namespace System.Data.Wpf.Sqlite.Tests
             Assert.Equal("True", Exec("IF EXISTS (SELECT ID FROM T WHERE NAME='d') SELECT 'True' ELSE SELECT 'False'", DbExecuteType.Scalar).ScalarResult);
             Assert.Equal("", Exec("SELECT *  INTO T2 FROM T WHERE 1=2", DbExecuteType.NonQuery).ErrMsg);
             Assert.Equal(0L, Exec("SELECT COUNT(*) FROM T2", DbExecuteType.Scalar).ScalarResult);
+            Assert.Equal("", Exec("INSERT INTO T SELECT NAME,FLAG,DATA,CDATE FROM T WHERE ID=1", DbExecuteType.NonQuery).ErrMsg);
+            Assert.Equal("a", Exec("SELECT NAME FROM T WHERE ID=5", DbExecuteType.Scalar).ScalarResult);
             string backup = Path.Combine(folder, "backup.db");
             Assert.Equal("", Exec("Backup Database @DATABASENAME to disk=@DISK", DbExecuteType.NonQuery, ("@DATABASENAME", "kbdb"), ("@DISK", backup)).ErrMsg);
             DbCommand.Open(backup);
-            Assert.Equal(4L, Exec("SELECT COUNT(*) FROM T", DbExecuteType.Scalar).ScalarResult);
+            Assert.Equal(5L, Exec("SELECT COUNT(*) FROM T", DbExecuteType.Scalar).ScalarResult);
         }
 
         [Fact]

@@ -33,6 +33,7 @@ namespace System.Data.Wpf.Sqlite
         private static readonly Regex KeywordArgument = new Regex(@"\b(DATEADD|DATEDIFF|DATEPART|CONVERT)\s*\(\s*([A-Z]+(?:\s*\([^()]*\))?)\s*,", Options);
         private static readonly Regex Top = new Regex(@"\bSELECT\s+(DISTINCT\s+)?TOP\s+(\d+)\s+", Options);
         private static readonly Regex IfExists = new Regex(@"^\s*IF\s+(NOT\s+)?EXISTS\s*\(", Options);
+        private static readonly Regex InsertSelect = new Regex(@"^\s*INSERT\s+INTO\s+(\[[^\]]*\]|\w+)\s+(?=SELECT\b)", Options);
         private static readonly Regex CaseWord = new Regex(@"\(|\)|\b(?:CASE|END|ELSE)\b", Options);
         #endregion
 
@@ -212,9 +213,11 @@ namespace System.Data.Wpf.Sqlite
                 if (chosen.Trim().Length > 0) RunStatement(chosen, parameters, tables);
                 return;
             }
+            Match insert = InsertSelect.Match(masked);
+            if (insert.Success) sql = SkipIdentity(sql, insert, parameters);
             using (SQLiteCommand command = new SQLiteCommand(sql, connection))
             {
-                if (parameters != null) parameters.Bind(command, masked);
+                if (parameters != null) parameters.Bind(command, Mask(sql));
                 if (tables == null)
                 {
                     command.ExecuteNonQuery();
@@ -225,6 +228,37 @@ namespace System.Data.Wpf.Sqlite
                     if (reader.FieldCount > 0) tables.Add(Read(reader));
                 }
             }
+        }
+
+        /// <summary>
+        /// INSERT INTO T SELECT ... without a column list leaves out T's identity column, as SQL
+        /// Server does: where T has an INTEGER PRIMARY KEY and the SELECT gives one column fewer
+        /// than T has, the other columns are named, so SQLite numbers the key itself.
+        /// </summary>
+        private static string SkipIdentity(string sql, Match insert, DbCommandParameterCollection parameters)
+        {
+            List<string> columns = new List<string>();
+            string key = null;
+            using (SQLiteCommand command = new SQLiteCommand("PRAGMA table_info(" + insert.Groups[1].Value + ")", connection))
+            using (SQLiteDataReader reader = command.ExecuteReader())
+            {
+                while (reader.Read())
+                {
+                    if (Convert.ToInt64(reader["pk"]) == 1 && string.Equals(reader["type"].ToString(), "INTEGER", StringComparison.OrdinalIgnoreCase)) key = reader["name"].ToString();
+                    else columns.Add("[" + reader["name"] + "]");
+                }
+            }
+            if (key == null) return sql;
+            string select = sql.Substring(insert.Index + insert.Length);
+            using (SQLiteCommand command = new SQLiteCommand("SELECT * FROM (" + select + ") LIMIT 0", connection))
+            {
+                if (parameters != null) parameters.Bind(command, Mask(command.CommandText));
+                using (SQLiteDataReader reader = command.ExecuteReader())
+                {
+                    if (reader.FieldCount != columns.Count) return sql;
+                }
+            }
+            return sql.Substring(0, insert.Index + insert.Length).TrimEnd() + "(" + string.Join(",", columns) + ") " + select;
         }
 
         /// <summary>
