@@ -107,7 +107,7 @@ Public Class ChildHomeSet
         For i As Integer = 1 To C
             ' Tiles are numbered by their grid position i, the same 1-based number the row header
             ' shows, so a preview tile can be matched to its row in GridCJ.
-            If GridCJ.Viewport.Rows(i - 1).DataItem("ISENABLE") = 1 Then
+            If GridCJ.Viewport.Rows(i - 1).DataItem("ISENABLE") = True Then
                 Dim s As New StackPanel
                 Dim t As New TextBlock
                 t.Text = i.ToString

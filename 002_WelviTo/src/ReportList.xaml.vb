@@ -611,7 +611,7 @@ Partial Public Class ReportList
                 If IFD = False Then
                     EW.GetLock()
                     For I As Integer = 1 To DF.Rows.Count
-                        If DF.Rows(I - 1)("DEFAULTRETURN") = 1 Then
+                        If DF.Rows(I - 1)("DEFAULTRETURN") = True Then
                             Dim SC As String = DF.Rows(I - 1)("SOURCE").ToString
                             Dim DA As String = DF.Rows(I - 1)("SOURCEALIAS").ToString.ToUpper
                             F = DF.Rows(I - 1)("FILLFIELD").ToString
@@ -725,7 +725,7 @@ Partial Public Class ReportList
                         For B As Double = 1 To CI
                             X = X + 1
                             For I As Integer = 1 To DF.Rows.Count
-                                If DF.Rows(I - 1)("DEFAULTRETURN") = 1 Then
+                                If DF.Rows(I - 1)("DEFAULTRETURN") = True Then
                                     Dim SC As String = DF.Rows(I - 1)("SOURCE").ToString
                                     Dim DA As String = DF.Rows(I - 1)("SOURCEALIAS").ToString.ToUpper
                                     F = DF.Rows(I - 1)("FILLFIELD").ToString

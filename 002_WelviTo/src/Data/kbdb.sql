@@ -779,6 +779,9 @@ INSERT INTO SYS_DATATYPE (ID, DATATYPE, KEYWORD) VALUES
 INSERT INTO SYS_DEPT (DID, PID, DEPTNUMBER, DEPTNAME) VALUES
     ('91c8f637-37a4-4117-992a-d5c425418cd8', '-1', '', '');
 
+-- The root of the template groups (the Report tree's root reads it; BasicSys only updates it).
+INSERT INTO SYS_GROUP (GID, PID, GROUPNAME) VALUES ('-1', '-2', '全部');
+
 -- The administrator: login admin, USERPASS = KBModule.Encrypt("admin" & "admin", "").
 INSERT INTO SYS_USER (UUID, DID, USERNAME, LOGINNAME, USERPASS, ISENABLE, ISMANAGE, ISDESIGN,
                       ISBULLETIN, ISGROUP, SEQ) VALUES
