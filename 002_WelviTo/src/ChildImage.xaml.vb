@@ -38,8 +38,35 @@ Public Class ChildImage
         End If
     End Sub
 
+    ''' <summary>
+    ''' Adds the picture the user picks to the library under its file name, as ChildHomeSet stores
+    ''' a tile's picture.
+    ''' </summary>
     Private Sub B_Add_Click(sender As Object, e As RoutedEventArgs) Handles B_Add.Click
-
+        Dim openFileDialog As New Microsoft.Win32.OpenFileDialog
+        openFileDialog.Filter = "图片文件(*.png,*.jpg)|*.png;*.jpg"
+        openFileDialog.Multiselect = False
+        Try
+            If openFileDialog.ShowDialog() = True Then
+                Dim imageData As Byte() = StreamToBytes(openFileDialog.OpenFile)
+                ClearCmdB()
+                CmdB.CommandText = "INSERT INTO SYS_IMAGE(PID,IMAGENAME,IMAGEDATA) VALUES(@PID,@IMAGENAME,@IMAGEDATA)"
+                CmdB.CommandType = DbCommandType.Text
+                CmdB.ExecuteType = DbExecuteType.NonQuery
+                CmdB.Parameters.Clear()
+                CmdB.Parameters.AddWithValue("@PID", Guid.NewGuid.ToString)
+                CmdB.Parameters.AddWithValue("@IMAGENAME", System.IO.Path.GetFileNameWithoutExtension(openFileDialog.FileName))
+                CmdB.Parameters.AddWithValue("@IMAGEDATA", imageData)
+                Dim Result1 As DbCommandExecuteResult = CmdB.Execute
+                If Result1.ErrMsg = "" Then
+                    LoadImage()
+                Else
+                    C1.WPF.C1MessageBox.Show(Result1.ErrMsg, MsgT3 & "E4060", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+                End If
+            End If
+        Catch ex As Exception
+            C1.WPF.C1MessageBox.Show(ex.Message, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+        End Try
     End Sub
 
     Private Sub B_Del_Click(sender As Object, e As RoutedEventArgs) Handles B_Del.Click

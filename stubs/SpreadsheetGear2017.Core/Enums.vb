@@ -70,6 +70,23 @@ Namespace SpreadsheetGear
         DashDotDot = 5
         [Double] = 6
     End Enum
+    ''' <summary>Values as the file formats number them.</summary>
+    Public Enum HAlign
+        General = 0
+        Left = 1
+        Center = 2
+        Right = 3
+    End Enum
+    Public Enum VAlign
+        Top = 0
+        Center = 1
+        Bottom = 2
+    End Enum
+    Public Enum UnderlineStyle
+        None = 0
+        [Single] = 1
+        [Double] = 2
+    End Enum
     Public Enum BorderWeight
         Hairline = 0
         Thin = 1
@@ -86,9 +103,19 @@ Namespace SpreadsheetGear
         Formats = 1
         Formulas = 2
         Values = 3
+        Comments = 4
+        Validation = 5
+        AllExceptBorders = 6
+        ColumnWidths = 7
+        FormulasAndNumberFormats = 8
+        ValuesAndNumberFormats = 9
     End Enum
     Public Enum PasteOperation
         None = 0
+        Add = 1
+        Subtract = 2
+        Multiply = 3
+        Divide = 4
     End Enum
     Public Enum InsertShiftDirection
         Down = 0

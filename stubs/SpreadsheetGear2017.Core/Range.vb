@@ -381,6 +381,30 @@ Namespace SpreadsheetGear
                 ChangeStyle(Sub(s) s.Rotation = value)
             End Set
         End Property
+        Public Property HorizontalAlignment As HAlign
+            Get
+                Return CType(TopStyle().HAlign, HAlign)
+            End Get
+            Set(value As HAlign)
+                ChangeStyle(Sub(s) s.HAlign = value)
+            End Set
+        End Property
+        Public Property VerticalAlignment As VAlign
+            Get
+                Return CType(TopStyle().VAlign, VAlign)
+            End Get
+            Set(value As VAlign)
+                ChangeStyle(Sub(s) s.VAlign = value)
+            End Set
+        End Property
+        Public Property WrapText As Boolean
+            Get
+                Return TopStyle().Wrap
+            End Get
+            Set(value As Boolean)
+                ChangeStyle(Sub(s) s.Wrap = value)
+            End Set
+        End Property
         ''' <summary>False when the sheet is protected and the cell is locked.</summary>
         Public ReadOnly Property AllowEdit As Boolean
             Get
@@ -513,6 +537,16 @@ Namespace SpreadsheetGear
                 Return New IFormatConditions(Me)
             End Get
         End Property
+        ''' <summary>Puts the filter on this range, or takes the sheet's filter off (showing all rows) when it has one.</summary>
+        Public Sub AutoFilter()
+            If Sheet.FilterArea.HasValue Then
+                Sheet.AutoFilter.ShowAllData()
+                Sheet.FilterArea = Nothing
+            Else
+                Sheet.FilterArea = R
+            End If
+            Book.Touched()
+        End Sub
         Public ReadOnly Property Hyperlinks As IHyperlinks
             Get
                 Return New IHyperlinks(Me)
@@ -555,6 +589,7 @@ Namespace SpreadsheetGear
 
         ''' <summary>Copies the cells (values, formulas with relative references moved, formats, merges and validation) to the destination's top-left cell.</summary>
         Public Sub Copy(destination As IRange, Optional pasteType As PasteType = PasteType.All, Optional pasteOperation As PasteOperation = PasteOperation.None, Optional skipBlanks As Boolean = False, Optional transpose As Boolean = False)
+            If pasteType > PasteType.Values OrElse pasteOperation <> PasteOperation.None OrElse transpose Then Throw New NotSupportedException("The SpreadsheetGear stand-in pastes all, formulas, values or formats only, without an operation or transposing.")
             Dim src = R, dst = destination.Sheet
             Dim dr = destination.R.R1 - src.R1, dc = destination.R.C1 - src.C1
             Dim target = src.Offset(dr, dc)
@@ -711,6 +746,14 @@ Namespace SpreadsheetGear
             End Get
             Set(value As Boolean)
                 _set(Sub(s) s.Italic = value)
+            End Set
+        End Property
+        Public Property Underline As UnderlineStyle
+            Get
+                Return CType(_get().Underline, UnderlineStyle)
+            End Get
+            Set(value As UnderlineStyle)
+                _set(Sub(s) s.Underline = CByte(value))
             End Set
         End Property
         Public Property Shadow As Boolean

@@ -116,6 +116,11 @@ Namespace SpreadsheetGear.Shapes
                 Return _shapes.Count
             End Get
         End Property
+        Default Public ReadOnly Property Item(index As Integer) As IShape
+            Get
+                Return _shapes(index)
+            End Get
+        End Property
         Public Sub Delete()
             For Each s In _shapes
                 s.Delete()

@@ -118,6 +118,10 @@ Namespace SpreadsheetGear
             Return DateTime.FromOADate(number)
         End Function
 
+        ''' <summary>Takes the workbook out of its workbook set.</summary>
+        Public Sub Close()
+            WorkbookSet.Workbooks.List.Remove(Me)
+        End Sub
         Public Function SaveToMemory(fileFormat As FileFormat) As Byte()
             Return NpoiIO.Save(Me, fileFormat)
         End Function
@@ -323,6 +327,34 @@ Namespace SpreadsheetGear
         Public Function RowToPoints(row As Double) As Double
             Return _ws.RowsPoints(0, CInt(Math.Floor(row)) - 1)
         End Function
+        ''' <summary>Rows above and columns left of the frozen panes.</summary>
+        Public Property SplitRows As Integer
+            Get
+                Return _ws.Freeze.Rows
+            End Get
+            Set(value As Integer)
+                _ws.Freeze = (value, _ws.Freeze.Cols) : _ws.Book.Touched()
+            End Set
+        End Property
+        Public Property SplitColumns As Integer
+            Get
+                Return _ws.Freeze.Cols
+            End Get
+            Set(value As Integer)
+                _ws.Freeze = (_ws.Freeze.Rows, value) : _ws.Book.Touched()
+            End Set
+        End Property
+        ''' <summary>Whether panes are frozen; False removes the split.</summary>
+        Public Property FreezePanes As Boolean
+            Get
+                Return _ws.Freeze.Rows > 0 OrElse _ws.Freeze.Cols > 0
+            End Get
+            Set(value As Boolean)
+                If Not value Then _ws.Freeze = (0, 0) : _ws.Book.Touched()
+            End Set
+        End Property
+        ''' <summary>Zoom in percent; kept for the view only.</summary>
+        Public Property Zoom As Integer = 100
     End Class
 
     Public Class IWorkbookWindowInfo

@@ -10,6 +10,7 @@ Namespace SpreadsheetGear.Windows.Controls
         Inherits ContentControl
         Private _book As IWorkbook
         Private Shared _clip As IRange
+        Private Shared _cut As Boolean
         Private ReadOnly _label As New TextBlock With {.Margin = New Thickness(6), .Foreground = Brushes.Gray}
 
         Public Event ActiveTabChanging As ActiveTabChangingEventHandler
@@ -108,10 +109,16 @@ Namespace SpreadsheetGear.Windows.Controls
         ''' <summary>Keeps the selection for Paste and puts its text on the clipboard.</summary>
         Public Sub Copy()
             _clip = RangeSelection
+            _cut = False
             Try
                 Clipboard.SetText(String.Join(vbCrLf, Enumerable.Range(0, _clip.RowCount).Select(Function(i) String.Join(vbTab, Enumerable.Range(0, _clip.ColumnCount).Select(Function(j) _clip(i, j).Text)))))
             Catch
             End Try
+        End Sub
+        ''' <summary>Like Copy; the next paste moves the cells: what it does not cover of the source is emptied.</summary>
+        Public Sub Cut()
+            Copy()
+            _cut = True
         End Sub
         Public Sub Paste()
             PasteSpecial(PasteType.All, PasteOperation.None, False, False)
@@ -124,6 +131,14 @@ Namespace SpreadsheetGear.Windows.Controls
                 If _clip IsNot Nothing Then
                     _clip.Copy(target(0, 0), pasteType, pasteOperation, skipBlanks, transpose)
                     changed = New IRange(target.Sheet, New SpreadsheetGear.Rect(target.Row, target.Column, target.Row + _clip.RowCount - 1, target.Column + _clip.ColumnCount - 1))
+                    If _cut Then
+                        For Each p In _clip.Positions(_clip.R, True).ToList()
+                            If _clip.Sheet IsNot target.Sheet OrElse Not changed.R.Contains(p.Row, p.Col) Then _clip.Sheet.CellMap.Remove(IWorksheet.Key(p.Row, p.Col))
+                        Next
+                        _clip.Sheet.Book.Changed()
+                        _clip = Nothing
+                        _cut = False
+                    End If
                 Else
                     Dim lines = Clipboard.GetText().Replace(vbCrLf, vbLf).TrimEnd(ChrW(10)).Split(ChrW(10))
                     For i = 0 To lines.Length - 1
