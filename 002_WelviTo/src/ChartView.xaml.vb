@@ -7,8 +7,8 @@ Imports System.Data.Wpf.Sqlite
 Partial Public Class ChartView
 
     ''' <summary>
-    ''' RID keys the SYS_TEMPLATE_CHART row that is both read and written. MGID is appended to the
-    ''' return URI.
+    ''' RID keys the SYS_TEMPLATE_CHART row that is both read and written. Both come from the page's
+    ''' URI; MGID goes back to the Report page as its GID.
     ''' </summary>
     Dim RID, MGID As String
 
@@ -16,6 +16,12 @@ Partial Public Class ChartView
         ' Loaded can fire again when the page re-enters the visual tree. Unhooking here reads the
         ' template once, so later reloads never overwrite the user's edits.
         RemoveHandler Me.Loaded, AddressOf ChartView_Loaded
+        ' Report's EditTemp comes here with /Design/ChartView.xaml?RID=...&GID=... .
+        Dim Q As String = NavigationService.Source.OriginalString
+        For Each P As String In Split(Mid(Q, InStr(Q, "?") + 1), "&")
+            If P.StartsWith("RID=") Then RID = P.Substring(4)
+            If P.StartsWith("GID=") Then MGID = P.Substring(4)
+        Next
         ClearCmdB()
         CmdB.CommandText = "SELECT * FROM SYS_TEMPLATE_CHART WHERE RID=@RID"
         CmdB.CommandType = DbCommandType.Text
@@ -72,9 +78,7 @@ Partial Public Class ChartView
                                                                                                  If Type = MessageBoxResult.Yes Then
                                                                                                      SaveTemp(2) : Return
                                                                                                  ElseIf Type = MessageBoxResult.No Then
-                                                                                                     ' MGID is appended to the Report.xaml path exactly
-                                                                                                     ' as it is, with no separator added here.
-                                                                                                     NavigationService.Navigate(New System.Uri("/WelviTo;component/Report.xaml" & MGID, UriKind.Relative))
+                                                                                                     NavigationService.Navigate(New System.Uri("/WelviTo;component/Report.xaml?GID=" & MGID, UriKind.Relative))
                                                                                                  End If
                                                                                              End Sub)
     End Sub
@@ -237,7 +241,7 @@ Partial Public Class ChartView
         If Result.ErrMsg = "" Then
             C1.WPF.C1MessageBox.Show("保存设置完成！", MsgT1, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
             If Type = 2 Then
-                NavigationService.Navigate(New System.Uri("/WelviTo;component/Report.xaml" & MGID, UriKind.Relative))
+                NavigationService.Navigate(New System.Uri("/WelviTo;component/Report.xaml?GID=" & MGID, UriKind.Relative))
             End If
         Else
             C1.WPF.C1MessageBox.Show(Result.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)

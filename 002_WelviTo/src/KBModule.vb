@@ -113,7 +113,7 @@ Public Module KBModule
     Public Function GetTempUID(ByVal RID As String) As Boolean
         If UUID = "" Then Return False
         If UUID = "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then Return True
-        Dim Dt As DataTable = Query("SELECT UUID FROM SYS_TEMPLATE WHERE RID=@RID", "@RID", RID)
+        Dim Dt As DataTable = Query("SELECT UUID FROM SYS_VIEW_TEMPLATE WHERE RID=@RID", "@RID", RID)
         If Dt Is Nothing OrElse Dt.Rows.Count = 0 Then Return False
         Return InStr(CellText(Dt.Rows(0)("UUID")), UUID) > 0
     End Function

@@ -271,10 +271,10 @@ Partial Public Class Report
         Dim Ttv As C1TreeViewItem
 
         If UserDesign Then
-            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GROUPID") = PID)
+            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID)
         Else
-            ' Users who are not designers see only templates that are enabled or marked as test.
-            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GROUPID") = PID And (x("ISENABLE") = 1 Or x("ISTEST") = 1))
+            ' Users who are not designers see only templates that are enabled.
+            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID And x("ISENABLE") = 1)
         End If
 
         Dim TVCount As Integer = Query.Count

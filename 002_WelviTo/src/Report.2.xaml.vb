@@ -355,4 +355,152 @@ Partial Public Class Report
         'GC主动回收内存
         GC.Collect()
     End Sub
+
+    ''' <summary>
+    ''' 保存视图分组
+    ''' The grouping given to the list is kept per user and template (SYS_REPORT_GROUP, one row per
+    ''' grouped column, in order); DataGroup applies it again.
+    ''' </summary>
+    Private Sub DataView_GroupChanged(sender As Object, e As DataGridGroupChangedEventArgs)
+        Dim RID As String = GetTreeID(CType(GridGT.Children(0), SCTreeView).TreeGroup)
+        ClearCmdB()
+        CmdB.CommandText = "A"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Transaction
+        Dim TI As New TransactionItem
+        TI.CommandText = "DELETE FROM SYS_REPORT_GROUP WHERE UUID=@UUID AND RID=@RID"
+        TI.Parameters.AddWithValue("@UUID", UUID)
+        TI.Parameters.AddWithValue("@RID", RID)
+        CmdB.Transaction.Add(TI)
+        For Each Col As DataGridColumn In e.GroupedColumns
+            TI = New TransactionItem
+            ' DataGroup matches COLNAME against the column Name, so the Name is what is stored.
+            TI.CommandText = "INSERT INTO SYS_REPORT_GROUP(UUID,RID,COLNAME) VALUES(@UUID,@RID,@COLNAME)"
+            TI.Parameters.AddWithValue("@UUID", UUID)
+            TI.Parameters.AddWithValue("@RID", RID)
+            TI.Parameters.AddWithValue("@COLNAME", Col.Name)
+            CmdB.Transaction.Add(TI)
+        Next
+        Dim CR As DbCommandExecuteResult = CmdB.Execute()
+        If CR.ErrMsg = "" Then
+            GetDataGroup(RID)
+        Else
+            C1.WPF.C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3012", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' 当前记录
+    ''' The "More" menu's actions read the selected record's ID from the menu list's DataContext
+    ''' (ReportExtend), and an open detail pane follows the selected record.
+    ''' </summary>
+    Private Sub DataView_SelectionChanged(sender As Object, e As DataGridSelectionChangedEventArgs)
+        Dim DV As SCDataView = GridQY.Children(0)
+        Dim Item As Object = DV.DataView.SelectedItem
+        If Item Is Nothing OrElse TypeOf Item Is String Then Exit Sub
+        If TypeOf DV.B_EXTEND.Content Is C1MenuList Then CType(DV.B_EXTEND.Content, C1MenuList).DataContext = Item("ID").ToString
+        If DV.IsDetails.IsChecked = True Then ViewDetails(True)
+    End Sub
+
+    '行号，从1开始
+    Private Sub DataView_LoadedRowHeaderPresenter(sender As Object, e As DataGridRowEventArgs)
+        Dim TB As New TextBlock
+        TB.Text = (e.Row.Index + 1).ToString()
+        TB.VerticalAlignment = VerticalAlignment.Center
+        TB.HorizontalAlignment = HorizontalAlignment.Center
+        e.Row.HeaderPresenter.Content = TB
+    End Sub
+
+    Private Sub DataDetails_LoadedRowHeaderPresenter(sender As Object, e As DataGridRowEventArgs)
+        DataView_LoadedRowHeaderPresenter(sender, e)
+    End Sub
+
+    Private Sub DataView_LoadedColumnHeaderPresenter(sender As Object, e As DataGridColumnEventArgs)
+        e.Column.HeaderPresenter.HorizontalContentAlignment = HorizontalAlignment.Center
+    End Sub
+
+    ''' <summary>
+    ''' A locked record's lock cell shows in red: "锁定" in the 锁 column, "True" in the LOCK column
+    ''' (the values ManualLock writes).
+    ''' </summary>
+    Private Sub DataView_LoadedCellPresenter(sender As Object, e As DataGridCellEventArgs)
+        Dim V As String = e.Cell.Value & ""
+        If (e.Cell.Column.Name = "[锁]" And V = "锁定") Or (e.Cell.Column.Name = "[LOCK]" And V = "True") Then
+            e.Cell.Presenter.Foreground = Brushes.Red
+        End If
+    End Sub
+
+    '双击记录：有修改权限时修改，否则查看
+    Private Sub DataView_LoadedRowPresenter(sender As Object, e As DataGridRowEventArgs)
+        ' Row presenters are reused as the grid scrolls, so the handler is removed before it is added.
+        RemoveHandler e.Row.Presenter.MouseLeftButtonDown, AddressOf DataRow_MouseLeftButtonDown
+        AddHandler e.Row.Presenter.MouseLeftButtonDown, AddressOf DataRow_MouseLeftButtonDown
+    End Sub
+
+    Private Sub DataRow_MouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+        If e.ClickCount = 2 Then
+            Dim DV As SCDataView = GridQY.Children(0)
+            If DV.B_Edit.IsEnabled Then B_Edit_Click(DV.B_Edit, New RoutedEventArgs) Else B_View_Click(DV.B_View, New RoutedEventArgs)
+        End If
+    End Sub
+
+    Private Sub DataView_FilterOpened(sender As Object, e As DataGridColumnValueEventArgs(Of IDataGridFilter))
+        CType(sender, C1DataGrid).FiltersCombination = DataGridFilterCombination.And
+    End Sub
+
+    ''' <summary>
+    ''' 获取明细表
+    ''' The template's detail tables (SYS_TABLE type 2) fill DetailsList, and the detail pane is
+    ''' offered when there is one. This ends the template's load, so the tree is unlocked.
+    ''' </summary>
+    Private Function GetDetails(ByVal RID As String) As Boolean
+        Dim DV As SCDataView = GridQY.Children(0)
+        ILC = True
+        ClearCmdB()
+        CmdB.CommandText = "SELECT TID,TABLEALIAS FROM SYS_TABLE WHERE RID=@RID AND TABLETYPE=2 ORDER BY SEQ"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.Parameters.AddWithValue("@RID", RID)
+        Dim CR As DbCommandExecuteResult = CmdB.Execute()
+        If CR.ErrMsg <> "" Then
+            C1.WPF.C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3011", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            Return False
+        End If
+        DV.DetailsList.Items.Clear()
+        For Each R As DataRow In CR.ReaderResult.Rows
+            Dim CI As New C1ComboBoxItem
+            CI.Content = R("TABLEALIAS").ToString
+            CI.Tag = R("TID").ToString
+            DV.DetailsList.Items.Add(CI)
+        Next
+        If DV.DetailsList.Items.Count > 0 Then
+            DV.DetailsList.SelectedIndex = 0
+            DV.IsDetails.Visibility = Visibility.Visible
+            DV.IsDetails.IsEnabled = True
+            AddHandler DV.DetailsList.SelectedItemChanged, Sub(s1, e1) ViewDetails(DV.IsDetails.IsChecked = True)
+        End If
+        ViewDetails(DV.IsDetails.IsChecked = True)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' 明细窗格
+    ''' V opens the pane under the list (at the user's saved height, TREEHEIGHT) with the selected
+    ''' record's rows of the detail table picked in DetailsList; False closes it.
+    ''' </summary>
+    Private Sub ViewDetails(ByVal V As Boolean)
+        Dim DV As SCDataView = GridQY.Children(0)
+        V = V AndAlso DV.DetailsList.SelectedItem IsNot Nothing
+        DV.SP7.Height = New GridLength(If(V, If(UserHeight > 0, UserHeight, 200), 0))
+        DV.SP6.Visibility = If(V, Visibility.Visible, Visibility.Collapsed)
+        DV.DataDetails.Visibility = DV.SP6.Visibility
+        DV.DetailsList.Visibility = DV.SP6.Visibility
+        If Not V Then Exit Sub
+        Dim Item As Object = DV.DataView.SelectedItem
+        If Item Is Nothing OrElse TypeOf Item Is String Then
+            DV.DataDetails.ItemsSource = Nothing
+        Else
+            BuildingSQLView(GetTreeID(CType(GridGT.Children(0), SCTreeView).TreeGroup), DV.DetailsList.SelectedItem.Tag, Item("ID").ToString)
+        End If
+    End Sub
 End Class

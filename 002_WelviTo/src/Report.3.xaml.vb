@@ -82,8 +82,22 @@ Partial Public Class Report
         Return Text
     End Function
 
+    ''' <summary>
+    ''' The OLAP template's settings the view uses: the search button shows when the template allows
+    ''' the advanced search (ISAS).
+    ''' </summary>
     Private Sub GetOLAPProperty(ByVal RID As String)
-
+        ClearCmdB()
+        CmdB.CommandText = "SELECT ISAS FROM SYS_TEMPLATE_OLAP WHERE RID=@RID"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.Parameters.AddWithValue("@RID", RID)
+        Dim CR As DbCommandExecuteResult = CmdB.Execute()
+        If CR.ErrMsg <> "" Then
+            C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3016", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        ElseIf CR.ReaderResult.Rows.Count > 0 Then
+            CType(LogicalTreeHelper.FindLogicalNode(GridQY.Children(0), "B_OlapSearch"), Button).Visibility = If(CR.ReaderResult.Rows(0)("ISAS") = True, Visibility.Visible, Visibility.Collapsed)
+        End If
     End Sub
 
     Private Sub OlapPreview(sender As Object, e As MouseButtonEventArgs)
@@ -92,23 +106,97 @@ Partial Public Class Report
     End Sub
 
     '获取透视源数据
+    ''' <summary>
+    ''' The OLAP template's source: the fields its main table defines (SYS_VIEW_TABLEFIELD, stored
+    ''' fields under their aliases), narrowed by the search conditions kept in the grid's Tag. This
+    ''' ends the template's load, so the tree is unlocked.
+    ''' </summary>
     Private Sub GetOLAPSource(ByVal RID As String)
-
+        Try
+            ClearCmdB()
+            CmdB.CommandText = "SELECT TABLENAME,FIELDNAME,FIELDALIAS FROM SYS_VIEW_TABLEFIELD WHERE RID=@RID AND TABLETYPE=1 AND FIELDFORMULA='' ORDER BY SEQ"
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.Reader
+            CmdB.Parameters.AddWithValue("@RID", RID)
+            Dim CR As DbCommandExecuteResult = CmdB.Execute()
+            If CR.ErrMsg = "" AndAlso CR.ReaderResult.Rows.Count = 0 Then
+                C1MessageBox.Show(Application.Current.Resources("C_Report065"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            ElseIf CR.ErrMsg = "" Then
+                Dim F As DataTable = CR.ReaderResult
+                Dim S As String = ""
+                For Each R As DataRow In F.Rows
+                    S &= R("FIELDNAME") & " AS [" & R("FIELDALIAS") & "],"
+                Next
+                S = "SELECT " & Left(S, S.Length - 1) & " FROM " & F.Rows(0)("TABLENAME")
+                If OLAPG.Tag IsNot Nothing Then S = "SELECT * FROM (" & S & ") WHERE " & OLAPG.Tag
+                ClearCmdB()
+                CmdB.CommandText = S
+                CmdB.CommandType = DbCommandType.Text
+                CmdB.ExecuteType = DbExecuteType.Reader
+                CR = CmdB.Execute()
+                If CR.ErrMsg = "" Then OLAPG.ItemsSource = CR.ReaderResult.Rows
+            End If
+            If CR.ErrMsg <> "" Then C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3018", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        Catch ex As Exception
+            C1MessageBox.Show(ex.Message, MsgT3 & "E3022", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        End Try
+        ILC = True
     End Sub
 
     '透视分析
+    ''' <summary>
+    ''' The plain pivot: the source rows grouped by their text columns, the other columns standing as
+    ''' the values under each group.
+    ''' </summary>
     Private Sub OLAPAnalysis()
+        OLAPG.GroupBy(OLAPG.Columns.Where(Function(C) TypeOf C Is C1.WPF.DataGrid.DataGridTextColumn).ToArray)
     End Sub
 
+    ''' <summary>
+    ''' The chart template's data: its SQL (SYS_TEMPLATE_CHART.EXECSQL), narrowed by the search
+    ''' conditions kept in CC3's Tag, fills CC3, which stands in the chart's place when the template
+    ''' shows its data (ISDATA). The search button shows when the template allows it (ISAS). This
+    ''' ends the template's load, so the tree is unlocked.
+    ''' </summary>
     Private Sub LoadChartData(ByVal RID As String)
-
+        Dim CV As SCChartView = GridQY.Children(0)
+        Try
+            ClearCmdB()
+            CmdB.CommandText = "SELECT EXECSQL,ISDATA,ISAS FROM SYS_TEMPLATE_CHART WHERE RID=@RID"
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.Reader
+            CmdB.Parameters.AddWithValue("@RID", RID)
+            Dim CR As DbCommandExecuteResult = CmdB.Execute()
+            If CR.ErrMsg = "" AndAlso CR.ReaderResult.Rows.Count > 0 AndAlso CR.ReaderResult.Rows(0)("EXECSQL") <> "" Then
+                Dim T As DataRow = CR.ReaderResult.Rows(0)
+                CV.B_Search.Visibility = If(T("ISAS") = True, Visibility.Visible, Visibility.Collapsed)
+                CV.CC3.Visibility = If(T("ISDATA") = True, Visibility.Visible, Visibility.Collapsed)
+                Dim S As String = GetVar(T("EXECSQL"), "", "", "")
+                If CV.CC3.Tag IsNot Nothing Then S = "SELECT * FROM (" & S & ") WHERE " & CV.CC3.Tag
+                ClearCmdB()
+                CmdB.CommandText = S
+                CmdB.CommandType = DbCommandType.Text
+                CmdB.ExecuteType = DbExecuteType.Reader
+                CR = CmdB.Execute()
+                If CR.ErrMsg = "" Then CV.CC3.ItemsSource = CR.ReaderResult.Rows
+            End If
+            If CR.ErrMsg <> "" Then C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3024", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        Catch ex As Exception
+            C1MessageBox.Show(ex.Message, MsgT3 & "E3029", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        End Try
+        ILC = True
     End Sub
 
     Private Sub CDS_PlotElementLoaded(sender As Object, e As EventArgs)
     End Sub
 
     Private Sub StartStoryboard()
-
+        If Tg Is Nothing = False Then
+            Dim sb As System.Windows.Media.Animation.Storyboard = TryCast(Application.Current.Resources("sbScale"), System.Windows.Media.Animation.Storyboard)
+            sb.Stop()
+            System.Windows.Media.Animation.Storyboard.SetTarget(sb, Tg)
+            sb.Begin()
+        End If
     End Sub
 
     Private Sub RefreshTreeItem_Click(sender As Object, e As System.Windows.RoutedEventArgs)
@@ -213,6 +301,107 @@ Partial Public Class Report
             AddHandler PromptContent.OKButton.Click, AddressOf PromptContentOKButton
             PromptWindow.ShowModal()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' 新建模板
+    ''' A template in the selected group: ChildTempType gives the number, the name and the kind (R1 report,
+    ''' R2 OLAP, R3 chart); the template is made for its creator, who may design it (UUID). OK goes on
+    ''' to design it, Return stays on the list; either way the tree is rebuilt. Cancel makes nothing.
+    ''' </summary>
+    Private Sub DesignTemp()
+        Dim TreeView As C1TreeView = CType(GridGT.Children(0), SCTreeView).TreeGroup
+        Dim W As New C1.WPF.C1Window
+        Dim TT As New ChildTempType
+        W.Style = System.Windows.Application.Current.Resources("C1WindowStyle")
+        TT.GID = Left(TreeView.SelectedItem.Tag, TreeView.SelectedItem.Tag.length - 1)
+        TT.W = W
+        W.Content = TT
+        W.ShowMaximizeButton = False
+        W.ShowMinimizeButton = False
+        W.IsResizable = False
+        W.Header = "新建模板"
+        W.CenterOnScreen()
+        AddHandler W.Closed, Sub(s1, e1)
+                                 If W.Tag Is Nothing Then Exit Sub
+                                 Dim T As Integer = If(TT.R3.IsChecked = True, 3, If(TT.R2.IsChecked = True, 2, 1))
+                                 Dim NewRID As String = Guid.NewGuid.ToString
+                                 ClearCmdB()
+                                 CmdB.CommandText = "INSERT INTO " & {"SYS_TEMPLATE", "SYS_TEMPLATE_OLAP", "SYS_TEMPLATE_CHART"}(T - 1) & "(RID,TEMPLATENUMBER,TEMPLATENAME,GID,UUID) VALUES(@RID,@TEMPLATENUMBER,@TEMPLATENAME,@GID,@UUID)"
+                                 CmdB.CommandType = DbCommandType.Text
+                                 CmdB.ExecuteType = DbExecuteType.NonQuery
+                                 CmdB.Parameters.AddWithValue("@RID", NewRID)
+                                 CmdB.Parameters.AddWithValue("@TEMPLATENUMBER", TT.T_Number.Text)
+                                 CmdB.Parameters.AddWithValue("@TEMPLATENAME", TT.T_Name.Text)
+                                 CmdB.Parameters.AddWithValue("@GID", TT.GID)
+                                 CmdB.Parameters.AddWithValue("@UUID", UUID)
+                                 Dim R As DbCommandExecuteResult = CmdB.Execute()
+                                 If R.ErrMsg <> "" Then
+                                     C1MessageBox.Show(R.ErrMsg, MsgT3 & "E3030", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                                     Exit Sub
+                                 End If
+                                 UserLog("新建模板", TT.T_Name.Text)
+                                 InitializeTree(False)
+                                 If W.Tag = True Then
+                                     NavigationService.Navigate(New Uri({"/WelviTo;component/Design/DesignView.xaml?RID=" + NewRID + "&Type=0&ID=0&GID=" + MGID, "/Design/DesignOLAP.xaml?RID=" + NewRID + "&GID=" + MGID, "/Design/ChartView.xaml?RID=" + NewRID + "&GID=" + MGID}(T - 1), UriKind.Relative))
+                                 End If
+                             End Sub
+        W.ShowModal()
+    End Sub
+
+    ''' <summary>
+    ''' The template delete prompt's OK: once the code shown is typed, the template RID (set by
+    ''' DeleteTempItem_Click) goes with all that hangs on it, and its data tables are dropped, as
+    ''' ChildManage drops a table it removes.
+    ''' </summary>
+    Private Sub PromptContentOKButton(sender As Object, e As System.Windows.RoutedEventArgs)
+        ' The OK button sits inside the Prompt, whose fields say which code was asked for.
+        Dim P As FrameworkElement = sender
+        Do Until TypeOf P Is Prompt
+            P = P.Parent
+        Loop
+        Dim PT As Prompt = P
+        If PT.T_NR.Text = "" OrElse Not PT.BT.EndsWith(System.Windows.Application.Current.Resources("C_Report106") & PT.T_NR.Text) Then Exit Sub
+        PT.W.Close()
+        ClearCmdB()
+        CmdB.CommandText = "SELECT TABLENAME FROM SYS_TABLE WHERE RID=@RID"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.Parameters.AddWithValue("@RID", RID)
+        Dim R As DbCommandExecuteResult = CmdB.Execute()
+        If R.ErrMsg <> "" Then
+            C1MessageBox.Show(R.ErrMsg, MsgT3 & "E3033", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            Exit Sub
+        End If
+        Dim Tables As DataTable = R.ReaderResult
+        ClearCmdB()
+        CmdB.CommandText = "A"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Transaction
+        Dim Item As TransactionItem
+        For Each T As DataRow In Tables.Rows
+            Item = New TransactionItem
+            Item.CommandText = "DROP TABLE IF EXISTS " & T("TABLENAME")
+            CmdB.Transaction.Add(Item)
+        Next
+        Dim FIDS As String = "FID IN (SELECT FID FROM SYS_FORMULA WHERE RID=@RID)"
+        For Each W As String In {"SYS_FIELD_EV WHERE RID=@RID", "SYS_FIELD WHERE TID IN (SELECT TID FROM SYS_TABLE WHERE RID=@RID)", "SYS_TABLE WHERE RID=@RID",
+                                 "SYS_FORMULA_LIST WHERE " & FIDS, "SYS_FORMULA_FILL WHERE " & FIDS, "SYS_FORMULA_TABLE WHERE " & FIDS, "SYS_FORMULA_LIST_TREE WHERE " & FIDS,
+                                 "SYS_FORMULA WHERE RID=@RID", "SYS_WORKFLOW WHERE RID=@RID", "SYS_FLOWDETAIL WHERE RID=@RID", "SYS_PURVIEW WHERE RID=@RID",
+                                 "SYS_REPORT_EXTEND WHERE RID=@RID", "SYS_REPORT_GROUP WHERE RID=@RID", "SYS_REPORT_LOCK WHERE RID=@RID", "SYS_USER_QUERY WHERE RID=@RID",
+                                 "SYS_TEMPLATE WHERE RID=@RID", "SYS_TEMPLATE_OLAP WHERE RID=@RID", "SYS_TEMPLATE_CHART WHERE RID=@RID"}
+            Item = New TransactionItem
+            Item.CommandText = "DELETE FROM " & W
+            Item.Parameters.AddWithValue("@RID", RID)
+            CmdB.Transaction.Add(Item)
+        Next
+        R = CmdB.Execute()
+        If R.ErrMsg <> "" Then
+            C1MessageBox.Show(R.ErrMsg, MsgT3 & "E3034", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            Exit Sub
+        End If
+        UserLog("删除模板", RID)
+        InitializeTree(False)
     End Sub
 
     Private Sub ClearTempItem_Click(sender As Object, e As System.Windows.RoutedEventArgs)

@@ -383,6 +383,106 @@ Partial Public Class Report
     End Sub
 
 
+    '刷新
+    ' The template's list is read again (with its tag, search and paging).
+    Private Sub B_Refresh_Click(sender As Object, e As RoutedEventArgs)
+        Dim DV As SCDataView = DirectCast(GridQY.Children(0), SCDataView)
+        Dim TV As C1.WPF.C1TreeView = DirectCast(GridGT.Children(0), SCTreeView).TreeGroup
+        If TV.SelectedItem Is Nothing OrElse GetTreeType(TV) = "G" OrElse Not CBool(PartingTree(TV.SelectedItem, 6)) Then Exit Sub
+        If BuildingSQLView(GetTreeID(TV), "", "") Then
+            IsPage_Click(DV.IsPage, e)
+            ViewDetails(DV.IsDetails.IsChecked = True)
+        End If
+    End Sub
+
+    Private Sub B_Design_Click(sender As Object, e As RoutedEventArgs)
+        EditTemp()
+    End Sub
+
+    '高级查询
+    ' AdvancedSearch's conditions (W.Tag, a table of them) narrow the list, see BuildingSQLView.
+    Private Sub B_Search_Click(sender As Object, e As RoutedEventArgs)
+        Dim DV As SCDataView = DirectCast(GridQY.Children(0), SCDataView)
+        Dim TV As C1.WPF.C1TreeView = DirectCast(GridGT.Children(0), SCTreeView).TreeGroup
+        If TV.SelectedItem Is Nothing OrElse GetTreeType(TV) = "G" OrElse Ds.Tables.IndexOf("T_DATA") = -1 Then
+            C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_Report031"), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Exclamation)
+            Exit Sub
+        End If
+        Dim RID As String = GetTreeID(TV)
+        OpenSearch(0, Ds.Tables("T_DATA").Rows, Nothing, Sub(T)
+                                                            DV.B_Search.Tag = T
+                                                            If BuildingSQLView(RID, "", "") Then IsPage_Click(DV.IsPage, e)
+                                                        End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Opens AdvancedSearch (RTY 0 on the template's fields, 2 on the columns RFO) for the selected
+    ''' template. Its Cancel empties RFL, so RFL still set when the window closes means OK: Done then
+    ''' gets W.Tag, the conditions (Nothing when none were given).
+    ''' </summary>
+    Private Sub OpenSearch(ByVal RTY As Integer, ByVal RFL As DataRowCollection, ByVal RFO As C1.WPF.DataGrid.DataGridColumnCollection, ByVal Done As Action(Of Object))
+        Dim TV As C1.WPF.C1TreeView = DirectCast(GridGT.Children(0), SCTreeView).TreeGroup
+        Dim W As New C1.WPF.C1Window
+        Dim AS1 As New AdvancedSearch
+        W.Style = Application.Current.Resources("C1WindowStyle")
+        AS1.W = W
+        AS1.RID = GetTreeID(TV)
+        AS1.RTY = RTY
+        AS1.RFL = RFL
+        AS1.RFO = RFO
+        W.Content = AS1
+        W.ShowMaximizeButton = False
+        W.ShowMinimizeButton = False
+        W.Header = "高级查询"
+        W.CenterOnScreen()
+        AddHandler W.Closed, Sub(s1, e1)
+                                 If AS1.RFL IsNot Nothing Then Done(W.Tag)
+                             End Sub
+        W.ShowModal()
+    End Sub
+
+    ''' <summary>
+    ''' 分页
+    ''' While IsPage is checked the list shows 100 records a page, and a page box beside the
+    ''' check box picks the page. The whole list waits in the grid's Tag; a list read again since
+    ''' (a new row collection) takes its place.
+    ''' </summary>
+    Private Sub IsPage_Click(sender As Object, e As RoutedEventArgs)
+        Dim DV As SCDataView = DirectCast(GridQY.Children(0), SCDataView)
+        Dim SP As Panel = DV.IsPage.Parent
+        For Each Old As C1.WPF.C1NumericBox In SP.Children.OfType(Of C1.WPF.C1NumericBox).ToList
+            SP.Children.Remove(Old)
+        Next
+        If TypeOf DV.DataView.ItemsSource Is DataRowCollection Then DV.DataView.Tag = DV.DataView.ItemsSource
+        If DV.DataView.Tag Is Nothing Then Exit Sub
+        Dim Rows As List(Of Object) = CType(DV.DataView.Tag, IEnumerable).Cast(Of Object).ToList
+        If DV.IsPage.IsChecked = True Then
+            Dim NB As New C1.WPF.C1NumericBox
+            NB.Width = 60
+            NB.Minimum = 1
+            NB.Maximum = Math.Max(1, Math.Ceiling(Rows.Count / 100))
+            NB.Format = "0"
+            AddHandler NB.ValueChanged, Sub(s1, e1)
+                                            If TypeOf DV.DataView.ItemsSource Is DataRowCollection Then
+                                                IsPage_Click(sender, e)
+                                            Else
+                                                DV.DataView.ItemsSource = Rows.Skip(CInt(e1.NewValue - 1) * 100).Take(100).ToList
+                                            End If
+                                        End Sub
+            SP.Children.Insert(SP.Children.IndexOf(DV.IsPage) + 1, NB)
+            DV.DataView.ItemsSource = Rows.Take(100).ToList
+        Else
+            DV.DataView.ItemsSource = DV.DataView.Tag
+        End If
+    End Sub
+
+    '明细窗格
+    ' IDS keeps the choice for the lists opened after.
+    Private Sub IsDetails_Click(sender As Object, e As RoutedEventArgs)
+        IDS = DirectCast(GridQY.Children(0), SCDataView).IsDetails.IsChecked = True
+        ViewDetails(IDS)
+    End Sub
+
     Private Sub DataGroup_Click(sender As Object, e As RoutedEventArgs)
         Dim DV As SCDataView = DirectCast(GridQY.Children(0), SCDataView)
         ' Each click switches grid grouping on or off.

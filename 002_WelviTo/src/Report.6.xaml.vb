@@ -139,7 +139,7 @@ Partial Public Class Report
         End If
     End Sub
 
-    Private Sub OpenRecord(TreeGroup As C1TreeView, RID As String, ID As String, FDID As String)
+    Private Sub OpenRecord(TreeGroup As C1TreeView, RID As String, ID As String, FDID As String, Optional TP As String = "2")
         Dim B_Tag() As String
         Dim T As New StackPanel
         Dim B_Text As New TextBlock
@@ -151,12 +151,12 @@ Partial Public Class Report
         ' The string field is compared with Boolean False, so "False" navigates inline and "True"
         ' opens a window.
         If B_Tag(4) = CBool("False") Then
-            NavigationService.Navigate(New System.Uri("/Report/ReportView.xaml?RID=" + RID + "&TYPE=2&ID=" + ID + "&JM=0&FH=R&FDID=" + FDID + "&GID=" + MGID, System.UriKind.Relative))
+            NavigationService.Navigate(New System.Uri("/Report/ReportView.xaml?RID=" + RID + "&TYPE=" + TP + "&ID=" + ID + "&JM=0&FH=R&FDID=" + FDID + "&GID=" + MGID, System.UriKind.Relative))
         Else
             Dim MTB As New C1Window
             Dim Page As New ReportView
             MTB.Style = Application.Current.Resources("C1WindowStyle")
-            Page.TYPE = "2"
+            Page.TYPE = TP
             Page.ID = ID
             Page.RID = RID
             Page.FDID = FDID
@@ -170,7 +170,7 @@ Partial Public Class Report
             MTB.ShowMaximizeButton = False
             ' ShowMaximizeButton was just set to False, so the window is never resizable.
             MTB.IsResizable = MTB.ShowMaximizeButton
-            MTB.Header = Application.Current.Resources("C_Report044") & "-" & B_Text.Text.ToString
+            MTB.Header = Application.Current.Resources(If(TP = "3", "C_Report060", "C_Report044")) & "-" & B_Text.Text.ToString
             AddHandler MTB.WindowStateChanged, AddressOf WindowStateChanged
             AddHandler MTB.Closed, AddressOf MTBClosed
             MTB.Show()
@@ -248,6 +248,135 @@ Partial Public Class Report
         MTB.CenterOnScreen()
         AddHandler PT.OKButton.Click, AddressOf PT_OKButton_Click
         MTB.ShowModal()
+    End Sub
+
+    '查看数据
+    ' The record opens read-only (ReportView TYPE 3), inline or in a window as B_Edit opens it.
+    Private Sub B_View_Click(sender As Object, e As RoutedEventArgs)
+        Dim DV As SCDataView = GridQY.Children(0)
+        Dim TreeGroup As C1TreeView = CType(GridGT.Children(0), SCTreeView).TreeGroup
+        If DV.B_View.IsEnabled = False Then
+            C1MessageBox.Show("您没有查看数据的权限！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        If TreeGroup.SelectedItem Is Nothing Then
+            C1MessageBox.Show(Application.Current.Resources("C_Report035"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        If GetTreeType(TreeGroup) = "G" Then
+            C1MessageBox.Show(Application.Current.Resources("C_Report036"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        If DV.DataView.SelectedItem Is Nothing OrElse DV.DataView.SelectedItem.GetType().ToString() = "System.String" Then
+            C1MessageBox.Show("请先选择要查看的数据！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        OpenRecord(TreeGroup, GetTreeID(TreeGroup), DV.DataView.SelectedItem.item("ID").ToString(), "", "3")
+    End Sub
+
+    ''' <summary>
+    ''' The checks a template's formulas make before its records are edited or deleted: each enabled
+    ''' formula run on edit or delete with a condition (VC) tests it against the records IDList (a quoted
+    ''' list such as 'A','x', put for 本报表.[ID] and #当前记录ID). Returns {text, outcome}: outcome ""
+    ''' when every condition holds, "E" with the error, or for the first condition that fails its
+    ''' message (VM) with "Y" (the user may go on: VN) or "N".
+    ''' </summary>
+    Private Function EditVerify(ByVal RID As String, ByVal IDList As String) As String()
+        ClearCmdB()
+        CmdB.CommandText = "SELECT FORMULANAME,VC,VM,VN FROM SYS_FORMULA WHERE RID=@RID AND ISENABLE='1' AND VC<>'' AND (EXECEDIT='1' OR EXECDEL='1') ORDER BY SEQ"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.Parameters.AddWithValue("@RID", RID)
+        Dim CR As DbCommandExecuteResult = CmdB.Execute()
+        If CR.ErrMsg <> "" Then Return New String() {CR.ErrMsg, "E"}
+        For Each F As DataRow In CR.ReaderResult.Rows
+            Dim VC As String = GetVar(Replace(F("VC").ToString, "本报表.[ID]", IDList), "#当前记录ID", IDList, "")
+            VC = GetVar(VC, "", "", "")
+            If SQLVerify(11, VC) Then Return New String() {CStr(Application.Current.Resources("C_Dict028")), "E"}
+            ClearCmdB()
+            CmdB.CommandText = "SELECT F_0 FROM T_0 WHERE " + VC
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.Reader
+            Dim VR As DbCommandExecuteResult = CmdB.Execute()
+            If VR.ErrMsg <> "" Then Return New String() {CStr(F("FORMULANAME")) & ":" & VR.ErrMsg, "E"}
+            If VR.ReaderResult.Rows.Count = 0 Then Return New String() {F("VM").ToString, If(F("VN") = True, "Y", "N")}
+        Next
+        Return New String() {"", ""}
+    End Function
+
+    ''' <summary>
+    ''' 锁状态
+    ''' The stored value of the list's lock column (LockSQL of MainTable) for the records ID, a
+    ''' quoted list. Mode 0 is the 锁 column (locked when "锁定"), mode 1 the LOCK column ("True").
+    ''' Without a grid it returns the first record's value ("" when none or on error); with the grid
+    ''' DV its selected rows get the stored values, so the checks on them see the current state,
+    ''' and it returns ID ("" on error).
+    ''' </summary>
+    Private Function GetLock(ByVal ID As String, ByVal Mode As Integer, ByVal DV As C1DataGrid) As String
+        If LockSQL = "" Or MainTable = "" Then Return If(DV Is Nothing, "", ID)
+        ClearCmdB()
+        CmdB.CommandText = "SELECT ID," & LockSQL & " FROM " & MainTable & " WHERE ID IN (" & ID & ")"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        Dim CR As DbCommandExecuteResult = CmdB.Execute()
+        If CR.ErrMsg <> "" Then
+            C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3013", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            Return ""
+        End If
+        If DV Is Nothing Then
+            If CR.ReaderResult.Rows.Count = 0 Then Return ""
+            Return CR.ReaderResult.Rows(0)(1) & ""
+        End If
+        For Each Item As Object In DV.SelectedItems
+            For Each R As DataRow In CR.ReaderResult.Rows
+                If R("ID").ToString = Item("ID").ToString Then Item(If(Mode = 0, "锁", "LOCK")) = R(1) & ""
+            Next
+        Next
+        Return ID
+    End Function
+
+    ''' <summary>
+    ''' The delete prompt's OK: once the code shown is typed, the selected records are deleted
+    ''' (DelData) with what it reads of the template: its tables, fields, delete formulas, auto-number
+    ''' formulas and workflow steps (the latest step first).
+    ''' </summary>
+    Private Sub PT_OKButton_Click(sender As Object, e As RoutedEventArgs)
+        ' The OK button sits inside the Prompt, whose fields say which code was asked for.
+        Dim P As FrameworkElement = sender
+        Do Until TypeOf P Is Prompt
+            P = P.Parent
+        Loop
+        Dim PT As Prompt = P
+        If PT.T_NR.Text = "" OrElse Not PT.BT.EndsWith(Application.Current.Resources("C_Report106") & PT.T_NR.Text) Then Exit Sub
+        PT.W.Close()
+        Dim DV As SCDataView = GridQY.Children(0)
+        Dim TreeGroup As C1TreeView = CType(GridGT.Children(0), SCTreeView).TreeGroup
+        Dim RID As String = GetTreeID(TreeGroup)
+        Dim FL As String = "'A'"
+        For Each Item As Object In DV.DataView.SelectedItems
+            FL += ",'" + Replace(Item("ID").ToString(), "'", "''") + "'"
+        Next
+        ClearCmdB()
+        CmdB.CommandText = "SELECT TABLENAME FROM SYS_TABLE WHERE RID=@RID ORDER BY TABLETYPE DESC;" &
+            "SELECT RID,TABLENAME,FIELDNAME,FIELDNAME AS NICKNAME,DATATYPEID FROM SYS_VIEW_TABLEFIELD WHERE RID=@RID;" &
+            "SELECT * FROM SYS_FORMULA WHERE RID=@RID AND ISENABLE='1' AND EXECDEL='1' ORDER BY SEQ;" &
+            "SELECT * FROM SYS_FORMULA WHERE RID=@RID AND ISENABLE='1' AND (FORMULACONTENT LIKE '%xAN%' OR FORMULACONTENT LIKE '%xAL%') ORDER BY SEQ;" &
+            "SELECT RRID,NT FROM SYS_FLOWDETAIL WHERE RID=@RID ORDER BY SDATE DESC"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.Parameters.AddWithValue("@RID", RID)
+        Dim CR As DbCommandExecuteResult = CmdB.Execute()
+        If CR.ErrMsg <> "" Then
+            C1MessageBox.Show(CR.ErrMsg, MsgT3 & "E3014", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            Exit Sub
+        End If
+        Dim TN() As String = {"SYS_TABLE", "SYS_TABLEFIELD", "SYS_FORMULA", "SYS_FORMULA_AUTO", "SYS_FLOWDETAIL"}
+        For I As Integer = 0 To TN.Length - 1
+            If Ds.Tables.IndexOf(TN(I)) <> -1 Then Ds.Tables.Remove(TN(I))
+            CR.ReaderDataSet(I).TableName = TN(I)
+            Ds.Tables.Add(CR.ReaderDataSet(I))
+        Next
+        DelData(RID, FL, DV.DataView.SelectedItems.Count, CType(CType(TreeGroup.SelectedItem.Header, StackPanel).Children(1), TextBlock).Text, DV.DataView.SelectedItems)
     End Sub
 
 End Class

@@ -194,6 +194,46 @@ Partial Public Class Report
         Return True
     End Function
 
+    '执行删除公式
+    ''' <summary>
+    ''' Runs the template's delete formulas (SYS_FORMULA with EXECDEL, read by PT_OKButton_Click) for
+    ''' the records ID, a quoted list: #删除报表ID stands for it (the form, deleting nothing, puts '').
+    ''' False, with the message shown, at the first formula that is refused or fails.
+    ''' </summary>
+    Private Function ExecDelFormula(RID As String, ID As String) As Boolean
+        For Each F As DataRow In Ds.Tables("SYS_FORMULA").Rows
+            Dim Str As String = ReplaceValue(RID, F("FORMULACONTENT").ToString) & " " & ReplaceValue(RID, F("FORMULAWHERE").ToString)
+            Str = Replace(Str, "[", "") : Str = Replace(Str, "]", "") : Str = Replace(Str, "本报表.", "")
+            Str = GetVar(Replace(Str, "#删除报表ID", ID), "", "", "")
+            If SQLVerify(11, Str) Then
+                C1MessageBox.Show(Application.Current.Resources("C_Dict028"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Return False
+            End If
+            ClearCmdB()
+            CmdB.CommandText = Str
+            CmdB.ExecuteType = DbExecuteType.NonQuery : CmdB.CommandType = DbCommandType.Text
+            Dim Result As DbCommandExecuteResult = CmdB.Execute()
+            If Result.ErrMsg <> "" Then
+                C1MessageBox.Show(F("FORMULANAME") & vbCrLf & Result.ErrMsg, MsgT3 + "E3015", C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Return False
+            End If
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A formula's references to this template's own fields as the list can take them: 本报表.[表].[字段]x
+    ''' and 本报表.表.字段x become 字段x (the auto-number columns ExecAgain reads), for the fields of RID
+    ''' in SYS_TABLEFIELD.
+    ''' </summary>
+    Private Function ReplaceValue(RID As String, Str As String) As String
+        For Each R As DataRow In Ds.Tables("SYS_TABLEFIELD").Rows
+            If R("RID").ToString = RID Then
+                Str = Replace(Str, "本报表.[" & R("TABLENAME") & "].[" & R("FIELDNAME") & "]x", R("FIELDNAME") & "x")
+                Str = Replace(Str, "本报表." & R("TABLENAME") & "." & R("FIELDNAME") & "x", R("FIELDNAME") & "x")
+            End If
+        Next
+        Return Str
+    End Function
+
 #End Region
 
 End Class

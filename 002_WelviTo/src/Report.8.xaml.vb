@@ -157,14 +157,90 @@ Partial Public Class Report
     Private Sub B_Zero_Click(sender As Object, e As RoutedEventArgs)
     End Sub
     Private Sub B_Olap_Click(sender As Object, e As RoutedEventArgs)
+        OLAPAnalysis()
     End Sub
 
     Private Sub B_Out_Click(sender As Object, e As RoutedEventArgs)
+        OutputGrid(OLAPG)
     End Sub
     Private Sub B_Plan_Click(sender As Object, e As RoutedEventArgs)
     End Sub
     Private Sub B_OlapSearch_Click(sender As Object, e As RoutedEventArgs)
+        Dim RID As String = GetTreeID(DirectCast(GridGT.Children.Item(0), SCTreeView).TreeGroup)
+        OpenSearch(2, OLAPG.ItemsSource, OLAPG.Columns, Sub(T)
+                                                            OLAPG.Tag = T
+                                                            GetOLAPSource(RID)
+                                                        End Sub)
     End Sub
+    ''' <summary>
+    ''' The OLAP view's data grid (LoadOlapView builds it into SCOlapView); its Tag keeps the search
+    ''' conditions.
+    ''' </summary>
+    Private OLAPG As C1DataGrid
+
+    Private Sub B_ChartRefresh_Click()
+        LoadChartData(GetTreeID(DirectCast(GridGT.Children.Item(0), SCTreeView).TreeGroup))
+    End Sub
+
+    Private Sub B_ChartOutput_Click()
+        OutputGrid(DirectCast(GridQY.Children.Item(0), SCChartView).CC3)
+    End Sub
+
+    Private Sub B_ChartSearch_Click(sender As Object, e As RoutedEventArgs)
+        Dim CV As SCChartView = GridQY.Children.Item(0)
+        Dim RID As String = GetTreeID(DirectCast(GridGT.Children.Item(0), SCTreeView).TreeGroup)
+        OpenSearch(2, CV.CC3.ItemsSource, CV.CC3.Columns, Sub(T)
+                                                              CV.CC3.Tag = T
+                                                              LoadChartData(RID)
+                                                          End Sub)
+    End Sub
+
+    Private Sub B_ChartDesign_Click()
+        EditTemp()
+    End Sub
+
+    ''' <summary>
+    ''' A field name dropped on a chart (text naming a column of its data) charts the data by that
+    ''' field: the data, grouped by it, takes the chart's place.
+    ''' </summary>
+    Private Sub CC1_DragDrop(source As Object, e As DragDropEventArgs)
+        Dim CV As SCChartView = GridQY.Children.Item(0)
+        If Not e.Data.GetDataPresent(DataFormats.Text) Then Exit Sub
+        Dim Col As C1.WPF.DataGrid.DataGridColumn = CV.CC3.Columns.FirstOrDefault(Function(C) C.Header.ToString = e.Data.GetData(DataFormats.Text).ToString)
+        If Col Is Nothing Then Exit Sub
+        CV.CC3.GroupBy(Col)
+        CV.CC3.Visibility = Visibility.Visible
+    End Sub
+
+    '导出
+    ' The grid's rows, under its column headers, to the Excel file the user names.
+    Private Sub OutputGrid(ByVal G As C1DataGrid)
+        If G.ItemsSource Is Nothing Then Exit Sub
+        Dim F As New Microsoft.Win32.SaveFileDialog
+        F.DefaultExt = "xlsx"
+        F.Filter = CStr(Application.Current.Resources("C_Output022")) + "(*.xls)|*.xls|" + CStr(Application.Current.Resources("C_Output023")) + "(*.xlsx)|*.xlsx"
+        If F.ShowDialog() <> True Then Exit Sub
+        Try
+            Dim WB As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbookSet(Globalization.CultureInfo.CurrentCulture).Workbooks.Add()
+            Dim Cells As SpreadsheetGear.IRange = WB.Worksheets(0).Cells
+            Dim R As Integer = 0
+            For C As Integer = 0 To G.Columns.Count - 1
+                Cells(0, C).Value = G.Columns(C).Header.ToString
+            Next
+            For Each Item As Object In G.ItemsSource
+                R += 1
+                For C As Integer = 0 To G.Columns.Count - 1
+                    Dim V As Object = Item(G.Columns(C).Header.ToString)
+                    Cells(R, C).Value = If(IsDBNull(V), Nothing, V)
+                Next
+            Next
+            IO.File.WriteAllBytes(F.FileName, WB.SaveToMemory(If(F.FilterIndex = 1, SpreadsheetGear.FileFormat.Excel8, SpreadsheetGear.FileFormat.OpenXMLWorkbook)))
+            C1MessageBox.Show(Application.Current.Resources("C_Output018"), MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
+        Catch ex As Exception
+            C1MessageBox.Show(ex.Message, MsgT3 + "E3035", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        End Try
+    End Sub
+
     '改变表格宽度
     Private Sub SP2_DragCompleted(sender As Object, e As Primitives.DragCompletedEventArgs) Handles SP2.DragCompleted
         ClearCmdB()

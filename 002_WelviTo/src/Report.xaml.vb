@@ -405,7 +405,32 @@ Partial Public Class Report
     ''' 加载OLAP表
     ''' </summary>
     Private Sub LoadOlapView()
-
+        GridQY.Children.Clear()
+        Dim NSCOlapView As New SCOlapView
+        Dim Bar As New StackPanel
+        Dim Panel As New DockPanel
+        NSCOlapView.Tag = "OLAP"
+        ' The view's markup holds only LayoutRoot: its toolbar and data grid are made here.
+        Bar.Orientation = Orientation.Horizontal
+        Bar.Margin = New Thickness(4)
+        DockPanel.SetDock(Bar, Dock.Top)
+        For Each B As String() In {New String() {"B_Update", "刷新"}, New String() {"B_Olap", "分析"}, New String() {"B_OlapSearch", "查询"}, New String() {"B_Out", "导出"}}
+            Bar.Children.Add(New Button With {.Name = B(0), .Content = B(1), .Margin = New Thickness(2), .Padding = New Thickness(8, 2, 8, 2)})
+        Next
+        AddHandler CType(Bar.Children(0), Button).Click, AddressOf B_Update_Click
+        AddHandler CType(Bar.Children(1), Button).Click, AddressOf B_Olap_Click
+        AddHandler CType(Bar.Children(2), Button).Click, AddressOf B_OlapSearch_Click
+        AddHandler CType(Bar.Children(3), Button).Click, AddressOf B_Out_Click
+        OLAPG = New C1.WPF.DataGrid.C1DataGrid
+        OLAPG.IsReadOnly = True
+        OLAPG.CanUserFilter = True
+        OLAPG.CanUserGroup = True
+        AddHandler OLAPG.LoadedRowHeaderPresenter, AddressOf DataView_LoadedRowHeaderPresenter
+        Panel.Children.Add(Bar)
+        Panel.Children.Add(OLAPG)
+        NSCOlapView.LayoutRoot.Children.Add(Panel)
+        GridQY.Children.Add(NSCOlapView)
+        GC.Collect()
     End Sub
     ''' <summary>
     ''' 加载数据图表

@@ -24,8 +24,9 @@ Partial Public Class ReportView
             Me.ExcelView.EndEdit()
             If IsWF = True Then
                 ' Formula set 1 runs before saving. If it fails, nothing is saved and the view
-                ' stays open.
+                ' stays open, no longer busy.
                 If Me.ExeFormula(1, 7, "", "") = False Then
+                    SetBusy(False)
                     Exit Sub
                 End If
             End If
@@ -39,17 +40,21 @@ Partial Public Class ReportView
             End If
             If IsWF = True Then
                 ' Sets 6, 4, 3 and 2 run in this order after the save. The first failure stops the
-                ' rest and skips unlocking and closing.
+                ' rest and skips unlocking and closing; the form is no longer busy then.
                 If Me.ExeFormula(6, 7, "", "") = False Then
+                    SetBusy(False)
                     Exit Sub
                 End If
                 If Me.ExeFormula(4, 7, "", "") = False Then
+                    SetBusy(False)
                     Exit Sub
                 End If
                 If Me.ExeFormula(3, 7, "", "") = False Then
+                    SetBusy(False)
                     Exit Sub
                 End If
                 If Me.ExeFormula(2, 7, "", "") = False Then
+                    SetBusy(False)
                     Exit Sub
                 End If
             End If

@@ -125,6 +125,21 @@ Partial Public Class ReportView : Inherits UserControl
                             Return False
                         End If
                         '原流程代码
+                        ' The submitter ticks the next node's users in a department tree; ChildUserClose
+                        ' passes them to ExecNextNode with the node's parts that Rf carries.
+                        Dim Root As New C1TreeViewItem With {.Tag = "-1", .Header = Split(Para(2), "=")(1), .IsExpanded = True}
+                        SetUserTree(Root, DtDept, DtUsers)
+                        Rf.TreeField.Items.Add(Root)
+                        Rf.Nodes = Para : Rf.NodeProperty = Para1 : Rf.DP = Str6 : Rf.ID = ID : Rf.FDID = FDID
+                        Dim Fw As New C1Window
+                        Fw.Style = Application.Current.Resources("C1WindowStyle")
+                        Rf.w = Fw
+                        Fw.Content = Rf
+                        Fw.Header = Split(Para(2), "=")(1)
+                        Fw.ShowMaximizeButton = False : Fw.ShowMinimizeButton = False
+                        AddHandler Fw.Closed, AddressOf ChildUserClose
+                        Fw.CenterOnScreen()
+                        Fw.ShowModal()
                     Else
                         'else 9   
                         If Para2(1) = "起始" Then

@@ -127,6 +127,11 @@ Partial Public Class ReportView
                         Return False
                     End If
                 ElseIf T = 6 Then
+                    If ExecSCFormula(RI - 1, T, E, ChangeAddress, Rs) Then
+                    Else
+                        LoadPB.IsIndeterminate = False
+                        Return False
+                    End If
                 ElseIf T = 8 Then
                     If ExecCDFormula(RI - 1, T, E, ChangeAddress, Rs) Then
                     Else

@@ -182,7 +182,7 @@ Partial Public Class ReportView
     End Sub
 
     ''' <summary>
-    ''' Removes this screen's record lock and drops the reference to the refresh timer.
+    ''' Removes this screen's record lock and stops the timer that refreshes it.
     ''' </summary>
     Private Sub UnLockRecord()
         ClearCmdB()
@@ -194,6 +194,7 @@ Partial Public Class ReportView
         If Not DBER.ErrMsg = "" Then
             C1.WPF.C1MessageBox.Show(DBER.ErrMsg, MsgT3 & "E2104", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
         End If
+        If LockTimer IsNot Nothing Then LockTimer.Stop()
         LockTimer = Nothing
     End Sub
 

@@ -72,7 +72,18 @@ Partial Public Class ReportView
             C1MessageBox.Show(ex.Message, MsgT3 & "E2079")
         End Try
     End Sub
+    ''' <summary>
+    ''' Closed handler of the 指定 chooser (ChildField) that CreateNextNode opens: after OK, the
+    ''' ticked users go on to ExecNextNode with the node's parts the chooser carries.
+    ''' </summary>
     Private Sub ChildUserClose(sender As Object, e As EventArgs)
+        Dim Rf As ChildField = CType(sender, C1Window).Content
+        If Not Rf.IsOK Then Exit Sub
+        NextUID = ""
+        For Each TVI As C1.WPF.C1TreeViewItem In Rf.TreeField.Items
+            UserTreeClose(TVI)
+        Next
+        If NextUID <> "" Then ExecNextNode(NextUID, Rf.Nodes, Rf.NodeProperty, Rf.DP, Rf.ID, Rf.FDID)
     End Sub
     Private Sub UserTreeClose(TVI As C1.WPF.C1TreeViewItem)
         Dim II As Integer = 0

@@ -41,15 +41,7 @@ Partial Public Class ReportView
                 If IsWF Then
                     If Not IsCloseSave Then
                         C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_Add019"), KBModule.MsgT1,
-                                            C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
-                                            Sub(a As System.Windows.MessageBoxResult)
-                                                Select Case a
-                                                    Case MessageBoxResult.Yes
-                                                        NodeSubmit(6)
-                                                    Case Else
-
-                                                End Select
-                                            End Sub)
+                                            C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question, AddressOf R_Clos)
                     Else
                         NodeSubmit(6, True)
                     End If
@@ -58,30 +50,10 @@ Partial Public Class ReportView
                         If Not IsCloseSave Then
                             If MsgTip <> "" Then
                                 C1.WPF.C1MessageBox.Show(MsgTip, KBModule.MsgT1,
-                                            C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
-                                            Sub(a As System.Windows.MessageBoxResult)
-                                                Select Case a
-                                                    Case MessageBoxResult.Yes
-                                                        CloseEvent(6)
-                                                    Case MessageBoxResult.No
-                                                        CloseEvent(0)
-                                                    Case Else
-
-                                                End Select
-                                            End Sub)
+                                            C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question, AddressOf R_Clos1)
                             Else
                                 C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_Add020"), KBModule.MsgT1,
-                                            C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
-                                            Sub(a As System.Windows.MessageBoxResult)
-                                                Select Case a
-                                                    Case MessageBoxResult.Yes
-                                                        CloseEvent(6)
-                                                    Case MessageBoxResult.No
-                                                        CloseEvent(0)
-                                                    Case Else
-
-                                                End Select
-                                            End Sub)
+                                            C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question, AddressOf R_Clos1)
                             End If
 
                         Else
@@ -93,8 +65,8 @@ Partial Public Class ReportView
                     End If
                 End If
             Else
-                ' With IsCloseMsg set, a modified sheet is saved without asking, except when TYPE
-                ' is 3.
+                ' With IsCloseMsg set there is no prompt: a modified sheet (TYPE not 3) goes through
+                ' CloseEvent(6), which saves only in a workflow.
                 If IsModified And [TYPE] <> 3 Then
                     CloseEvent(6, False)
                 Else
@@ -107,6 +79,34 @@ Partial Public Class ReportView
             e.Cancel = True
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Answer to the close prompt of a workflow task (C_Add019), from WindowClose or B_Close:
+    ''' Yes (OK) submits the task and closes; anything else leaves the form open.
+    ''' </summary>
+    Private Sub R_Clos(ByVal a As System.Windows.MessageBoxResult)
+        Select Case a
+            Case MessageBoxResult.Yes, MessageBoxResult.OK
+                NodeSubmit(6)
+            Case Else
+
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Answer to the save-and-close prompt (MsgTip or C_Add020), from WindowClose or B_Close: Yes
+    ''' (OK) saves and closes, No closes without saving, Cancel leaves the form open.
+    ''' </summary>
+    Private Sub R_Clos1(ByVal a As System.Windows.MessageBoxResult)
+        Select Case a
+            Case MessageBoxResult.Yes, MessageBoxResult.OK
+                CloseEvent(6)
+            Case MessageBoxResult.No
+                CloseEvent(0)
+            Case Else
+
+        End Select
     End Sub
 
     Private Sub ExcelView_CellBeginEdit(ByVal sender As Object, ByVal e As SpreadsheetGear.Windows.Controls.CellBeginEditEventArgs) Handles ExcelView.CellBeginEdit
@@ -580,6 +580,8 @@ Partial Public Class ReportView
                             End If
                         End If
                     End If
+                    ' The checks passed and the field's cell is selected: the picture goes in as with B_Pic.
+                    InsertPic(sr)
                 End If
         End Select
 

@@ -108,7 +108,7 @@ Partial Public Class ReportView
                                 ElseIf DT = "图片型" Then
                                     If Range(FN).Cells(0, 0).Value IsNot Nothing Then
                                         Dim DrsImage = From DrImg In Ds.Tables("SYS_IMAGE").Rows
-                                                       Where DrImg("IMGNAME") = Range(FN).Cells(0, 0).Value.ToString
+                                                       Where DrImg("FILEID") = Range(FN).Cells(0, 0).Value.ToString
                                         If DrsImage.Count > 0 Then
                                             IB = DrsImage(0).Item("IMGDATA")
                                             TRS.Parameters.AddWithValue("@" & FN, IB)
@@ -340,7 +340,7 @@ Partial Public Class ReportView
                                         If Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value IsNot Nothing Then
                                             Dim ImgName As String = Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value.ToString
                                             Dim DrsImage = From DrImg In Ds.Tables("SYS_IMAGE").Rows
-                                                           Where DrImg("IMGNAME") = ImgName
+                                                           Where DrImg("FILEID") = ImgName
                                             If DrsImage.Count > 0 Then
                                                 IB = DrsImage(0).Item("IMGDATA")
                                                 TRS.Parameters.AddWithValue("@" & FN & k.ToString, IB)

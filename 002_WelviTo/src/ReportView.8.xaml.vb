@@ -338,7 +338,7 @@ Partial Public Class ReportView
     ''' 设置单元格默认下拉值
     ''' </summary>
     Private Function DIMArea() As Boolean
-        ' Fills defaults and drop-down lists for fields whose DIMID is not "无", under the same
+        ' Fills defaults and drop-down lists for fields whose DIMID is set (not "" or "无"), under the same
         ' workflow edit-list rule as EditArea. Returns False after showing a message on failure.
         Dim STaskField As String = ""
         Dim FieldName As String = ""
@@ -351,7 +351,7 @@ Partial Public Class ReportView
                 STaskField = GetTaskFieldList("Edit")
             End If
 
-            Dim M = From Row As System.Data.Wpf.Sqlite.DataRow In dt.Rows Where Row("DIMID") <> "无"
+            Dim M = From Row As System.Data.Wpf.Sqlite.DataRow In dt.Rows Where Row("DIMID") <> "无" AndAlso Row("DIMID") <> ""
             ExcelView.GetLock()
 
             For r = 1 To M.Count

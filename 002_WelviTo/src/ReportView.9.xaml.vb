@@ -31,44 +31,10 @@ Partial Public Class ReportView
         ' The button caption doubles as its state. Any other caption means the camera is showing,
         ' and the click switches it back.
         If B_Camera.Content = CStr(Application.Current.Resources("P_Add010")) Then
-            Dim Fs As Boolean
-            ExcelView.GetLock()
-            Dim o As Integer = ImgList.Count
-            For i As Integer = 1 To o
-                If Range(ImgList.Item(i)).Intersect(ExcelView.RangeSelection) IsNot Nothing Then
-                    B_Camera.Tag = ImgList.Item(i)
-                    Dim p As String = ExcelView.RangeSelection.Address
-                    Fs = True
-                    Exit For
-                End If
-            Next
-            If Fs = False Then
-                ' The lock is released before the modal message so the view is not left locked.
-                If ExcelView.ActiveWorkbookSet.HasLock = True Then ExcelView.ReleaseLock()
-                C1MessageBox.Show(Application.Current.Resources("C_Add081"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
-                Exit Sub
-            End If
-            ExcelView.ReleaseLock()
-            Dim Rows = From ROW As System.Data.Wpf.Sqlite.DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where ROW.Item("FIELDNAME") = B_Camera.Tag
-            If Rows.Count > 0 Then
-                If Rows(0).Item("ISEDIT") = False Then
-                    C1MessageBox.Show(Application.Current.Resources("C_Add082"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
-                    Exit Sub
-                End If
-                ' DTFI keeps its previous value when the field has no SYS_TABLEFIELD row.
-                DTFI = Rows(0).Item("DATATYPEID")
-            End If
-            If IsWF = True Then
-                Dim S1 As String = GetTaskFieldList("Edit")
-                If InStr(S1, "全部,", CompareMethod.Binary) = 0 Then
-                    ' The trailing comma stops a field name from matching a longer name that
-                    ' begins with it.
-                    If InStr(S1, B_Camera.Tag + ",", CompareMethod.Binary) = 0 Then
-                        C1MessageBox.Show(Application.Current.Resources("C_Add083"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
-                        Exit Sub
-                    End If
-                End If
-            End If
+            ' The checks B_Pic shares: the picture field under the selection, editable here.
+            Dim Pf As String = PicField()
+            If Pf = "" Then Exit Sub
+            B_Camera.Tag = Pf
         Else
             B_Camera.Content = CStr(Application.Current.Resources("P_Add010"))
             CameraVideo.Visibility = Visibility.Collapsed
@@ -283,6 +249,32 @@ Partial Public Class ReportView
         End Try
     End Sub
     Private Sub B_InsertRowS_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_InsertRowS.Click
+        ' The detail table (TABLETYPE 2) under the selection, with the checks InsertRow makes (NOTRC,
+        ' and in a workflow the "<table>I" right), is kept in TNA; ResultRows inserts the number of
+        ' rows the user gives.
+        Dim Rows As System.Data.Wpf.Sqlite.DataTable = Ds.Tables("SYS_TABLE")
+        Dim NotRC As Boolean
+        TNA = ""
+        ExcelView.GetLock()
+        For i As Integer = 1 To Rows.Rows.Count
+            If Rows.Rows(i - 1).Item("TABLETYPE") = 2 Then
+                Dim TN As String = Rows.Rows(i - 1).Item("TABLENAME").ToString
+                If ExcelView.ActiveWorkbook.Names(TN) IsNot Nothing AndAlso ExcelView.RangeSelection.Intersect(Range(TN)) IsNot Nothing Then
+                    TNA = TN
+                    NotRC = Rows.Rows(i - 1).Item("NOTRC")
+                    If IsWF = True AndAlso Split(GetTaskFieldList("Edit"), ",").Contains(TN & "I") = False Then NotRC = True
+                    Exit For
+                End If
+            End If
+        Next
+        ExcelView.ReleaseLock()
+        If TNA = "" Then
+            C1MessageBox.Show(Application.Current.Resources("C_Add076"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+        ElseIf NotRC = True Then
+            C1MessageBox.Show(Application.Current.Resources("C_Add077"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+        Else
+            AskText("请输入要插入的行数：", "1", Sub(V As String) ResultRows(V, MessageBoxResult.OK))
+        End If
     End Sub
     Private Sub ResultRows(ByVal input As String, ByVal result As MessageBoxResult)
         ' Empty input or Cancel returns without a message.
@@ -458,7 +450,7 @@ Partial Public Class ReportView
                         If MsgTip <> "" Then
                             C1.WPF.C1MessageBox.Show(MsgTip, MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf R_Clos1)
                         Else
-                            C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_Add020"), MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf R_Clos2)
+                            C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_Add020"), MsgT1, C1MessageBoxButton.OKCancel, C1MessageBoxIcon.Question, AddressOf R_Clos1)
                         End If
                     Else
                         CloseEvent(6, False)

@@ -98,7 +98,7 @@ Partial Public Class ReportView
                                         ' the key shown in the merged cell and this field name.
                                         ' The detail-table lookup below matches on the key only.
                                         Dim DVr = From item In Ds.Tables("SYS_IMAGE").Rows
-                                                  Where item("FORMFIELD") = Range(FL).Cells(0, 0).MergeArea.Cells(0, 0).Value And item("TABLEFIELD") = FL.ToString
+                                                  Where item("FILEID") = Range(FL).Cells(0, 0).MergeArea.Cells(0, 0).Value And item("FIELDNAME") = FL.ToString
                                         If DVr.Count > 0 Then
                                             ImgData = DVr(0)("IMGDATA") '将流返回给ImgData .Item(0)("IMGDATA") 为Sql里查找‘IMGDATA’字段所在的行信息
                                             Tr.Parameters.AddWithValue("@" & FL, ImgData)
@@ -304,7 +304,7 @@ Partial Public Class ReportView
                                             Dim FormField As String = Range(FL).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value.ToString
 
                                             Dim DVr = From item In Ds.Tables("SYS_IMAGE").Rows
-                                                      Where item("FORMFIELD") = FormField
+                                                      Where item("FILEID") = FormField
 
                                             If DVr.Count > 0 Then
                                                 ImgData = DVr(0)("IMGDATA") '将流返回给ImgData .Item(0)("IMGDATA") 为Sql里查找‘IMGDATA’字段所在的行信息

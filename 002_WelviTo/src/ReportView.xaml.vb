@@ -103,8 +103,8 @@ Partial Public Class ReportView
     Private WFEF As String
     Private NextNodes As IEnumerable(Of String)
     Private FlowLinks As IEnumerable(Of String)
-    ''| Operation sheet worksheet timer |''
-    Private LockTimer As New System.Windows.Threading.DispatcherTimer
+    ''| Operation sheet worksheet timer |'' (started with the record lock, by InsertData or LoadPage)
+    Private LockTimer As System.Windows.Threading.DispatcherTimer
 
     ''| List |''
     Private ListYN As Boolean

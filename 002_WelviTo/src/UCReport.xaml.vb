@@ -88,7 +88,7 @@ Partial Public Class Report
                     ElseIf ChildView.Tag = "OLAP" Then
                         Dim dv As SCOlapView = ChildView
                         If CER.ReaderResult.Rows(i - 1).Item("REPORTOUT") = False Then
-
+                            CType(LogicalTreeHelper.FindLogicalNode(dv, "B_Out"), Button).Visibility = Windows.Visibility.Collapsed
                         End If
                     ElseIf ChildView.Tag = "CHART" Then
                         Dim dv As SCChartView = ChildView

@@ -48,6 +48,13 @@ Namespace C1.WPF.DataGrid
                 _name = value
             End Set
         End Property
+        ''' <summary>The column's header on screen (Nothing until it has loaded).</summary>
+        Public ReadOnly Property HeaderPresenter As ContentControl
+            Get
+                Return HeaderPresenterValue
+            End Get
+        End Property
+        Friend HeaderPresenterValue As ContentControl
         ''' <summary>Position in the grid's Columns.</summary>
         Public ReadOnly Property Index As Integer
             Get

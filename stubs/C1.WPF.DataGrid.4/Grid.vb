@@ -713,7 +713,9 @@ Namespace C1.WPF.DataGrid
             If _headerBackground IsNot Nothing Then st.Setters.Add(New Setter(BackgroundProperty, _headerBackground))
             st.Setters.Add(New EventSetter(LoadedEvent, New RoutedEventHandler(Sub(s, e)
                                                                                    Dim col = TryCast(DirectCast(s, DataGridColumnHeader).Column, CellColumn)
-                                                                                   If col IsNot Nothing Then RaiseEvent LoadedColumnHeaderPresenter(Me, New DataGridColumnEventArgs(col.Owner))
+                                                                                   If col Is Nothing Then Return
+                                                                                   col.Owner.HeaderPresenterValue = DirectCast(s, DataGridColumnHeader)
+                                                                                   RaiseEvent LoadedColumnHeaderPresenter(Me, New DataGridColumnEventArgs(col.Owner))
                                                                                End Sub)))
             Inner.ColumnHeaderStyle = st
         End Sub
