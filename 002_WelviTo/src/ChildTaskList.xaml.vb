@@ -142,13 +142,13 @@ Public Class ChildTaskList
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2" & S1 & S2 & ";"
                 ' This count has no user filter, so it is the pending total over all users shown
                 ' on R5.
-                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2
+                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2 & ";"
             ElseIf R2.IsChecked Then
                 SQL = "SELECT ID,RID,RRID,CONVERT(VARCHAR(100), SDATE,20) AS SDATE,CONVERT(VARCHAR(100), TDATE,20) AS TDATE,DP,USERNAME,NN,ISUNDO,ISREDO,NID,BACKREMARK,'' AS AGENTUSER FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=" & Type.ToString & S1 & S2 & " ORDER BY SDATE DESC;"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.UUID LIKE '%" & QTUID & ",%' AND  NT=0" & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2 AND TDATE >= DATEADD(d,-7,GETDATE())" & S1 & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2" & S1 & S2 & ";"
-                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2
+                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2 & ";"
 
             ElseIf R3.IsChecked Then
                 ' Only the done views select AUNAME. R1 and R2 return an empty AGENTUSER, which is
@@ -157,19 +157,19 @@ Public Class ChildTaskList
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.UUID LIKE '%" & QTUID & ",%' AND  NT=0" & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=1" & S1 & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2" & S1 & S2 & ";"
-                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2
+                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2 & ";"
             ElseIf R4.IsChecked Then
                 SQL = "SELECT ID,RID,RRID,CONVERT(VARCHAR(100), SDATE,20) AS SDATE,CONVERT(VARCHAR(100), TDATE,20) AS TDATE,DP,USERNAME,NN,ISUNDO,ISREDO,NID,BACKREMARK,AUNAME AS AGENTUSER FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=" & Type.ToString & S1 & S2 & " ORDER BY SDATE DESC;"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.UUID LIKE '%" & QTUID & ",%' AND  NT=0" & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=1" & S1 & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2 AND TDATE >= DATEADD(d,-7,GETDATE())" & S1 & S2 & ";"
-                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2
+                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE NT=0" & S2 & ";"
             ElseIf R5.IsChecked Then
                 ' This statement has no user filter: every pending row, narrowed only by S2.
                 SQL = "SELECT ID,RID,RRID,CONVERT(VARCHAR(100), SDATE,20) AS SDATE,CONVERT(VARCHAR(100), TDATE,20) AS TDATE,DP,USERNAME,NN,ISUNDO,ISREDO,NID,BACKREMARK,AUNAME AS AGENTUSER FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE " & " NT=" & Type.ToString & S2 & " ORDER BY SDATE DESC;"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.UUID LIKE '%" & QTUID & ",%' AND  NT=0" & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=1" & S1 & S2 & ";"
-                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2 AND TDATE >= DATEADD(d,-7,GETDATE())" & S1 & S2 & ""
+                SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2 AND TDATE >= DATEADD(d,-7,GETDATE())" & S1 & S2 & ";"
                 SQL &= "SELECT COUNT(ID) FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_FLOWDETAIL.PUID=SYS_USER.UUID WHERE SYS_FLOWDETAIL.TUID = '" & QTUID & "' AND  NT=2" & S1 & S2 & ";"
             End If
 
@@ -319,7 +319,9 @@ Public Class ChildTaskList
         End If
     End Sub
     Private Sub EditTask()
-
+        ' The home page's task routine: checks, node lock and the task window. The list reloads
+        ' when that window closes.
+        Home.EditTask(GridTask.SelectedItem, Sub() B_Refresh_Click(B_Refresh, New RoutedEventArgs()))
     End Sub
 #Region "恢复、撤销"
     ''' <summary>
@@ -351,8 +353,46 @@ Public Class ChildTaskList
             C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_TASK036"), MsgT1, C1.WPF.C1MessageBoxButton.YesNo, C1.WPF.C1MessageBoxIcon.Question, Sub(M As Integer) UndoNode(M))
         End If
     End Sub
+    ''' <summary>
+    ''' Withdraws the selected pending task (Type is the answer, 6 = Yes): it is closed without
+    ''' being passed on and moves to the done list of the current user, where B_Redo restores it.
+    ''' A task that is done, or that someone holds open, is refused.
+    ''' </summary>
     Private Sub UndoNode(Type As Integer)
-
+        If Type <> 6 Then Exit Sub
+        Dim FDID As String = GridTask.SelectedItem.Item("ID").ToString
+        ClearCmdB()
+        CmdB.CommandText = "SELECT NT,ISLOCK,USERNAME FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_USER.UUID = SYS_FLOWDETAIL.LUID WHERE ID=@ID"
+        CmdB.Parameters.AddWithValue("@ID", FDID)
+        CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
+        CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.Reader
+        Dim CmdR As Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
+        If CmdR.ErrMsg <> "" Then
+            C1.WPF.C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+            Exit Sub
+        ElseIf CmdR.ReaderResult.Rows.Count = 0 Then
+            C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_TASK054"), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
+            Exit Sub
+        ElseIf CmdR.ReaderResult.Rows(0).Item("NT") = 2 Then
+            C1.WPF.C1MessageBox.Show("已办任务不能撤销！", MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
+            Exit Sub
+        ElseIf CmdR.ReaderResult.Rows(0).Item("ISLOCK") = True Then
+            C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_HOME021") & CmdR.ReaderResult.Rows(0).Item("USERNAME").ToString & Application.Current.Resources("C_HOME022"), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        ClearCmdB()
+        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID=@TUID,TDATE=" & GetDateTimeFormat() & " WHERE ID=@ID"
+        CmdB.Parameters.AddWithValue("@TUID", UUID)
+        CmdB.Parameters.AddWithValue("@ID", FDID)
+        CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
+        CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.NonQuery
+        CmdR = CmdB.Execute()
+        If CmdR.ErrMsg = "" Then
+            C1.WPF.C1MessageBox.Show("撤销成功！", MsgT1, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
+            B_Refresh_Click(B_Refresh, New RoutedEventArgs())
+        Else
+            C1.WPF.C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+        End If
     End Sub
 
     Private Sub B_Redo_Click(sender As Object, e As RoutedEventArgs) Handles B_Redo.Click
@@ -368,8 +408,39 @@ Public Class ChildTaskList
             C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_TASK044"), MsgT1, C1.WPF.C1MessageBoxButton.YesNo, C1.WPF.C1MessageBoxIcon.Question, AddressOf RedoNode)
         End If
     End Sub
+    ''' <summary>
+    ''' Restores the selected done task (Type is the answer, 6 = Yes) to the read list of the user
+    ''' who closed it. Only a task nothing was passed on from (a withdrawn one, or the last step of
+    ''' a flow) can be restored; PID is matched as in Home.EditTask.
+    ''' </summary>
     Private Sub RedoNode(Type As Integer)
-
+        If Type <> 6 Then Exit Sub
+        Dim FDID As String = GridTask.SelectedItem.Item("ID").ToString
+        ClearCmdB()
+        CmdB.CommandText = "SELECT COUNT(ID) FROM SYS_FLOWDETAIL WHERE PID LIKE @PID"
+        CmdB.Parameters.AddWithValue("@PID", "%" & FDID & "%")
+        CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
+        CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.Reader
+        Dim CmdR As Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
+        If CmdR.ErrMsg <> "" Then
+            C1.WPF.C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+            Exit Sub
+        ElseIf CmdR.ReaderResult.Rows(0).Item(0) > 0 Then
+            C1.WPF.C1MessageBox.Show("该任务已流转到下一步，不能恢复！", MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
+        ClearCmdB()
+        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=1,TDATE=NULL WHERE ID=@ID AND NT=2"
+        CmdB.Parameters.AddWithValue("@ID", FDID)
+        CmdB.CommandType = Wpf.Sqlite.DbCommandType.Text
+        CmdB.ExecuteType = Wpf.Sqlite.DbExecuteType.NonQuery
+        CmdR = CmdB.Execute()
+        If CmdR.ErrMsg = "" Then
+            C1.WPF.C1MessageBox.Show("恢复成功！", MsgT1, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Information)
+            B_Refresh_Click(B_Refresh, New RoutedEventArgs())
+        Else
+            C1.WPF.C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+        End If
     End Sub
 #End Region
 
@@ -449,7 +520,12 @@ Public Class ChildTaskList
     End Sub
     '==========================结束====================================
     Private Sub B_View_Click(sender As Object, e As RoutedEventArgs) Handles B_View.Click
-
+        ' Shows the selected task's record read-only (ReportView TYPE 3); its node is not locked.
+        If GridTask.SelectedItem Is Nothing Then
+            C1.WPF.C1MessageBox.Show("请先选择要查看的任务！", MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
+        Else
+            Home.OpenTask("3", CStr(Application.Current.Resources("C_Add053")), GridTask.SelectedItem, Sub() B_Refresh_Click(B_Refresh, New RoutedEventArgs()))
+        End If
     End Sub
 
     Public Sub B_Refresh_Click(sender As Object, e As RoutedEventArgs) Handles B_Refresh.Click

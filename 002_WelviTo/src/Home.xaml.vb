@@ -24,7 +24,7 @@ Partial Public Class Home
     ''' becomes O''Neil. Convert.ToString turns Nothing into an empty string, so a missing value
     ''' becomes ''.
     ''' </summary>
-    Private Function SqlStr(ByVal Value As Object) As String
+    Private Shared Function SqlStr(ByVal Value As Object) As String
         Return Replace(Convert.ToString(Value), "'", "''")
     End Function
 
@@ -371,9 +371,10 @@ Partial Public Class Home
 
 #Region "工作信息"
     Private Sub TASK_B_Max_MouseLeftButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
+        MoreTask()
     End Sub
     Private Sub MoreTaskItem_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-
+        MoreTask()
     End Sub
     Private Sub MoreTask()
         ' At most one task-list window is open at a time. The Closed handler resets ChildTL so the
@@ -455,7 +456,7 @@ Partial Public Class Home
     Private Sub EditTaskItem_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         EditTask()
     End Sub
-    Private Sub UpdateNodeLock(ByVal LockType As String, ByVal FDID As String)
+    Private Shared Sub UpdateNodeLock(ByVal LockType As String, ByVal FDID As String)
         ClearCmdB()
         ' Writes the lock flag and the current user as locker for this one detail row. No result
         ' is checked.
@@ -465,13 +466,20 @@ Partial Public Class Home
     End Sub
     '编辑工作任务
     Private Sub EditTask()
-        If PT.SelectedItem Is Nothing Then
+        ' Saved so LoadTask can reselect this row after the task window closes.
+        SI = PT.SelectedIndex
+        EditTask(PT.SelectedItem, AddressOf LoadTask)
+    End Sub
+    ''' <summary>
+    ''' Handles the task row Task (its ID, RID and RRID) for this page and for ChildTaskList: the
+    ''' checks, the node lock, then the task window. Reload runs when that window closes.
+    ''' </summary>
+    Friend Shared Sub EditTask(ByVal Task As Object, ByVal Reload As Action)
+        If Task Is Nothing Then
             C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_HOME020"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Return
         End If
-        ' Saved so LoadTask can reselect this row after the task window closes.
-        SI = PT.SelectedIndex
-        Dim FDID As String = PT.SelectedItem.Item("ID").ToString '获取工作流明细ID
+        Dim FDID As String = Task.Item("ID").ToString '获取工作流明细ID
         ClearCmdB()
         ' Four result sets in one batch:
         SQL = "SELECT RRID,NID,ISLOCK,USERNAME,EXECMODE FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_USER.UUID = SYS_FLOWDETAIL.LUID WHERE ID='" & SqlStr(FDID) & "';"
@@ -571,47 +579,7 @@ Partial Public Class Home
 
                     ' The lock is written only after every refusal check above has passed.
                     UpdateNodeLock("1", FDID) '锁定节点
-                    '加载节点模板启动页
-                    Dim NewReportW As New C1.WPF.C1Window
-                    Dim JSLjiashi As New ReportView '加载节点模板
-                    NewReportW.Style = Application.Current.Resources("C1WindowStyle")
-                    Dim TaskRID As String = PT.SelectedItem.Item("RID").ToString
-                    Dim TaskRRID1 As String = PT.SelectedItem.Item("RRID").ToString
-                    Dim FDID2 As String = PT.SelectedItem.Item("ID").ToString '获取工作流明细ID
-                    ' GetWindowWH yields width, height, a show-maximize flag and a title suffix,
-                    ' in that order. A width and height of 0 x 0 falls back to 900 x 600.
-                    Dim StrWH() As String = GetWindowWH(TaskRID)
-                    Dim WinWidth As Integer = StrWH(0)
-                    Dim WinHeight As Integer = StrWH(1)
-                    If WinWidth = 0 And WinHeight = 0 Then
-                        WinWidth = 900
-                        WinHeight = 600
-                    End If
-                    If StrWH.Length <> 4 Then
-                        C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_HOME028"), MsgT3 & "E0047", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
-                        Return
-                    End If
-                    JSLjiashi.TYPE = "2"
-                    JSLjiashi.RID = TaskRID
-                    JSLjiashi.ID = TaskRRID1
-                    JSLjiashi.FDID = FDID2
-                    JSLjiashi.B_Close.Visibility = Visibility.Collapsed
-                    JSLjiashi.JM = "1"
-                    JSLjiashi.W = NewReportW
-                    NewReportW.Content = JSLjiashi
-                    NewReportW.CenterOnScreen()
-                    NewReportW.Width = WinWidth
-                    NewReportW.Height = WinHeight
-                    NewReportW.ShowMaximizeButton = StrWH(2)
-                    NewReportW.IsActive = True
-                    ' Resizing is allowed exactly when the maximize button is shown.
-                    NewReportW.IsResizable = NewReportW.ShowMaximizeButton
-                    NewReportW.Header = CStr(Application.Current.Resources("C_HOME029")) & "-" & StrWH(3).ToString
-                    AddHandler NewReportW.WindowStateChanged, AddressOf WindowStateChanged
-                    AddHandler NewReportW.Closed, AddressOf MTBClosed
-                    ' Closing reloads the task list; SI then reselects the row that was opened.
-                    AddHandler NewReportW.Closed, Sub(s1 As Object, e1 As EventArgs) LoadTask() '在窗口关闭时刷新任务
-                    NewReportW.Show()
+                    OpenTask("2", CStr(Application.Current.Resources("C_HOME029")), Task, Reload)
                 End If
             End If
         Else
@@ -619,10 +587,57 @@ Partial Public Class Home
         End If
     End Sub
     ''' <summary>
+    ''' Opens the record of the task row Task in ReportView with the given TYPE (2 handles the task,
+    ''' 3 only shows it), in a window sized by GetWindowWH. Reload runs when the window closes.
+    ''' </summary>
+    Friend Shared Sub OpenTask(ByVal TYPE As String, ByVal Header As String, ByVal Task As Object, ByVal Reload As Action)
+        '加载节点模板启动页
+        Dim NewReportW As New C1.WPF.C1Window
+        Dim JSLjiashi As New ReportView '加载节点模板
+        NewReportW.Style = Application.Current.Resources("C1WindowStyle")
+        Dim TaskRID As String = Task.Item("RID").ToString
+        Dim TaskRRID1 As String = Task.Item("RRID").ToString
+        Dim FDID2 As String = Task.Item("ID").ToString '获取工作流明细ID
+        ' GetWindowWH yields width, height, a show-maximize flag and a title suffix,
+        ' in that order. A width and height of 0 x 0 falls back to 900 x 600.
+        Dim StrWH() As String = GetWindowWH(TaskRID)
+        Dim WinWidth As Integer = StrWH(0)
+        Dim WinHeight As Integer = StrWH(1)
+        If WinWidth = 0 And WinHeight = 0 Then
+            WinWidth = 900
+            WinHeight = 600
+        End If
+        If StrWH.Length <> 4 Then
+            C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_HOME028"), MsgT3 & "E0047", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            Return
+        End If
+        JSLjiashi.TYPE = TYPE
+        JSLjiashi.RID = TaskRID
+        JSLjiashi.ID = TaskRRID1
+        JSLjiashi.FDID = FDID2
+        JSLjiashi.B_Close.Visibility = Visibility.Collapsed
+        JSLjiashi.JM = "1"
+        JSLjiashi.W = NewReportW
+        NewReportW.Content = JSLjiashi
+        NewReportW.CenterOnScreen()
+        NewReportW.Width = WinWidth
+        NewReportW.Height = WinHeight
+        NewReportW.ShowMaximizeButton = StrWH(2)
+        NewReportW.IsActive = True
+        ' Resizing is allowed exactly when the maximize button is shown.
+        NewReportW.IsResizable = NewReportW.ShowMaximizeButton
+        NewReportW.Header = Header & "-" & StrWH(3).ToString
+        AddHandler NewReportW.WindowStateChanged, AddressOf WindowStateChanged
+        AddHandler NewReportW.Closed, AddressOf MTBClosed
+        ' Closing reloads the task list; SI then reselects the row that was opened.
+        AddHandler NewReportW.Closed, Sub(s1 As Object, e1 As EventArgs) Reload() '在窗口关闭时刷新任务
+        NewReportW.Show()
+    End Sub
+    ''' <summary>
     ''' Splits the workflow text at "|" and keeps entries containing TJ. The result is lazy, so each
     ''' Count or index call re-scans the text.
     ''' </summary>
-    Private Function GetNodeLink(ByVal TJ As String, ByVal FlowText As String) As IEnumerable(Of String)
+    Private Shared Function GetNodeLink(ByVal TJ As String, ByVal FlowText As String) As IEnumerable(Of String)
         '查询所有走向当前节点的连线
         Return Split(FlowText, "|").Where(Function(NodeLink) NodeLink.Contains(TJ))
     End Function

@@ -108,7 +108,7 @@ Public Module KBModule
 
     ''' <summary>
     ''' Whether the logged-in user may design, copy or delete the template: the administrator, or a
-    ''' user named in the template's designer list SYS_TEMPLATE.UUID.
+    ''' user named in the designer list (UUID) of the template, whatever its kind.
     ''' </summary>
     Public Function GetTempUID(ByVal RID As String) As Boolean
         If UUID = "" Then Return False

@@ -186,9 +186,29 @@ Public Class MainWindow
                                      MainFrame.Navigate(New Uri("/WelviTo;component/Report.xaml", UriKind.Relative))
                                  End If
                                  If TaskPop.Visibility = 0 Then
+                                     NewTaskPoll()
                                  End If
                              End Sub
         C.ShowModal()
+    End Sub
+
+    ''' <summary>
+    ''' The new-task check: counts the user's pending tasks (NT=0) that the task list has not yet
+    ''' marked read in SYS_FLOWREAD. With any, PopTip shows and NewTaskTimer makes TaskPop blink.
+    ''' It uses a command of its own, so a poll never replaces CmdB under other code.
+    ''' </summary>
+    Private Sub NewTaskPoll()
+        Dim Cmd As New DbCommand
+        Cmd.CommandText = "SELECT COUNT(ID) FROM SYS_FLOWDETAIL WHERE UUID LIKE @TUID AND NT=0 AND ID NOT IN (SELECT FDID FROM SYS_FLOWREAD WHERE UUID=@UUID)"
+        Cmd.Parameters.AddWithValue("@TUID", "%" & UUID & ",%")
+        Cmd.Parameters.AddWithValue("@UUID", UUID)
+        Cmd.CommandType = DbCommandType.Text
+        Cmd.ExecuteType = DbExecuteType.Reader
+        Dim CmdR As DbCommandExecuteResult = Cmd.Execute()
+        If CmdR.ErrMsg = "" AndAlso CmdR.ReaderResult.Rows(0).Item(0) > 0 Then
+            PopTip.Visibility = Windows.Visibility.Visible
+            NewTaskTimer.Start()
+        End If
     End Sub
 
     Private Sub LoadTitle()
@@ -296,6 +316,7 @@ Public Class MainWindow
                                                                         F.Header = CStr(Application.Current.Resources("C_HOME014"))
                                                                         F.CenterOnScreen()
                                                                         AddHandler F.Closed, Sub(s6, e6)
+                                                                                                 ChildTL = Nothing
                                                                                              End Sub
                                                                         F.Show()
                                                                         NewTaskTimer.Stop()
@@ -310,6 +331,7 @@ Public Class MainWindow
                                  }
                         AddHandler task.Tick, New System.EventHandler(Sub(s2, e2)
                                                                           If UUID <> "" And TaskPop.Tag <> 3 Then
+                                                                              NewTaskPoll()
                                                                           End If
                                                                       End Sub)
                         task.Start()

@@ -185,7 +185,7 @@ Partial Public Class Report
                                                                                                       ' neighbours.
                                                                                                       For i As Integer = 1 To mDV.DataView.Viewport.Rows.Count
                                                                                                           Dim R As DataRow = mDV.DataView.Viewport.Rows(i - 1).DataItem
-                                                                                                          SQLstr = "update " & GetTempUID(RID) & " set SEQ='" & (i * 100).ToString & "' where ID='" & R("ID").ToString.Replace("'", "''") & "'"
+                                                                                                          SQLstr = "update " & MainTable & " set SEQ='" & (i * 100).ToString & "' where ID='" & R("ID").ToString.Replace("'", "''") & "'"
                                                                                                           ClearCmdB()
                                                                                                           CmdB.CommandText = SQLstr
                                                                                                           CmdB.CommandType = DbCommandType.Text

@@ -1,0 +1,108 @@
+''' <summary>
+''' One entry of a stored workflow text (SYS_WORKFLOW.FW): entries are separated by "|" and their
+''' parts by "▲". A node entry holds "Type=Node"; its part 1 is "ID=&lt;node id&gt;", part 2
+''' "&lt;key&gt;=&lt;name&gt;" and part 8 the node's "△"-separated settings, as ReportView and Home
+''' read them. A link entry's part 1 is "Src=&lt;node id&gt;", part 2 "Dst=&lt;node id&gt;" and
+''' part 3 its condition. ChildWorkFlow keeps a node's place in parts "Left=", "Top=", "Width=" and
+''' "Height=" after part 8. Every other part keeps its text.
+''' </summary>
+Public Class WorkFlowEntry
+    Public Parts As List(Of String)
+
+    Public Sub New(ByVal Text As String)
+        Parts = Split(Text, "▲").ToList()
+    End Sub
+
+    ''' <summary>
+    ''' The entries of FW in their order; an empty text has none.
+    ''' </summary>
+    Public Shared Function Parse(ByVal FW As String) As List(Of WorkFlowEntry)
+        If String.IsNullOrEmpty(FW) Then Return New List(Of WorkFlowEntry)
+        Return Split(FW, "|").Select(Function(Text) New WorkFlowEntry(Text)).ToList()
+    End Function
+
+    ''' <summary>
+    ''' The workflow text of Entries, in their order.
+    ''' </summary>
+    Public Shared Function Compose(ByVal Entries As IEnumerable(Of WorkFlowEntry)) As String
+        Return Join(Entries.Select(Function(Entry) Entry.ToString()).ToArray(), "|")
+    End Function
+
+    Public Overrides Function ToString() As String
+        Return Join(Parts.ToArray(), "▲")
+    End Function
+
+    Public ReadOnly Property IsNode As Boolean
+        Get
+            Return ToString().Contains("Type=Node")
+        End Get
+    End Property
+
+    Public ReadOnly Property IsLink As Boolean
+        Get
+            Return Not IsNode AndAlso Parts.Count > 2 AndAlso Parts(1).StartsWith("Src=") AndAlso Parts(2).StartsWith("Dst=")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The text after the first "=" of part Index; "" when the part is missing.
+    ''' </summary>
+    Public Function GetValue(ByVal Index As Integer) As String
+        If Index >= Parts.Count Then Return ""
+        Return Mid(Parts(Index), InStr(Parts(Index), "=") + 1)
+    End Function
+
+    ''' <summary>
+    ''' Replaces the text after the first "=" of part Index, keeping its key.
+    ''' </summary>
+    Public Sub SetValue(ByVal Index As Integer, ByVal Value As String)
+        Parts(Index) = Left(Parts(Index), InStr(Parts(Index), "=")) & Value
+    End Sub
+
+    ''' <summary>
+    ''' A link's condition: part 3 as it stands, "" when there is none.
+    ''' </summary>
+    Public Property Condition As String
+        Get
+            Return If(Parts.Count > 3, Parts(3), "")
+        End Get
+        Set(ByVal Value As String)
+            While Parts.Count < 4
+                Parts.Add("")
+            End While
+            Parts(3) = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The number in the part "Key=n" (outside parts 0 to 2 and 8); Nothing when there is none.
+    ''' </summary>
+    Public Function GetNumber(ByVal Key As String) As Double?
+        Dim I As Integer = IndexOf(Key)
+        Dim N As Double
+        If I < 0 OrElse Not Double.TryParse(GetValue(I), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, N) Then Return Nothing
+        Return N
+    End Function
+
+    ''' <summary>
+    ''' Writes "Key=n" (n rounded): in place, or after the settings of part 8.
+    ''' </summary>
+    Public Sub SetNumber(ByVal Key As String, ByVal Value As Double)
+        Dim I As Integer = IndexOf(Key)
+        If I < 0 Then
+            While Parts.Count < 9
+                Parts.Add("")
+            End While
+            Parts.Add(Key & "=")
+            I = Parts.Count - 1
+        End If
+        SetValue(I, CLng(Math.Round(Value)).ToString(Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    Private Function IndexOf(ByVal Key As String) As Integer
+        For I As Integer = 3 To Parts.Count - 1
+            If I <> 8 AndAlso Parts(I).StartsWith(Key & "=") Then Return I
+        Next
+        Return -1
+    End Function
+End Class
