@@ -62,9 +62,9 @@ Partial Public Class ChildDeptUser
     End Sub
 
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles OKButton.Click
-        ' The result is Uid followed by ",UUID" for each ticked user, in tree order. For example,
-        ' two ticked users a and b give "Uid,a,b".
-        T_Warrant.Text = Me.Uid
+        ' The result is the user's UUID followed by ",UUID" for each ticked user, in tree order. For example,
+        ' two ticked users a and b give "UUID,a,b".
+        T_Warrant.Text = UUID
         For Each Tt As C1.WPF.C1TreeViewItem In TV.Items
             If Tt.HasItems Then
                 CheckUserID(Tt)

@@ -473,10 +473,10 @@ Partial Public Class ChildPurview
     Private Sub LoadUser()
         Try
             ClearCmdB()
-            ' Every other user is listed unless IsBrUser is True and Uid differs from the fixed
+            ' Every other user is listed unless IsBrUser is True and UUID differs from the fixed
             ' UUID. In that case only users whose ADDUID is the current UUID are listed. The
             ' edited user is always left out.
-            If IsBrUser = False Or Uid = "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then
+            If IsBrUser = False Or UUID = "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then
                 ' XZ starts as the string 'FALSE' so the grid has a selection column for each
                 ' user.
                 CmdB.CommandText = "SELECT 'FALSE' AS XZ,USERNAME,UUID FROM SYS_USER WHERE UUID<>'" & UGID & "' ORDER BY SEQ"

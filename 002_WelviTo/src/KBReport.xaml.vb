@@ -203,7 +203,7 @@ Partial Public Class Report
                 Tvi.Tag = Ds.Tables("SYS_GROUP").Rows(i - 1)("GID") + "G"
                 ' An ISEXPANDED value of 1 shows the group collapsed. Any other value leaves it
                 ' expanded.
-                If Ds.Tables("SYS_GROUP").Rows(i - 1)("ISEXPANDED") = 1 Then
+                If Ds.Tables("SYS_GROUP").Rows(i - 1)("ISEXPANDED") = True Then
                     Tvi.IsExpanded = False
                 End If
                 Tvi.IsTabStop = True
@@ -274,7 +274,7 @@ Partial Public Class Report
             Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID)
         Else
             ' Users who are not designers see only templates that are enabled.
-            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID And x("ISENABLE") = 1)
+            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID And x("ISENABLE") = True)
         End If
 
         Dim TVCount As Integer = Query.Count

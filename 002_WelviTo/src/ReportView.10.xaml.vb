@@ -293,8 +293,8 @@ Partial Public Class ReportView
             CmdB.Parameters.AddWithValue("@WFID", WFID)
             CmdB.Parameters.AddWithValue("@NT", 1)
             ' UID keeps a trailing comma, while TUID holds the bare user id.
-            CmdB.Parameters.AddWithValue("@UID", Uid & ",")
-            CmdB.Parameters.AddWithValue("@TUID", Uid)
+            CmdB.Parameters.AddWithValue("@UID", UUID & ",")
+            CmdB.Parameters.AddWithValue("@TUID", UUID)
             CmdB.Parameters.AddWithValue("@PUID", "")
             CmdB.Parameters.AddWithValue("@RID", RID)
             CmdB.Parameters.AddWithValue("@RRID", RRID)

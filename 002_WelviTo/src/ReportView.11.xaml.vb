@@ -144,10 +144,10 @@ Partial Public Class ReportView : Inherits UserControl
                         'else 9   
                         If Para2(1) = "起始" Then
                             NextUID = GetStartUID() + ","  '取得起始节点上的人员iD
-                            If NextUID = "," Then NextUID = Me.Uid + NextUID
+                            If NextUID = "," Then NextUID = UUID + NextUID
                             ExecNextNode(NextUID, Para, Para1, Str6, ID, FDID)  '新：传递人员ID与
                         ElseIf Para2(1) = "上步" Then
-                            NextUID = Me.Uid + "," '取得上步人员ID
+                            NextUID = UUID + "," '取得上步人员ID
                             ExecNextNode(NextUID, Para, Para1, Str6, ID, FDID)   '新：传递人员ID
                         ElseIf Para2(1) = "人员" Then
                             Para2 = Split(Para1(12), "=")
@@ -179,9 +179,9 @@ Partial Public Class ReportView : Inherits UserControl
                     'else 8
                     ClearCmdB()
                     If AUID = "" Then
-                        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(Me.Uid, "'", "''") + "',TDATE=" + GetDateTimeFormat() + " WHERE ID='" + Replace(FDID, "'", "''") + "'"
+                        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(UUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + " WHERE ID='" + Replace(FDID, "'", "''") + "'"
                     Else
-                        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(AUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + ",AUID='" + Replace(Me.Uid, "'", "''") + "',AUNAME='" + Replace(UserName, "'", "''") + "' WHERE ID='" + Replace(FDID, "'", "''") + "'"
+                        CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(AUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + ",AUID='" + Replace(UUID, "'", "''") + "',AUNAME='" + Replace(UserName, "'", "''") + "' WHERE ID='" + Replace(FDID, "'", "''") + "'"
                     End If
                     CmdB.CommandType = DbCommandType.Text
                     CmdB.ExecuteType = DbExecuteType.NonQuery
@@ -195,9 +195,9 @@ Partial Public Class ReportView : Inherits UserControl
         Else '没有下一处理节点
             ClearCmdB()
             If AUID = "" Then  '如果是起始步
-                CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(Me.Uid, "'", "''") + "',TDATE=" + GetDateTimeFormat() + " WHERE ID='" + Replace(FDID, "'", "''") + "'"
+                CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(UUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + " WHERE ID='" + Replace(FDID, "'", "''") + "'"
             Else
-                CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(AUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + ",AUID='" + Replace(Me.Uid, "'", "''") + "',AUNAME='" + Replace(UserName, "'", "''") + "' WHERE ID='" + Replace(FDID, "'", "''") + "'"
+                CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=2,TUID='" + Replace(AUID, "'", "''") + "',TDATE=" + GetDateTimeFormat() + ",AUID='" + Replace(UUID, "'", "''") + "',AUNAME='" + Replace(UserName, "'", "''") + "' WHERE ID='" + Replace(FDID, "'", "''") + "'"
             End If
             CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.NonQuery

@@ -101,9 +101,9 @@ Partial Public Class ReportView
     Private Sub NodeStatus()
         ClearCmdB()
         If AUID = "" Then
-            CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=1,TUID='" & Me.Uid & "' WHERE ID='" & FDID & "'"
+            CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=1,TUID='" & UUID & "' WHERE ID='" & FDID & "'"
         Else
-            CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=1,TUID='" & AUID & "',AUID='" & Me.Uid & "',AUNAME='" & Replace(UserName, "'", "''") & "' WHERE ID='" & FDID & "'"
+            CmdB.CommandText = "UPDATE SYS_FLOWDETAIL SET NT=1,TUID='" & AUID & "',AUID='" & UUID & "',AUNAME='" & Replace(UserName, "'", "''") & "' WHERE ID='" & FDID & "'"
         End If
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.NonQuery

@@ -61,8 +61,8 @@ Partial Public Class ReportView
     Private FileType, DTFI As Integer, FileName, WFE As String
     ''| Table id, relationship table id, single unit values, details line number, because the values of the table changes |''
     Private WhereList As Collection
-    Private AIDList As Collection
-    Private AgainList As Collection
+    Private AIDList As New Collection
+    Private AgainList As New Collection
     ''| Multi-changes | Multi-choice values | Multi-choice types | Multi-choice id | Multi-selection of row type? ValueMember | Multi-choice line number Operation Number |''
     Private MultCombo, MultComboValue, MultComboType, MultComboID, MultComboSL, MultComboMM As Collection
     ''| Slicer type Slicer value Temporary account number |''
