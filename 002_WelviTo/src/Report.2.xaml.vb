@@ -66,7 +66,7 @@ Partial Public Class Report
                     DataTypeID = 0
                     ' Only the first matching field row is used. When none matches, DataTypeID
                     ' stays 0 and the column is built as text in the last branch.
-                    Dim Row = From T In Ds.Tables("SYS_VIEW_TABLEFIELD").Rows Where T("COLNAME") = CN
+                    Dim Row = From T In Ds.Tables("SYS_VIEW_TABLEFIELD").Rows Where T("FIELDALIAS") = CN
                     If Row.Count > 0 Then
                         DataTypeID = Row(0)("DATATYPEID")
                         isD = Row(0)("ISDATE")

@@ -34,54 +34,58 @@ Partial Public Class ReportView
         Dim DT As System.Data.Wpf.Sqlite.DataTable = Ds.Tables("SYS_FORMULA")
         Events = True
         Dim Rs As System.Collections.Generic.IEnumerable(Of System.Data.Wpf.Sqlite.DataRow)
-        ' Any T and E pair not listed below keeps this filter, so only rows typed -1 would run.
+        ' T is the formula type and E the trigger: 1 add, 2 edit, 3 cell change, 4 button, 5 view,
+        ' 6 save, 7 submit, 8 delete; the FormulaClosure predicates test the type, the trigger's
+        ' EXEC flag, the workflow step and A. Any T and E pair not listed below keeps this filter,
+        ' so only rows typed -1 would run.
+        Dim FC As New FormulaClosure With {.FormulaType = T, .Owner = Me, .Argument = A}
         Rs = DT.Rows.Where(Function(ROW) ROW.Item("FORMULATYPE") = -1)
         If T = 1 And E = 1 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 4)
+            Rs = DT.Rows.Where(AddressOf FC.IsAddFormula)
         ElseIf T = 1 And E = 2 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 22)
+            Rs = DT.Rows.Where(AddressOf FC.IsEditFormula)
         ElseIf T = 1 And E = 3 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 23)
+            Rs = DT.Rows.Where(AddressOf FC.IsChangeFormula)
         ElseIf T = 1 And E = 4 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 35)
+            Rs = DT.Rows.Where(AddressOf FC.IsManageFormula)
         ElseIf T = 1 And E = 5 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 1)
+            Rs = DT.Rows.Where(AddressOf FC.IsViewFormula)
         ElseIf T = 1 And E = 6 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 0)
+            Rs = DT.Rows.Where(AddressOf FC.IsSaveFormula)
         ElseIf T = 1 And E = 7 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 2)
+            Rs = DT.Rows.Where(AddressOf FC.IsSubmitFormula)
         ElseIf T = 2 And E = 5 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 7)
+            Rs = DT.Rows.Where(AddressOf FC.IsViewFormula)
         ElseIf T = 2 And E = 6 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 8)
+            Rs = DT.Rows.Where(AddressOf FC.IsSaveFormula)
         ElseIf T = 2 And E = 7 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 9)
+            Rs = DT.Rows.Where(AddressOf FC.IsSubmitFormula)
         ElseIf T = 2 And E = 8 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 3)
+            Rs = DT.Rows.Where(AddressOf FC.IsDeleteFormula)
         ElseIf T = 2 And E = 4 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 10)
+            Rs = DT.Rows.Where(AddressOf FC.IsManageFormula)
         ElseIf T = 3 And E = 5 And A <> "" Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 14)
+            Rs = DT.Rows.Where(AddressOf FC.IsViewFormula)
         ElseIf T = 3 And E = 7 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 15)
+            Rs = DT.Rows.Where(AddressOf FC.IsSubmitFormula)
         ElseIf T = 3 And E = 8 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 5)
+            Rs = DT.Rows.Where(AddressOf FC.IsDeleteFormula)
         ElseIf T = 4 And E = 5 And A <> "" Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 17)
+            Rs = DT.Rows.Where(AddressOf FC.IsViewFormula)
         ElseIf T = 4 And E = 7 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 18)
+            Rs = DT.Rows.Where(AddressOf FC.IsSubmitFormula)
         ElseIf T = 4 And E = 8 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 6)
+            Rs = DT.Rows.Where(AddressOf FC.IsDeleteFormula)
         ElseIf T = 6 And E = 5 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 26)
+            Rs = DT.Rows.Where(AddressOf FC.IsViewFormula)
         ElseIf T = 6 And E = 7 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 27)
+            Rs = DT.Rows.Where(AddressOf FC.IsSubmitFormula)
         ElseIf T = 6 And E = 8 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 13)
+            Rs = DT.Rows.Where(AddressOf FC.IsDeleteFormula)
         ElseIf T = 8 And E = 4 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 31)
+            Rs = DT.Rows.Where(AddressOf FC.IsManageFormula)
         ElseIf T = 5 And E = 4 Then
-            Rs = DT.Rows.Where(Function(row) row.Item("FORMULATYPE") = 30)
+            Rs = DT.Rows.Where(AddressOf FC.IsManageFormula)
         End If
 
         ' Any exception clears the busy indicator and returns False instead of propagating.

@@ -505,7 +505,7 @@ Partial Public Class ReportView
                     If ExcelView.ActiveWorkbookSet.HasLock Then ExcelView.ReleaseLock()
                     ' An attachment field qualifies only with STAUS "1", ISED true, REMARK "附件"
                     ' and a TABLEID equal to the matched range name.
-                    Dim FieldList As IEnumerable(Of System.Data.Wpf.Sqlite.DataRow) = From n In Ds.Tables("SYS_TABLEFIELD").Rows Where n.Item("STAUS") = "1" And n.Item("ISED") = True And n.Item("REMARK") = "附件" And n.Item("TABLEID") = sr
+                    Dim FieldList As IEnumerable(Of System.Data.Wpf.Sqlite.DataRow) = From n In Ds.Tables("SYS_TABLEFIELD").Rows Where n.Item("STAUS") = "1" And n.Item("ISED") = True And n.Item("REMARK") = "附件" And n.Item("TID") = sr
 
                     If FieldList.Count > 0 Then
                         Dim TABLETYPE As Integer = FieldList(0).Item("TABLETYPE")
@@ -544,7 +544,7 @@ Partial Public Class ReportView
                         C1.WPF.C1MessageBox.Show(Application.Current.Resources("C_Add032"), KBModule.MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
                         Exit Sub
                     End If
-                    Dim FieldList As IEnumerable(Of System.Data.Wpf.Sqlite.DataRow) = From n In Ds.Tables("SYS_TABLEFIELD").Rows Where n.Item("STAUS") = "1" And n.Item("ISED") = True And n.Item("REMARK") = "图片" And n.Item("TABLEID") = sr
+                    Dim FieldList As IEnumerable(Of System.Data.Wpf.Sqlite.DataRow) = From n In Ds.Tables("SYS_TABLEFIELD").Rows Where n.Item("STAUS") = "1" And n.Item("ISED") = True And n.Item("REMARK") = "图片" And n.Item("TID") = sr
                     If FieldList.Count > 0 Then
 
                         Dim TABLETYPE As Integer = FieldList(0).Item("TABLETYPE")

@@ -156,7 +156,7 @@ Partial Public Class ReportView
                     ' Type-4 tables use the first field name from SYS_TABLEFIELD as the region
                     ' name.
                     If TableType = 4 Then
-                        Dim Rows1 = From ROW As System.Data.Wpf.Sqlite.DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where ROW.Item("TABLEID") = TID
+                        Dim Rows1 = From ROW As System.Data.Wpf.Sqlite.DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where ROW.Item("TID") = TID
                         ' Exit For ends the whole table search, so FindField stays False and the
                         ' "no region" message is shown.
                         If Rows1.Count <= 0 Then Exit For

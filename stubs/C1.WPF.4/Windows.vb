@@ -56,6 +56,7 @@ Namespace C1.WPF
 
         Private _host As Window
         Private _disabled As List(Of Window)
+        Private _closing As Boolean
         Private _center As Boolean
         Private _state As C1WindowState = C1WindowState.Floating
         Private _restoreSize As Size
@@ -194,7 +195,15 @@ Namespace C1.WPF
         End Sub
 
         Public Sub Close()
-            If _host IsNot Nothing Then _host.Close()
+            If _host Is Nothing Then Return
+            If Not _closing Then
+                _host.Close()
+            Else
+                ' Called from a Closing handler: WPF refuses a Close while the window closes, so it
+                ' follows once the handler has run, unless the window has closed by then.
+                Dim host As Window = _host
+                host.Dispatcher.BeginInvoke(Sub() If _host Is host Then host.Close())
+            End If
         End Sub
 
         Public Sub CenterOnScreen()
@@ -274,7 +283,12 @@ Namespace C1.WPF
         End Sub
 
         Private Sub HostClosing(sender As Object, e As CancelEventArgs)
-            RaiseEvent Closing(Me, e)
+            _closing = True
+            Try
+                RaiseEvent Closing(Me, e)
+            Finally
+                _closing = False
+            End Try
         End Sub
 
         Private Sub HostClosed(sender As Object, e As EventArgs)
