@@ -16,7 +16,7 @@ Public Class MainWindow
     Dim NV As Boolean
     Dim TopImg() As Byte
     ''' <summary>
-    ''' ST holds the SYS_BASIS rows. TT holds the module data handed back on the login window's Tag.
+    ''' ST holds the SYS_BASIS rows. TT holds the module data handed back on the login control's Tag.
     ''' </summary>
     Dim ST, TT As DataTable
     Dim NewTaskTimer As New DispatcherTimer
