@@ -203,9 +203,9 @@ Public Class ChildPublish
             End If
             CmdB.Parameters.AddWithValue("@CUID", UUID)
             CmdB.Parameters.AddWithValue("@CDID", UserDeptID)
-            ' Both dates are saved as the pickers' display text, not as DateTime values.
-            CmdB.Parameters.AddWithValue("@CDATE", T_CDate.Text)
-            CmdB.Parameters.AddWithValue("@EDATE", T_EDate.Text)
+            ' Both dates are saved as yyyy-MM-dd, the text the queries compare.
+            CmdB.Parameters.AddWithValue("@CDATE", Format(T_CDate.SelectedDate, "yyyy-MM-dd"))
+            CmdB.Parameters.AddWithValue("@EDATE", Format(T_EDate.SelectedDate, "yyyy-MM-dd"))
             CmdB.Parameters.AddWithValue("@TITLE", T_Title.Text)
             CmdB.Parameters.AddWithValue("@CONTENT", T_Content.Html)
             CmdB.Parameters.AddWithValue("@VIEWUSER", T_Warrant.Text)
