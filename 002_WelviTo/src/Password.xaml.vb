@@ -14,6 +14,11 @@ Partial Public Class Password
     End Sub
 
     Private Sub OKButton_Click(sender As Object, e As RoutedEventArgs) Handles OKButton.Click
+        ' The login refuses an empty password box, so an empty new password would lock the user out.
+        If T_NewPass.Password = "" Then
+            C1MessageBox.Show("请填写用户密码！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
         If T_NewPass.Password <> T_NewPass2.Password Then
             C1MessageBox.Show("两次输入的新密码不一致！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
