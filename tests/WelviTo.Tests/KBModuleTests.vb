@@ -53,6 +53,19 @@ Public Class KBModuleTests
     End Sub
 
     <Fact>
+    Public Sub HomeTiles_BulletinAndTaskShipEnabled_InsideTheHomeGrid()
+        ' Home builds one tile per SYS_PLUGIN row with ISENABLE='1', by SEQ; ChildHomeSet neither adds nor deletes these two.
+        Dim T As DataTable = Read("SELECT PLUGINTYPE,SEQ,ROWS,ROWC,COLS,COLC FROM SYS_PLUGIN WHERE ISENABLE='1' ORDER BY SEQ")
+        Assert.Equal({"BULLETIN|1", "TASK|2"}, From R As DataRow In T.Rows Select CStr(R("PLUGINTYPE")) & "|" & CStr(R("SEQ")))
+        Dim Rows As Long = CLng(Read("SELECT COUNT(*) AS N FROM SYS_HOME_GRID WHERE TYPE='ROW'").Rows(0)("N"))
+        Dim Cols As Long = CLng(Read("SELECT COUNT(*) AS N FROM SYS_HOME_GRID WHERE TYPE='COL'").Rows(0)("N"))
+        For Each R As DataRow In T.Rows
+            Assert.InRange(CLng(R("ROWS")), 1L, Rows - CLng(R("ROWC")) + 1)
+            Assert.InRange(CLng(R("COLS")), 1L, Cols - CLng(R("COLC")) + 1)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ClearCmdB_LeavesNoParametersOrItemsOfTheLastCommand()
         KBModule.CmdB.Parameters.AddWithValue("@X", 1)
         KBModule.CmdB.Transaction.Add(New TransactionItem With {.CommandText = "DELETE FROM SYS_BASIS"})

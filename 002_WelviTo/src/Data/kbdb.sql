@@ -792,6 +792,12 @@ INSERT INTO SYS_HOME_GRID (TYPE, NUMBER, WHLEN) VALUES
     ('COL', 1, 0), ('COL', 2, 0), ('COL', 3, 0), ('COL', 4, 0),
     ('ROW', 1, 0), ('ROW', 2, 0), ('ROW', 3, 0), ('ROW', 4, 0);
 
+-- The bulletin and task tiles: ChildHomeSet adds only other tiles (from SEQ 3) and deletes neither.
+-- Bulletins fill rows 1-2, tasks rows 3-4, each across the four columns.
+INSERT INTO SYS_PLUGIN (ID, PLUGINTYPE, ISENABLE, ROWS, ROWC, COLS, COLC, SEQ, RID, IID, WH) VALUES
+    ('9c6da9e1-7d3f-4fa3-9c58-5148bc1c33e1', 'BULLETIN', 1, 1, 2, 1, 4, 1, '', '', 0),
+    ('57bf7e85-0102-4984-9b60-50f9445f3f13', 'TASK', 1, 3, 2, 1, 4, 2, '', '', 0);
+
 INSERT INTO T_0 (F_0) VALUES ('');
 
 COMMIT;
