@@ -166,6 +166,8 @@ Partial Public Class BasicSys
                             IsModule.IsChecked = False
                             IsGModule.IsEnabled = False
                         End If
+                    ElseIf RS.ReaderDataSet(0).Rows(i - 1)("ID") = 17 Then
+                        T_PassLen.Value = RS.ReaderDataSet(0).Rows(i - 1)("TITLE")
                     ElseIf RS.ReaderDataSet(0).Rows(i - 1)("ID") = 18 Then
                         ' The flag is two characters: the first switches the user lock and the
                         ' last the admin lock. "11" checks both, "10" checks only the user lock,

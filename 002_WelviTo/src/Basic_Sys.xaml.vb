@@ -223,6 +223,9 @@ Partial Public Class BasicSys
                     If A And B Then    '1,1客户和管理员同时锁定
                         Trans.Parameters.AddWithValue("@TITLE", "1,1")
                         UserLock = "1,1"
+                    Else    '0,1管理员锁定
+                        Trans.Parameters.AddWithValue("@TITLE", "0,1")
+                        UserLock = "0,1"
                     End If
                 End If
             End If
