@@ -102,14 +102,10 @@ Partial Public Class BasicSys
 
     Private Sub SaveGroupConfirm(ByVal Type As Integer)
         If Type = 6 Then
-            ' This looks up the chosen parent's row in the cached GroupTable. If the parent is
-            ' missing from the cache, R is empty and the check below is skipped. T_GroupParent
-            ' must have a selection, or SelectedItem.Tag throws.
-            Dim R = From Row In Ds.Tables("GroupTable").Rows Where Row("GID") = T_GroupParent.SelectedItem.Tag
-
-            ' A true result from GetXJFZ for the chosen parent's PID blocks the save. The warning
-            ' says the parent must not be one of this group's own subgroups.
-            If R.Count > 0 AndAlso GetXJFZ(R(0)("PID")) Then
+            ' The chosen parent must not lie below the edited group (T_GroupNumber.Tag), or the
+            ' parent links would form a loop. T_GroupParent must have a selection, or
+            ' SelectedItem.Tag throws.
+            If GetXJFZ(T_GroupNumber.Tag) Then
                 C1MessageBox.Show("选择的上级分组不能为本级的下级分组！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
                 Exit Sub
             End If

@@ -115,14 +115,14 @@ Partial Public Class BasicSys
 
 
     ''' <summary>
-    ''' Recursive. Returns True if the selected group (T_GroupNumber.Tag) appears anywhere below PID
-    ''' in GroupTable. It ends only if the stored parent links contain no loop. ED is a deferred
-    ''' query, so Count and each index scan the rows again.
+    ''' Recursive. Returns True if the chosen parent group (T_GroupParent.SelectedItem.Tag) appears
+    ''' anywhere below PID in GroupTable. It ends only if the stored parent links contain no loop.
+    ''' ED is a deferred query, so Count and each index scan the rows again.
     ''' </summary>
     Private Function GetXJFZ(PID As String) As Boolean
         Dim ED = From LT In Ds.Tables("GroupTable").Rows Where LT("PID") = PID
         For i = 1 To ED.Count
-            If T_GroupNumber.Tag = ED(i - 1)("GID") Then
+            If T_GroupParent.SelectedItem.Tag = ED(i - 1)("GID") Then
                 Return True
             ElseIf GetXJFZ(ED(i - 1)("GID")) = True Then
                 Return True
