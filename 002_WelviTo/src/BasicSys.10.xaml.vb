@@ -396,7 +396,34 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub B_Backup_Res_Click(sender As Object, e As RoutedEventArgs) Handles B_Backup_Res.Click
+        If DataBackup.SelectedIndex = -1 Then
+            C1MessageBox.Show("请选择需要恢复的备份记录！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Return
+        End If
+        Dim Row As System.Data.Wpf.Sqlite.DataRow = DataBackup.SelectedItem
+        C1MessageBox.Show("是否真的要用选择的备份恢复数据库？当前数据将被备份中的数据替换！", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(r As MessageBoxResult) If r = MessageBoxResult.Yes Then RestoreBackup(Row))
+    End Sub
 
+    ' The backup file is the record's directory and file name joined as B_Backup_Exc wrote it.
+    Private Sub RestoreBackup(ByVal Row As System.Data.Wpf.Sqlite.DataRow)
+        Try
+            ClearCmdB()
+            CmdB.CommandText = "Restore Database @DATABASENAME from disk=@DISK"
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.NonQuery
+            CmdB.Parameters.AddWithValue("@DATABASENAME", Row("DATABASENAME"))
+            CmdB.Parameters.AddWithValue("@DISK", Row("BACKUPPATH") & Row("FILESNAME"))
+            Dim result As DbCommandExecuteResult = CmdB.Execute
+            If result.ErrMsg = "" Then
+                UserLog("恢复", Row("FILESNAME"))
+                LoadBackup()
+                C1MessageBox.Show("数据库恢复完成，需要重新打开软件方能生效！", MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
+            Else
+                C1MessageBox.Show(result.ErrMsg, MsgT3 & "E1043", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            End If
+        Catch ex As Exception
+            C1MessageBox.Show(ex.Message, MsgT3 & "E1044", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        End Try
     End Sub
 
     Private Sub B_Backup_Clear_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Backup_Clear.Click

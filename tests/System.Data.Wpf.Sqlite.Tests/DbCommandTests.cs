@@ -87,6 +87,21 @@ namespace System.Data.Wpf.Sqlite.Tests
         }
 
         [Fact]
+        public void RestoreDatabaseCopiesTheBackupOverTheOpenDatabase()
+        {
+            string backup = Path.Combine(folder, "backup.db");
+            Exec("INSERT INTO T(ID,NAME) VALUES(1,'kept')", DbExecuteType.NonQuery);
+            Exec("Backup Database @DATABASENAME to disk=@DISK", DbExecuteType.NonQuery, ("@DATABASENAME", "kbdb"), ("@DISK", backup));
+            Exec("UPDATE T SET NAME='changed'; CREATE TABLE LATER(A)", DbExecuteType.NonQuery);
+            // A missing file is an error and leaves the open database as it is.
+            Assert.NotEqual("", Exec("Restore Database kbdb from disk=@DISK", DbExecuteType.NonQuery, ("@DISK", backup + "x")).ErrMsg);
+            Assert.Equal("changed", Exec("SELECT NAME FROM T", DbExecuteType.Scalar).ScalarResult);
+            Assert.Equal("", Exec("Restore Database @DATABASENAME from disk=@DISK", DbExecuteType.NonQuery, ("@DATABASENAME", "kbdb"), ("@DISK", backup)).ErrMsg);
+            Assert.Equal("kept", Exec("SELECT NAME FROM T", DbExecuteType.Scalar).ScalarResult);
+            Assert.Contains("no such table: LATER", Exec("SELECT * FROM LATER", DbExecuteType.Reader).ErrMsg);
+        }
+
+        [Fact]
         public void ColumnAndRowLookups()
         {
             Exec("INSERT INTO T(ID,NAME) VALUES(7,'x')", DbExecuteType.NonQuery);

@@ -26,6 +26,7 @@ namespace System.Data.Wpf.Sqlite
         // SQL Server forms in the program's SQL that SQLite rejects, each with the SQLite form it
         // becomes. They run on text whose literals are blanked (Mask), so quoted text is never changed.
         private static readonly Regex Backup = new Regex(@"^\s*BACKUP\s+DATABASE\s+\S+\s+TO\s+DISK\s*=\s*", Options);
+        private static readonly Regex Restore = new Regex(@"^\s*RESTORE\s+DATABASE\s+\S+\s+FROM\s+DISK\s*=\s*", Options);
         private static readonly Regex SelectInto = new Regex(@"^\s*SELECT\s+((?:(?!\bFROM\b).)*?)\s+INTO\s+(\[[^\]]*\]|[^\s(]+)\s+(?=FROM\b)", Options);
         private static readonly Regex InsertWithoutInto = new Regex(@"\bINSERT\s+(?!INTO\b|OR\b)", Options);
         private static readonly Regex OwnerPrefix = new Regex(@"\bdbo\.(?=\w+\s*\()", Options);
@@ -189,7 +190,8 @@ namespace System.Data.Wpf.Sqlite
 
         /// <summary>
         /// Runs one statement. IF [NOT] EXISTS (query) statement [ELSE statement] is carried out
-        /// here: the query is tested first, then the chosen statement runs.
+        /// here: the query is tested first, then the chosen statement runs. RESTORE DATABASE name
+        /// FROM DISK=X copies the database file X over the open database with SQLite's backup API.
         /// </summary>
         private static void RunStatement(string sql, DbCommandParameterCollection parameters, DataTableCollection tables)
         {
@@ -211,6 +213,23 @@ namespace System.Data.Wpf.Sqlite
                 int otherwise = ElseIndex(Mask(rest));
                 string chosen = exists ? (otherwise < 0 ? rest : rest.Substring(0, otherwise)) : (otherwise < 0 ? "" : rest.Substring(otherwise + 4));
                 if (chosen.Trim().Length > 0) RunStatement(chosen, parameters, tables);
+                return;
+            }
+            Match restore = Restore.Match(masked);
+            if (restore.Success)
+            {
+                string query = "SELECT " + sql.Substring(restore.Index + restore.Length);
+                string file;
+                using (SQLiteCommand command = new SQLiteCommand(query, connection))
+                {
+                    if (parameters != null) parameters.Bind(command, Mask(query));
+                    file = Convert.ToString(command.ExecuteScalar());
+                }
+                using (SQLiteConnection source = new SQLiteConnection(new SQLiteConnectionStringBuilder { DataSource = file, FailIfMissing = true, ReadOnly = true }.ConnectionString))
+                {
+                    source.Open();
+                    source.BackupDatabase(connection, "main", "main", -1, null, 0);
+                }
                 return;
             }
             Match insert = InsertSelect.Match(masked);
