@@ -189,6 +189,24 @@ Partial Public Class ChildPurview
                     TI.Parameters.AddWithValue("@REPORTISLOCK", Pt.Rows(j).Item("REPORTISLOCK"))
                     .Transaction.Add(TI)
                 Next
+                '保存高级权限
+                ' One row per checked box, TYPE holding the box's name, as LoadPurview reads them.
+                TI = New TransactionItem
+                TI.CommandText = "DELETE FROM SYS_ADVPER WHERE UUID=@UUID"
+                TI.CommandType = DbCommandType.Text
+                TI.Parameters.AddWithValue("@UUID", UGID)
+                .Transaction.Add(TI)
+                For Each CB As CheckBox In {CB01, CB02, CB03, CB04, CB05, CB06, CB07, CB08, CB09, CB10, CB11, CB12, CB13, CB14, CB15, CB16, CB17, CB18, CB19, CB20,
+                                            CB21, CB22, CB23, CB24, CB25, CB26, CB27, CB28, CB29, CB30, CB31, CB32, CB33, CB34, CB35, CB36, CB37, CB38, CB39}
+                    If CB.IsChecked = True Then
+                        TI = New TransactionItem
+                        TI.CommandText = "INSERT INTO SYS_ADVPER(UUID,TYPE) VALUES(@UUID,@TYPE)"
+                        TI.CommandType = DbCommandType.Text
+                        TI.Parameters.AddWithValue("@UUID", UGID)
+                        TI.Parameters.AddWithValue("@TYPE", CB.Name)
+                        .Transaction.Add(TI)
+                    End If
+                Next
                 Dim DCER As DbCommandExecuteResult = CmdB.Execute
                 If DCER.ErrMsg <> "" Then
                     C1.WPF.C1MessageBox.Show(DCER.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)

@@ -90,9 +90,10 @@ CREATE TABLE SYS_USERS_LINK (
     UGID TEXT DEFAULT ''
 );
 
+-- Advanced rights: one row per right a user holds, TYPE the name of its box in ChildPurview (CB01-CB39).
 CREATE TABLE SYS_ADVPER (
     UUID TEXT DEFAULT '',
-    TYPE INTEGER DEFAULT 0
+    TYPE TEXT DEFAULT ''
 );
 
 CREATE TABLE SYS_ONLINE (
