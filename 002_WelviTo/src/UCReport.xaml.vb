@@ -18,6 +18,7 @@ Partial Public Class Report
             dv.B_View.IsEnabled = False
             dv.B_EXTEND.IsEnabled = False
             dv.S3.Visibility = Windows.Visibility.Collapsed
+            dv.S4.Visibility = Windows.Visibility.Collapsed
             dv.ExcelOutItem.Visibility = Windows.Visibility.Collapsed
             dv.ExcelInItem.Visibility = Windows.Visibility.Collapsed
             dv.ManuaUnlLock.Visibility = Windows.Visibility.Collapsed
@@ -84,6 +85,14 @@ Partial Public Class Report
                         If CER.ReaderResult.Rows(i - 1).Item("BULKIMPORT") Then
                             dv.S3.Visibility = Windows.Visibility.Visible
                             dv.ExcelInItem.Visibility = Windows.Visibility.Visible
+                        End If
+                        If CER.ReaderResult.Rows(i - 1).Item("REPORTUNLOCK") Then
+                            dv.S4.Visibility = Windows.Visibility.Visible
+                            dv.ManuaUnlLock.Visibility = Windows.Visibility.Visible
+                        End If
+                        If CER.ReaderResult.Rows(i - 1).Item("REPORTISLOCK") Then
+                            dv.S4.Visibility = Windows.Visibility.Visible
+                            dv.ManualLock.Visibility = Windows.Visibility.Visible
                         End If
                     ElseIf ChildView.Tag = "OLAP" Then
                         Dim dv As SCOlapView = ChildView
