@@ -539,7 +539,7 @@ Partial Public Class ChildOutput
 
     Private Sub GetTable()
         ClearCmdB()
-        CmdB.CommandText = "SELECT TABLEALIAS,TABLENAME,TABLETYPE FROM SYS_VIEW_TABLE WHERE RID='" & RID & "' ORDER BY TABLETYPE DESC,SEQ ASC"
+        CmdB.CommandText = "SELECT TABLEALIAS,TABLENAME,TABLETYPE FROM SYS_VIEW_TABLE WHERE RID='" & RID & "' ORDER BY CASE TABLETYPE WHEN '主表' THEN 1 WHEN '明细表' THEN 2 ELSE 3 END,SEQ ASC"
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim CmdBER As DbCommandExecuteResult = CmdB.Execute()
