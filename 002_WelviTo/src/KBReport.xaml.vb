@@ -273,8 +273,8 @@ Partial Public Class Report
         If UserDesign Then
             Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID)
         Else
-            ' Users who are not designers see only templates that are enabled.
-            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID And x("ISENABLE") = True)
+            ' Users who are not designers see only templates that are enabled or marked for testing.
+            Query = Ds.Tables("SYS_VIEW_TEMPLATE").Rows.Where(Function(x) x("GID") = PID And (x("ISENABLE") = True Or x("ISTEST") = 1))
         End If
 
         Dim TVCount As Integer = Query.Count

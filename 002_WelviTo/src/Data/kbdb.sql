@@ -670,13 +670,15 @@ FROM SYS_USER U
 
 -- The three template kinds: TEMPLATETYPE 1 report, 2 OLAP, 3 chart. The report arm comes last:
 -- SQLite takes a view column's declared type from the last arm, and only that arm has every
--- column. USERNAME names the designers whose UUIDs the template's UUID list holds.
+-- column. USERNAME names the designers whose UUIDs the template's UUID list holds. ISTEST (the
+-- mark that shows a disabled template to non-designers, KBReport) is 0: no template table keeps it.
 CREATE VIEW SYS_VIEW_TEMPLATE AS
 SELECT T.RID, T.GID, T.TEMPLATENUMBER, T.TEMPLATENAME, T.TEMPLATETYPE, T.ICO, T.TITLECOLOR,
        T.ISENABLE, T.ISSUPER, T.WINDOWW, T.WINDOWH, T.ISMAXWINDOW, T.ADDNAME, T.ISFLOW, T.ISPOP,
        T.UUID, T.ISHIDEADDUSER, T.ISHIDEADDDATE, T.ISHIDEALTERUSER, T.ISHIDEALTERDATE, T.TIPS,
        T.ISAPP, G.GROUPNUMBER, G.GROUPNAME,
-       (SELECT group_concat(U.USERNAME) FROM SYS_USER U WHERE instr(T.UUID, U.UUID) > 0) AS USERNAME
+       (SELECT group_concat(U.USERNAME) FROM SYS_USER U WHERE instr(T.UUID, U.UUID) > 0) AS USERNAME,
+       0 AS ISTEST
 FROM (SELECT RID, GID, TEMPLATENUMBER, TEMPLATENAME, 2 AS TEMPLATETYPE, ICO, '' AS TITLECOLOR,
              ISENABLE, ISSUPER, 0 AS WINDOWW, 0 AS WINDOWH, 0 AS ISMAXWINDOW, '' AS ADDNAME,
              0 AS ISFLOW, 0 AS ISPOP, UUID, 0 AS ISHIDEADDUSER, 0 AS ISHIDEADDDATE,
