@@ -117,7 +117,7 @@ namespace System.Data.Wpf.Sqlite.Tests
             Assert.Equal(new[] { typeof(long), typeof(string), typeof(bool), typeof(byte[]), typeof(DateTime) },
                 t.Columns.Cast<DataColumn>().Select(c => c.DataType));
             Assert.Equal(new object[] { 1L, "a", true, new byte[] { 1, 2 }, new DateTime(2024, 5, 17, 10, 11, 12) }, t.Rows[0].Cast<object>());
-            Assert.Equal(new object[] { 2L, DBNull.Value, false, DBNull.Value, DBNull.Value }, t.Rows[1].Cast<object>());
+            Assert.Equal(new object[] { 2L, null, false, null, null }, t.Rows[1].Cast<object>());
             Assert.Equal(2L, result.ReaderDataSet[1].Rows[0]["N"]);
         }
 
@@ -153,7 +153,25 @@ namespace System.Data.Wpf.Sqlite.Tests
         {
             Exec("INSERT INTO T(ID,NAME,CDATE) VALUES(@ID,@TITLE,@cdate)", DbExecuteType.NonQuery, ("@id", 3), ("@Title", "t'x"), ("@CDATE", null));
             object[] v = Values("SELECT ID, NAME, CDATE FROM T");
-            Assert.Equal(new object[] { 3L, "t'x", DBNull.Value }, v);
+            Assert.Equal(new object[] { 3L, "t'x", null }, v);
+        }
+
+        [Fact]
+        public void RealInIntegerColumnReadsAsStored()
+        {
+            // A decimal field is declared INTEGER(18,2); SQLite keeps 12.5 as REAL.
+            Exec("CREATE TABLE D(ID VARCHAR(50), F_1 INTEGER(18,2)); INSERT INTO D VALUES('a',12.5); INSERT INTO D VALUES('b',0.5); INSERT INTO D VALUES('c',3)", DbExecuteType.NonQuery);
+            DataTable table = Exec("SELECT F_1 FROM D ORDER BY ID", DbExecuteType.Reader).ReaderResult;
+            Assert.Equal(new object[] { 12.5, 0.5, 3L }, table.Rows.Select(r => r[0]).ToArray());
+        }
+
+        [Fact]
+        public void TrueFalseTextIntoBitColumnIsStoredAsOneZero()
+        {
+            Exec("INSERT INTO T(ID,FLAG,NAME) VALUES(1,@F,@N); INSERT INTO T ( ID , [FLAG] ) VALUES ( 2 , @G ); UPDATE T SET NAME=@N, FLAG = @G WHERE ID=1", DbExecuteType.NonQuery,
+                ("@F", "TRUE"), ("@N", "True"), ("@G", "false"));
+            object[] v = Values("SELECT COUNT(*), SUM(FLAG='0'), MIN(NAME) FROM T");
+            Assert.Equal(new object[] { 2L, 2L, "True" }, v);
         }
     }
 }

@@ -35,6 +35,10 @@ namespace System.Data.Wpf.Sqlite
         private static readonly Regex IfExists = new Regex(@"^\s*IF\s+(NOT\s+)?EXISTS\s*\(", Options);
         private static readonly Regex InsertSelect = new Regex(@"^\s*INSERT\s+INTO\s+(\[[^\]]*\]|\w+)\s+(?=SELECT\b)", Options);
         private static readonly Regex CaseWord = new Regex(@"\(|\)|\b(?:CASE|END|ELSE)\b", Options);
+        private static readonly Regex InsertValues = new Regex(@"^\s*INSERT\s+INTO\s+(\[[^\]]*\]|\w+)\s*\(([^()]*)\)\s*VALUES\s*\(", Options);
+        private static readonly Regex UpdateSet = new Regex(@"^\s*UPDATE\s+(\[[^\]]*\]|\w+)\s+SET\s+(.*?)(?=\bWHERE\b|$)", Options);
+        private static readonly Regex Assignment = new Regex(@"^\[?(\w+)\]?\s*=\s*([@:$]\w+)$", Options);
+        private static readonly Regex Parameter = new Regex(@"^[@:$]\w+$", Options);
         #endregion
 
         #region Property
@@ -217,7 +221,7 @@ namespace System.Data.Wpf.Sqlite
             if (insert.Success) sql = SkipIdentity(sql, insert, parameters);
             using (SQLiteCommand command = new SQLiteCommand(sql, connection))
             {
-                if (parameters != null) parameters.Bind(command, Mask(sql));
+                if (parameters != null) parameters.Bind(command, Mask(sql), FlagParameters(sql));
                 if (tables == null)
                 {
                     command.ExecuteNonQuery();
@@ -262,8 +266,81 @@ namespace System.Data.Wpf.Sqlite
         }
 
         /// <summary>
+        /// The parameters that INSERT INTO T(...) VALUES(...) or UPDATE T SET ... gives straight to
+        /// a BIT column of T. SQL Server stores the text 'True'/'False' given to a BIT column as
+        /// 1/0 (imports write cell text there), so these are bound as 1/0.
+        /// </summary>
+        private static HashSet<string> FlagParameters(string sql)
+        {
+            HashSet<string> names = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            string masked = Mask(sql);
+            List<KeyValuePair<string, string>> pairs = new List<KeyValuePair<string, string>>();
+            Match insert = InsertValues.Match(masked), update = UpdateSet.Match(masked);
+            if (insert.Success)
+            {
+                int open = insert.Index + insert.Length;
+                List<string> columns = Pieces(sql, masked, insert.Groups[2].Index, insert.Groups[2].Index + insert.Groups[2].Length);
+                List<string> values = Pieces(sql, masked, open, ScopeEnd(masked, open));
+                for (int index = 0; index < columns.Count && columns.Count == values.Count; ++index)
+                {
+                    pairs.Add(new KeyValuePair<string, string>(columns[index].Trim('[', ']'), values[index]));
+                }
+            }
+            else if (update.Success)
+            {
+                foreach (string piece in Pieces(sql, masked, update.Groups[2].Index, update.Groups[2].Index + update.Groups[2].Length))
+                {
+                    Match assignment = Assignment.Match(piece);
+                    if (assignment.Success) pairs.Add(new KeyValuePair<string, string>(assignment.Groups[1].Value, assignment.Groups[2].Value));
+                }
+            }
+            else return names;
+            pairs.RemoveAll(pair => !Parameter.IsMatch(pair.Value));
+            if (pairs.Count == 0) return names;
+            HashSet<string> flags = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            Group table = insert.Success ? insert.Groups[1] : update.Groups[1];
+            using (SQLiteCommand command = new SQLiteCommand("PRAGMA table_info(" + sql.Substring(table.Index, table.Length) + ")", connection))
+            using (SQLiteDataReader reader = command.ExecuteReader())
+            {
+                while (reader.Read())
+                {
+                    if (string.Equals(reader["type"].ToString(), "BIT", StringComparison.OrdinalIgnoreCase)) flags.Add(reader["name"].ToString());
+                }
+            }
+            foreach (KeyValuePair<string, string> pair in pairs)
+            {
+                if (flags.Contains(pair.Key)) names.Add(pair.Value);
+            }
+            return names;
+        }
+
+        /// <summary>
+        /// The trimmed pieces of sql between start and end, split at the commas outside
+        /// parentheses and quotes.
+        /// </summary>
+        private static List<string> Pieces(string sql, string masked, int start, int end)
+        {
+            List<string> pieces = new List<string>();
+            int depth = 0, from = start;
+            for (int index = start; index <= end; ++index)
+            {
+                char c = index < end ? masked[index] : ',';
+                if (c == '(') ++depth;
+                else if (c == ')') --depth;
+                else if (c == ',' && depth == 0)
+                {
+                    pieces.Add(sql.Substring(from, index - from).Trim());
+                    from = index + 1;
+                }
+            }
+            return pieces;
+        }
+
+        /// <summary>
         /// Reads the rows into a table whose column types come from the declared column types
-        /// (BIT/BOOLEAN as Boolean, BLOB as Byte[], DATETIME as DateTime, ...); NULL becomes DBNull.
+        /// (BIT/BOOLEAN as Boolean, BLOB as Byte[], DATETIME as DateTime, ...); NULL becomes null,
+        /// as an empty slot of a row holds. A REAL stored in an integer column (a decimal field is
+        /// declared INTEGER(18,2)) is read as the stored Double, not cut to an integer.
         /// </summary>
         private static DataTable Read(SQLiteDataReader reader)
         {
@@ -279,14 +356,17 @@ namespace System.Data.Wpf.Sqlite
                 {
                     try
                     {
-                        row[index] = reader.GetValue(index);
+                        if (reader.IsDBNull(index)) continue;
+                        Type type = table.Columns[index].DataType;
+                        bool whole = type == typeof(long) || type == typeof(int) || type == typeof(short) || type == typeof(byte);
+                        row[index] = whole && reader.GetFieldAffinity(index) == TypeAffinity.Double ? reader.GetDouble(index) : reader.GetValue(index);
                     }
                     catch (FormatException)
                     {
                         // Text that is no date in a DATETIME column: '' is read as NULL, other
                         // text as it is stored.
                         string text = reader.GetString(index);
-                        row[index] = text.Length == 0 ? (object)DBNull.Value : text;
+                        row[index] = text.Length == 0 ? null : text;
                     }
                 }
                 table.Rows.Add(row);

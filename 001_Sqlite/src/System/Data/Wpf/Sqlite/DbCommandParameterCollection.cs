@@ -41,9 +41,10 @@ namespace System.Data.Wpf.Sqlite
         /// Binds each name found in the statement to the parameter of the same name ignoring case,
         /// under the statement's own spelling, since SQLite matches names exactly. A name with no
         /// parameter stays unbound and the statement fails with SQLite's message. maskedText is the
-        /// statement with its literals blanked, so names inside quotes are not taken.
+        /// statement with its literals blanked, so names inside quotes are not taken. A name in
+        /// flags, given the text True or False (any case), is bound as 1 or 0.
         /// </summary>
-        internal void Bind(SQLiteCommand command, string maskedText)
+        internal void Bind(SQLiteCommand command, string maskedText, ISet<string> flags = null)
         {
             foreach (Match match in ParameterName.Matches(maskedText))
             {
@@ -52,7 +53,13 @@ namespace System.Data.Wpf.Sqlite
                 {
                     if (string.Equals(parameter.Key, match.Value, StringComparison.OrdinalIgnoreCase))
                     {
-                        command.Parameters.AddWithValue(match.Value, parameter.Value ?? DBNull.Value);
+                        object value = parameter.Value ?? DBNull.Value;
+                        if (flags != null && flags.Contains(match.Value))
+                        {
+                            if (string.Equals(value as string, "True", StringComparison.OrdinalIgnoreCase)) value = 1;
+                            else if (string.Equals(value as string, "False", StringComparison.OrdinalIgnoreCase)) value = 0;
+                        }
+                        command.Parameters.AddWithValue(match.Value, value);
                         break;
                     }
                 }
