@@ -136,8 +136,7 @@ Partial Public Class BasicSys
                     ElseIf RS.ReaderDataSet(0).Rows(i - 1)("ID") = 10 Then
                         'nothing
                     ElseIf RS.ReaderDataSet(0).Rows(i - 1)("ID") = 11 Then
-                        ' Only a Nothing check is made here. A DBNull value is still assigned to
-                        ' the text box.
+                        ' A NULL TITLE reads as Nothing and leaves the text box as it is.
                         If RS.ReaderDataSet(0).Rows(i - 1)("TITLE") IsNot Nothing Then
                             T_Remark.Text = RS.ReaderDataSet(0).Rows(i - 1)("TITLE")
                         End If

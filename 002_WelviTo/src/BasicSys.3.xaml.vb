@@ -179,7 +179,7 @@ Partial Public Class BasicSys
                     ' Only the first row with PID -2 is read, and only for the root node's icon.
                     If Ds.Tables("GroupTable").Rows(I - 1)("PID") = "-2" Then
                         Dim ImG As New System.Windows.Media.Imaging.BitmapImage
-                        If IsDBNull(Ds.Tables("GroupTable").Rows(I - 1)("ICO")) Then Exit For
+                        If Ds.Tables("GroupTable").Rows(I - 1)("ICO") Is Nothing OrElse IsDBNull(Ds.Tables("GroupTable").Rows(I - 1)("ICO")) Then Exit For
                         Dim ICOByte As Byte() = Ds.Tables("GroupTable").Rows(I - 1)("ICO")
                         ' An icon of one byte or none keeps the default GroupICO image.
                         If ICOByte.Length > 1 Then

@@ -90,7 +90,7 @@ Public Class ChildExtend
             Dim R As DbCommandExecuteResult = CmdB.Execute
             Dim seq As Integer = 0
             If R.ErrMsg = "" Then
-                If R.ReaderResult.Rows.Count = 0 OrElse IsDBNull(R.ReaderResult.Rows(0)(0)) Then
+                If R.ReaderResult.Rows.Count = 0 OrElse R.ReaderResult.Rows(0)(0) Is Nothing OrElse IsDBNull(R.ReaderResult.Rows(0)(0)) Then
                     seq = 10
                 Else
                     seq = (R.ReaderResult.Rows(0)(0) + 10)

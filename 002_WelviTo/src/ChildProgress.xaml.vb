@@ -41,7 +41,7 @@ Partial Public Class ChildProgress
             Dim Step1 As New NodeItem With {.Content = Mid(NN, InStr(NN, "-") + 1), .FlowDirection = Sample.FlowDirection, .Height = Sample.Height,
                 .Padding = Sample.Padding, .FontSize = Sample.FontSize, .FontWeight = Sample.FontWeight, .Foreground = Sample.Foreground,
                 .Background = Sample.Background, .Fill = If(NT = 2, Sample.Fill, Brushes.Orange)}
-            Dim Who As String = If(NT = 0, Row("UNAME").ToString, Row("TNAME").ToString)
+            Dim Who As String = If(NT = 0, Row("UNAME") & "", Row("TNAME") & "")
             Step1.ToolTip = NN & vbCrLf & Who & vbCrLf & Row("SDATE").ToString & If(NT = 2, " - " & Row("TDATE").ToString, "")
             ' The strip is disabled (IsEnabled="False"), so the tooltip must show on disabled items.
             ToolTipService.SetShowOnDisabled(Step1, True)

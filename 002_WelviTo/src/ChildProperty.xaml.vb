@@ -77,8 +77,8 @@ Partial Public Class ChildProperty
                     GID = Ds(0).Rows(0).Item("GID").ToString
                     Me.T_Number.Text = Ds(0).Rows(0).Item("TEMPLATENUMBER").ToString
                     Me.T_Name.Text = Ds(0).Rows(0).Item("TEMPLATENAME").ToString
-                    ' Each flag column is converted to Boolean on assignment, so it must hold a
-                    ' value, not DBNull.
+                    ' Each flag column is converted on assignment; a NULL (Nothing) leaves the
+                    ' box neither checked nor unchecked.
                     Me.ISENABLE.IsChecked = Ds(0).Rows(0).Item("ISENABLE")
                     Me.IsQuery.IsChecked = Ds(0).Rows(0).Item("ISQUERY")
                     Me.IsGridline.IsChecked = Ds(0).Rows(0).Item("ISGRIDLINE")

@@ -80,7 +80,7 @@ Partial Public Class DesignFormula
         If Result.ErrMsg = "" Then
             ' MAX over no matching rows returns NULL, so the first formula gets 10; otherwise the
             ' step is 10, e.g. a MAX of 30 gives 40. A query error returns 0.
-            If Result.ReaderResult.Rows.Count = 0 OrElse IsDBNull(Result.ReaderResult.Rows(0)(0)) Then
+            If Result.ReaderResult.Rows.Count = 0 OrElse Result.ReaderResult.Rows(0)(0) Is Nothing OrElse IsDBNull(Result.ReaderResult.Rows(0)(0)) Then
                 GetFormulaSeq = 10
             Else
                 GetFormulaSeq = Result.ReaderResult.Rows(0)(0) + 10

@@ -235,7 +235,7 @@ Public Class MainWindow
                         End If
                     End If
                 ElseIf ST.Rows(i - 1)("ID") = 3 Then
-                    If Not IsDBNull(ST.Rows(i - 1)("IMAGEDATA")) Then
+                    If ST.Rows(i - 1)("IMAGEDATA") IsNot Nothing AndAlso Not IsDBNull(ST.Rows(i - 1)("IMAGEDATA")) Then
                         TopImg = ST.Rows(i - 1)("IMAGEDATA")
                     End If
                 ElseIf ST.Rows(i - 1)("ID") = 4 Then

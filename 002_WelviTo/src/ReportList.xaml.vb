@@ -556,7 +556,7 @@ Partial Public Class ReportList
                     End If
                 End If
             End If
-            If IsDBNull(DN.Rows(0).Item("NOTRC")) = False Then
+            If DN.Rows(0).Item("NOTRC") IsNot Nothing AndAlso IsDBNull(DN.Rows(0).Item("NOTRC")) = False Then
                 If DN.Rows(0).Item("NOTRC") = True Then
                     C1BS.IsEnabled = False
                 End If

@@ -1089,7 +1089,7 @@ Partial Public Class ReportView
                                                                 If IsProtect Then
                                                                     ProtectExcel(False, ExcelView.ActiveWorkbook)
                                                                 End If
-                                                                If Not IsDBNull(ResultDT.Rows(I1 - 1)(I - 1)) Then
+                                                                If ResultDT.Rows(I1 - 1)(I - 1) IsNot Nothing AndAlso Not IsDBNull(ResultDT.Rows(I1 - 1)(I - 1)) Then
                                                                     ExcelView.GetLock()
                                                                     FileName = ResultDT.Rows(I1 - 1)(I - 1)
                                                                     Range(FieldPart(0)).Cells(PY - MRL, 0).Value = FileName

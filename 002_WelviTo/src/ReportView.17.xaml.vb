@@ -402,7 +402,7 @@ Partial Public Class ReportView
                     IDMAX = Dt.Rows(0)("IDMAX")
                     IDLEN = Dt.Rows(0)("IDLEN")
                     ISAGAIN = Dt.Rows(0)("ISAGAIN")
-                    If Not IsDBNull(Dt.Rows(0)("ENDDATE")) Then
+                    If Dt.Rows(0)("ENDDATE") IsNot Nothing AndAlso Not IsDBNull(Dt.Rows(0)("ENDDATE")) Then
                         ENDDATE = Dt.Rows(0)("ENDDATE")
                     End If
 
@@ -448,7 +448,7 @@ Partial Public Class ReportView
                             Else
                                 ' When today's date, formatted with IDDATE, differs from ENDDATE
                                 ' formatted the same way, numbering restarts at 1 for the first
-                                ' new id. A DBNull ENDDATE leaves the Date default (1 January
+                                ' new id. A NULL ENDDATE leaves the Date default (1 January
                                 ' 0001), so in that case numbering also restarts.
                                 If Not (Format(RQ, IDDATE) = Format(ENDDATE, IDDATE)) And jj = 1 Then
                                     IDMAX = 1
