@@ -1064,7 +1064,7 @@ Public Class ChildManage
             Dim TableName As String = Ds.Tables("T").Rows(GridTable.SelectedIndex).Item("TABLENAME")
             Dim TN As String = Replace(TableName, "'", "''")
             ClearCmdB()
-            CmdB.CommandText = "SELECT F.RID,F.FID,F.FORMULANAME,T.TEMPLATENAME FROM SYS_FORMULA AS F LEFT OUTER JOIN SYS_TEMPLATE AS T ON T.RID = F.RID WHERE F.FORMULACONTENT LIKE '%[[]" + TN + "]%' OR  F.FORMULAWHERE LIKE '%[[]" + TN + "]%' OR (F.FILLTABLE ='" + TN + "' AND F.ISFILLDETAIL='1')"
+            CmdB.CommandText = "SELECT F.RID,F.FID,F.FORMULANAME,T.TEMPLATENAME FROM SYS_FORMULA AS F LEFT OUTER JOIN SYS_TEMPLATE AS T ON T.RID = F.RID WHERE F.FORMULACONTENT LIKE '%[" + TN + "]%' OR  F.FORMULAWHERE LIKE '%[" + TN + "]%' OR (F.FILLTABLE ='" + TN + "' AND F.ISFILLDETAIL='1')"
             CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.Reader
             Dim RET1 As DbCommandExecuteResult = CmdB.Execute()
@@ -1202,7 +1202,7 @@ Public Class ChildManage
                     Exit Sub
                 End If
                 ClearCmdB()
-                CmdB.CommandText = "SELECT F.RID,F.FID,F.FORMULANAME,T.TEMPLATENAME FROM SYS_FORMULA AS F LEFT OUTER JOIN SYS_TEMPLATE AS T ON T.RID = F.RID WHERE F.FORMULACONTENT LIKE '%[[]" + Replace(TN, "'", "''") + "].[[]" + Replace(FN, "'", "''") + "]%' OR  F.FORMULAWHERE LIKE '%[[]" + Replace(TN, "'", "''") + "].[[]" + Replace(FN, "'", "''") + "]%'"
+                CmdB.CommandText = "SELECT F.RID,F.FID,F.FORMULANAME,T.TEMPLATENAME FROM SYS_FORMULA AS F LEFT OUTER JOIN SYS_TEMPLATE AS T ON T.RID = F.RID WHERE F.FORMULACONTENT LIKE '%[" + Replace(TN, "'", "''") + "].[" + Replace(FN, "'", "''") + "]%' OR  F.FORMULAWHERE LIKE '%[" + Replace(TN, "'", "''") + "].[" + Replace(FN, "'", "''") + "]%'"
                 CmdB.CommandType = DbCommandType.Text
                 CmdB.ExecuteType = DbExecuteType.Reader
                 RET1 = CmdB.Execute()

@@ -1101,7 +1101,7 @@ Partial Public Class ChildOutput
             SQL = "SELECT RID FROM SYS_VIEW_TEMPLATE WHERE TEMPLATENUMBER='" & Replace(TNUM, "'", "''") & "';" +
                     "SELECT RID FROM SYS_VIEW_TEMPLATE WHERE TEMPLATENAME='" & Replace(TNAME, "'", "''") & "';"
             If SelectTID <> "" Then
-                SQL += "SELECT TID,TABLENAME,TABLEALIAS,OLDTID,OLDTNN,OLDTNA FROM SYS_TABLE WHERE OLDTID + '|' + OLDTNN IN(" & SelectTID & "'') OR TID + '|' + TABLENAME IN(" & SelectTID & "'') ORDER BY OLDTNN DESC,TABLENAME ASC;"
+                SQL += "SELECT TID,TABLENAME,TABLEALIAS,OLDTID,OLDTNN,OLDTNA FROM SYS_TABLE WHERE OLDTID || '|' || OLDTNN IN(" & SelectTID & "'') OR TID || '|' || TABLENAME IN(" & SelectTID & "'') ORDER BY OLDTNN DESC,TABLENAME ASC;"
             End If
             CmdB.CommandText = SQL
             CmdB.CommandType = DbCommandType.Text

@@ -134,7 +134,7 @@ Partial Public Class ReportView
             ' PID grows into a comma list of predecessor detail IDs. For example, "f1" becomes
             ' "f1,f2" after a second arrival. The reminders below use this existing row's ID as
             ' FDID.
-            tmpT.CommandText = "UPDATE SYS_FLOWDETAIL SET PID = PID + ',' + @PID WHERE ID =@ID "
+            tmpT.CommandText = "UPDATE SYS_FLOWDETAIL SET PID = PID || ',' || @PID WHERE ID =@ID "
             tmpT.CommandType = DbCommandType.Text
             tmpT.Parameters.AddWithValue("@PID", NextFDID)
             tmpT.Parameters.AddWithValue("@ID", UUID)

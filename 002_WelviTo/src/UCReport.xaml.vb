@@ -191,7 +191,7 @@ Partial Public Class Report
                         Dim query = From Row In FilterDt.Rows Where Row.Item("TN") = "MAINTABLE"
                         If query.Count > 0 Then
                             Dim TempTJ As String = query(0).Item("TJ")
-                            TempSQL = "AND (ID IN (" & TempTJ & "))"
+                            TempSQL = " AND (ID IN (" & TempTJ & "))"
                         End If
                     Else
                         Dim query = From Row In FilterDt.Rows Where Row.Item("TN") = PR.Rows(0).Item("TABLENAME")
