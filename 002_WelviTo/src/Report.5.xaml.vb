@@ -172,12 +172,11 @@ Partial Public Class Report
                                                                                                   ' nothing.
                                                                                                   If wpfmessageBoxResult = 6 Then
                                                                                                       ClearCmdB()
-                                                                                                      ' The per-row UPDATEs below run as separate commands
-                                                                                                      ' between this BEGIN and the COMMIT after the loop,
-                                                                                                      ' so they are committed together.
-                                                                                                      CmdB.CommandText = "BEGIN TRANSACTION;"
+                                                                                                      ' The per-row UPDATEs are queued and run as one transaction: if one fails,
+                                                                                                      ' none is written and the error is shown.
+                                                                                                      CmdB.CommandText = "A"
                                                                                                       CmdB.CommandType = DbCommandType.Text
-                                                                                                      CmdB.Execute()
+                                                                                                      CmdB.ExecuteType = DbExecuteType.Transaction
                                                                                                       Dim SQLstr As String
                                                                                                       ' Each row, in Viewport order, gets its position
                                                                                                       ' times 100 as SEQ: first row 100, second 200,
@@ -186,19 +185,14 @@ Partial Public Class Report
                                                                                                       For i As Integer = 1 To mDV.DataView.Viewport.Rows.Count
                                                                                                           Dim R As DataRow = mDV.DataView.Viewport.Rows(i - 1).DataItem
                                                                                                           SQLstr = "update " & MainTable & " set SEQ='" & (i * 100).ToString & "' where ID='" & R("ID").ToString.Replace("'", "''") & "'"
-                                                                                                          ClearCmdB()
-                                                                                                          CmdB.CommandText = SQLstr
-                                                                                                          CmdB.CommandType = DbCommandType.Text
-                                                                                                          CmdB.Execute()
+                                                                                                          CmdB.Transaction.Add(New TransactionItem With {.CommandText = SQLstr, .CommandType = DbCommandType.Text})
                                                                                                           ' Writing the same value into the bound row keeps
                                                                                                           ' the grid in step with the table without reloading
-                                                                                                          ' it.
-                                                                                                          R("SEQ") = i * 100
+                                                                                                          ' it, where the list shows SEQ.
+                                                                                                          If R.OwnerTable.Columns.Contains("SEQ") Then R("SEQ") = i * 100
                                                                                                       Next
-                                                                                                      ClearCmdB()
-                                                                                                      CmdB.CommandText = "COMMIT;"
-                                                                                                      CmdB.CommandType = DbCommandType.Text
-                                                                                                      CmdB.Execute()
+                                                                                                      Dim CR As DbCommandExecuteResult = CmdB.Execute()
+                                                                                                      If CR.ErrMsg <> "" Then C1MessageBox.Show(GetErrorCode(CR.ErrMsg), MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
                                                                                                   End If
                                                                                               End Sub)
 
