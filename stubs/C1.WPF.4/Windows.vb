@@ -39,8 +39,9 @@ Namespace C1.WPF
 
     ''' <summary>
     ''' A window with a header bar (title, minimize, maximize and close buttons) around Content. Show and
-    ''' ShowModal put it in a borderless WPF window and return at once; ShowModal disables the other windows
-    ''' of the application until it closes. Closing can be cancelled; Closed follows.
+    ''' ShowModal put it in a borderless WPF window over the main window and return at once; ShowModal
+    ''' disables the other windows of the application until it closes. Closing can be cancelled; Closed
+    ''' follows. It outlives the window that opened it, which is active again when a modal one closes.
     ''' </summary>
     <TemplatePart(Name:="PART_Header", Type:=GetType(FrameworkElement)), TemplatePart(Name:="PART_Close", Type:=GetType(ButtonBase))>
     Public Class C1Window
@@ -56,6 +57,7 @@ Namespace C1.WPF
 
         Private _host As Window
         Private _disabled As List(Of Window)
+        Private _opener As Window
         Private _closing As Boolean
         Private _center As Boolean
         Private _state As C1WindowState = C1WindowState.Floating
@@ -162,9 +164,11 @@ Namespace C1.WPF
                 .ShowInTaskbar = ShowMinimizeButton,
                 .Title = If(Header Is Nothing, "", Header.ToString())
             }
-            Dim owner As Window = ActiveWindow()
-            If owner IsNot Nothing Then _host.Owner = owner
-            _host.WindowStartupLocation = If(_center OrElse owner Is Nothing, WindowStartupLocation.CenterScreen, WindowStartupLocation.CenterOwner)
+            ' Owned by the main window, not by another C1Window's: WPF closes owned windows with their owner.
+            _opener = ActiveWindow()
+            Dim owner As Window = If(Application.Current Is Nothing, Nothing, Application.Current.MainWindow)
+            If owner IsNot Nothing AndAlso owner.IsVisible Then _host.Owner = owner
+            _host.WindowStartupLocation = If(_center OrElse _host.Owner Is Nothing, WindowStartupLocation.CenterScreen, WindowStartupLocation.CenterOwner)
             ApplyResizeMode()
             AddHandler _host.Closing, AddressOf HostClosing
             AddHandler _host.Closed, AddressOf HostClosed
@@ -299,7 +303,8 @@ Namespace C1.WPF
                     w.IsEnabled = True
                 Next
                 _disabled = Nothing
-                If host.Owner IsNot Nothing Then host.Owner.Activate()
+                Dim back As Window = If(_opener IsNot Nothing AndAlso _opener.IsVisible, _opener, host.Owner)
+                If back IsNot Nothing Then back.Activate()
             End If
             host.Content = Nothing
             _state = C1WindowState.Floating
