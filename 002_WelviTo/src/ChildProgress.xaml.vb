@@ -13,9 +13,10 @@ Partial Public Class ChildProgress
     Public RRID As String
 
     ''' <summary>
-    ''' Shows the record's steps in the order they were created, as the XAML's sample items look:
-    ''' a done step in the sample's colour, an open one in orange, with its handler and dates as the
-    ''' tooltip; "结束" follows when every step is done. T_State names the open steps.
+    ''' Shows the record's steps in the order they were created (an open step made in the second
+    ''' another was done follows it), as the XAML's sample items look: a done step in the sample's
+    ''' colour, an open one in orange, with its handler and dates as the tooltip; "结束" follows
+    ''' when every step is done. T_State names the open steps.
     ''' </summary>
     Private Sub ChildProgress_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         RemoveHandler Me.Loaded, AddressOf ChildProgress_Loaded
@@ -24,7 +25,7 @@ Partial Public Class ChildProgress
         ClearCmdB()
         ' TNAME is the user who read or handled the step; UNAME lists the users an unread step is
         ' addressed to (UUID holds "id1,id2,").
-        CmdB.CommandText = "SELECT F.NN,F.NT,F.SDATE,F.TDATE,T.USERNAME AS TNAME,(SELECT GROUP_CONCAT(U.USERNAME) FROM SYS_USER U WHERE F.UUID LIKE '%' || U.UUID || ',%') AS UNAME FROM SYS_FLOWDETAIL F LEFT JOIN SYS_USER T ON T.UUID=F.TUID WHERE F.RRID=@RRID ORDER BY F.SDATE,F.TDATE"
+        CmdB.CommandText = "SELECT F.NN,F.NT,F.SDATE,F.TDATE,T.USERNAME AS TNAME,(SELECT GROUP_CONCAT(U.USERNAME) FROM SYS_USER U WHERE F.UUID LIKE '%' || U.UUID || ',%') AS UNAME FROM SYS_FLOWDETAIL F LEFT JOIN SYS_USER T ON T.UUID=F.TUID WHERE F.RRID=@RRID ORDER BY F.SDATE,F.TDATE IS NULL,F.TDATE"
         CmdB.Parameters.AddWithValue("@RRID", RRID)
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader

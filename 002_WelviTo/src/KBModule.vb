@@ -107,6 +107,16 @@ Public Module KBModule
     End Function
 
     ''' <summary>
+    ''' The current date and time as the database gives it, as "yyyy-MM-dd HH:mm:ss": the time
+    ''' workflow steps (SYS_FLOWDETAIL SDATE, TDATE) and #当前日期时间 take.
+    ''' </summary>
+    Public Function GetServerTime() As Object
+        Dim Dt As DataTable = Query("SELECT " & GetDateTimeFormat())
+        If Dt Is Nothing OrElse Dt.Rows.Count = 0 Then Return Format(Now, "yyyy-MM-dd HH:mm:ss")
+        Return CellText(Dt.Rows(0)(0))
+    End Function
+
+    ''' <summary>
     ''' Whether the logged-in user may design, copy or delete the template: the administrator, or a
     ''' user named in the designer list (UUID) of the template, whatever its kind.
     ''' </summary>

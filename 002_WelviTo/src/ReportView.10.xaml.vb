@@ -237,9 +237,9 @@ Partial Public Class ReportView
         Dim FN As String = Nothing
         Dim Nodes(), Attrs(), KV(), Fields() As String
         Dim DP As String = ""
-        ' The server date is read once, so SDATE and TDATE are identical. This read is outside the
+        ' The server time is read once, so SDATE and TDATE are identical. This read is outside the
         ' Try, so a failure here reaches the caller.
-        Dim SD As DateTime = CDate(GetServerDate())
+        Dim SD As DateTime = CDate(GetServerTime())
         Try
             ' FlowNodes(0) holds "▲"-separated segments. Segment 8 holds "△"-separated attributes,
             ' and each attribute is "key=value".

@@ -31,7 +31,7 @@ Partial Public Class ReportView
     ''' <param name="NextFDID">前一节点的任务明细ID</param>
     Private Sub ExecNextNode(ByVal NextUID As String, ByVal Nodes() As String, ByVal NodeProperty() As String, ByVal DP As String, ByVal NextID As String, ByVal NextFDID As String)
         ' The same timestamp is used as SDATE for every row created in this call.
-        Dim SD As Date = CDate(KBModule.GetServerDate())
+        Dim SD As Date = CDate(KBModule.GetServerTime())
         Dim MySplit(0) As String '用于后续节点ID分割处理
 
         Dim NNTemp As String = ""
@@ -511,7 +511,7 @@ Partial Public Class ReportView
                         '查询传递流程的节点信息
                         tmpSplit = Split(TransferFW, "|")
                         For i4 = 1 To tmpSplit.Length
-                            If InStr(tmpSplit(i4 - 1), "起始") > 0 Then
+                            If New WorkFlowEntry(tmpSplit(i4 - 1)).GetSetting(0) = "起始" Then
                                 Dim tempSplit1() As String = Split(tmpSplit(i4 - 1), "▲")
                                 Dim tmpSplit2 As String() '临时用一下，只为获取传递流程起始节点的ID和名称
                                 tmpSplit2 = Split(tempSplit1(1), "=")

@@ -152,7 +152,8 @@ Partial Public Class ReportView
         ExcelView.GetLock()
         For I = 1 To Ua.Length
             W = Ua(I - 1)
-            Dim R = (From row As DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where row.Item("TABLEFIELDNAME").ToString = W)
+            ' The node names its fields by FIELDNAME, the workbook name of their cells.
+            Dim R = (From row As DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where row.Item("FIELDNAME").ToString = W)
             If R.Count > 0 Then
                 If R(0).Item("TABLETYPE") = 1 Then
                     UserList = UserList & "'" & Replace(Range(W).Cells(0, 0).Value.ToString, "'", "''") & "',"

@@ -115,8 +115,9 @@ Partial Public Class ReportView
     ''' <summary>
     ''' The workflow step the form works on. For a task (FDID): its step (NID) in the workflow
     ''' version it runs on, its record (RRID) and the record it was passed from (TDID). For a new
-    ''' record: the start step (the node marked 起始) of the template's workflow; the template's
-    ''' WORKFLOW text becomes a new SYS_WORKFLOW version (WFID) when it differs (MD5) from the latest.
+    ''' record: the start step (the node whose own kind is 起始) of the template's workflow; the
+    ''' template's WORKFLOW text becomes a new SYS_WORKFLOW version (WFID) when it differs (MD5)
+    ''' from the latest.
     ''' FlowNodes holds the step, FlowLinks the links leaving it. False when there is no workflow.
     ''' </summary>
     Private Function LoadFlow() As Boolean
@@ -165,9 +166,9 @@ Partial Public Class ReportView
                     Return False
                 End If
             End If
-            Dim S As String = Split(FlowText, "|").FirstOrDefault(Function(N) InStr(N, "Type=Node") > 0 AndAlso InStr(N, "起始") > 0)
+            Dim S As WorkFlowEntry = WorkFlowEntry.StartNode(FlowText)
             If S Is Nothing Then Return False
-            WNID = Split(Split(S, "▲")(1), "=")(1)
+            WNID = S.GetValue(1)
         End If
         If FlowText = "" Then Return False
         FlowNodes = GetNodeLink("ID=" & WNID & "▲").Where(Function(N) InStr(N, "Type=Node") > 0).ToList()
@@ -276,20 +277,6 @@ Partial Public Class ReportView
         If DIMName = "" OrElse DIMName = "无" Then Return Nothing
         If Left(DIMName, 2) = "下拉" Then DIMName = Mid(DIMName, 3)
         Return Replace(GetVar(DIMName, "", "", AUID), "'", "")
-    End Function
-
-    ''' <summary>
-    ''' The current date and time as the database gives it ("yyyy-MM-dd HH:mm:ss"), the pair of
-    ''' GetServerDate; the local clock when the database can't be read.
-    ''' </summary>
-    Private Function GetServerTime() As Object
-        Dim C As New DbCommand
-        C.CommandText = "SELECT " & GetDateTimeFormat()
-        C.CommandType = DbCommandType.Text
-        C.ExecuteType = DbExecuteType.Reader
-        Dim R As DbCommandExecuteResult = C.Execute()
-        If R.ErrMsg <> "" OrElse R.ReaderResult.Rows.Count = 0 Then Return Format(Now, "yyyy-MM-dd HH:mm:ss")
-        Return R.ReaderResult.Rows(0)(0).ToString
     End Function
 #End Region
 

@@ -9,6 +9,31 @@
 Public Class WorkFlowEntry
     Public Parts As List(Of String)
 
+    ''' <summary>
+    ''' A node's settings in part 8, by the index the flow code reads them at, with the value a new
+    ''' node takes: 0 its kind (起始 the start step, 传递 hands off to another template's flow),
+    ''' 1 a hand-off task's name prefix, 2 the fields the step may edit (全部 for all; for 传递 the
+    ''' RID of the template handed to), 6 the fields a task shows, 7 to 9 undo, send back and redo,
+    ''' 10 the handler kind, 12 its users, departments, groups, field or code, 13 the mode (抢先,
+    ''' 并列, 会签), 14 指定's flag, 15 mail, 16 the days a task is valid, 17 SMS, 18 the 钉钉 flag.
+    ''' </summary>
+    Public Shared ReadOnly Settings As String() = {"NT=普通", "NNF=", "EF=", "S3=", "S4=", "S5=", "DP=", "ISUNDO=False", "ISBACK=False",
+        "ISREDO=False", "HT=人员", "S11=", "HV=", "EM=抢先", "ISTJ=False", "ISMAIL=False", "VD=0", "ISSMS=False", "ISJK=False"}
+
+    ''' <summary>
+    ''' A node entry with the settings a new node takes.
+    ''' </summary>
+    Public Shared Function NewNode(ByVal ID As String, ByVal Name As String) As WorkFlowEntry
+        Return New WorkFlowEntry("Type=Node▲ID=" & ID & "▲Name=" & Name & "▲▲▲▲▲▲" & Join(Settings, "△"))
+    End Function
+
+    ''' <summary>
+    ''' The start node of FW: the first node whose own kind (setting 0) is 起始; Nothing when none.
+    ''' </summary>
+    Public Shared Function StartNode(ByVal FW As String) As WorkFlowEntry
+        Return Parse(FW).FirstOrDefault(Function(E) E.IsNode AndAlso E.GetSetting(0) = "起始")
+    End Function
+
     Public Sub New(ByVal Text As String)
         Parts = Split(Text, "▲").ToList()
     End Sub
@@ -97,6 +122,32 @@ Public Class WorkFlowEntry
             I = Parts.Count - 1
         End If
         SetValue(I, CLng(Math.Round(Value)).ToString(Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    ''' <summary>
+    ''' The text after the first "=" of setting Index in part 8; "" when it is missing.
+    ''' </summary>
+    Public Function GetSetting(ByVal Index As Integer) As String
+        Dim S() As String = Split(If(Parts.Count > 8, Parts(8), ""), "△")
+        If Index >= S.Length Then Return ""
+        Return Mid(S(Index), InStr(S(Index), "=") + 1)
+    End Function
+
+    ''' <summary>
+    ''' Writes setting Index of part 8, keeping its key; missing settings before it take their key
+    ''' and a new node's value.
+    ''' </summary>
+    Public Sub SetSetting(ByVal Index As Integer, ByVal Value As String)
+        While Parts.Count < 9
+            Parts.Add("")
+        End While
+        Dim S As List(Of String) = Split(Parts(8), "△").ToList()
+        While S.Count <= Index
+            S.Add(Settings(S.Count))
+        End While
+        If InStr(S(Index), "=") = 0 Then S(Index) = Settings(Index)
+        S(Index) = Left(S(Index), InStr(S(Index), "=")) & Value
+        Parts(8) = Join(S.ToArray(), "△")
     End Sub
 
     Private Function IndexOf(ByVal Key As String) As Integer

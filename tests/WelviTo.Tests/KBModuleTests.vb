@@ -139,4 +139,18 @@ Public Class KBModuleTests
         Assert.Equal("05", CStr(Y.Rows(0)("D")))
         Assert.Equal("TODAY(", CStr(Y.Rows(0)("K")))
     End Sub
+
+    <Fact>
+    Public Sub GetServerTime_GivesTheTimeAWorkflowStepKeeps_GetServerDateStaysADate()
+        Dim T As String = CStr(KBModule.GetServerTime())
+        Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$", T)
+        Assert.Matches("^\d{4}-\d\d-\d\d$", CStr(KBModule.GetServerDate()))
+        ' A step's SDATE, bound as CreateStartNode and ExecNextNode bind it, reads back with its time.
+        KBModule.ClearCmdB()
+        KBModule.CmdB.CommandText = "INSERT INTO SYS_FLOWDETAIL(ID,SDATE) VALUES('f1',@SDate)"
+        KBModule.CmdB.ExecuteType = DbExecuteType.NonQuery
+        KBModule.CmdB.Parameters.AddWithValue("@SDate", CDate(T))
+        Assert.Equal("", KBModule.CmdB.Execute().ErrMsg)
+        Assert.Equal(T, CStr(Read("SELECT SDATE || '' AS S FROM SYS_FLOWDETAIL WHERE ID='f1'").Rows(0)("S")))
+    End Sub
 End Class

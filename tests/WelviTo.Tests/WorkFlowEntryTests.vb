@@ -43,4 +43,32 @@ Public Class WorkFlowEntryTests
                      "Type=Link▲Src=n1▲Dst=n2▲[T].F1 > 3", Text)
         Assert.Equal("NT=普通△NNF=△RID=", Split(Split(Text, "|")(1), "▲")(8))
     End Sub
+
+    <Fact>
+    Public Sub StartNode_IsTheNodeOfKind起始_NotAnEarlierOneHandledBy起始()
+        Dim Back = WorkFlowEntry.NewNode("b", "Back"), Start = WorkFlowEntry.NewNode("s", "Apply")
+        Back.SetSetting(10, "起始")
+        Start.SetSetting(0, "起始")
+        Assert.Equal("s", WorkFlowEntry.StartNode(WorkFlowEntry.Compose({Back, Start})).GetValue(1))
+        Assert.Null(WorkFlowEntry.StartNode(WorkFlowEntry.Compose({Back})))
+    End Sub
+
+    <Fact>
+    Public Sub NodeSettings_SitWhereTheFlowCodeReadsThem()
+        Dim N = WorkFlowEntry.NewNode("n9", "Check")
+        N.SetSetting(10, "部门") : N.SetSetting(12, "'d1','d2'") : N.SetSetting(8, "True")
+        ' As CreateStartNode, CreateNextNode and ExecNextNode read a node: part 8, setting i, the text after "=".
+        Dim P() As String = Split(Split(WorkFlowEntry.Compose({N}), "▲")(8), "△")
+        Assert.Equal(19, P.Length)
+        Assert.Equal({"部门", "'d1','d2'"}, {Split(P(10), "=")(1), Split(P(12), "=")(1)})
+        Assert.True(CBool(Split(P(8), "=")(1)))
+        Assert.False(CBool(Split(P(7), "=")(1)) OrElse CBool(Split(P(9), "=")(1)) OrElse CBool(Split(P(15), "=")(1)) OrElse CBool(Split(P(18), "=")(1)))
+        Assert.Equal("抢先", Right(P(13), 2))
+        Assert.Equal(0, CInt(Split(P(16), "=")(1)))
+        ' A shorter stored node takes the missing settings with their keys, keeping its own.
+        Dim Old = WorkFlowEntry.Parse(FW)(0)
+        Old.SetSetting(10, "上步")
+        Assert.Equal({"起始", "上步", "False"}, {Old.GetSetting(0), Old.GetSetting(10), Old.GetSetting(9)})
+        Assert.Equal(11, Split(Old.Parts(8), "△").Length)
+    End Sub
 End Class
