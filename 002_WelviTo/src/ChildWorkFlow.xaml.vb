@@ -1,4 +1,5 @@
 Imports System.Windows
+Imports System.Windows.Controls
 Imports System.Data.Wpf.Sqlite
 Imports C1.WPF
 Imports Norritia.WPF.Flow
@@ -14,30 +15,55 @@ Partial Public Class ChildWorkFlow
     ''' Any value other than 1 leaves the form and attachments hidden.
     ''' </summary>
     Public TP As Integer '只直接工作流（=1）显示流程表单、流程附件
+    ''' <summary>
+    ''' What a node's settings choose from: T the template's fields, L the templates a 传递 node
+    ''' hands off to, U the enabled users, D the departments, S the user groups.
+    ''' </summary>
     Private T, L, U, D, S As System.Data.Wpf.Sqlite.DataTable
     ''' <summary>
-    ''' The entries of SYS_WORKFLOW.FW in their stored order, and the entry of each node and link
+    ''' The entries of the workflow text in their stored order, and the entry of each node and link
     ''' shown. Entries that are neither, or links whose ends are not found, are kept unshown.
     ''' </summary>
     Private Entries As New List(Of WorkFlowEntry)
     Private EntryOf As New Dictionary(Of Item, WorkFlowEntry)
+    ''' <summary>
+    ''' The node entry the settings panel shows; Loading while its settings are put into the panel.
+    ''' </summary>
+    Private Cur As WorkFlowEntry, Loading As Boolean
 
+    ''' <summary>
+    ''' A record's workflow version (TP 2, WFID) is edited in SYS_WORKFLOW. A template's workflow is
+    ''' its WORKFLOW text, which new records run on (ReportView.LoadFlow); while that is empty, the
+    ''' version WFID (its newest, if any) is shown.
+    ''' </summary>
     Private Sub ChildWorkFlow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         RemoveHandler Me.Loaded, AddressOf ChildWorkFlow_Loaded
         ClearCmdB()
-        CmdB.CommandText = "SELECT FW FROM SYS_WORKFLOW WHERE WFID=@WFID"
+        CmdB.CommandText = "SELECT FW FROM SYS_WORKFLOW WHERE WFID=@WFID;SELECT WORKFLOW FROM SYS_TEMPLATE WHERE RID=@RID;" &
+            "SELECT FIELDNAME,TABLEALIAS || '.' || FIELDALIAS FROM SYS_VIEW_TABLEFIELD WHERE RID=@RID ORDER BY TABLETYPE,TABLESEQ,SEQ;" &
+            "SELECT RID,TEMPLATENAME FROM SYS_TEMPLATE ORDER BY TEMPLATENUMBER;SELECT UUID,USERNAME FROM SYS_USER WHERE ISENABLE='1' ORDER BY SEQ;" &
+            "SELECT DID,DEPTNAME FROM SYS_DEPT ORDER BY DEPTNUMBER;SELECT UGID,USERSNAME FROM SYS_USERS ORDER BY SEQ"
         CmdB.Parameters.AddWithValue("@WFID", WFID)
+        CmdB.Parameters.AddWithValue("@RID", RID)
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.Reader
         Dim CmdR As DbCommandExecuteResult = CmdB.Execute()
         If CmdR.ErrMsg <> "" Then
             C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             Exit Sub
-        ElseIf CmdR.ReaderResult.Rows.Count = 0 Then
+        End If
+        Dim Rs As DataTableCollection = CmdR.ReaderDataSet
+        If TP = 2 AndAlso Rs(0).Rows.Count = 0 Then
             C1MessageBox.Show(Application.Current.Resources("C_Report091"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
         End If
-        Entries = WorkFlowEntry.Parse(CmdR.ReaderResult.Rows(0)("FW").ToString)
+        T = Rs(2) : L = Rs(3) : U = Rs(4) : D = Rs(5) : S = Rs(6)
+        For Each R As DataRow In L.Rows
+            CB_RID.Items.Add(New ComboBoxItem With {.Tag = Convert.ToString(R(0)), .Content = Convert.ToString(R(1))})
+        Next
+        Dim FW As String = If(Rs(0).Rows.Count > 0, Convert.ToString(Rs(0).Rows(0)(0)), "")
+        If TP <> 2 AndAlso Rs(1).Rows.Count > 0 AndAlso Convert.ToString(Rs(1).Rows(0)(0)) <> "" Then FW = Convert.ToString(Rs(1).Rows(0)(0))
+        Entries = WorkFlowEntry.Parse(FW)
         ' A node without a stored place goes into rows of five.
         Dim ById As New Dictionary(Of String, Node), I As Integer = 0
         For Each Entry In Entries.Where(Function(X) X.IsNode)
@@ -56,12 +82,153 @@ Partial Public Class ChildWorkFlow
     End Sub
 
     ''' <summary>
-    ''' One selected node or link: T_Text edits its text (a node's name, a link's condition).
+    ''' One selected node or link: T_Text edits its text (a node's name, a link's condition), and
+    ''' the panel a node's settings.
     ''' </summary>
     Private Sub FlowView_SelectionChanged(sender As Object, e As Norritia.WPF.Flow.SelectionChangedEventArgs) Handles FlowView.SelectionChanged
         Dim One As Boolean = FlowView.SelectedItems.Count = 1
         T_Text.IsEnabled = One
         T_Text.Text = If(One, FlowView.SelectedItems(0).Text, "")
+        ShowNode(If(One, TryCast(FlowView.SelectedItems(0), Node), Nothing))
+    End Sub
+
+    ''' <summary>
+    ''' Puts the settings of N's entry into the panel, after keeping those of the node shown before.
+    ''' </summary>
+    Private Sub ShowNode(ByVal N As Node)
+        Dim E As WorkFlowEntry = If(N IsNot Nothing AndAlso EntryOf.ContainsKey(N), EntryOf(N), Nothing)
+        If E Is Cur Then Exit Sub
+        KeepNode()
+        Cur = E
+        P_Node.IsEnabled = E IsNot Nothing
+        If E Is Nothing Then Exit Sub
+        Loading = True
+        Pick(CB_NT, E.GetSetting(0)) : Pick(CB_HT, E.GetSetting(10)) : Pick(CB_EM, Right(E.GetSetting(13), 2))
+        ShowWho(E.GetSetting(12))
+        ShowKind()
+        Fill(LB_EF, T, E.GetSetting(2), "全部")
+        Pick(CB_RID, E.GetSetting(2))
+        T_NNF.Text = E.GetSetting(1)
+        Fill(LB_DP, T, E.GetSetting(6))
+        C_Undo.IsChecked = Flag(E.GetSetting(7)) : C_Back.IsChecked = Flag(E.GetSetting(8)) : C_Redo.IsChecked = Flag(E.GetSetting(9))
+        C_Mail.IsChecked = Flag(E.GetSetting(15)) : C_SMS.IsChecked = Flag(E.GetSetting(17)) : C_JK.IsChecked = Flag(E.GetSetting(18))
+        T_VD.Text = E.GetSetting(16)
+        Loading = False
+    End Sub
+
+    ''' <summary>
+    ''' Writes the panel into the shown node's settings, as the flow code reads them: users as
+    ''' "id,id", departments and groups as "'id','id'" (an SQL list), fields by FIELDNAME, a code
+    ''' segment with "=" as "@@@"; a setting left unchosen keeps its value.
+    ''' </summary>
+    Private Sub KeepNode()
+        If Cur Is Nothing Then Exit Sub
+        Dim Kind As String = Choice(CB_HT, Cur.GetSetting(10)), EF As String = Ticked(LB_EF, "")
+        If InStr("," & EF & ",", ",全部,") > 0 Then EF = "全部"
+        Cur.SetSetting(0, Choice(CB_NT, Cur.GetSetting(0)))
+        Cur.SetSetting(1, Clean(T_NNF.Text).Replace("=", ""))
+        Cur.SetSetting(2, If(Cur.GetSetting(0) = "传递", Choice(CB_RID, Cur.GetSetting(2)), EF))
+        Cur.SetSetting(6, Ticked(LB_DP, ""))
+        Cur.SetSetting(7, CStr(C_Undo.IsChecked = True)) : Cur.SetSetting(8, CStr(C_Back.IsChecked = True)) : Cur.SetSetting(9, CStr(C_Redo.IsChecked = True))
+        Cur.SetSetting(10, Kind)
+        Cur.SetSetting(12, If(Kind = "代码段", Clean(T_HV.Text).Replace("=", "@@@"), Ticked(LB_HV, If(Kind = "部门" OrElse Kind = "用户组", "'", ""))))
+        Cur.SetSetting(13, Choice(CB_EM, Cur.GetSetting(13)))
+        Cur.SetSetting(15, CStr(C_Mail.IsChecked = True)) : Cur.SetSetting(17, CStr(C_SMS.IsChecked = True)) : Cur.SetSetting(18, CStr(C_JK.IsChecked = True))
+        Cur.SetSetting(16, CInt(Val(T_VD.Text)).ToString)
+    End Sub
+
+    ''' <summary>
+    ''' The handler's choices for its kind: users, departments, groups or fields to tick, code to
+    ''' write; 上步, 起始 and 指定 take none. Value is what is chosen.
+    ''' </summary>
+    Private Sub ShowWho(ByVal Value As String)
+        Dim Kind As String = Choice(CB_HT, ""), Rows As DataTable = Nothing
+        Select Case Kind
+            Case "人员" : Rows = U
+            Case "部门" : Rows = D
+            Case "用户组" : Rows = S
+            Case "字段" : Rows = T
+        End Select
+        Fill(LB_HV, Rows, Value)
+        LB_HV.Visibility = If(Rows Is Nothing, Visibility.Collapsed, Visibility.Visible)
+        T_HV.Visibility = If(Kind = "代码段", Visibility.Visible, Visibility.Collapsed)
+        T_HV.Text = If(Kind = "代码段", Replace(Value, "@@@", "="), "")
+    End Sub
+
+    ''' <summary>
+    ''' A 传递 node chooses the template it hands off to where another node chooses its fields.
+    ''' </summary>
+    Private Sub ShowKind()
+        Dim Pass As Boolean = Choice(CB_NT, "") = "传递"
+        P_Pass.Visibility = If(Pass, Visibility.Visible, Visibility.Collapsed)
+        P_Edit.Visibility = If(Pass, Visibility.Collapsed, Visibility.Visible)
+    End Sub
+
+    Private Sub CB_HT_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles CB_HT.SelectionChanged
+        If Not Loading Then ShowWho("")
+    End Sub
+
+    Private Sub CB_NT_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles CB_NT.SelectionChanged
+        If Not Loading Then ShowKind()
+    End Sub
+
+    ''' <summary>
+    ''' List's items: a box for each row of Rows (its id in column 0, its name in column 1), after
+    ''' one for First when given; those whose id is in the comma list Chosen are ticked.
+    ''' </summary>
+    Private Shared Sub Fill(ByVal List As ListBox, ByVal Rows As DataTable, ByVal Chosen As String, Optional ByVal First As String = Nothing)
+        Dim Ids As New HashSet(Of String)(Split(Replace(Chosen, "'", ""), ","))
+        List.Items.Clear()
+        If First IsNot Nothing Then List.Items.Add(New CheckBox With {.Tag = First, .Content = First, .IsChecked = Ids.Contains(First)})
+        If Rows Is Nothing Then Exit Sub
+        For Each R As DataRow In Rows.Rows
+            List.Items.Add(New CheckBox With {.Tag = Convert.ToString(R(0)), .Content = Convert.ToString(R(1)), .IsChecked = Ids.Contains(Convert.ToString(R(0)))})
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The ids of List's ticked boxes, each in Quote, joined by commas.
+    ''' </summary>
+    Private Shared Function Ticked(ByVal List As ListBox, ByVal Quote As String) As String
+        Return Join(List.Items.OfType(Of CheckBox)().Where(Function(C) C.IsChecked = True).Select(Function(C) Quote & C.Tag.ToString & Quote).ToArray(), ",")
+    End Function
+
+    ''' <summary>
+    ''' The chosen item's id (its Tag, else its text); Old when nothing is chosen.
+    ''' </summary>
+    Private Shared Function Choice(ByVal Box As ComboBox, ByVal Old As String) As String
+        Dim I As ComboBoxItem = TryCast(Box.SelectedItem, ComboBoxItem)
+        Return If(I Is Nothing, Old, CStr(If(I.Tag, I.Content)))
+    End Function
+
+    Private Shared Sub Pick(ByVal Box As ComboBox, ByVal Value As String)
+        Box.SelectedItem = Box.Items.OfType(Of ComboBoxItem)().FirstOrDefault(Function(I) CStr(If(I.Tag, I.Content)) = Value)
+    End Sub
+
+    Private Shared Function Flag(ByVal Value As String) As Boolean
+        Dim B As Boolean
+        Return If(Boolean.TryParse(Value, B), B, Val(Value) <> 0)
+    End Function
+
+    ''' <summary>
+    ''' Text without the separators of the workflow text ("|", "▲", "△").
+    ''' </summary>
+    Private Shared Function Clean(ByVal Text As String) As String
+        Return If(Text, "").Replace("|", "").Replace("▲", "").Replace("△", "")
+    End Function
+
+    ''' <summary>
+    ''' Adds a node with a new node's settings under a new ID, the first one as the start step, in
+    ''' the next place of the rows of five.
+    ''' </summary>
+    Private Sub B_Add_Click(sender As Object, e As RoutedEventArgs) Handles B_Add.Click
+        Dim I As Integer = FlowView.Items.OfType(Of Node)().Count()
+        Dim Entry As WorkFlowEntry = WorkFlowEntry.NewNode(Guid.NewGuid().ToString, "节点" & (I + 1))
+        If I = 0 Then Entry.SetSetting(0, "起始")
+        Dim N As New Node(40 + (I Mod 5) * 170, 40 + (I \ 5) * 110, 120, 40, Entry.GetValue(2), FlowView)
+        FlowView.AddNode(N)
+        Entries.Add(Entry)
+        EntryOf(N) = Entry
     End Sub
 
     Private Sub T_Text_TextChanged(sender As Object, e As Controls.TextChangedEventArgs) Handles T_Text.TextChanged
@@ -73,6 +240,7 @@ Partial Public Class ChildWorkFlow
     ''' from a selected node's pins to another node.
     ''' </summary>
     Private Sub B_Copy_Click(sender As Object, e As RoutedEventArgs) Handles B_Copy.Click
+        KeepNode()
         Dim N As Node = FlowView.SelectedItems.OfType(Of Node)().FirstOrDefault()
         If N Is Nothing OrElse Not EntryOf.ContainsKey(N) Then
             C1MessageBox.Show("请先选择要复制的节点！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
@@ -91,11 +259,19 @@ Partial Public Class ChildWorkFlow
     End Sub
 
     ''' <summary>
-    ''' Writes the diagram back into SYS_WORKFLOW.FW: the entries in their stored order, without
-    ''' the deleted nodes and links, with the shown names, places, ends and conditions; a link drawn
-    ''' here is added last, in the form of the first stored link.
+    ''' Writes the diagram back where it was read (a template's WORKFLOW, with ISFLOW on while it
+    ''' has nodes; a record's version in SYS_WORKFLOW.FW): the entries in their stored order,
+    ''' without the deleted nodes and links, with the shown names, places, ends, conditions and
+    ''' settings; a link drawn here is added last, in the form of the first stored link. The nodes
+    ''' need one start step.
     ''' </summary>
     Private Sub B_Save_Click(sender As Object, e As RoutedEventArgs) Handles B_Save.Click
+        KeepNode()
+        Dim Nodes = FlowView.Items.OfType(Of Node)().Where(Function(X) EntryOf.ContainsKey(X))
+        If Nodes.Any() AndAlso Nodes.Count(Function(X) EntryOf(X).GetSetting(0) = "起始") <> 1 Then
+            C1MessageBox.Show("工作流须有且只有一个起始节点！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+            Exit Sub
+        End If
         Dim Shown As New HashSet(Of Item)(FlowView.Items)
         Dim Kept As New List(Of WorkFlowEntry)
         For Each Entry In Entries
@@ -117,24 +293,30 @@ Partial Public Class ChildWorkFlow
             Dim Entry As WorkFlowEntry = EntryOf(X)
             If TypeOf X Is Node Then
                 Dim N As Node = X
-                Entry.SetValue(2, N.Text)
+                Entry.SetValue(2, Clean(N.Text).Replace("=", ""))
                 Entry.SetNumber("Left", N.Location.X) : Entry.SetNumber("Top", N.Location.Y)
                 Entry.SetNumber("Width", N.Size.Width) : Entry.SetNumber("Height", N.Size.Height)
             ElseIf TypeOf X Is Link Then
                 Dim K As Link = X
                 Entry.SetValue(1, EntryOf(K.Org).GetValue(1)) : Entry.SetValue(2, EntryOf(K.Dst).GetValue(1))
-                Entry.Condition = If(K.Text, "")
+                Entry.Condition = Clean(K.Text)
             End If
         Next
         ClearCmdB()
-        CmdB.CommandText = "UPDATE SYS_WORKFLOW SET FW=@FW WHERE WFID=@WFID"
         CmdB.Parameters.AddWithValue("@FW", WorkFlowEntry.Compose(Kept))
-        CmdB.Parameters.AddWithValue("@WFID", WFID)
+        If TP = 2 Then
+            CmdB.CommandText = "UPDATE SYS_WORKFLOW SET FW=@FW WHERE WFID=@WFID"
+            CmdB.Parameters.AddWithValue("@WFID", WFID)
+        Else
+            CmdB.CommandText = "UPDATE SYS_TEMPLATE SET WORKFLOW=@FW,ISFLOW=@ISFLOW WHERE RID=@RID"
+            CmdB.Parameters.AddWithValue("@ISFLOW", If(Kept.Any(Function(X) X.IsNode), 1, 0))
+            CmdB.Parameters.AddWithValue("@RID", RID)
+        End If
         CmdB.CommandType = DbCommandType.Text
         CmdB.ExecuteType = DbExecuteType.NonQuery
+        Entries = Kept
         Dim CmdR As DbCommandExecuteResult = CmdB.Execute()
         If CmdR.ErrMsg = "" Then
-            Entries = Kept
             C1MessageBox.Show(Application.Current.Resources("C_Add042"), MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
         Else
             C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
