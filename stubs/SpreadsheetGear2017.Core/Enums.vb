@@ -147,9 +147,10 @@ Namespace SpreadsheetGear
         Formulas = 0
         Values = 1
     End Enum
+    ''' <summary>VerifyKey passes 1 for a whole-cell match.</summary>
     Public Enum LookAt
-        Whole = 0
-        Part = 1
+        Part = 0
+        Whole = 1
     End Enum
     Public Enum SortOrientation
         Rows = 0

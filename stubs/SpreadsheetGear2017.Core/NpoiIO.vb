@@ -7,6 +7,7 @@ Imports NH = NPOI.HSSF.UserModel
 Imports NS = NPOI.SS.UserModel
 Imports NU = NPOI.SS.Util
 Imports NX = NPOI.XSSF.UserModel
+Imports NC = NPOI.POIFS.Crypt
 
 Namespace SpreadsheetGear
     Friend Module NpoiIO
@@ -237,6 +238,8 @@ Namespace SpreadsheetGear
                 book.SheetList.Add(ws)
                 ws.Visible = If(wb.IsSheetVeryHidden(i), SheetVisibility.VeryHidden, If(wb.IsSheetHidden(i), SheetVisibility.Hidden, SheetVisibility.Visible))
                 ReadSheet(wb, sh, ws, styleOf, col)
+                ws.WindowInfo.DisplayGridlines = sh.DisplayGridlines : ws.WindowInfo.DisplayHeadings = sh.DisplayRowColHeadings
+                ws.WindowInfo.DisplayZeros = sh.DisplayZeros : ws.WindowInfo.DisplayOutline = sh.DisplayGuts
                 If i = wb.ActiveSheetIndex Then book.ActiveIndex = book.SheetList.Count - 1
                 Dim area = wb.GetPrintArea(i)
                 If Not String.IsNullOrEmpty(area) Then ws.PageSetup.PrintArea = area.Substring(area.IndexOf("!"c) + 1)
@@ -251,6 +254,8 @@ Namespace SpreadsheetGear
                 End Try
             Next
             If extra IsNot Nothing Then ReadExtra(book, extra)
+            Dim w = Window(wb)
+            If w IsNot Nothing Then book.WindowInfo.DisplayWorkbookTabs = w(0) : book.WindowInfo.DisplayHorizontalScrollBar = w(1) : book.WindowInfo.DisplayVerticalScrollBar = w(2)
             book.Dirty = book.SheetList.Any(Function(s) s.CellMap.Values.Any(Function(c) c.Formula IsNot Nothing))
             book.Saved()
         End Sub
@@ -406,15 +411,74 @@ Namespace SpreadsheetGear
 #End Region
 
 #Region "Writing"
-        ''' <summary>The workbook as .xls (Excel8) or .xlsx/.xlsm bytes.</summary>
-        Public Function Save(book As IWorkbook, format As FileFormat) As Byte()
+        ''' <summary>The workbook as .xls (Excel8) or .xlsx/.xlsm bytes; with a password, encrypted (.xlsx/.xlsm only).</summary>
+        Public Function Save(book As IWorkbook, format As FileFormat, Optional password As String = Nothing) As Byte()
+            If Not String.IsNullOrEmpty(password) AndAlso format = FileFormat.Excel8 Then Throw New NotSupportedException("The SpreadsheetGear stand-in encrypts .xlsx and .xlsm files only: NPOI writes no encrypted .xls.")
             Dim wb As NS.IWorkbook = If(format = FileFormat.Excel8, New NH.HSSFWorkbook(), If(format = FileFormat.OpenXMLWorkbookMacroEnabled, New NX.XSSFWorkbook(NX.XSSFWorkbookType.XLSM), New NX.XSSFWorkbook()))
             Write(book, wb, True)
             Using ms As New MemoryStream
                 wb.Write(ms)
+                Return If(String.IsNullOrEmpty(password), ms.ToArray(), Encrypt(ms.ToArray(), password))
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' .xlsx/.xlsm bytes in the password container (ECMA-376 standard encryption, AES-128): NPOI
+        ''' makes the key, the password verifier and the container's parts; the package itself is
+        ''' encrypted here, as NPOI 2.7 has no writer for it.
+        ''' </summary>
+        Private Function Encrypt(package As Byte(), password As String) As Byte()
+            Dim info As New NC.EncryptionInfo(NC.EncryptionMode.Standard)
+            info.Encryptor.ConfirmPassword(password)
+            Dim fs As New NPOI.POIFS.FileSystem.POIFSFileSystem()
+            NC.DataSpaceMapUtils.AddDefaultDataSpace(fs.Root)
+            NC.DataSpaceMapUtils.CreateEncryptionEntry(fs.Root, "EncryptionInfo", New InfoRecord With {.Info = info})
+            Dim data(((package.Length + 15) \ 16) * 16 - 1) As Byte
+            Array.Copy(package, data, package.Length)
+            Using aes = Security.Cryptography.Aes.Create(), body As New MemoryStream
+                aes.Mode = Security.Cryptography.CipherMode.ECB : aes.Padding = Security.Cryptography.PaddingMode.None
+                aes.Key = info.Encryptor.GetSecretKey().GetEncoded()
+                body.Write(BitConverter.GetBytes(CLng(package.Length)), 0, 8)
+                Dim enc = aes.CreateEncryptor().TransformFinalBlock(data, 0, data.Length)
+                body.Write(enc, 0, enc.Length)
+                body.Position = 0
+                fs.CreateDocument(body, "EncryptedPackage")
+            End Using
+            Using ms As New MemoryStream
+                fs.WriteFileSystem(ms)
                 Return ms.ToArray()
             End Using
         End Function
+
+        ''' <summary>The EncryptionInfo stream: version, flags, then NPOI's header and verifier.</summary>
+        Private NotInheritable Class InfoRecord
+            Implements NC.Standard.EncryptionRecord
+            Public Info As NC.EncryptionInfo
+            Public Sub Write(bos As NPOI.Util.LittleEndianByteArrayOutputStream) Implements NC.Standard.EncryptionRecord.Write
+                bos.WriteShort(Info.VersionMajor) : bos.WriteShort(Info.VersionMinor) : bos.WriteInt(Info.EncryptionFlags)
+                DirectCast(Info.Header, NC.Standard.StandardEncryptionHeader).Write(bos)
+                DirectCast(Info.Verifier, NC.Standard.StandardEncryptionVerifier).Write(bos)
+            End Sub
+        End Class
+
+        ''' <summary>The workbook window's sheet tabs and scroll bars as the file keeps them (.xls WINDOW1, .xlsx bookView); Nothing when it has none.</summary>
+        Private Function Window(wb As NS.IWorkbook) As Boolean()
+            Dim h = TryCast(wb, NH.HSSFWorkbook)
+            If h IsNot Nothing Then Return {h.Workbook.WindowOne.DisplayTabs, h.Workbook.WindowOne.DisplayHorizontalScrollbar, h.Workbook.WindowOne.DisplayVerticalScrollbar}
+            Dim v = DirectCast(wb, NX.XSSFWorkbook).GetCTWorkbook().bookViews?.workbookView?.FirstOrDefault()
+            If v Is Nothing Then Return Nothing
+            Return {v.showSheetTabs, v.showHorizontalScroll, v.showVerticalScroll}
+        End Function
+        Private Sub SetWindow(wb As NS.IWorkbook, wi As IWorkbookWindowInfo)
+            Dim h = TryCast(wb, NH.HSSFWorkbook)
+            If h IsNot Nothing Then
+                h.Workbook.WindowOne.DisplayTabs = wi.DisplayWorkbookTabs : h.Workbook.WindowOne.DisplayHorizontalScrollbar = wi.DisplayHorizontalScrollBar : h.Workbook.WindowOne.DisplayVerticalScrollbar = wi.DisplayVerticalScrollBar
+            Else
+                Dim v = DirectCast(wb, NX.XSSFWorkbook).GetCTWorkbook().bookViews?.workbookView?.FirstOrDefault()
+                If v Is Nothing Then Return
+                v.showSheetTabs = wi.DisplayWorkbookTabs : v.showHorizontalScroll = wi.DisplayHorizontalScrollBar : v.showVerticalScroll = wi.DisplayVerticalScrollBar
+            End If
+        End Sub
 
         ''' <summary>Writes the model into an empty NPOI workbook; full writes formats, rules and shapes too, else only values, formulas and names (for calculation).</summary>
         Private Function Write(book As IWorkbook, wb As NS.IWorkbook, full As Boolean) As Dictionary(Of IWorksheet, NS.ISheet)
@@ -480,6 +544,9 @@ Namespace SpreadsheetGear
             If full Then
                 For i = 0 To book.SheetList.Count - 1
                     Dim ws = book.SheetList(i)
+                    Dim sh = map(ws)
+                    sh.DisplayGridlines = ws.WindowInfo.DisplayGridlines : sh.DisplayRowColHeadings = ws.WindowInfo.DisplayHeadings
+                    sh.DisplayZeros = ws.WindowInfo.DisplayZeros : sh.DisplayGuts = ws.WindowInfo.DisplayOutline
                     If ws.Visible <> SheetVisibility.Visible Then wb.SetSheetHidden(i, If(ws.Visible = SheetVisibility.VeryHidden, NS.SheetState.VeryHidden, NS.SheetState.Hidden))
                     If ws.PageSetup.PrintArea <> "" Then
                         Try
@@ -490,6 +557,7 @@ Namespace SpreadsheetGear
                 Next
                 wb.SetActiveSheet(Math.Min(book.ActiveIndex, book.SheetList.Count - 1))
                 wb.SetSelectedTab(Math.Min(book.ActiveIndex, book.SheetList.Count - 1))
+                SetWindow(wb, book.WindowInfo)
                 Dim data = extra.ToString(SaveOptions.DisableFormatting)
                 Dim xs = wb.CreateSheet(ExtraSheet)
                 For i = 0 To (data.Length - 1) \ 30000

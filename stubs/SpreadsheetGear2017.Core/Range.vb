@@ -587,8 +587,18 @@ Namespace SpreadsheetGear
             Next
         End Sub
 
-        ''' <summary>Copies the cells (values, formulas with relative references moved, formats, merges and validation) to the destination's top-left cell.</summary>
+        ''' <summary>Copies the cells (values, formulas with relative references moved, formats, merges and validation) to the destination's top-left cell, repeated down and across as often as the source fits into a larger destination.</summary>
         Public Sub Copy(destination As IRange, Optional pasteType As PasteType = PasteType.All, Optional pasteOperation As PasteOperation = PasteOperation.None, Optional skipBlanks As Boolean = False, Optional transpose As Boolean = False)
+            Dim down = Math.Max(1, destination.R.Rows \ R.Rows), across = Math.Max(1, destination.R.Cols \ R.Cols)
+            If down > 1 OrElse across > 1 Then
+                For i = 0 To down - 1
+                    For j = 0 To across - 1
+                        Dim r1 = destination.R.R1 + i * R.Rows, c1 = destination.R.C1 + j * R.Cols
+                        Copy(New IRange(destination.Sheet, New Rect(r1, c1, r1, c1)), pasteType, pasteOperation, skipBlanks, transpose)
+                    Next
+                Next
+                Return
+            End If
             If pasteType > PasteType.Values OrElse pasteOperation <> PasteOperation.None OrElse transpose Then Throw New NotSupportedException("The SpreadsheetGear stand-in pastes all, formulas, values or formats only, without an operation or transposing.")
             Dim src = R, dst = destination.Sheet
             Dim dr = destination.R.R1 - src.R1, dc = destination.R.C1 - src.C1
@@ -640,9 +650,10 @@ Namespace SpreadsheetGear
             dst.Book.Changed()
         End Sub
 
-        ''' <summary>The first cell after "after" whose value (or formula) matches, or Nothing.</summary>
+        ''' <summary>The first cell after "after" whose value (or formula) matches, or Nothing; nothing matches an empty "what".</summary>
         Public Function Find(what As Object, after As IRange, lookIn As FindLookIn, lookAt As LookAt, searchOrder As SearchOrder, searchDirection As SearchDirection, matchCase As Boolean) As IRange
             Dim key = If(what, "").ToString()
+            If key = "" Then Return Nothing
             Dim cmp = If(matchCase, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
             Dim found = Areas.SelectMany(Function(a) Sheet.CellsIn(a)).Select(Function(kv) (Row:=CInt(kv.Key \ 16384), Col:=CInt(kv.Key Mod 16384))).Distinct().
                 Where(Function(p)

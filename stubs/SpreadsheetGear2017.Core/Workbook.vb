@@ -125,10 +125,9 @@ Namespace SpreadsheetGear
         Public Function SaveToMemory(fileFormat As FileFormat) As Byte()
             Return NpoiIO.Save(Me, fileFormat)
         End Function
-        ''' <summary>An empty password saves as the one-argument form; the stand-in writes no encrypted files.</summary>
+        ''' <summary>A file that opens with the password only (.xlsx/.xlsm); an empty password saves as the one-argument form.</summary>
         Public Function SaveToMemory(fileFormat As FileFormat, password As String) As Byte()
-            If Not String.IsNullOrEmpty(password) Then Throw New NotSupportedException("The SpreadsheetGear stand-in does not write password-protected files.")
-            Return NpoiIO.Save(Me, fileFormat)
+            Return NpoiIO.Save(Me, fileFormat, password)
         End Function
 
         ''' <summary>NPOI's copy of the workbook that the evaluator works on, kept between calculations.</summary>
@@ -355,10 +354,18 @@ Namespace SpreadsheetGear
         End Property
         ''' <summary>Zoom in percent; kept for the view only.</summary>
         Public Property Zoom As Integer = 100
+        ''' <summary>What the sheet's window shows; kept in the file (NPOI) for the view and for other programs.</summary>
+        Public Property DisplayGridlines As Boolean = True
+        Public Property DisplayHeadings As Boolean = True
+        Public Property DisplayZeros As Boolean = True
+        ''' <summary>The outline (grouping) symbols.</summary>
+        Public Property DisplayOutline As Boolean = True
     End Class
 
     Public Class IWorkbookWindowInfo
         Public Property DisplayWorkbookTabs As Boolean = True
+        Public Property DisplayHorizontalScrollBar As Boolean = True
+        Public Property DisplayVerticalScrollBar As Boolean = True
     End Class
 
     Public Class INames

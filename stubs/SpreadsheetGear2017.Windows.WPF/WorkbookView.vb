@@ -194,6 +194,8 @@ Namespace SpreadsheetGear.Windows.Controls
         Private Sub OnCalculated(sender As Object, e As EventArgs)
             RaiseEvent Calculate(Me, New CalculateEventArgs)
         End Sub
+        ''' <summary>The colour of the selection's frame (a form template's SELCOLOR); Nothing for the view's own.</summary>
+        Public Property SelectionColor As System.Windows.Media.Color?
     End Class
 
     ''' <summary>The formula bar of a WorkbookView; a plain placeholder here.</summary>
