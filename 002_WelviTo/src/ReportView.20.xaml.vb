@@ -18,13 +18,14 @@ Partial Public Class ReportView
     ''' Builds the page from what LoadAllData read: the template's workbook and switches, the
     ''' workflow step, the toolbar, the record's values (TYPE 2 and 3), the editable cells and their
     ''' defaults, the sheet protection, the record lock (TYPE 2), the host window's close prompt and
-    ''' the formulas that run on opening (add for TYPE 1, edit for TYPE 2).
+    ''' the formulas that run on opening (add for TYPE 1, edit for TYPE 2, view for TYPE 3).
     ''' </summary>
     Private Sub LoadPage()
         Try
             If Ds.Tables("SYS_TEMPLATE").Rows.Count = 0 OrElse Not TypeOf Ds.Tables("SYS_TEMPLATE").Rows(0)("FILES") Is Byte() Then
                 LoadPB.IsIndeterminate = False
-                C1MessageBox.Show("模板不存在或没有模板文件！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+                LoadJD.Text = "模板不存在或没有模板文件！"
+                C1MessageBox.Show(LoadJD.Text, MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
                 Exit Sub
             End If
             Dim TR As DataRow = Ds.Tables("SYS_TEMPLATE").Rows(0)
@@ -45,7 +46,7 @@ Partial Public Class ReportView
             Workbook = ExcelView.ActiveWorkbook
             Range = ExcelView.ActiveWorksheet.Range
             Cells = ExcelView.ActiveWorksheet.Cells
-            ExcelView.ActiveWorkbookWindowInfo.DisplayWorkbookTabs = F("ISSHEET")
+            ShowSwitches(TR)
             '图片、附件字段
             FileList.Clear() : ImgList.Clear() : RowList.Clear() : MbList.Clear()
             For Each FR As DataRow In Ds.Tables("SYS_TABLEFIELD").Rows
@@ -86,16 +87,16 @@ Partial Public Class ReportView
             If IsWF AndAlso FDID <> "" AndAlso T <> 3 Then NodeStatus()
             '数据
             MergeAlias()
+            ' The editable cells first: EditArea marks a picture field's cells, where ViewData then
+            ' puts the name of each stored picture's shape.
+            If Ed Then EditArea()
             If (T = 2 OrElse T = 3) AndAlso ID <> "" Then
                 If Not ViewData() Then LoadPB.IsIndeterminate = False : Exit Sub
                 ' ViewData has closed the form when the record is gone (C_Add045).
                 If TDID = "" AndAlso Ds.Tables("SYS_TABLE").Rows.Any(Function(Tb) CInt(Tb("TABLETYPE")) = 1 AndAlso Ds.Tables(Tb("TABLENAME").ToString).Rows.Count = 0) Then Exit Sub
             End If
             If TFV <> "" Then Transfer()
-            If Ed Then
-                EditArea()
-                DIMArea()
-            End If
+            If Ed Then DIMArea()
             CopyOcx()
             If IsProtect Then ProtectExcel(True, ExcelView.ActiveWorkbook)
             If T = 2 AndAlso Ed AndAlso Not Test AndAlso ID <> "" Then LockRecord()
@@ -104,12 +105,71 @@ Partial Public Class ReportView
                 AddHandler W.Closing, AddressOf WindowClose
             End If
             LoadPB.IsIndeterminate = False
-            If T = 1 OrElse T = 2 Then ExeFormula(1, T, "", "")
+            LoadJD.Text = ""
+            If T = 1 OrElse T = 2 Then
+                ExeFormula(1, T, "", "")
+            ElseIf T = 3 Then
+                ' The view formulas (trigger 5): extract, write and delete ones.
+                If ExeFormula(1, 5, "", "") AndAlso ExeFormula(2, 5, "", "") Then ExeFormula(6, 5, "", "")
+            End If
         Catch ex As Exception
             If ExcelView.ActiveWorkbookSet.HasLock Then ExcelView.ReleaseLock()
             LoadPB.IsIndeterminate = False
+            LoadJD.Text = ex.Message
             C1MessageBox.Show(ex.Message, MsgT3 & "E2111", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' The template's display switches (ChildProperty): gridlines, row and column headings and zero
+    ''' values on every sheet; the workbook's scroll bars and sheet tabs, which ISLEFTTAB moves
+    ''' from the bottom to the left side (IsTab, a button for each visible sheet); the colour of the
+    ''' selection's frame (SELCOLOR "A,R,G,B", empty for the view's own); and the background
+    ''' picture (BACKIMG) in BackImg, laid over the sheet without taking its clicks, with its
+    ''' opacity (BACKOPA, 0 to 1 or a percentage) and fill (BACKFILL: 0 tiled, 1 stretched,
+    ''' 2 scaled to fit, 3 as it is).
+    ''' </summary>
+    Private Sub ShowSwitches(ByVal TR As DataRow)
+        Dim F As Func(Of String, Boolean) = Function(N) Not IsDBNull(TR(N)) AndAlso CBool(TR(N))
+        Dim WI As SpreadsheetGear.IWorkbookWindowInfo = ExcelView.ActiveWorkbookWindowInfo
+        Dim LT As Boolean = F("ISSHEET") AndAlso F("ISLEFTTAB")
+        WI.DisplayWorkbookTabs = F("ISSHEET") AndAlso Not LT
+        WI.DisplayHorizontalScrollBar = F("ISHSCROLLBAR") : WI.DisplayVerticalScrollBar = F("ISVSCROLLBAR")
+        For Each WS As SpreadsheetGear.IWorksheet In Workbook.Worksheets
+            WS.WindowInfo.DisplayGridlines = F("ISGRIDLINE") : WS.WindowInfo.DisplayHeadings = F("ISHEADING") : WS.WindowInfo.DisplayZeros = F("ISZERO")
+        Next
+        IsTab.Children.Clear()
+        If LT Then
+            IsTab.Orientation = Orientation.Vertical : IsTab.Width = 90
+            IsTab.HorizontalAlignment = HorizontalAlignment.Left : IsTab.VerticalAlignment = VerticalAlignment.Top
+            ExcelView.Margin = New Thickness(IsTab.Width, 0, 0, 0)
+            For Each WS As SpreadsheetGear.IWorksheet In Workbook.Worksheets
+                If WS.Visible <> SpreadsheetGear.SheetVisibility.Visible Then Continue For
+                Dim B As New Button With {.Content = WS.Name, .Tag = WS}
+                AddHandler B.Click, Sub(s As Object, a As RoutedEventArgs) ExcelView.ActiveSheet = CType(CType(s, Button).Tag, SpreadsheetGear.ISheet)
+                IsTab.Children.Add(B)
+            Next
+        End If
+        Dim C() As String = Split(TR("SELCOLOR").ToString, ",")
+        ExcelView.SelectionColor = If(C.Length = 4, Windows.Media.Color.FromArgb(CByte(Val(C(0))), CByte(Val(C(1))), CByte(Val(C(2))), CByte(Val(C(3)))), CType(Nothing, Windows.Media.Color?))
+        BackImg.Source = Nothing
+        Dim BI() As Byte = TryCast(TR("BACKIMG"), Byte())
+        If BI Is Nothing OrElse BI.Length <= 1 Then Exit Sub
+        Dim Bmp As New BitmapImage
+        Bmp.BeginInit() : Bmp.StreamSource = New IO.MemoryStream(BI) : Bmp.EndInit()
+        Dim Fill As Integer = Val(TR("BACKFILL").ToString)
+        If Fill = 0 Then
+            ' Tiles over an area the size of the screen, shown from the top left as it is.
+            Dim Tile As New ImageBrush(Bmp) With {.TileMode = TileMode.Tile, .ViewportUnits = BrushMappingMode.Absolute, .Viewport = New Rect(0, 0, Bmp.Width, Bmp.Height)}
+            BackImg.Source = New DrawingImage(New GeometryDrawing(Tile, Nothing, New RectangleGeometry(New Rect(0, 0, SystemParameters.VirtualScreenWidth, SystemParameters.VirtualScreenHeight))))
+            BackImg.HorizontalAlignment = HorizontalAlignment.Left : BackImg.VerticalAlignment = VerticalAlignment.Top
+        Else
+            BackImg.Source = Bmp
+        End If
+        BackImg.Stretch = If(Fill = 1, Stretch.Fill, If(Fill = 2, Stretch.Uniform, Stretch.None))
+        Dim Op As Double = Val(TR("BACKOPA").ToString)
+        BackImg.Opacity = If(Op > 1, Op / 100, Op)
+        BackImg.IsHitTestVisible = False
     End Sub
 
     ''' <summary>
@@ -295,12 +355,15 @@ Partial Public Class ReportView
 
 #Region "保存、提交、退回"
     ''' <summary>
-    ''' Saves the form: the required, key and data checks (the first failure is shown and nothing is
-    ''' written), the picture clean-up, then a new record (InsertData) or the open one (UpdateData);
-    ''' the reserved numbers it used leave SYS_AGAINID, and on a workflow submit (IsHandle) the next
-    ''' step's tasks are made. Msg shows the success message. False when anything failed.
+    ''' Saves the form: the save formulas (trigger 6) that extract into the form, the required, key
+    ''' and data checks (the first failure is shown and nothing is written), the picture clean-up,
+    ''' then a new record (InsertData) or the open one (UpdateData) and the save formulas that write
+    ''' with its ID; the reserved numbers it used leave SYS_AGAINID, and on a workflow submit
+    ''' (IsHandle) the next step's tasks are made. Msg shows the success message. False when
+    ''' anything failed.
     ''' </summary>
     Private Function SaveReport(ByVal Msg As Boolean) As Boolean
+        If Not ExeFormula(1, 6, "", "") Then Return False
         Dim M As String = VerifyRequired()
         If M = "" Then M = VerifyKey()
         If M = "" Then M = VerifyData()
@@ -314,6 +377,7 @@ Partial Public Class ReportView
         ElseIf Not UpdateData(Msg) Then
             Return False
         End If
+        If Not ExeFormula(2, 6, "", "") Then Return False
         DelAgainID()
         If IsWF AndAlso IsHandle Then
             If Not CreateNextNode() Then Return False
@@ -333,8 +397,8 @@ Partial Public Class ReportView
 
     Private Sub B_Save_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Save.Click
         ' Saves and stays open; a plain save does not move the workflow on. ISSAVEMSG shows the
-        ' success message.
-        If IsSub Then Exit Sub
+        ' success message. In test mode nothing is saved, as on closing (CloseEvent).
+        If IsSub OrElse Test Then Exit Sub
         SetBusy(True)
         ExcelView.EndEdit()
         IsHandle = False
@@ -344,8 +408,8 @@ Partial Public Class ReportView
 
     Private Sub B_SaveNew_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_SaveNew.Click
         ' Saves the form as a new record (InsertData under a new key), which the form goes on
-        ' editing; the lock of the record it came from is released.
-        If IsSub OrElse IsWF Then Exit Sub
+        ' editing; the lock of the record it came from is released. Not in test mode.
+        If IsSub OrElse IsWF OrElse Test Then Exit Sub
         SetBusy(True)
         ExcelView.EndEdit()
         IsHandle = False
@@ -623,30 +687,36 @@ Partial Public Class ReportView
     End Function
 
     ''' <summary>
-    ''' Puts a picture file the user chooses into the picture field Field, in the selected row (row
-    ''' 0 of a header field). A 图片型 field (DATATYPEID 4) embeds the bytes as ViewData does, with
-    ''' the SYS_IMAGE row the save reads them from; a 附件图片型 field (7) copies the file to
-    ''' ClientBin under a new name, as B_File does, and shows it with FileImg. The cell holds the
-    ''' shape's or the file's name, hidden by ";;;"; a picture it named before is removed.
+    ''' Puts a picture into the picture field Field, in the selected row (row 0 of a header field):
+    ''' a file the user chooses, or Frame, the PNG a camera took (B_Camera). A 图片型 field
+    ''' (DATATYPEID 4) embeds the bytes as ViewData does, with the SYS_IMAGE row the save reads them
+    ''' from; a 附件图片型 field (7) keeps them in ClientBin under a new name, as B_File does, and
+    ''' shows it with FileImg. The cell holds the shape's or the file's name, hidden by ";;;"; a
+    ''' picture it named before is removed.
     ''' </summary>
-    Private Sub InsertPic(ByVal Field As String)
+    Private Sub InsertPic(ByVal Field As String, Optional ByVal Frame() As Byte = Nothing)
         Dim Rows = From ROW As System.Data.Wpf.Sqlite.DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where ROW.Item("FIELDNAME") = Field
         If Rows.Count = 0 Then Exit Sub
         Dim d As New Microsoft.Win32.OpenFileDialog
         d.Filter = "图片文件(*.jpg;*.jpeg;*.png;*.bmp;*.gif)|*.jpg;*.jpeg;*.png;*.bmp;*.gif"
-        If d.ShowDialog() <> True Then Exit Sub
+        If Frame Is Nothing Then
+            If d.ShowDialog() <> True Then Exit Sub
+        Else
+            d.FileName = "Camera.png"
+        End If
         RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
         If IsProtect Then ProtectExcel(False, ExcelView.ActiveWorkbook)
         ExcelView.GetLock()
         Try
-            Dim Bytes() As Byte = IO.File.ReadAllBytes(d.FileName)
+            Dim Bytes() As Byte = If(Frame, IO.File.ReadAllBytes(d.FileName))
             Dim Off As Integer = If(CInt(Rows(0)("TABLETYPE")) = 1, 0, ExcelView.RangeSelection.Row - Range(Field).Row)
             Dim C As SpreadsheetGear.IRange = Range(Field).Cells(Off, 0)
             Dim WS As SpreadsheetGear.IWorksheet = C.Worksheet
             If C.Value IsNot Nothing AndAlso WS.Shapes(C.Value.ToString) IsNot Nothing Then WS.Shapes(C.Value.ToString).Delete()
             If Val(Rows(0)("DATATYPEID").ToString) = 7 Then
                 Dim Name As String = Guid.NewGuid.ToString & IO.Path.GetExtension(d.FileName)
-                IO.File.Copy(d.FileName, IO.Path.Combine(IO.Directory.GetCurrentDirectory, "ClientBin", Name))
+                IO.Directory.CreateDirectory(IO.Path.Combine(IO.Directory.GetCurrentDirectory, "ClientBin"))
+                IO.File.WriteAllBytes(IO.Path.Combine(IO.Directory.GetCurrentDirectory, "ClientBin", Name), Bytes)
                 C.Value = Name
                 C.NumberFormat = ";;;"
                 FileImg(ExcelView.ActiveWorkbook, Range, Field, "FI", Name, Off, Ds.Tables("SYS_IMAGE"), TYPE, IsWF, WFEF, False)

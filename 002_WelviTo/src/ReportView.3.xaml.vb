@@ -150,9 +150,9 @@ Partial Public Class ReportView
                             Else
                                 ClearCmdB()
                                 If VerID = 3 Then
-                                    SQL = "SELECT PID FROM SYS_PURVIEW WHERE (UUID='" + Replace(Me.UID, "'", "''") + "' OR UUID IN (SELECT UGID FROM SYS_USERS_LINK WHERE UUID='" + Replace(Me.UID, "'", "''") + "')) AND REPORTADD='1' AND RID='" & Replace(vRID, "'", "''") + "'"
+                                    SQL = "SELECT PID FROM SYS_PURVIEW WHERE (UUID='" + Replace(KBModule.UUID, "'", "''") + "' OR UUID IN (SELECT UGID FROM SYS_USERS_LINK WHERE UUID='" + Replace(KBModule.UUID, "'", "''") + "')) AND REPORTADD='1' AND RID='" & Replace(vRID, "'", "''") + "'"
                                 Else
-                                    SQL = "SELECT PID FROM SYS_PURVIEW WHERE UUID='" + Replace(Me.UID, "'", "''") + "' AND REPORTADD='1' AND RID='" & Replace(vRID, "'", "''") + "'"
+                                    SQL = "SELECT PID FROM SYS_PURVIEW WHERE UUID='" + Replace(KBModule.UUID, "'", "''") + "' AND REPORTADD='1' AND RID='" & Replace(vRID, "'", "''") + "'"
                                 End If
                                 CmdB.CommandText = SQL
                                 CmdB.ExecuteType = DbExecuteType.Reader

@@ -339,7 +339,8 @@ Partial Public Class ReportView
     ''' </summary>
     Private Function DIMArea() As Boolean
         ' Fills defaults and drop-down lists for fields whose DIMID is set (not "" or "无"), under the same
-        ' workflow edit-list rule as EditArea. Returns False after showing a message on failure.
+        ' workflow edit-list rule as EditArea: defaults go into the empty fields of a new record, and
+        ' of a step's own fields. Returns False after showing a message on failure.
         Dim STaskField As String = ""
         Dim FieldName As String = ""
         Dim DIMName As String = ""
@@ -381,7 +382,9 @@ Partial Public Class ReportView
                         End If
                     End If
                 Else
-                    If Range(FieldName).Cells(0, 0).Value Is Nothing AndAlso Left(DIMName, 2) <> "下拉" Then
+                    ' Outside a step's own fields a default is for a new record only: an emptied
+                    ' field of a saved record stays empty.
+                    If Range(FieldName).Cells(0, 0).Value Is Nothing AndAlso Left(DIMName, 2) <> "下拉" AndAlso ID = "" Then
                         Dim sFormat = Range(FieldName).NumberFormat
                         Range(FieldName).Value = GetDIMValue(DIMName)
                         Range(FieldName).NumberFormat = sFormat

@@ -20,6 +20,8 @@ Partial Public Class ReportView
     Inherits UserControl
 #Region "2015 05 18"
 #End Region
+    ''' <summary>The camera B_Camera runs, made on its first use.</summary>
+    Private Camera As CameraDevice
 
     Private Sub B_Camera_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_Camera.Click
         ' TYPE is a String compared with a number, so VB converts it. Type 3 views cannot use the
@@ -31,13 +33,23 @@ Partial Public Class ReportView
         ' The button caption doubles as its state. Any other caption means the camera is showing,
         ' and the click switches it back.
         If B_Camera.Content = CStr(Application.Current.Resources("P_Add010")) Then
-            ' The checks B_Pic shares: the picture field under the selection, editable here.
+            ' The checks B_Pic shares: the picture field under the selection, editable here. The
+            ' camera's picture shows in CameraVideo until the second click takes it.
             Dim Pf As String = PicField()
             If Pf = "" Then Exit Sub
             B_Camera.Tag = Pf
+            If Camera Is Nothing Then Camera = New CameraDevice
+            Camera.Start()
+            CameraVideo.Fill = Camera.Preview
+            CameraVideo.Visibility = Visibility.Visible
+            B_Camera.Content = "拍摄"
         Else
+            ' The frame goes into the picture field as B_Pic puts a chosen file there.
+            Dim Frame() As Byte = If(Camera IsNot Nothing AndAlso Camera.IsRunning, Camera.Capture(CInt(CameraVideo.Width), CInt(CameraVideo.Height)), Nothing)
+            If Camera IsNot Nothing Then Camera.Stop()
             B_Camera.Content = CStr(Application.Current.Resources("P_Add010"))
             CameraVideo.Visibility = Visibility.Collapsed
+            If Frame IsNot Nothing AndAlso B_Camera.Tag IsNot Nothing Then InsertPic(B_Camera.Tag.ToString, Frame)
         End If
     End Sub
     Private Sub B_File_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_File.Click
@@ -103,6 +115,7 @@ Partial Public Class ReportView
                     Dim t4 As String = Mid(t1, t2 + 1, t1.Length - t2)
                     Dim t5 As String = Mid(t1, t3 + 1, t1.Length - t3)
                     Dim ServerPath As String = System.IO.Directory.GetCurrentDirectory + "\ClientBin\"
+                    System.IO.Directory.CreateDirectory(ServerPath)
                     ' A GUID name keeps copies in ClientBin from colliding, since File.Copy
                     ' without overwrite throws if the target exists.
                     Dim LocalPicName As String = Guid.NewGuid.ToString() & "." & t4
