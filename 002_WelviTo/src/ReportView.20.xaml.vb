@@ -150,14 +150,14 @@ Partial Public Class ReportView
                 IsTab.Children.Add(B)
             Next
         End If
-        Dim C() As String = Split(TR("SELCOLOR").ToString, ",")
+        Dim C() As String = Split(Convert.ToString(TR("SELCOLOR")), ",")
         ExcelView.SelectionColor = If(C.Length = 4, Windows.Media.Color.FromArgb(CByte(Val(C(0))), CByte(Val(C(1))), CByte(Val(C(2))), CByte(Val(C(3)))), CType(Nothing, Windows.Media.Color?))
         BackImg.Source = Nothing
         Dim BI() As Byte = TryCast(TR("BACKIMG"), Byte())
         If BI Is Nothing OrElse BI.Length <= 1 Then Exit Sub
         Dim Bmp As New BitmapImage
         Bmp.BeginInit() : Bmp.StreamSource = New IO.MemoryStream(BI) : Bmp.EndInit()
-        Dim Fill As Integer = Val(TR("BACKFILL").ToString)
+        Dim Fill As Integer = Val(Convert.ToString(TR("BACKFILL")))
         If Fill = 0 Then
             ' Tiles over an area the size of the screen, shown from the top left as it is.
             Dim Tile As New ImageBrush(Bmp) With {.TileMode = TileMode.Tile, .ViewportUnits = BrushMappingMode.Absolute, .Viewport = New Rect(0, 0, Bmp.Width, Bmp.Height)}
@@ -167,7 +167,7 @@ Partial Public Class ReportView
             BackImg.Source = Bmp
         End If
         BackImg.Stretch = If(Fill = 1, Stretch.Fill, If(Fill = 2, Stretch.Uniform, Stretch.None))
-        Dim Op As Double = Val(TR("BACKOPA").ToString)
+        Dim Op As Double = Val(Convert.ToString(TR("BACKOPA")))
         BackImg.Opacity = If(Op > 1, Op / 100, Op)
         BackImg.IsHitTestVisible = False
     End Sub
@@ -590,8 +590,8 @@ Partial Public Class ReportView
     Private Sub B_Outpt_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Outpt.Click
         ' Exports the form as ChildOutput does. The template's OUTPUTSET ("outline,headings,zeros,
         ' tabs,scrollbars,buttons,formulas,password", ChildProperty) is applied to a copy, so the
-        ' open form stays as it is: sheet tabs, form buttons and labels (removed when 0), formulas
-        ' (values only when 0) and the file password.
+        ' open form stays as it is: what the file's window shows, form buttons and labels (removed
+        ' when 0), formulas (values only when 0) and the file password.
         Dim ExcelFile As New Microsoft.Win32.SaveFileDialog()
         ExcelFile.DefaultExt = "xlsx"
         ExcelFile.FileName = RName
@@ -607,7 +607,9 @@ Partial Public Class ReportView
             If OS.Length = 8 Then
                 Dim WB As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbookSet(System.Globalization.CultureInfo.CurrentCulture).Workbooks.OpenFromMemory(ExcelData)
                 WB.WindowInfo.DisplayWorkbookTabs = OS(3) = "1"
+                WB.WindowInfo.DisplayHorizontalScrollBar = OS(4) = "1" : WB.WindowInfo.DisplayVerticalScrollBar = OS(4) = "1"
                 For Each WS As SpreadsheetGear.IWorksheet In WB.Worksheets
+                    WS.WindowInfo.DisplayOutline = OS(0) = "1" : WS.WindowInfo.DisplayHeadings = OS(1) = "1" : WS.WindowInfo.DisplayZeros = OS(2) = "1"
                     If OS(5) <> "1" Then
                         For i As Integer = WS.Shapes.Count - 1 To 0 Step -1
                             If WS.Shapes(i).FormControlType = SpreadsheetGear.Shapes.FormControlType.Button OrElse WS.Shapes(i).FormControlType = SpreadsheetGear.Shapes.FormControlType.Label Then WS.Shapes(i).Delete()
