@@ -699,24 +699,24 @@ Partial Public Class ReportView
     Private Sub InsertPic(ByVal Field As String, Optional ByVal Frame() As Byte = Nothing)
         Dim Rows = From ROW As System.Data.Wpf.Sqlite.DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where ROW.Item("FIELDNAME") = Field
         If Rows.Count = 0 Then Exit Sub
-        Dim d As New Microsoft.Win32.OpenFileDialog
-        d.Filter = "图片文件(*.jpg;*.jpeg;*.png;*.bmp;*.gif)|*.jpg;*.jpeg;*.png;*.bmp;*.gif"
+        Dim Src As String = "Camera.png"
         If Frame Is Nothing Then
+            Dim d As New Microsoft.Win32.OpenFileDialog
+            d.Filter = "图片文件(*.jpg;*.jpeg;*.png;*.bmp;*.gif)|*.jpg;*.jpeg;*.png;*.bmp;*.gif"
             If d.ShowDialog() <> True Then Exit Sub
-        Else
-            d.FileName = "Camera.png"
+            Src = d.FileName
         End If
         RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
         If IsProtect Then ProtectExcel(False, ExcelView.ActiveWorkbook)
         ExcelView.GetLock()
         Try
-            Dim Bytes() As Byte = If(Frame, IO.File.ReadAllBytes(d.FileName))
+            Dim Bytes() As Byte = If(Frame, IO.File.ReadAllBytes(Src))
             Dim Off As Integer = If(CInt(Rows(0)("TABLETYPE")) = 1, 0, ExcelView.RangeSelection.Row - Range(Field).Row)
             Dim C As SpreadsheetGear.IRange = Range(Field).Cells(Off, 0)
             Dim WS As SpreadsheetGear.IWorksheet = C.Worksheet
             If C.Value IsNot Nothing AndAlso WS.Shapes(C.Value.ToString) IsNot Nothing Then WS.Shapes(C.Value.ToString).Delete()
             If Val(Rows(0)("DATATYPEID").ToString) = 7 Then
-                Dim Name As String = Guid.NewGuid.ToString & IO.Path.GetExtension(d.FileName)
+                Dim Name As String = Guid.NewGuid.ToString & IO.Path.GetExtension(Src)
                 IO.Directory.CreateDirectory(IO.Path.Combine(IO.Directory.GetCurrentDirectory, "ClientBin"))
                 IO.File.WriteAllBytes(IO.Path.Combine(IO.Directory.GetCurrentDirectory, "ClientBin", Name), Bytes)
                 C.Value = Name
