@@ -1,5 +1,6 @@
 ' Stand-in for SpreadsheetGear (SpreadsheetGear2017.Core): reading and writing .xls/.xlsx bytes and calculating formulas, handed on to NPOI.
 ' What NPOI cannot hold (shapes and form controls, screen tips, the font shadow flag) travels in a very hidden sheet of the saved file.
+' A file saved with a password is encrypted: NPOI 2.7 makes the parts of .xlsx/.xlsm standard encryption but writes neither format's encrypted data, so that is done here.
 Imports System.Globalization
 Imports System.IO
 Imports System.Xml.Linq
@@ -411,14 +412,14 @@ Namespace SpreadsheetGear
 #End Region
 
 #Region "Writing"
-        ''' <summary>The workbook as .xls (Excel8) or .xlsx/.xlsm bytes; with a password, encrypted (.xlsx/.xlsm only).</summary>
+        ''' <summary>The workbook as .xls (Excel8) or .xlsx/.xlsm bytes; with a password, encrypted.</summary>
         Public Function Save(book As IWorkbook, format As FileFormat, Optional password As String = Nothing) As Byte()
-            If Not String.IsNullOrEmpty(password) AndAlso format = FileFormat.Excel8 Then Throw New NotSupportedException("The SpreadsheetGear stand-in encrypts .xlsx and .xlsm files only: NPOI writes no encrypted .xls.")
             Dim wb As NS.IWorkbook = If(format = FileFormat.Excel8, New NH.HSSFWorkbook(), If(format = FileFormat.OpenXMLWorkbookMacroEnabled, New NX.XSSFWorkbook(NX.XSSFWorkbookType.XLSM), New NX.XSSFWorkbook()))
             Write(book, wb, True)
             Using ms As New MemoryStream
                 wb.Write(ms)
-                Return If(String.IsNullOrEmpty(password), ms.ToArray(), Encrypt(ms.ToArray(), password))
+                If String.IsNullOrEmpty(password) Then Return ms.ToArray()
+                Return If(format = FileFormat.Excel8, EncryptXls(ms.ToArray(), password), Encrypt(ms.ToArray(), password))
             End Using
         End Function
 
@@ -449,6 +450,113 @@ Namespace SpreadsheetGear
                 Return ms.ToArray()
             End Using
         End Function
+
+        ''' <summary>
+        ''' .xls bytes that open with the password only (BIFF8 RC4 encryption): a FILEPASS record after
+        ''' the first BOF, the stream positions that the records after it hold moved on by its length
+        ''' (BOUNDSHEET, INDEX, EXTSST), and the records' data encrypted with the RC4 key stream, which
+        ''' runs on over what stays plain: the record headers, BOF, FILEPASS and the other records
+        ''' never encrypted, and a BOUNDSHEET's position. (NPOI 2.7 neither writes nor reads it.)
+        ''' </summary>
+        Private Function EncryptXls(bytes As Byte(), password As String) As Byte()
+            Dim fs As New NPOI.POIFS.FileSystem.POIFSFileSystem(New MemoryStream(bytes))
+            Dim src As Byte()
+            Using d = fs.CreateDocumentInputStream("Workbook"), ms As New MemoryStream
+                d.CopyTo(ms) : src = ms.ToArray()
+            End Using
+            Dim salt(15) As Byte, verifier(15) As Byte, hash As Byte(), digest(4) As Byte
+            Using rnd = Security.Cryptography.RandomNumberGenerator.Create()
+                rnd.GetBytes(salt) : rnd.GetBytes(verifier)
+            End Using
+            Using md5 = Security.Cryptography.MD5.Create()
+                Dim h0 = md5.ComputeHash(Text.Encoding.Unicode.GetBytes(password)).Take(5).Concat(salt).ToArray()
+                Array.Copy(md5.ComputeHash(Enumerable.Repeat(h0, 16).SelectMany(Function(x) x).ToArray()), digest, 5)
+                hash = md5.ComputeHash(verifier)
+            End Using
+            Dim vks As New XlsKeyStream(digest)
+            For i = 0 To 31
+                If i < 16 Then verifier(i) = verifier(i) Xor vks.NextByte() Else hash(i - 16) = hash(i - 16) Xor vks.NextByte()
+            Next
+            Dim filePass = {CByte(1), CByte(0), CByte(1), CByte(0), CByte(1), CByte(0)}.Concat(salt).Concat(verifier).Concat(hash).ToArray()
+            Const Shift = 4 + 54
+            Dim plainRecords = {&H809, &H2F, &HE1, &H194, &H195, &H196, &H138}
+            Dim out As New MemoryStream
+            Dim ks As New XlsKeyStream(digest)
+            Dim put = Sub(sid As Integer, data As Byte())
+                          out.Write(BitConverter.GetBytes(CUShort(sid)), 0, 2) : out.Write(BitConverter.GetBytes(CUShort(data.Length)), 0, 2)
+                          For i = 0 To 3
+                              ks.NextByte()
+                          Next
+                          For i = 0 To data.Length - 1
+                              Dim k = ks.NextByte()
+                              If Not plainRecords.Contains(sid) AndAlso (sid <> &H85 OrElse i >= 4) Then data(i) = data(i) Xor k
+                          Next
+                          out.Write(data, 0, data.Length)
+                      End Sub
+            Dim move = Sub(data As Byte(), at As Integer)
+                           Dim v = BitConverter.ToInt32(data, at)
+                           If v <> 0 Then Array.Copy(BitConverter.GetBytes(v + Shift), 0, data, at, 4)
+                       End Sub
+            Dim pos = 0, first = True
+            While pos + 4 <= src.Length
+                Dim sid = BitConverter.ToUInt16(src, pos), size = BitConverter.ToUInt16(src, pos + 2)
+                Dim data(size - 1) As Byte
+                Array.Copy(src, pos + 4, data, 0, size)
+                pos += 4 + size
+                Select Case sid
+                    Case &H85 : move(data, 0)
+                    Case &H20B
+                        For at = 12 To size - 4 Step 4
+                            move(data, at)
+                        Next
+                    Case &HFF
+                        For at = 2 To size - 8 Step 8
+                            move(data, at)
+                        Next
+                End Select
+                put(sid, data)
+                If first Then put(&H2F, filePass) : first = False
+            End While
+            fs.Root.GetEntry("Workbook").Delete()
+            out.Position = 0
+            fs.CreateDocument(out, "Workbook")
+            Using ms As New MemoryStream
+                fs.WriteFileSystem(ms)
+                Return ms.ToArray()
+            End Using
+        End Function
+
+        ''' <summary>The BIFF8 RC4 key stream: a new RC4 key for each 1024 bytes of the stream, the MD5 of the password's digest and the block's number.</summary>
+        Private NotInheritable Class XlsKeyStream
+            Private ReadOnly Digest As Byte()
+            Private ReadOnly S(255) As Byte
+            Private I, J, Pos As Integer, Block As Integer = -1
+            Public Sub New(digest As Byte())
+                Me.Digest = digest
+            End Sub
+            Public Function NextByte() As Byte
+                If Pos \ 1024 <> Block Then
+                    Block = Pos \ 1024
+                    Dim key As Byte()
+                    Using md5 = Security.Cryptography.MD5.Create()
+                        key = md5.ComputeHash(Digest.Concat(BitConverter.GetBytes(Block)).ToArray())
+                    End Using
+                    For k = 0 To 255
+                        S(k) = CByte(k)
+                    Next
+                    J = 0
+                    For k = 0 To 255
+                        J = (J + S(k) + key(k Mod 16)) And 255
+                        Dim t = S(k) : S(k) = S(J) : S(J) = t
+                    Next
+                    I = 0 : J = 0
+                End If
+                Pos += 1
+                I = (I + 1) And 255 : J = (J + S(I)) And 255
+                Dim u = S(I) : S(I) = S(J) : S(J) = u
+                Return S((CInt(S(I)) + S(J)) And 255)
+            End Function
+        End Class
 
         ''' <summary>The EncryptionInfo stream: version, flags, then NPOI's header and verifier.</summary>
         Private NotInheritable Class InfoRecord

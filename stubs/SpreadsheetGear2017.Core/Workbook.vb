@@ -125,7 +125,7 @@ Namespace SpreadsheetGear
         Public Function SaveToMemory(fileFormat As FileFormat) As Byte()
             Return NpoiIO.Save(Me, fileFormat)
         End Function
-        ''' <summary>A file that opens with the password only (.xlsx/.xlsm); an empty password saves as the one-argument form.</summary>
+        ''' <summary>A file that opens with the password only; an empty password saves as the one-argument form.</summary>
         Public Function SaveToMemory(fileFormat As FileFormat, password As String) As Byte()
             Return NpoiIO.Save(Me, fileFormat, password)
         End Function
