@@ -244,6 +244,11 @@ Namespace SpreadsheetGear
             If book.SheetList.Count = 0 Then book.Worksheets.Add()
             For i = 0 To wb.NumberOfNames - 1
                 Dim n = wb.GetNameAt(i)
+                If n.NameName.EndsWith("_FilterDatabase") AndAlso n.SheetIndex >= 0 Then
+                    Dim fs = book.FindSheet(wb.GetSheetName(n.SheetIndex)), sheetName As String = Nothing
+                    Dim area = A1.ParseRef(n.RefersToFormula, sheetName)
+                    If fs IsNot Nothing AndAlso area IsNot Nothing AndAlso area.Count > 0 Then fs.FilterArea = area(0)
+                End If
                 If n.IsFunctionName OrElse n.NameName.StartsWith("_") OrElse n.NameName.StartsWith("Print_", StringComparison.OrdinalIgnoreCase) Then Continue For
                 Try
                     book.Names.Add(n.NameName, "=" & n.RefersToFormula)
@@ -297,8 +302,8 @@ Namespace SpreadsheetGear
                 Dim v As New ValidationRule With {.Type = CType(c.GetValidationType(), ValidationType), .Operator = CType(c.Operator, ValidationOperator), .AlertStyle = CType(dv.ErrorStyle, ValidationAlertStyle),
                     .IgnoreBlank = dv.EmptyCellAllowed, .ShowError = dv.ShowErrorBox, .ShowInput = dv.ShowPromptBox, .InCellDropdown = Not dv.SuppressDropDownArrow,
                     .ErrorTitle = If(dv.ErrorBoxTitle, ""), .ErrorMessage = If(dv.ErrorBoxText, ""), .InputTitle = If(dv.PromptBoxTitle, ""), .InputMessage = If(dv.PromptBoxText, "")}
-                v.Formula1 = If(c.ExplicitListValues IsNot Nothing, String.Join(",", c.ExplicitListValues), If(c.Formula1 Is Nothing, "", "=" & c.Formula1))
-                v.Formula2 = If(c.Formula2 Is Nothing, "", "=" & c.Formula2)
+                v.Formula1 = If(c.ExplicitListValues IsNot Nothing, String.Join(",", c.ExplicitListValues), Limit(c.Formula1, TryCast(c, NH.DVConstraint)?.Value1))
+                v.Formula2 = Limit(c.Formula2, TryCast(c, NH.DVConstraint)?.Value2)
                 For Each a In dv.Regions.CellRangeAddresses
                     v.Regions.Add(New Rect(a.FirstRow, a.FirstColumn, a.LastRow, a.LastColumn))
                 Next
@@ -349,6 +354,13 @@ Namespace SpreadsheetGear
             If pane IsNot Nothing AndAlso pane.IsFreezePane() Then ws.Freeze = (CInt(pane.HorizontalSplitPosition), CInt(pane.VerticalSplitPosition))
             ReadPictures(sh, ws)
         End Sub
+
+        ''' <summary>A validation limit as set: a number as it is (.xls keeps numbers as values, not formulas), anything else as a formula.</summary>
+        Private Function Limit(formula As String, value As Double?) As String
+            Dim d As Double
+            If formula = "" Then Return If(value.HasValue AndAlso Not Double.IsNaN(value.Value), value.Value.ToString("R", CultureInfo.InvariantCulture), "")
+            Return If(Double.TryParse(formula, NumberStyles.Float, CultureInfo.InvariantCulture, d), formula, "=" & formula)
+        End Function
 
         ''' <summary>Pictures of a file written elsewhere (files of this stand-in bring theirs in the extra sheet).</summary>
         Private Sub ReadPictures(sh As NS.ISheet, ws As IWorksheet)
@@ -549,20 +561,23 @@ Namespace SpreadsheetGear
             For Each m In ws.Merges
                 If m.R1 <= lastRow AndAlso m.C1 <= lastCol Then sh.AddMergedRegion(clip(m))
             Next
+            If ws.FilterArea.HasValue AndAlso ws.FilterArea.Value.R1 <= lastRow AndAlso ws.FilterArea.Value.C1 <= lastCol Then sh.SetAutoFilter(clip(ws.FilterArea.Value))
             Dim helper = sh.GetDataValidationHelper()
             For Each v In ws.Validations
                 Try
-                    Dim f1 = If(v.Formula1.StartsWith("="), v.Formula1.Substring(1), v.Formula1), f2 = If(v.Formula2.StartsWith("="), v.Formula2.Substring(1), v.Formula2)
+                    Dim f1 = If(v.Formula1.StartsWith("="), v.Formula1.Substring(1), v.Formula1)
+                    ' Limits keep their "=": a number without it is a value (.xls keeps it so), a formula with it.
+                    Dim n1 = v.Formula1, n2 = If(v.Formula2 = "", Nothing, v.Formula2)
                     Dim op = CInt(v.Operator)
                     Dim c As NS.IDataValidationConstraint
                     Select Case v.Type
                         Case ValidationType.List
                             c = If(v.Formula1.StartsWith("="), helper.CreateFormulaListConstraint(f1), helper.CreateExplicitListConstraint(v.Formula1.Split(","c)))
-                        Case ValidationType.WholeNumber : c = helper.CreateintConstraint(op, f1, f2)
-                        Case ValidationType.Decimal : c = helper.CreateDecimalConstraint(op, f1, f2)
-                        Case ValidationType.TextLength : c = helper.CreateTextLengthConstraint(op, f1, f2)
-                        Case ValidationType.Date : c = helper.CreateDateConstraint(op, f1, f2, "")
-                        Case ValidationType.Time : c = helper.CreateTimeConstraint(op, f1, f2)
+                        Case ValidationType.WholeNumber : c = helper.CreateintConstraint(op, n1, n2)
+                        Case ValidationType.Decimal : c = helper.CreateDecimalConstraint(op, n1, n2)
+                        Case ValidationType.TextLength : c = helper.CreateTextLengthConstraint(op, n1, n2)
+                        Case ValidationType.Date : c = helper.CreateDateConstraint(op, n1, n2, "")
+                        Case ValidationType.Time : c = helper.CreateTimeConstraint(op, n1, n2)
                         Case ValidationType.Custom : c = helper.CreateCustomConstraint(f1)
                         Case Else : Continue For
                     End Select

@@ -219,6 +219,9 @@ Namespace SpreadsheetGear
                     s.NumberFormat = If(CDate(v).TimeOfDay = TimeSpan.Zero, "yyyy/m/d", "yyyy/m/d h:mm")
                     x.Style = s
                 End If
+            ElseIf TypeOf v Is String AndAlso CStr(v).StartsWith("'") Then
+                ' As in a spreadsheet, a leading apostrophe only marks the entry as text.
+                x.Value = CStr(v).Substring(1)
             ElseIf TypeOf v Is Boolean OrElse TypeOf v Is String OrElse TypeOf v Is CellError Then
                 x.Value = v
             ElseIf TypeOf v Is Char Then
@@ -260,6 +263,7 @@ Namespace SpreadsheetGear
         Private Function ParseEntry(s As String, r As Integer, c As Integer) As Object
             Dim d As Double
             If s = "" Then Return Nothing
+            If s.StartsWith("'") Then Return s
             If Double.TryParse(s, NumberStyles.Float Or NumberStyles.AllowThousands, Culture, d) Then Return d
             If s.Equals("TRUE", StringComparison.OrdinalIgnoreCase) Then Return True
             If s.Equals("FALSE", StringComparison.OrdinalIgnoreCase) Then Return False
@@ -589,7 +593,8 @@ Namespace SpreadsheetGear
 
         ''' <summary>Copies the cells (values, formulas with relative references moved, formats, merges and validation) to the destination's top-left cell.</summary>
         Public Sub Copy(destination As IRange, Optional pasteType As PasteType = PasteType.All, Optional pasteOperation As PasteOperation = PasteOperation.None, Optional skipBlanks As Boolean = False, Optional transpose As Boolean = False)
-            If pasteType > PasteType.Values OrElse pasteOperation <> PasteOperation.None OrElse transpose Then Throw New NotSupportedException("The SpreadsheetGear stand-in pastes all, formulas, values or formats only, without an operation or transposing.")
+            If pasteType > PasteType.Values Then Throw New NotSupportedException("The SpreadsheetGear stand-in pastes all, formulas, values or formats only.")
+            If pasteOperation <> PasteOperation.None OrElse transpose Then CopyCombined(destination, pasteType, pasteOperation, skipBlanks, transpose) : Return
             Dim src = R, dst = destination.Sheet
             Dim dr = destination.R.R1 - src.R1, dc = destination.R.C1 - src.C1
             Dim target = src.Offset(dr, dc)
@@ -661,6 +666,73 @@ Namespace SpreadsheetGear
             Dim hit = found(Math.Max(idx, 0))
             Return New IRange(Sheet, New Rect(hit.Row, hit.Col, hit.Row, hit.Col))
         End Function
+
+        ''' <summary>Paste special with an operation (the source's numbers are added to, subtracted from, multiplied with or divided into
+        ''' the destination's, blanks counting as 0; formulas are joined; text is pasted as it is) or transposed (rows become columns).</summary>
+        Private Sub CopyCombined(destination As IRange, pasteType As PasteType, op As PasteOperation, skipBlanks As Boolean, transpose As Boolean)
+            Dim src = R, dst = destination.Sheet, t = destination.R
+            Dim values = pasteType <> PasteType.Formats, formats = pasteType = PasteType.All OrElse pasteType = PasteType.Formats
+            Dim place = Function(r As Integer, c As Integer) As (Row As Integer, Col As Integer)
+                            Return If(transpose, (t.R1 + c - src.C1, t.C1 + r - src.R1), (t.R1 + r - src.R1, t.C1 + c - src.C1))
+                        End Function
+            Dim moved = Function(x As Rect) New Rect(place(x.R1, x.C1).Row, place(x.R1, x.C1).Col, place(x.R2, x.C2).Row, place(x.R2, x.C2).Col)
+            ' Transposed, a relative reference's row and column distances from its cell change places.
+            Dim follow = Function(f As String, r As Integer, c As Integer, tr As Integer, tc As Integer) As String
+                             If Not transpose Then Return A1.OffsetFormula(f, tr - r, tc - c)
+                             Return A1.MapRefs(f, Function(k)
+                                                      Dim r1 = If(k.AbsR1, k.R1, tr + If(k.AbsC1, k.R1 - r, k.C1 - c)), c1 = If(k.AbsC1, k.C1, tc + If(k.AbsR1, k.C1 - c, k.R1 - r))
+                                                      Dim r2 = If(k.AbsR2, k.R2, tr + If(k.AbsC2, k.R2 - r, k.C2 - c)), c2 = If(k.AbsC2, k.C2, tc + If(k.AbsR2, k.C2 - c, k.R2 - r))
+                                                      If Math.Min(r1, r2) < 0 OrElse Math.Min(c1, c2) < 0 OrElse Math.Max(r1, r2) > A1.MaxRow OrElse Math.Max(c1, c2) > A1.MaxCol Then Return "#REF!"
+                                                      k.R1 = Math.Min(r1, r2) : k.R2 = Math.Max(r1, r2) : k.C1 = Math.Min(c1, c2) : k.C2 = Math.Max(c1, c2)
+                                                      Return k.ToString()
+                                                  End Function)
+                         End Function
+            Dim items = Positions(src).Select(Function(p) (p.Row, p.Col, Cell:=Sheet.GetCell(p.Row, p.Col)?.Copy())).ToList()
+            If formats Then
+                Dim merges = Sheet.Merges.Where(Function(m) src.Intersect(m).HasValue).Select(moved).ToList()
+                dst.Merges.RemoveAll(Function(m) moved(src).Intersect(m).HasValue)
+                dst.Merges.AddRange(merges)
+            End If
+            Dim num = Function(v As Object) As Double?
+                          If v Is Nothing Then Return 0
+                          Return If(TypeOf v Is Double, CDbl(v), CType(Nothing, Double?))
+                      End Function
+            Dim sym = " +-*/".Substring(CInt(op), 1)
+            For Each it In items
+                Dim sc = it.Cell
+                If skipBlanks AndAlso (sc Is Nothing OrElse (sc.Value Is Nothing AndAlso sc.Formula Is Nothing)) Then Continue For
+                Dim tp = place(it.Row, it.Col)
+                If tp.Row > A1.MaxRow OrElse tp.Col > A1.MaxCol Then Continue For
+                Dim x = dst.MakeCell(tp.Row, tp.Col)
+                If values Then
+                    Dim f = If(sc Is Nothing OrElse sc.Formula Is Nothing OrElse pasteType = PasteType.Values, Nothing, follow(sc.Formula, it.Row, it.Col, tp.Row, tp.Col))
+                    Dim v = sc?.Value
+                    If op = PasteOperation.None Then
+                        x.Formula = f : x.Value = v
+                    ElseIf f IsNot Nothing OrElse x.Formula IsNot Nothing Then
+                        Dim a = If(x.Formula, num(x.Value)?.ToString("R", CultureInfo.InvariantCulture)), b = If(f, num(v)?.ToString("R", CultureInfo.InvariantCulture))
+                        If a IsNot Nothing AndAlso b IsNot Nothing Then
+                            x.Formula = "(" & a & ")" & sym & "(" & b & ")" : x.Value = Nothing
+                        ElseIf b Is Nothing Then
+                            x.Formula = Nothing : x.Value = v
+                        End If
+                    ElseIf Not num(v).HasValue Then
+                        x.Value = v
+                    ElseIf num(x.Value).HasValue Then
+                        Dim a = num(x.Value).Value, b = num(v).Value
+                        x.Value = If(op = PasteOperation.Add, a + b, If(op = PasteOperation.Subtract, a - b, If(op = PasteOperation.Multiply, a * b, If(b = 0, New CellError("#DIV/0!"), CObj(a / b)))))
+                    End If
+                End If
+                If formats Then x.Style = sc?.Style
+                dst.Tidy(tp.Row, tp.Col)
+            Next
+            If pasteType = PasteType.All AndAlso dst Is Sheet Then
+                For Each v In Sheet.Validations
+                    v.Regions.AddRange(v.Regions.Select(Function(g) src.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) moved(x.Value)).ToList())
+                Next
+            End If
+            dst.Book.Changed()
+        End Sub
 
         ''' <summary>Sorts the rows of the range by up to three key columns (counted from the range's first column).</summary>
         Public Sub Sort(orientation As SortOrientation, caseSensitive As Boolean, key1 As SortKey, Optional key2 As SortKey = Nothing, Optional key3 As SortKey = Nothing)
