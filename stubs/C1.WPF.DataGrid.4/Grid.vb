@@ -11,9 +11,10 @@ Namespace C1.WPF.DataGrid
 
     ''' <summary>
     ''' A data grid over ItemsSource: its items are the bound items themselves (rows of a table, DataRowViews ...).
-    ''' Rows lists top rows, one row per item as shown (sorted, filtered) and bottom rows. Without columns of its
-    ''' own (and with AutoGenerateColumns) it makes one column per property of the items. Columns with
-    ''' CanUserFilter get a filter box in their header; a C1FullTextSearchBehavior filters on all columns.
+    ''' Rows lists top rows, one row per item as shown (sorted, filtered) and bottom rows. With AutoGenerateColumns
+    ''' it adds, beside its own columns, one column per property of the items that none of them shows. Columns with
+    ''' CanUserFilter get a filter box in their header; a C1FullTextSearchBehavior filters on all columns. With
+    ''' CanUserGroup a group bar above the rows takes column headers dragged onto it and groups the rows by them.
     ''' </summary>
     Public Class C1DataGrid
         Inherits Control
@@ -34,6 +35,12 @@ Namespace C1.WPF.DataGrid
         Private _gridLines As DataGridGridLinesVisibility = DataGridGridLinesVisibility.All
         Private _headerBackground As Brush
         Private _isLoading As Boolean
+        Private Const GroupFormat As String = "C1DataGridColumn"
+        Private ReadOnly _groupBar As New Border With {.Visibility = Visibility.Collapsed, .AllowDrop = True, .MinHeight = 30, .Padding = New Thickness(4),
+            .Background = Brushes.WhiteSmoke, .BorderBrush = Brushes.LightGray, .BorderThickness = New Thickness(0, 0, 0, 1)}
+        Private ReadOnly _groupItems As New WrapPanel With {.VerticalAlignment = VerticalAlignment.Center}
+        Private _grouped As DataGridColumn() = {}
+        Private _dragHeader As Object, _dragStart As Point
         Friend ReadOnly MergedRanges As New List(Of DataGridCellsRange)
 
         Shared Sub New()
@@ -47,6 +54,18 @@ Namespace C1.WPF.DataGrid
             Selection = New DataGridSelection(Me)
             AddLogicalChild(Inner)
             AddVisualChild(Inner)
+            _groupBar.Child = _groupItems
+            AddLogicalChild(_groupBar)
+            AddVisualChild(_groupBar)
+            AddHandler _groupBar.DragOver, Sub(s, e)
+                                               e.Effects = If(e.Data.GetDataPresent(GroupFormat), DragDropEffects.Move, DragDropEffects.None)
+                                               e.Handled = True
+                                           End Sub
+            AddHandler _groupBar.Drop, Sub(s, e)
+                                           Dim col = TryCast(e.Data.GetData(GroupFormat), DataGridColumn)
+                                           If col IsNot Nothing AndAlso Not _grouped.Contains(col) Then GroupBy(_grouped.Concat({col}).ToArray())
+                                       End Sub
+            ShowGroups()
             IsTabStop = False
             ApplySelectionMode()
             ApplyHeaderStyle()
@@ -191,8 +210,16 @@ Namespace C1.WPF.DataGrid
             End Set
         End Property
         Private _canUserFilter As Boolean
-        ''' <summary>Whether the rows may be grouped (GroupBy).</summary>
+        ''' <summary>Whether the group bar is shown, which groups the rows by the column headers dragged onto it.</summary>
         Public Property CanUserGroup As Boolean
+            Get
+                Return _groupBar.Visibility = Visibility.Visible
+            End Get
+            Set(value As Boolean)
+                _groupBar.Visibility = If(value, Visibility.Visible, Visibility.Collapsed)
+                InvalidateMeasure()
+            End Set
+        End Property
         Public Property ShowGroupPanel As Boolean
         Public Property GroupByHeaderVisibility As Visibility
         Public Property GroupHeaderVisibility As Visibility
@@ -449,7 +476,38 @@ Namespace C1.WPF.DataGrid
                 Inner.GroupStyle.Add(New GroupStyle With {.HeaderTemplate = New DataTemplate With {.VisualTree = header}})
             End If
             _rowsDirty = True
+            _grouped = used
+            ShowGroups()
             RaiseEvent GroupChanged(Me, New DataGridGroupChangedEventArgs(used))
+        End Sub
+
+        ''' <summary>The group bar: a hint, or the grouping columns, each with a button that takes it out of the grouping.</summary>
+        Private Sub ShowGroups()
+            _groupItems.Children.Clear()
+            If _grouped.Length = 0 Then _groupItems.Children.Add(New TextBlock With {.Text = "Drag a column header here to group by that column", .Foreground = Brushes.Gray})
+            For Each c In _grouped
+                Dim col = c
+                Dim remove As New Button With {.Content = ChrW(&HD7), .Padding = New Thickness(3, 0, 3, 0), .Margin = New Thickness(4, 0, 0, 0), .Focusable = False}
+                AddHandler remove.Click, Sub(s, e) GroupBy(_grouped.Where(Function(x) x IsNot col).ToArray())
+                Dim item As New StackPanel With {.Orientation = Orientation.Horizontal}
+                item.Children.Add(New TextBlock With {.Text = If(col.Header, col.Name)?.ToString(), .VerticalAlignment = VerticalAlignment.Center})
+                item.Children.Add(remove)
+                _groupItems.Children.Add(New Border With {.Child = item, .Background = Brushes.White, .BorderBrush = Brushes.Gray, .BorderThickness = New Thickness(1), .Padding = New Thickness(6, 2, 4, 2), .Margin = New Thickness(0, 0, 6, 0)})
+            Next
+        End Sub
+
+        ''' <summary>A column header dragged with the group bar shown goes to the bar.</summary>
+        Private Sub HeaderMouseMove(sender As Object, e As MouseEventArgs)
+            If Not CanUserGroup OrElse sender IsNot _dragHeader OrElse e.LeftButton <> MouseButtonState.Pressed Then Return
+            Dim moved = e.GetPosition(Me) - _dragStart
+            If Math.Abs(moved.X) < SystemParameters.MinimumHorizontalDragDistance AndAlso Math.Abs(moved.Y) < SystemParameters.MinimumVerticalDragDistance Then Return
+            _dragHeader = Nothing
+            Dim header = DirectCast(sender, DataGridColumnHeader)
+            Dim col = TryCast(header.Column, CellColumn)
+            If col Is Nothing Then Return
+            DragDrop.DoDragDrop(header, New DataObject(GroupFormat, col.Owner), DragDropEffects.Move)
+            header.ReleaseMouseCapture()
+            e.Handled = True
         End Sub
 
         ''' <summary>Shows the items again (reloadData also re-reads the item list).</summary>
@@ -648,12 +706,13 @@ Namespace C1.WPF.DataGrid
             Dispatcher.BeginInvoke(DispatcherPriority.Loaded, New Action(AddressOf MergeCells))
         End Sub
 
-        ''' <summary>Without columns of its own, one column per property of the items (of the list, or of the first item).</summary>
+        ''' <summary>One column per property of the items (of the list, or of the first item) that no column of the grid's own shows.</summary>
         Private Sub GenerateColumns()
             For Each c In Columns.Where(Function(x) x.AutoGenerated).ToList()
                 Columns.Remove(c)
             Next
-            If Not AutoGenerateColumns OrElse Columns.Count > 0 OrElse Inner.ItemsSource Is Nothing Then Return
+            If Not AutoGenerateColumns OrElse Inner.ItemsSource Is Nothing Then Return
+            Dim shown As New HashSet(Of String)(Columns.OfType(Of DataGridBoundColumn)().Select(Function(c) If(c.Path, "").Trim("["c, "]"c)), StringComparer.OrdinalIgnoreCase)
             Dim props As PropertyDescriptorCollection = Nothing
             Dim typed = TryCast(Inner.ItemsSource, ITypedList)
             If typed IsNot Nothing Then
@@ -665,6 +724,7 @@ Namespace C1.WPF.DataGrid
             If props Is Nothing Then Return
             Dim indexed As Boolean = typed IsNot Nothing OrElse TypeOf Inner.ItemsSource.Cast(Of Object)().FirstOrDefault() Is ICustomTypeDescriptor
             For Each pd As PropertyDescriptor In props
+                If shown.Contains(pd.Name) Then Continue For
                 Dim t As Type = If(Nullable.GetUnderlyingType(pd.PropertyType), pd.PropertyType)
                 Dim col As DataGridBoundColumn
                 If t Is GetType(Boolean) Then
@@ -711,6 +771,12 @@ Namespace C1.WPF.DataGrid
         Private Sub ApplyHeaderStyle()
             Dim st As New Style(GetType(DataGridColumnHeader))
             If _headerBackground IsNot Nothing Then st.Setters.Add(New Setter(BackgroundProperty, _headerBackground))
+            st.Setters.Add(New EventSetter(PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(Sub(s, e)
+                                                                                                            _dragHeader = s
+                                                                                                            _dragStart = e.GetPosition(Me)
+                                                                                                        End Sub)))
+            st.Setters.Add(New EventSetter(PreviewMouseLeftButtonUpEvent, New MouseButtonEventHandler(Sub(s, e) _dragHeader = Nothing)))
+            st.Setters.Add(New EventSetter(PreviewMouseMoveEvent, New MouseEventHandler(AddressOf HeaderMouseMove)))
             st.Setters.Add(New EventSetter(LoadedEvent, New RoutedEventHandler(Sub(s, e)
                                                                                    Dim col = TryCast(DirectCast(s, DataGridColumnHeader).Column, CellColumn)
                                                                                    If col Is Nothing Then Return
@@ -793,23 +859,28 @@ Namespace C1.WPF.DataGrid
 
         Protected Overrides ReadOnly Property VisualChildrenCount As Integer
             Get
-                Return 1
+                Return 2
             End Get
         End Property
         Protected Overrides Function GetVisualChild(index As Integer) As Visual
-            Return Inner
+            Return If(index = 0, CType(Inner, Visual), _groupBar)
         End Function
         Protected Overrides ReadOnly Property LogicalChildren As IEnumerator
             Get
-                Return New Object() {Inner}.GetEnumerator()
+                Return New Object() {Inner, _groupBar}.GetEnumerator()
             End Get
         End Property
+        ''' <summary>The group bar (when shown) on top, the rows below it.</summary>
         Protected Overrides Function MeasureOverride(constraint As Size) As Size
-            Inner.Measure(constraint)
-            Return Inner.DesiredSize
+            _groupBar.Measure(New Size(constraint.Width, Double.PositiveInfinity))
+            Dim bar = _groupBar.DesiredSize.Height
+            Inner.Measure(New Size(constraint.Width, Math.Max(0, constraint.Height - bar)))
+            Return New Size(Math.Max(Inner.DesiredSize.Width, _groupBar.DesiredSize.Width), Inner.DesiredSize.Height + bar)
         End Function
         Protected Overrides Function ArrangeOverride(arrangeBounds As Size) As Size
-            Inner.Arrange(New Rect(arrangeBounds))
+            Dim bar = _groupBar.DesiredSize.Height
+            _groupBar.Arrange(New Rect(0, 0, arrangeBounds.Width, bar))
+            Inner.Arrange(New Rect(0, bar, arrangeBounds.Width, Math.Max(0, arrangeBounds.Height - bar)))
             Return arrangeBounds
         End Function
 #End Region
