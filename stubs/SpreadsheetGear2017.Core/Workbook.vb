@@ -81,6 +81,8 @@ Namespace SpreadsheetGear
         Friend DefaultStyle As New StyleDesc
         Friend Dirty As Boolean
         Friend ActiveIndex As Integer
+        ''' <summary>Counts the changes, so that a view can tell when to draw the workbook again.</summary>
+        Friend Version As Integer
         ''' <summary>Raised before another sheet becomes active.</summary>
         Friend Event ActiveSheetChanging(sheet As ISheet)
         ''' <summary>Raised after a range was selected.</summary>
@@ -135,18 +137,21 @@ Namespace SpreadsheetGear
         Friend Calc As Object
         ''' <summary>A change of structure (sheets, names, rows, copies): the next calculation starts afresh.</summary>
         Friend Sub Changed()
+            Version += 1
             Dirty = True
             _IsModified = True
             Calc = Nothing
         End Sub
         ''' <summary>A change of one cell's content.</summary>
         Friend Sub CellChanged(ws As IWorksheet, r As Integer, c As Integer)
+            Version += 1
             Dirty = True
             _IsModified = True
             NpoiIO.SyncCell(Me, ws, r, c)
         End Sub
         ''' <summary>A change of formats, sizes or shapes, which leaves values alone.</summary>
         Friend Sub Touched()
+            Version += 1
             _IsModified = True
         End Sub
         Friend Sub Saved()
