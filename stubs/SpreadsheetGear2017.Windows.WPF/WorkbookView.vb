@@ -563,6 +563,7 @@ Namespace SpreadsheetGear.Windows.Controls
         End Function
         ''' <summary>Scrolls so that the cell is in view.</summary>
         Private Sub ScrollTo(r As Integer, c As Integer)
+            If _panel.ActualHeight <= HeaderHeight OrElse _panel.ActualWidth <= HeaderWidth Then Return
             Dim top = Reach(RowAxis(), r, _panel.ActualHeight), left = Reach(ColAxis(), c, _panel.ActualWidth)
             If top <> Scroll.Row OrElse left <> Scroll.Col Then SetScroll(top, left)
         End Sub
@@ -841,6 +842,9 @@ Namespace SpreadsheetGear.Windows.Controls
         End Sub
         Private Sub OnSelectionChanged(range As IRange)
             RaiseEvent RangeSelectionChanged(Me, New RangeSelectionChangedEventArgs(range))
+            ' A cell selected by code (or the keys) is scrolled into view.
+            Dim sel = ActiveWorksheet.Selection
+            If _drag = 0 AndAlso Not (sel.EntireRows OrElse sel.EntireCols) Then ScrollTo(sel.R1, sel.C1)
             Refresh()
         End Sub
         Private Sub OnCalculated(sender As Object, e As EventArgs)
