@@ -24,7 +24,17 @@ Namespace SpreadsheetGear.Windows.Controls
         Private _book As IWorkbook
         Private Shared _clip As IRange
         Private Shared _cut As Boolean
-        Private Const HeaderWidth As Double = 40, HeaderHeight As Double = 20
+        ''' <summary>The headings' size: none where the sheet's window hides its headings.</summary>
+        Private ReadOnly Property HeaderWidth As Double
+            Get
+                Return If(ActiveWorksheet Is Nothing OrElse ActiveWorksheet.WindowInfo.DisplayHeadings, 40, 0)
+            End Get
+        End Property
+        Private ReadOnly Property HeaderHeight As Double
+            Get
+                Return If(ActiveWorksheet Is Nothing OrElse ActiveWorksheet.WindowInfo.DisplayHeadings, 20, 0)
+            End Get
+        End Property
         Private ReadOnly _panel As SheetPanel
         Private ReadOnly _vBar As New ScrollBar With {.Orientation = Orientation.Vertical}
         Private ReadOnly _hBar As New ScrollBar With {.Orientation = Orientation.Horizontal}
@@ -862,6 +872,7 @@ Namespace SpreadsheetGear.Windows.Controls
             If ws Is Nothing Then Return ""
             Dim sel = ws.Selection
             Return String.Join(",", _book.Version, _book.ActiveIndex, _book.SheetList.Count, sel.R1, sel.C1, sel.R2, sel.C2, ws.WindowInfo.Zoom, _book.WindowInfo.DisplayWorkbookTabs,
+                               ws.WindowInfo.DisplayHeadings, ws.WindowInfo.DisplayGridlines, ws.WindowInfo.DisplayZeros, _book.WindowInfo.DisplayHorizontalScrollBar, _book.WindowInfo.DisplayVerticalScrollBar, SelectionColor,
                                ws.ShapeList.Count, ws.HiddenRows.Count, ws.HiddenCols.Count, ws.Freeze.Rows, ws.Freeze.Cols)
         End Function
 
@@ -908,6 +919,8 @@ Namespace SpreadsheetGear.Windows.Controls
             Dim ws = ActiveWorksheet, used = ws.UsedRange.R, sel = ws.Selection
             ShowBar(_vBar, RowAxis(), Math.Max(used.R2, sel.R1), _panel.ActualHeight)
             ShowBar(_hBar, ColAxis(), Math.Max(used.C2, sel.C1), _panel.ActualWidth)
+            _vBar.Visibility = If(_book.WindowInfo.DisplayVerticalScrollBar, Visibility.Visible, Visibility.Collapsed)
+            _hBar.Visibility = If(_book.WindowInfo.DisplayHorizontalScrollBar, Visibility.Visible, Visibility.Collapsed)
         End Sub
         ''' <summary>A scroll bar over the rows (columns) from the frozen ones to one past the last used or selected.</summary>
         Private Sub ShowBar(bar As ScrollBar, a As Axis, last As Integer, limit As Double)
@@ -1062,7 +1075,7 @@ Namespace SpreadsheetGear.Windows.Controls
             dc.PushClip(New RectangleGeometry(New WRect(HeaderWidth, HeaderHeight, size.Width - HeaderWidth, size.Height - HeaderHeight)))
             DrawSelection(dc, ws, size)
             dc.Pop()
-            DrawHeadings(dc, ws, rows, cols, size)
+            If ws.WindowInfo.DisplayHeadings Then DrawHeadings(dc, ws, rows, cols, size)
         End Sub
 
         Private Sub DrawCells(dc As DrawingContext, ws As IWorksheet, rs As List(Of Integer), cs As List(Of Integer))
@@ -1070,7 +1083,7 @@ Namespace SpreadsheetGear.Windows.Controls
             Dim area As New CellRect(rs.Min(), cs.Min(), rs.Max(), cs.Max())
             Dim merges = ws.Merges.Where(Function(m) area.Intersect(m).HasValue).ToList()
             Dim merged = Function(r As Integer, c As Integer) merges.Any(Function(m) m.Contains(r, c))
-            Dim grid = PenOf(&HFFD8D8D8, 1, LineStyle.Continuous)
+            Dim grid = If(ws.WindowInfo.DisplayGridlines, PenOf(&HFFD8D8D8, 1, LineStyle.Continuous), New Pen(Brushes.Transparent, 1))
             Dim xs = cs.ToDictionary(Function(c) c, Function(c) XOf(c)), ys = rs.ToDictionary(Function(r) r, Function(r) YOf(r))
             ' Fill and grid lines of the cells outside merged blocks, then of the merged blocks.
             For Each r In rs
@@ -1119,7 +1132,7 @@ Namespace SpreadsheetGear.Windows.Controls
                     Dim st = ws.StyleAt(r, c)
                     Dim cell = New IRange(ws, New CellRect(r, c, r, c))
                     Dim text = cell.Text, kind = cell.ValueType
-                    If text = "" Then Continue For
+                    If text = "" OrElse HiddenZero(ws, cell) Then Continue For
                     Dim reach = w
                     If Not st.Wrap AndAlso (st.HAlign = 1 OrElse (st.HAlign = 0 AndAlso kind = SpreadsheetGear.ValueType.Text)) Then
                         For j = i + 1 To cs.Count - 1
@@ -1134,9 +1147,14 @@ Namespace SpreadsheetGear.Windows.Controls
             For Each m In merges
                 Dim cell = New IRange(ws, New CellRect(m.R1, m.C1, m.R1, m.C1))
                 Dim text = cell.Text
-                If text <> "" Then DrawText(dc, text, cell.ValueType, ws.StyleAt(m.R1, m.C1), Box(m))
+                If text <> "" AndAlso Not HiddenZero(ws, cell) Then DrawText(dc, text, cell.ValueType, ws.StyleAt(m.R1, m.C1), Box(m))
             Next
         End Sub
+
+        ''' <summary>A zero the sheet's window hides (its zero values switched off).</summary>
+        Private Shared Function HiddenZero(ws As IWorksheet, cell As IRange) As Boolean
+            Return Not ws.WindowInfo.DisplayZeros AndAlso cell.ValueType = SpreadsheetGear.ValueType.Number AndAlso CDbl(cell.Value) = 0
+        End Function
 
         Private Sub DrawText(dc As DrawingContext, text As String, kind As SpreadsheetGear.ValueType, st As StyleDesc, box As WRect)
             Dim ft = Label(text, st.FontSize * Scale(), BrushOf(st.FontColor), FaceOf(st))
@@ -1168,7 +1186,7 @@ Namespace SpreadsheetGear.Windows.Controls
             Dim active = clamp(Box(If(ws.MergeAt(sel.R1, sel.C1), New CellRect(sel.R1, sel.C1, sel.R1, sel.C1))))
             Dim shade As New SolidColorBrush(WColor.FromArgb(40, 0, 90, 200))
             dc.DrawGeometry(shade, Nothing, New CombinedGeometry(GeometryCombineMode.Exclude, New RectangleGeometry(all), New RectangleGeometry(active)))
-            dc.DrawRectangle(Nothing, New Pen(Brushes.DarkGreen, 2), all)
+            dc.DrawRectangle(Nothing, New Pen(If(SelectionColor.HasValue, New SolidColorBrush(SelectionColor.Value), Brushes.DarkGreen), 2), all)
         End Sub
 
         Private Sub DrawHeadings(dc As DrawingContext, ws As IWorksheet, rows As List(Of Integer), cols As List(Of Integer), size As Size)
