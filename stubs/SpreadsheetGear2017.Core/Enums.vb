@@ -237,12 +237,15 @@ Namespace SpreadsheetGear.Shapes
         FormControl = 8
         TextBox = 17
     End Enum
+    ''' <summary>The numbers the program's code compares with: 1 button (DesignFormula lists 1 and 6 as
+    ''' buttons), 2 check box (its linked cell follows inserted rows in ReportView), 6 label (clickable
+    ''' like a button in ReportView); no caller relies on the list box's number.</summary>
     Public Enum FormControlType
         None = -1
-        Button = 0
-        CheckBox = 1
-        Label = 5
-        ListBox = 6
+        Button = 1
+        CheckBox = 2
+        ListBox = 3
+        Label = 6
     End Enum
     Public Enum Placement
         MoveAndSize = 1
