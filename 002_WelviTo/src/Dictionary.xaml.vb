@@ -27,9 +27,10 @@ Public Class Dictionary
             If TreeGroup.Items.Count = 0 Then '是否已经加载
                 ClearCmdB()
                 ' The two SELECTs are sent as one batch, and their order fixes the indexes read
-                ' below: result set 0 is groups and result set 1 is templates.
+                ' below: result set 0 is groups and result set 1 is templates. Editions 1 and 2
+                ' list the report templates only.
                 SQL = "SELECT * FROM SYS_GROUP ORDER BY GROUPNUMBER;"
-                If VerID = 2 Then
+                If VerID = 1 OrElse VerID = 2 Then
                     SQL = SQL + "SELECT RID,GID,TEMPLATENAME,ICO,TEMPLATETYPE,TITLECOLOR FROM SYS_VIEW_TEMPLATE WHERE TEMPLATETYPE=1 ORDER BY TEMPLATENUMBER ASC"
                 ElseIf VerID = 3 Then
                     SQL = SQL + "SELECT RID,GID,TEMPLATENAME,ICO,TEMPLATETYPE,TITLECOLOR FROM SYS_VIEW_TEMPLATE ORDER BY TEMPLATENUMBER ASC"
@@ -436,7 +437,8 @@ Public Class Dictionary
 
                     grd.CanUserAddRows = False
                     grd.SelectionMode = C1.WPF.DataGrid.DataGridSelectionMode.SingleRow
-                    grd.ItemsSource = Rs.ReaderResult.ToObjectList
+                    ' A statement that returns no rows (UPDATE, DELETE) ran as well; it leaves the grid empty.
+                    If Rs.ReaderResult IsNot Nothing Then grd.ItemsSource = Rs.ReaderResult.ToObjectList
                     grd.Margin = New Thickness(0)
                     GridQY.Children.Add(grd)
 
