@@ -155,8 +155,16 @@ Partial Public Class DesignFormula
         ri = Nothing
     End Sub
     Private Sub B_Dictionary_Click(sender As Object, e As RoutedEventArgs) Handles B_Dictionary.Click
+        ShowDictionary("")
+    End Sub
+    ''' <summary>
+    ''' The data dictionary; a statement given in SD is run as it opens and its rows, or the
+    ''' error, are shown there (as ChildManage's duplicate search does).
+    ''' </summary>
+    Private Sub ShowDictionary(ByVal SD As String)
         Dim C As New C1Window
         Dim CC As New Dictionary
+        CC.T_SQL.Text = SD
         C.Style = Application.Current.Resources("C1WindowStyle")
         C.Content = CC
         C.CenterOnScreen()
@@ -202,6 +210,7 @@ Partial Public Class DesignFormula
         Dim SC As String = FormulaWhere.Text
 
         Dim SD As String = SB + " " + SC
+        ShowDictionary(SD)
     End Sub
 
     Private Sub B_GridDown_Click(sender As Object, e As RoutedEventArgs) Handles B_GridDown.Click
