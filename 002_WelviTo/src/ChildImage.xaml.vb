@@ -4,6 +4,10 @@ Imports System.Data.Wpf.Sqlite
 Public Class ChildImage
 
     Public w As C1.WPF.C1Window
+    ''' <summary>
+    ''' The designer's workbook: a picture chosen from the list is placed on its active sheet.
+    ''' </summary>
+    Public EW As SpreadsheetGear.IWorkbook
 
     Private Sub ChildImage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Detaching the handler limits loading to the first Loaded event, which fires again
@@ -39,8 +43,9 @@ Public Class ChildImage
     End Sub
 
     ''' <summary>
-    ''' Adds the picture the user picks to the library under its file name, as ChildHomeSet stores
-    ''' a tile's picture.
+    ''' Adds the picture the user picks to the library under its file name. The list shows the
+    ''' rows without IMAGEDATA (that column holds the home tiles' pictures), so the picture goes
+    ''' into FILES.
     ''' </summary>
     Private Sub B_Add_Click(sender As Object, e As RoutedEventArgs) Handles B_Add.Click
         Dim openFileDialog As New Microsoft.Win32.OpenFileDialog
@@ -50,13 +55,13 @@ Public Class ChildImage
             If openFileDialog.ShowDialog() = True Then
                 Dim imageData As Byte() = StreamToBytes(openFileDialog.OpenFile)
                 ClearCmdB()
-                CmdB.CommandText = "INSERT INTO SYS_IMAGE(PID,IMAGENAME,IMAGEDATA) VALUES(@PID,@IMAGENAME,@IMAGEDATA)"
+                CmdB.CommandText = "INSERT INTO SYS_IMAGE(PID,IMAGENAME,FILES) VALUES(@PID,@IMAGENAME,@FILES)"
                 CmdB.CommandType = DbCommandType.Text
                 CmdB.ExecuteType = DbExecuteType.NonQuery
                 CmdB.Parameters.Clear()
                 CmdB.Parameters.AddWithValue("@PID", Guid.NewGuid.ToString)
                 CmdB.Parameters.AddWithValue("@IMAGENAME", System.IO.Path.GetFileNameWithoutExtension(openFileDialog.FileName))
-                CmdB.Parameters.AddWithValue("@IMAGEDATA", imageData)
+                CmdB.Parameters.AddWithValue("@FILES", imageData)
                 Dim Result1 As DbCommandExecuteResult = CmdB.Execute
                 If Result1.ErrMsg = "" Then
                     LoadImage()
@@ -65,6 +70,39 @@ Public Class ChildImage
                 End If
             End If
         Catch ex As Exception
+            C1.WPF.C1MessageBox.Show(ex.Message, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A double-clicked picture is placed at the selected cell of the active sheet, in its own
+    ''' size (pixels at 96 per inch, as points), and the library closes.
+    ''' </summary>
+    Private Sub ImageList_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles ImageList.MouseDoubleClick
+        If ImageList.SelectedItem Is Nothing OrElse EW Is Nothing Then Exit Sub
+        ClearCmdB()
+        CmdB.CommandText = "SELECT FILES FROM SYS_IMAGE WHERE PID=@PID"
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.Parameters.Clear()
+        CmdB.Parameters.AddWithValue("@PID", ImageList.SelectedItem.Tag.ToString)
+        Dim Result1 As DbCommandExecuteResult = CmdB.Execute
+        If Result1.ErrMsg <> "" Then
+            C1.WPF.C1MessageBox.Show(Result1.ErrMsg, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
+            Exit Sub
+        End If
+        If Result1.ReaderResult.Rows.Count = 0 OrElse Not TypeOf Result1.ReaderResult.Rows(0)("FILES") Is Byte() Then Exit Sub
+        Dim Bytes() As Byte = Result1.ReaderResult.Rows(0)("FILES")
+        Try
+            Dim Frame As System.Windows.Media.Imaging.BitmapFrame = System.Windows.Media.Imaging.BitmapDecoder.Create(New System.IO.MemoryStream(Bytes), System.Windows.Media.Imaging.BitmapCreateOptions.None, System.Windows.Media.Imaging.BitmapCacheOption.OnLoad).Frames(0)
+            EW.WorkbookSet.GetLock()
+            Dim WS As SpreadsheetGear.IWorksheet = EW.ActiveWorksheet
+            Dim R As SpreadsheetGear.IRange = WS.WindowInfo.RangeSelection
+            WS.Shapes.AddPicture(Bytes, WS.WindowInfo.ColumnToPoints(R.Column), WS.WindowInfo.RowToPoints(R.Row), Frame.PixelWidth * 0.75, Frame.PixelHeight * 0.75)
+            EW.WorkbookSet.ReleaseLock()
+            w.Close()
+        Catch ex As Exception
+            If EW.WorkbookSet.HasLock Then EW.WorkbookSet.ReleaseLock()
             C1.WPF.C1MessageBox.Show(ex.Message, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
         End Try
     End Sub

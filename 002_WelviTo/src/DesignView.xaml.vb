@@ -366,10 +366,13 @@ Partial Public Class DesignView
     End Sub
 
     Private Sub B_Image_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Image.Click
+        ' A picture double-clicked in the library is placed at the selection of EW's active sheet.
         Dim W As New C1Window, C As New ChildImage
         C.w = W
+        C.EW = ExcelView.ActiveWorkbook
         C.Width = 300
         C.Height = 360
+        Snap()
         ShowChild(W, C, "图片库")
     End Sub
 

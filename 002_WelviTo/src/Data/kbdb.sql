@@ -567,10 +567,13 @@ CREATE TABLE SYS_PLUGIN (
     WH INTEGER DEFAULT 0
 );
 
+-- IMAGEDATA holds a home tile's picture (ChildHomeSet). The designer's picture library
+-- (ChildImage) lists the rows without IMAGEDATA and keeps their pictures in FILES.
 CREATE TABLE SYS_IMAGE (
     PID TEXT PRIMARY KEY,
     IMAGENAME TEXT DEFAULT '',
-    IMAGEDATA BLOB
+    IMAGEDATA BLOB,
+    FILES BLOB
 );
 
 -- Report rights. Order as the INSERT ... SELECT of ChildUser and ReportCopy list them. PID stood
