@@ -1129,7 +1129,7 @@ Public Class ChildManage
     ''' <summary>
     ''' True when the alias is a reserved word of the database (the list the SQLite provider gives).
     ''' </summary>
-    Private Function GetAliasKeyword(ByVal FieldAlias As String) As Boolean
+    Friend Shared Function GetAliasKeyword(ByVal FieldAlias As String) As Boolean
         If KeyWords Is Nothing Then
             Using Conn As New System.Data.SQLite.SQLiteConnection("Data Source=:memory:")
                 Conn.Open()

@@ -62,21 +62,23 @@ Public Module KBModule
     End Function
 
     ''' <summary>
-    ''' Count new table names (kind 1), comma separated: T_n above every T_n that a table or
-    ''' SYS_TABLE already uses. "" when none can be given.
+    ''' Count new table names (kind 1) or field names (kind 2), comma separated: T_n above every
+    ''' T_n that a table or SYS_TABLE already uses, F_n above every F_n of SYS_FIELD. "" when none
+    ''' can be given.
     ''' </summary>
     Public Function GetTFID(ByVal Kind As Integer, ByVal Count As Integer) As String
-        If Kind <> 1 OrElse Count < 1 Then Return ""
-        Dim Dt As DataTable = Query("SELECT name AS N FROM sqlite_master WHERE type='table' UNION SELECT TABLENAME FROM SYS_TABLE")
+        If (Kind <> 1 AndAlso Kind <> 2) OrElse Count < 1 Then Return ""
+        Dim P As String = If(Kind = 1, "T_", "F_")
+        Dim Dt As DataTable = Query(If(Kind = 1, "SELECT name AS N FROM sqlite_master WHERE type='table' UNION SELECT TABLENAME FROM SYS_TABLE", "SELECT FIELDNAME FROM SYS_FIELD"))
         If Dt Is Nothing Then Return ""
         Dim Max As Long = 0, N As Long
         For Each R As DataRow In Dt.Rows
             Dim S As String = CellText(R(0))
-            If S.StartsWith("T_", StringComparison.OrdinalIgnoreCase) AndAlso Long.TryParse(S.Substring(2), N) AndAlso N > Max Then Max = N
+            If S.StartsWith(P, StringComparison.OrdinalIgnoreCase) AndAlso Long.TryParse(S.Substring(2), N) AndAlso N > Max Then Max = N
         Next
         Dim Names(Count - 1) As String
         For I As Integer = 1 To Count
-            Names(I - 1) = "T_" & (Max + I).ToString
+            Names(I - 1) = P & (Max + I).ToString
         Next
         Return String.Join(",", Names)
     End Function
