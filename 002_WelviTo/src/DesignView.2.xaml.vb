@@ -184,15 +184,19 @@ Partial Public Class DesignView
             Items.Add(Statement("ALTER TABLE " + TN + " ADD " + FN + " VARCHAR(255)"))
             Names.Add(FN, "=" + Sheet + "!" + Address)
         End If
-        Return StoreAlias(Items, Names, Nothing)
+        Return StoreDesign(Items, Sub()
+                                      For Each N As KeyValuePair(Of String, String) In Names
+                                          ExcelView.ActiveWorkbook.Names.Add(N.Key, N.Value)
+                                      Next
+                                  End Sub)
     End Function
 
     ''' <summary>
-    ''' Changes the workbook names (Add: name and reference; Del: names to delete), then runs Items
-    ''' with the workbook stored in SYS_TEMPLATE.FILES, in one transaction. On an error the
-    ''' workbook is put back as it was. "" when done, else the error.
+    ''' Makes Change to the workbook (under its lock), then runs Items with the workbook stored in
+    ''' SYS_TEMPLATE.FILES, in one transaction. On an error the workbook is put back as it was.
+    ''' "" when done, else the error.
     ''' </summary>
-    Private Function StoreAlias(ByVal Items As List(Of TransactionItem), ByVal Add As Dictionary(Of String, String), ByVal Del As List(Of String)) As String
+    Private Function StoreDesign(ByVal Items As List(Of TransactionItem), ByVal Change As Action) As String
         Snap()
         ClearCmdB()
         CmdB.CommandText = "A"
@@ -203,16 +207,7 @@ Partial Public Class DesignView
         Next
         Try
             ExcelView.GetLock()
-            If Add IsNot Nothing Then
-                For Each N As KeyValuePair(Of String, String) In Add
-                    ExcelView.ActiveWorkbook.Names.Add(N.Key, N.Value)
-                Next
-            End If
-            If Del IsNot Nothing Then
-                For Each N As String In Del
-                    If ExcelView.ActiveWorkbook.Names(N) IsNot Nothing Then ExcelView.ActiveWorkbook.Names(N).Delete()
-                Next
-            End If
+            Change()
             CmdB.Transaction.Add(Statement("UPDATE SYS_TEMPLATE SET FILES=@FILES WHERE RID=@RID", "@FILES", ExcelView.ActiveWorkbook.SaveToMemory(FileFormat.Excel8), "@RID", RID))
             ExcelView.ReleaseLock()
         Catch ex As Exception
@@ -296,7 +291,11 @@ Partial Public Class DesignView
             Items.Add(Statement("ALTER TABLE " + TN + " DROP COLUMN " + FN))
             Names.Add(FN)
         End If
-        Return StoreAlias(Items, Nothing, Names)
+        Return StoreDesign(Items, Sub()
+                                      For Each N As String In Names
+                                          If ExcelView.ActiveWorkbook.Names(N) IsNot Nothing Then ExcelView.ActiveWorkbook.Names(N).Delete()
+                                      Next
+                                  End Sub)
     End Function
 
 End Class

@@ -232,6 +232,7 @@ End Namespace
 Namespace SpreadsheetGear.Shapes
     Public Enum ShapeType
         AutoShape = 1
+        Chart = 3
         Line = 9
         Picture = 13
         FormControl = 8
@@ -246,6 +247,13 @@ Namespace SpreadsheetGear.Shapes
         CheckBox = 2
         ListBox = 3
         Label = 6
+    End Enum
+    ''' <summary>Where IShape.ZOrder puts a shape among the shapes of its sheet.</summary>
+    Public Enum ZOrderCmd
+        BringToFront = 0
+        SendToBack = 1
+        BringForward = 2
+        SendBackward = 3
     End Enum
     Public Enum Placement
         MoveAndSize = 1

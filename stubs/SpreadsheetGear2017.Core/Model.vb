@@ -214,6 +214,19 @@ Namespace SpreadsheetGear
                     Return t.ToString()
                 End Function)
         End Function
+
+        ''' <summary>Moves column letters after columns were inserted (n &gt; 0 at c0) or deleted (n &lt; 0: columns c0 .. c0-n-1) in rows r1..r2 of one sheet.</summary>
+        Public Function ShiftColRefs(formula As String, onSheet As Boolean, sheetName As String, c0 As Integer, n As Integer, r1 As Integer, r2 As Integer) As String
+            Return MapRefs(formula,
+                Function(t)
+                    Dim mine = If(t.Sheet Is Nothing, onSheet, String.Equals(t.Sheet, sheetName, StringComparison.OrdinalIgnoreCase))
+                    If Not mine OrElse t.R1 < r1 OrElse t.R2 > r2 Then Return Nothing
+                    Dim a = ShiftRow(t.C1, c0, n, False), b = ShiftRow(t.C2, c0, n, True)
+                    If b < a OrElse (Not t.IsArea AndAlso n < 0 AndAlso t.C1 >= c0 AndAlso t.C1 <= c0 - n - 1) OrElse b > MaxCol Then Return "#REF!"
+                    t.C1 = a : t.C2 = b
+                    Return t.ToString()
+                End Function)
+        End Function
     End Module
 
     ''' <summary>The formatting of a cell, row, column or the workbook default; shared by reference, copied before a change.</summary>
@@ -268,6 +281,8 @@ Namespace SpreadsheetGear
         ''' <summary>Without the leading "="; Nothing for a constant.</summary>
         Public Formula As String
         Public Style As StyleDesc
+        ''' <summary>The cell's comment (note) text; Nothing when it has none.</summary>
+        Public Comment As String
         Public Function Copy() As Cell
             Return DirectCast(MemberwiseClone(), Cell)
         End Function

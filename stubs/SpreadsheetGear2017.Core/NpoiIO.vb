@@ -1,5 +1,5 @@
 ' Stand-in for SpreadsheetGear (SpreadsheetGear2017.Core): reading and writing .xls/.xlsx bytes and calculating formulas, handed on to NPOI.
-' What NPOI cannot hold (shapes and form controls, screen tips, the font shadow flag) travels in a very hidden sheet of the saved file.
+' What NPOI cannot hold (shapes and form controls, charts' source cells, screen tips, the font shadow flag) travels in a very hidden sheet of the saved file.
 Imports System.Globalization
 Imports System.IO
 Imports System.Xml.Linq
@@ -278,7 +278,8 @@ Namespace SpreadsheetGear
                         Case NS.CellType.Boolean : x.Value = c.BooleanCellValue
                         Case NS.CellType.Error : x.Value = New CellError(NS.FormulaError.ForInt(c.ErrorCellValue).String)
                     End Select
-                    If x.Value IsNot Nothing OrElse x.Formula IsNot Nothing OrElse x.Style IsNot Nothing Then ws.CellMap(IWorksheet.Key(r, c.ColumnIndex)) = x
+                    If c.CellComment IsNot Nothing Then x.Comment = c.CellComment.String.String
+                    If x.Value IsNot Nothing OrElse x.Formula IsNot Nothing OrElse x.Style IsNot Nothing OrElse x.Comment IsNot Nothing Then ws.CellMap(IWorksheet.Key(r, c.ColumnIndex)) = x
                 Next
             End While
             For c = 0 To Math.Min(maxCol, A1.MaxCol)
@@ -390,6 +391,7 @@ Namespace SpreadsheetGear
                     Dim t = sh.TextStyle
                     t.FontName = e.@font : t.FontSize = CDbl(e.@size) : t.Bold = CBool(e.@bold) : t.Italic = CBool(e.@italic) : t.FontColor = CInt(e.@color)
                     If e.@picture IsNot Nothing Then sh.PictureData = Convert.FromBase64String(e.@picture)
+                    sh.ChartSource = e.@source
                 Next
                 ws.Links.Clear()
                 For Each e In s.Elements("link")
@@ -458,6 +460,7 @@ Namespace SpreadsheetGear
                 Next
                 If full Then
                     WriteSheet(wb, sh, ws, styleFor, col)
+                    WriteComments(wb, sh, ws, lastRow, lastCol)
                     For Each s In ws.ShapeList
                         Dim t = s.TextStyle
                         Dim e As New XElement("shape", New XAttribute("name", s.Name), New XAttribute("type", CInt(s.Type)), New XAttribute("auto", CInt(s.AutoShapeType)), New XAttribute("control", CInt(s.FormControlType)),
@@ -468,6 +471,7 @@ Namespace SpreadsheetGear
                             New XAttribute("linked", s.ControlFormat.LinkedCell), New XAttribute("value", s.ControlFormat.Value),
                             New XAttribute("font", t.FontName), New XAttribute("size", t.FontSize), New XAttribute("bold", t.Bold), New XAttribute("italic", t.Italic), New XAttribute("color", t.FontColor))
                         If s.PictureData IsNot Nothing Then e.Add(New XAttribute("picture", Convert.ToBase64String(s.PictureData)))
+                        If s.ChartSource IsNot Nothing Then e.Add(New XAttribute("source", s.ChartSource))
                         sheetData.Add(e)
                     Next
                     For Each l In ws.Links
@@ -663,6 +667,21 @@ Namespace SpreadsheetGear
                     drawing.CreatePicture(anchor, wb.AddPicture(b, kind))
                 Catch
                 End Try
+            Next
+        End Sub
+
+        ''' <summary>The cells' comments, on the drawing that holds the sheet's pictures.</summary>
+        Private Sub WriteComments(wb As NS.IWorkbook, sh As NS.ISheet, ws As IWorksheet, lastRow As Integer, lastCol As Integer)
+            For Each kv In ws.CellMap.Where(Function(x) x.Value.Comment IsNot Nothing)
+                Dim r = CInt(kv.Key \ 16384), c = CInt(kv.Key Mod 16384)
+                If r > lastRow OrElse c > lastCol Then Continue For
+                Dim drawing = If(sh.DrawingPatriarch, sh.CreateDrawingPatriarch())
+                Dim anchor = wb.GetCreationHelper().CreateClientAnchor()
+                anchor.Col1 = c + 1 : anchor.Row1 = r : anchor.Col2 = c + 3 : anchor.Row2 = r + 4
+                Dim note = drawing.CreateCellComment(anchor)
+                note.String = wb.GetCreationHelper().CreateRichTextString(kv.Value.Comment)
+                Dim row = If(sh.GetRow(r), sh.CreateRow(r))
+                row.GetCell(c, NS.MissingCellPolicy.CREATE_NULL_AS_BLANK).CellComment = note
             Next
         End Sub
 #End Region

@@ -552,6 +552,29 @@ Namespace SpreadsheetGear
                 Return New IHyperlinks(Me)
             End Get
         End Property
+        ''' <summary>The comment of the top-left cell, or Nothing.</summary>
+        Public ReadOnly Property Comment As IComment
+            Get
+                Dim x = Sheet.GetCell(R.R1, R.C1)
+                Return If(x Is Nothing OrElse x.Comment Is Nothing, Nothing, New IComment(x.Comment))
+            End Get
+        End Property
+        ''' <summary>Gives the top-left cell the comment text, in place of any it had.</summary>
+        Public Function AddComment(text As String) As IComment
+            Sheet.MakeCell(R.R1, R.C1).Comment = If(text, "")
+            Book.Touched()
+            Return Comment
+        End Function
+        ''' <summary>Removes the comments of the cells.</summary>
+        Public Sub ClearComments()
+            For Each a In Areas
+                For Each kv In Sheet.CellsIn(a)
+                    kv.Value.Comment = Nothing
+                    Sheet.Tidy(CInt(kv.Key \ 16384), CInt(kv.Key Mod 16384))
+                Next
+            Next
+            Book.Touched()
+        End Sub
         ''' <summary>The defined name that refers to exactly this range, or Nothing.</summary>
         Public ReadOnly Property Name As String
             Get
@@ -572,16 +595,27 @@ Namespace SpreadsheetGear
             Book.OnSelect(Me)
         End Sub
 
-        ''' <summary>Deletes the cells and moves the cells below up (whole columns cannot be deleted here).</summary>
+        ''' <summary>Deletes the cells and moves the cells below up; whole columns move the columns right of them left.</summary>
         Public Sub Delete()
-            If R.EntireCols AndAlso Not R.EntireRows Then Throw New NotSupportedException("The SpreadsheetGear stand-in does not delete whole columns.")
+            If R.EntireCols AndAlso Not R.EntireRows Then
+                For Each a In Areas.OrderByDescending(Function(x) x.C1)
+                    Sheet.ShiftCols(a.C1, -a.Cols, a.R1, a.R2)
+                Next
+                Return
+            End If
             For Each a In Areas.OrderByDescending(Function(x) x.R1)
                 Sheet.ShiftRows(a.R1, -a.Rows, a.C1, a.C2)
             Next
         End Sub
-        ''' <summary>Inserts cells above this range, moving the cells below down (whole rows for EntireRow).</summary>
+        ''' <summary>Inserts cells above this range, moving the cells below down (whole rows for EntireRow); whole columns go in left of this range.</summary>
         Public Sub Insert(shift As InsertShiftDirection)
-            If R.EntireCols AndAlso Not R.EntireRows OrElse (shift = InsertShiftDirection.Right AndAlso Not R.EntireRows) Then Throw New NotSupportedException("The SpreadsheetGear stand-in inserts rows and cells shifted down only.")
+            If R.EntireCols AndAlso Not R.EntireRows Then
+                For Each a In Areas.OrderByDescending(Function(x) x.C1)
+                    Sheet.ShiftCols(a.C1, a.Cols, a.R1, a.R2)
+                Next
+                Return
+            End If
+            If shift = InsertShiftDirection.Right AndAlso Not R.EntireRows Then Throw New NotSupportedException("The SpreadsheetGear stand-in inserts rows, columns and cells shifted down only.")
             For Each a In Areas.OrderByDescending(Function(x) x.R1)
                 Sheet.ShiftRows(a.R1, a.Rows, a.C1, a.C2)
             Next
@@ -1093,6 +1127,14 @@ Namespace SpreadsheetGear
                 Return New IInterior(Function() _rule.Style, Sub(change) change(_rule.Style))
             End Get
         End Property
+    End Class
+
+    ''' <summary>A cell's comment (note).</summary>
+    Public Class IComment
+        Friend Sub New(text As String)
+            Me.Text = text
+        End Sub
+        Public ReadOnly Property Text As String
     End Class
 
     ''' <summary>The hyperlinks that touch the range, in the order they were added.</summary>

@@ -1,4 +1,4 @@
-' Stand-in for SpreadsheetGear (SpreadsheetGear2017.Core): shapes, pictures and form controls kept as data (position in points); nothing draws them.
+' Stand-in for SpreadsheetGear (SpreadsheetGear2017.Core): shapes, pictures, charts and form controls kept as data (position in points); nothing draws them.
 Namespace SpreadsheetGear.Shapes
     Public Class IShapes
         Implements IEnumerable
@@ -37,6 +37,12 @@ Namespace SpreadsheetGear.Shapes
             s.PictureData = bytes
             Return s
         End Function
+        ''' <summary>A chart of the source cells, kept as its source address (nothing draws it).</summary>
+        Public Function AddChart(source As IRange, left As Double, top As Double, width As Double, height As Double) As IShape
+            Dim s = Add(ShapeType.Chart, "Chart", left, top, width, height)
+            s.ChartSource = source.Worksheet.Name & "!" & source.Address
+            Return s
+        End Function
         Public Function AddShape(type As AutoShapeType, left As Double, top As Double, width As Double, height As Double) As IShape
             Dim s = Add(ShapeType.AutoShape, type.ToString(), left, top, width, height)
             s.AutoShapeType = type
@@ -61,6 +67,8 @@ Namespace SpreadsheetGear.Shapes
     Public Class IShape
         Private ReadOnly _ws As IWorksheet
         Friend PictureData As Byte()
+        ''' <summary>A chart's source cells, e.g. "Sheet1!$A$1:$C$4".</summary>
+        Friend ChartSource As String
         Friend TextStyle As New StyleDesc
         Friend Sub New(ws As IWorksheet)
             _ws = ws
@@ -101,6 +109,19 @@ Namespace SpreadsheetGear.Shapes
         End Property
         Public Sub Delete()
             _ws.ShapeList.Remove(Me)
+            _ws.Book.Touched()
+        End Sub
+        ''' <summary>Moves the shape to the front or back of its sheet's shapes, or one place forward or back (the list runs from back to front).</summary>
+        Public Sub ZOrder(cmd As ZOrderCmd)
+            Dim i = _ws.ShapeList.IndexOf(Me), j = i
+            Select Case cmd
+                Case ZOrderCmd.BringToFront : j = _ws.ShapeList.Count - 1
+                Case ZOrderCmd.SendToBack : j = 0
+                Case ZOrderCmd.BringForward : j = Math.Min(i + 1, _ws.ShapeList.Count - 1)
+                Case ZOrderCmd.SendBackward : j = Math.Max(i - 1, 0)
+            End Select
+            _ws.ShapeList.RemoveAt(i)
+            _ws.ShapeList.Insert(j, Me)
             _ws.Book.Touched()
         End Sub
     End Class

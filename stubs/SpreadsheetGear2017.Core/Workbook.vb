@@ -192,6 +192,15 @@ Namespace SpreadsheetGear
             Changed()
         End Sub
 
+        ''' <summary>Moves a sheet to the place before the sheet now at index before.</summary>
+        Friend Sub MoveSheet(ws As IWorksheet, before As Integer)
+            Dim active = ActiveWorksheet, i = SheetList.IndexOf(ws)
+            SheetList.RemoveAt(i)
+            SheetList.Insert(If(before > i, before - 1, before), ws)
+            ActiveIndex = SheetList.IndexOf(active)
+            Changed()
+        End Sub
+
         Friend Sub RemoveSheet(ws As IWorksheet)
             Dim i = SheetList.IndexOf(ws)
             If i < 0 Then Return
@@ -307,6 +316,13 @@ Namespace SpreadsheetGear
         End Sub
         Public Sub Delete()
             Book.RemoveSheet(TryCast(Me, IWorksheet))
+        End Sub
+        ''' <summary>Puts this sheet just before (or after) the given one; the active sheet stays active.</summary>
+        Public Sub MoveBefore(sheet As ISheet)
+            Book.MoveSheet(TryCast(Me, IWorksheet), sheet.Index)
+        End Sub
+        Public Sub MoveAfter(sheet As ISheet)
+            Book.MoveSheet(TryCast(Me, IWorksheet), sheet.Index + 1)
         End Sub
     End Class
 

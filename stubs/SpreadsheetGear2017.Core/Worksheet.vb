@@ -97,10 +97,10 @@ Namespace SpreadsheetGear
             If Not CellMap.TryGetValue(k, x) Then x = New Cell : CellMap(k) = x
             Return x
         End Function
-        ''' <summary>Drops a cell that keeps neither a value, a formula nor a format.</summary>
+        ''' <summary>Drops a cell that keeps neither a value, a formula, a format nor a comment.</summary>
         Friend Sub Tidy(r As Integer, c As Integer)
             Dim x = GetCell(r, c)
-            If x IsNot Nothing AndAlso x.Value Is Nothing AndAlso x.Formula Is Nothing AndAlso x.Style Is Nothing Then CellMap.Remove(Key(r, c))
+            If x IsNot Nothing AndAlso x.Value Is Nothing AndAlso x.Formula Is Nothing AndAlso x.Style Is Nothing AndAlso x.Comment Is Nothing Then CellMap.Remove(Key(r, c))
         End Sub
         Friend Function BaseStyle(r As Integer, c As Integer) As StyleDesc
             Dim s As StyleDesc = Nothing
@@ -209,8 +209,50 @@ Namespace SpreadsheetGear
                 HiddenRows.Clear()
                 HiddenRows.UnionWith(hidden.Keys)
             End If
+            ShiftAreas(Function(x) ShiftRect(x, r0, n, c1, c2))
+            Dim myName = Name
+            Book.RewriteFormulas(Function(f, ws) A1.ShiftRefs(f, ws Is Me, myName, r0, n, c1, c2))
+        End Sub
+
+        ''' <summary>Inserts n columns at c0 (n &gt; 0) or deletes the columns c0 .. c0-n-1 (n &lt; 0), moving the cells of rows r1..r2 right of them,
+        ''' as ShiftRows moves rows.</summary>
+        Friend Sub ShiftCols(c0 As Integer, n As Integer, r1 As Integer, r2 As Integer)
+            Dim moved = CellMap.Where(Function(kv) kv.Key Mod 16384 >= c0 AndAlso kv.Key \ 16384 >= r1 AndAlso kv.Key \ 16384 <= r2).ToList()
+            For Each kv In moved
+                CellMap.Remove(kv.Key)
+            Next
+            For Each kv In moved
+                Dim c = CInt(kv.Key Mod 16384)
+                If n < 0 AndAlso c < c0 - n Then Continue For
+                If c + n <= A1.MaxCol Then CellMap(Key(CInt(kv.Key \ 16384), c + n)) = kv.Value
+            Next
+            If r1 = 0 AndAlso r2 = A1.MaxRow Then
+                Dim left = ColsPoints(0, c0 - 1)
+                Dim delta = If(n > 0, n * Math.Truncate(DefaultColWidth * 7 + 5) * 0.75, -ColsPoints(c0, c0 - n - 1))
+                For Each s In ShapeList
+                    If s.Placement <> SpreadsheetGear.Shapes.Placement.FreeFloating AndAlso s.Left >= left Then s.Left = Math.Max(left, s.Left + delta)
+                Next
+                ShiftKeys(ColWidths, c0, n)
+                ShiftKeys(ColStyles, c0, n)
+                Dim hidden = HiddenCols.ToDictionary(Function(c) c, Function(c) True)
+                ShiftKeys(hidden, c0, n)
+                HiddenCols.Clear()
+                HiddenCols.UnionWith(hidden.Keys)
+            End If
+            ShiftAreas(Function(x)
+                           If x.R1 < r1 OrElse x.R2 > r2 Then Return x
+                           Dim a = A1.ShiftRow(x.C1, c0, n, False), b = A1.ShiftRow(x.C2, c0, n, True)
+                           If b < a OrElse a > A1.MaxCol Then Return Nothing
+                           Return New Rect With {.R1 = x.R1, .C1 = a, .R2 = x.R2, .C2 = Math.Min(b, A1.MaxCol)}
+                       End Function)
+            Dim myName = Name
+            Book.RewriteFormulas(Function(f, ws) A1.ShiftColRefs(f, ws Is Me, myName, c0, n, r1, r2))
+        End Sub
+
+        ''' <summary>Moves or drops the merges, rules, links and filter area of the sheet as shift moves a block (Nothing: gone).</summary>
+        Private Sub ShiftAreas(shift As Func(Of Rect, Rect?))
             Dim shiftAll = Function(list As List(Of Rect)) As List(Of Rect)
-                               Return list.Select(Function(x) ShiftRect(x, r0, n, c1, c2)).Where(Function(x) x.HasValue).Select(Function(x) x.Value).ToList()
+                               Return list.Select(shift).Where(Function(x) x.HasValue).Select(Function(x) x.Value).ToList()
                            End Function
             Dim kept = shiftAll(Merges)
             Merges.Clear() : Merges.AddRange(kept)
@@ -225,12 +267,10 @@ Namespace SpreadsheetGear
             Next
             FormatRules.RemoveAll(Function(f) f.Regions.Count = 0)
             For Each l In Links.ToArray()
-                Dim x = ShiftRect(l.Area, r0, n, c1, c2)
+                Dim x = shift(l.Area)
                 If x.HasValue Then l.Area = x.Value Else Links.Remove(l)
             Next
-            If FilterArea.HasValue Then FilterArea = ShiftRect(FilterArea.Value, r0, n, c1, c2)
-            Dim myName = Name
-            Book.RewriteFormulas(Function(f, ws) A1.ShiftRefs(f, ws Is Me, myName, r0, n, c1, c2))
+            If FilterArea.HasValue Then FilterArea = shift(FilterArea.Value)
         End Sub
     End Class
 End Namespace
