@@ -65,6 +65,20 @@ Public Class KBModuleTests
     End Sub
 
     <Fact>
+    Public Sub GetTFID_NamesTablesAndFieldsAboveTheOnesInUse()
+        ' T_0 is the shipped user table; the designer names a new field above the highest F_n.
+        Assert.Equal("T_1,T_2", KBModule.GetTFID(1, 2))
+        Read("INSERT INTO SYS_FIELD(FID,FIELDNAME) VALUES('f','F_7')")
+        Assert.Equal("F_8", KBModule.GetTFID(2, 1))
+    End Sub
+
+    <Fact>
+    Public Sub TemplateIsApp_KeepsChildPropertysChoiceZeroToFour()
+        Read("INSERT INTO SYS_TEMPLATE(RID,ISAPP) VALUES('r',3)")
+        Assert.Equal(3L, CLng(Read("SELECT ISAPP FROM SYS_TEMPLATE WHERE RID='r'").Rows(0)("ISAPP")))
+    End Sub
+
+    <Fact>
     Public Sub EncryptDecrypt_RoundTrip_AndAWrongKeyGivesNothingBack()
         ' AES-256-CBC, key SHA-256 and IV MD5 of the key, Base64: the database helper stores the
         ' administrator's password with the same algorithm.
