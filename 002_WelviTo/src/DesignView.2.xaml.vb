@@ -34,7 +34,7 @@ Partial Public Class DesignView
     End Function
 
     ''' <summary>
-    ''' A statement of the transaction that stores an alias.
+    ''' A statement of a transaction that StoreDesign runs.
     ''' </summary>
     Private Function Statement(ByVal Text As String, ByVal ParamArray Params() As Object) As TransactionItem
         Dim T As New TransactionItem
