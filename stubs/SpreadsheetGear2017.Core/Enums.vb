@@ -233,17 +233,28 @@ End Namespace
 Namespace SpreadsheetGear.Shapes
     Public Enum ShapeType
         AutoShape = 1
+        Chart = 3
         Line = 9
         Picture = 13
         FormControl = 8
         TextBox = 17
     End Enum
+    ''' <summary>The numbers the program's code compares with: 1 button (DesignFormula lists 1 and 6 as
+    ''' buttons), 2 check box (its linked cell follows inserted rows in ReportView), 6 label (clickable
+    ''' like a button in ReportView); no caller relies on the list box's number.</summary>
     Public Enum FormControlType
         None = -1
-        Button = 0
-        CheckBox = 1
-        Label = 5
-        ListBox = 6
+        Button = 1
+        CheckBox = 2
+        ListBox = 3
+        Label = 6
+    End Enum
+    ''' <summary>Where IShape.ZOrder puts a shape among the shapes of its sheet.</summary>
+    Public Enum ZOrderCmd
+        BringToFront = 0
+        SendToBack = 1
+        BringForward = 2
+        SendBackward = 3
     End Enum
     Public Enum Placement
         MoveAndSize = 1
