@@ -22,6 +22,8 @@ Namespace SpreadsheetGear
             Dim sections = If(numberFormat, "General").Split(";"c)
             If TypeOf v Is Double Then
                 Try
+                    ' NPOI's DataFormatter drops General's leading zero (".5"); its CellFormat shows 0.5 as a spreadsheet does.
+                    If sections.Length = 1 AndAlso sections(0).Equals("General", StringComparison.OrdinalIgnoreCase) Then Return NPOI.SS.Format.CellFormat.GetInstance("General").Apply(CDbl(v)).Text
                     Return New NS.DataFormatter(culture).FormatRawCellContents(CDbl(v), 164, numberFormat)
                 Catch
                     Return CDbl(v).ToString(culture)
