@@ -1,4 +1,4 @@
-' Stand-in for SpreadsheetGear (SpreadsheetGear2017.Windows.WPF): WorkbookView and FormulaBar as plain WPF controls: the active sheet drawn plainly, selection and typing, the view's events; nothing is printed.
+' Stand-in for SpreadsheetGear (SpreadsheetGear2017.Windows.WPF): WorkbookView and FormulaBar as plain WPF controls: the active sheet drawn plainly, selection and typing, the view's events; print and preview show that drawing of the print area, with no page layout.
 Imports System.Globalization
 Imports System.IO
 Imports System.Windows.Controls.Primitives
@@ -1228,18 +1228,36 @@ Namespace SpreadsheetGear.Windows.Controls
         Public Sub Print(showPrintDialog As Boolean)
             Print(PrintWhat.Sheet, showPrintDialog)
         End Sub
+        ''' <summary>Sends the view's drawing of the print area to the printer as it is: there is no page layout.</summary>
         Public Sub Print(printWhat As PrintWhat, showPrintDialog As Boolean)
-            NotPrinted()
+            Dim dialog As New PrintDialog
+            If showPrintDialog AndAlso dialog.ShowDialog() <> True Then Return
+            dialog.PrintVisual(PrintDrawing(), ActiveWorksheet.Name)
         End Sub
         Public Sub PrintPreview()
             PrintPreview(PrintWhat.Sheet)
         End Sub
+        ''' <summary>Shows the drawing that Print sends, in a plain window.</summary>
         Public Sub PrintPreview(printWhat As PrintWhat)
-            NotPrinted()
+            Dim page As New Image With {.Source = New DrawingImage(PrintDrawing().Drawing), .Stretch = Stretch.None, .Margin = New Thickness(20)}
+            Dim w As New Window With {.Title = ActiveWorksheet.Name, .Owner = Window.GetWindow(Me), .Content = New ScrollViewer With {.HorizontalScrollBarVisibility = ScrollBarVisibility.Auto, .Content = page}}
+            w.ShowDialog()
         End Sub
-        Private Shared Sub NotPrinted()
-            MessageBox.Show("This build uses a stand-in for the spreadsheet control, which does not print: nothing was printed.", "Print")
-        End Sub
+        ''' <summary>The cells of the sheet's print area (its first block; else the used range) as the view draws them, from the area's top-left corner.</summary>
+        Private Function PrintDrawing() As DrawingVisual
+            Dim ws = ActiveWorksheet, keep = Scroll
+            Dim area = If(ws.Cells(ws.PageSetup.PrintArea), ws.UsedRange).R
+            Dim v As New DrawingVisual
+            _scroll(ws) = (0, 0)
+            Using dc = v.RenderOpen()
+                Dim b = Box(area)
+                dc.PushTransform(New TranslateTransform(-b.X, -b.Y))
+                dc.PushClip(New RectangleGeometry(b))
+                DrawCells(dc, ws, Enumerable.Range(area.R1, area.Rows).ToList(), Enumerable.Range(area.C1, area.Cols).ToList())
+            End Using
+            _scroll(ws) = keep
+            Return v
+        End Function
 #End Region
     End Class
 
