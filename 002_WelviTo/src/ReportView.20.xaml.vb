@@ -420,7 +420,8 @@ Partial Public Class ReportView
     Private Sub B_Submit_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Submit.Click
         ' Submits the workflow step (NodeSubmit 6): saves, makes the next step's tasks and closes;
         ' CLS False lets a new record's form stay open for the next one where CloseEvent allows it.
-        If IsSub OrElse Not IsWF Then Exit Sub
+        ' Not in test mode, as B_Save.
+        If IsSub OrElse Not IsWF OrElse Test Then Exit Sub
         SetBusy(True)
         ExcelView.EndEdit()
         NodeSubmit(6, False)
