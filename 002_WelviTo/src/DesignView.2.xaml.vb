@@ -283,7 +283,7 @@ Partial Public Class DesignView
             Items.Add(Statement("DELETE FROM SYS_FIELD WHERE TID=@TID", "@TID", TID))
             Items.Add(Statement("DROP TABLE " + TN))
             Names.Add(TN)
-            Names.AddRange(Fields.Rows.Where(Function(F) F("TID") & "" = TID AndAlso F("FIELDNAME") & "" <> "").Select(Function(F) F("FIELDNAME") & ""))
+            Names.AddRange(Fields.Rows.Where(Function(F) F("TID") & "" = TID AndAlso F("FIELDNAME") & "" <> "").Select(Function(F) CStr(F("FIELDNAME"))))
         Else
             Items.Add(Statement("DELETE FROM SYS_FIELD_EV WHERE FID=@FID", "@FID", Target("FID")))
             Items.Add(Statement("DELETE FROM SYS_FIELD WHERE FID=@FID", "@FID", Target("FID")))
