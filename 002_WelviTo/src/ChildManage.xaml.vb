@@ -1014,9 +1014,9 @@ Public Class ChildManage
                     Ama.CommandType = DbCommandType.Text
                     CmdB.Transaction.Add(Ama)
                     Ama = New TransactionItem
-                    ' SELECT * copies by position. The new table's columns must line up one to one
-                    ' with the renamed table's columns.
-                    Ama.CommandText = "INSERT INTO " + TableName + " SELECT * FROM " + NewT
+                    ' Each column is copied by name, from the list the new table is made with (the
+                    ' fixed leading columns and the fields), so a moved field keeps its values.
+                    Ama.CommandText = CopyByName(SQL, TableName, NewT)
                     Ama.CommandType = DbCommandType.Text
                     CmdB.Transaction.Add(Ama)
                 Next

@@ -233,6 +233,15 @@ Public Module KBModule
     End Function
 
     ''' <summary>
+    ''' INSERT INTO Table(columns) SELECT columns FROM Old, with the columns Create makes (a CREATE
+    ''' TABLE text up to its last column, as ChildManage builds it), each copied by its name.
+    ''' </summary>
+    Public Function CopyByName(ByVal Create As String, ByVal Table As String, ByVal Old As String) As String
+        Dim Cols As String = String.Join(",", From M As RegularExpressions.Match In RegularExpressions.Regex.Matches(Create, "[(,]\s*(\w+)\s") Select M.Groups(1).Value)
+        Return "INSERT INTO " + Table + "(" + Cols + ") SELECT " + Cols + " FROM " + Old
+    End Function
+
+    ''' <summary>
     ''' The date the program works with: SYS_BASIS RQ at start-up, refreshed by the automatic numbers.
     ''' </summary>
     Public CurrentDate As Object

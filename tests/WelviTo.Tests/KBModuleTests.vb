@@ -86,6 +86,18 @@ Public Class KBModuleTests
     End Sub
 
     <Fact>
+    Public Sub CopyByName_ChildManagesRebuild_KeepsAMovedFieldsValues()
+        ' A cross table as it stood (数量 F_1, then 金额 F_2), made again with 金额 moved up, as ChildManage's Save makes it.
+        Read("CREATE TABLE T_9_old (ID VARCHAR(50), SEQ INT, F_X INT, F_Y INT,F_1 INTEGER(18,0),F_2 INTEGER(18,2))")
+        Read("INSERT INTO T_9_old VALUES('r',1,2,4,3,12.5)")
+        Dim Create As String = "CREATE TABLE 'T_9' (ID VARCHAR(50), SEQ INT, F_X INT, F_Y INT,F_2 INTEGER(18,2),F_1 INTEGER(18,0)"
+        Read(Create & ")")
+        Read(KBModule.CopyByName(Create, "T_9", "T_9_old"))
+        Dim R As DataRow = Read("SELECT * FROM T_9").Rows(0)
+        Assert.Equal({"r", "1", "2", "4", "3", "12.5"}, From C In {"ID", "SEQ", "F_X", "F_Y", "F_1", "F_2"} Select CStr(R(C)))
+    End Sub
+
+    <Fact>
     Public Sub TemplateIsApp_KeepsChildPropertysChoiceZeroToFour()
         Read("INSERT INTO SYS_TEMPLATE(RID,ISAPP) VALUES('r',3)")
         Assert.Equal(3L, CLng(Read("SELECT ISAPP FROM SYS_TEMPLATE WHERE RID='r'").Rows(0)("ISAPP")))
