@@ -33,6 +33,10 @@ Public Class ChildManage
     ''' Only DelField sets this flag. Other edits close without asking to save.
     ''' </summary>
     Dim IsEdit As Boolean
+    ''' <summary>
+    ''' Set once Save begins to change the database and the workbook names.
+    ''' </summary>
+    Public Stored As Boolean
     Public Sub New()
         ' 此调用是设计器所必需的。
         InitializeComponent()
@@ -612,6 +616,7 @@ Public Class ChildManage
                 '字段分为新增和删除
                 '需要删除的字段
                 '减少执行事务次数
+                Stored = True
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.ExecuteType = DbExecuteType.Transaction

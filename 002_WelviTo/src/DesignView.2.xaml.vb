@@ -193,7 +193,8 @@ Partial Public Class DesignView
 
     ''' <summary>
     ''' Makes Change to the workbook (under its lock), then runs Items with the workbook stored in
-    ''' SYS_TEMPLATE.FILES, in one transaction. On an error the workbook is put back as it was.
+    ''' SYS_TEMPLATE.FILES, in one transaction. On an error the workbook is put back as it was;
+    ''' once stored, Undo goes back no further, as the tables and fields match only this workbook.
     ''' "" when done, else the error.
     ''' </summary>
     Private Function StoreDesign(ByVal Items As List(Of TransactionItem), ByVal Change As Action) As String
@@ -216,7 +217,7 @@ Partial Public Class DesignView
             Return ex.Message
         End Try
         Dim Result As DbCommandExecuteResult = CmdB.Execute
-        If Result.ErrMsg <> "" Then StepBook(UndoList, New List(Of Byte()))
+        If Result.ErrMsg <> "" Then StepBook(UndoList, New List(Of Byte())) Else UndoList.Clear()
         Return Result.ErrMsg
     End Function
 

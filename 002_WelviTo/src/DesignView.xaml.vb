@@ -293,6 +293,7 @@ Partial Public Class DesignView
 
     Private Sub B_Manage_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Manage.Click
         ' ChildManage reads the RID from W.Tag and writes the tables' and fields' names into EW.
+        ' Once it has stored, Undo goes back no further (as after StoreDesign).
         Dim W As New C1Window, C As New ChildManage
         W.Tag = RID
         C.W = W
@@ -300,6 +301,7 @@ Partial Public Class DesignView
         C.Width = 1129
         C.Height = 648
         Snap()
+        AddHandler W.Closed, Sub() If C.Stored Then UndoList.Clear()
         ShowChild(W, C, "表和字段")
     End Sub
 
