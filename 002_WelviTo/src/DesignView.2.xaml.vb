@@ -193,7 +193,8 @@ Partial Public Class DesignView
 
     ''' <summary>
     ''' Makes Change to the workbook (under its lock), then runs Items with the workbook stored in
-    ''' SYS_TEMPLATE.FILES, in one transaction. On an error the workbook is put back as it was.
+    ''' SYS_TEMPLATE.FILES, in one transaction. On an error the workbook is put back as it was;
+    ''' once stored, Undo goes back no further, as the tables and fields match only this workbook.
     ''' "" when done, else the error.
     ''' </summary>
     Private Function StoreDesign(ByVal Items As List(Of TransactionItem), ByVal Change As Action) As String
@@ -216,7 +217,7 @@ Partial Public Class DesignView
             Return ex.Message
         End Try
         Dim Result As DbCommandExecuteResult = CmdB.Execute
-        If Result.ErrMsg <> "" Then StepBook(UndoList, New List(Of Byte()))
+        If Result.ErrMsg <> "" Then StepBook(UndoList, New List(Of Byte())) Else UndoList.Clear()
         Return Result.ErrMsg
     End Function
 
@@ -283,7 +284,7 @@ Partial Public Class DesignView
             Items.Add(Statement("DELETE FROM SYS_FIELD WHERE TID=@TID", "@TID", TID))
             Items.Add(Statement("DROP TABLE " + TN))
             Names.Add(TN)
-            Names.AddRange(Fields.Rows.Where(Function(F) F("TID") & "" = TID AndAlso F("FIELDNAME") & "" <> "").Select(Function(F) F("FIELDNAME") & ""))
+            Names.AddRange(Fields.Rows.Where(Function(F) F("TID") & "" = TID AndAlso F("FIELDNAME") & "" <> "").Select(Function(F) CStr(F("FIELDNAME"))))
         Else
             Items.Add(Statement("DELETE FROM SYS_FIELD_EV WHERE FID=@FID", "@FID", Target("FID")))
             Items.Add(Statement("DELETE FROM SYS_FIELD WHERE FID=@FID", "@FID", Target("FID")))
