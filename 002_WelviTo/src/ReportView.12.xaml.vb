@@ -105,9 +105,9 @@ Partial Public Class ReportView
             Dim IDDBResult As DbCommandExecuteResult
             NID = tmpSplit(1)
             ClearCmdB()
-            ' This finds this node's existing task row within the current request, where RRID
+            ' This finds this node's open task row (NT < 2) within the current request, where RRID
             ' equals ID.
-            CmdB.CommandText = "SELECT ID FROM SYS_FLOWDETAIL WHERE NID='" & Replace(NID, "'", "''") & "' AND RRID='" & Replace(ID, "'", "''") & "'"
+            CmdB.CommandText = "SELECT ID FROM SYS_FLOWDETAIL WHERE NID='" & Replace(NID, "'", "''") & "' AND RRID='" & Replace(ID, "'", "''") & "' AND NT<2"
             CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.Reader
             IDDBResult = CmdB.Execute
