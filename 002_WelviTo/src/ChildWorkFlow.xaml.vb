@@ -260,7 +260,8 @@ Partial Public Class ChildWorkFlow
 
     ''' <summary>
     ''' Writes the diagram back where it was read (a template's WORKFLOW, with ISFLOW on while it
-    ''' has nodes; a record's version in SYS_WORKFLOW.FW): the entries in their stored order,
+    ''' has nodes, and its SYS_WORKFLOW version as a new record or a 传递 step takes it; a record's
+    ''' version in SYS_WORKFLOW.FW): the entries in their stored order,
     ''' without the deleted nodes and links, with the shown names, places, ends, conditions and
     ''' settings; a link drawn here is added last, in the form of the first stored link. The nodes
     ''' need one start step.
@@ -316,10 +317,11 @@ Partial Public Class ChildWorkFlow
         CmdB.ExecuteType = DbExecuteType.NonQuery
         Entries = Kept
         Dim CmdR As DbCommandExecuteResult = CmdB.Execute()
-        If CmdR.ErrMsg = "" Then
+        Dim Err As String = If(CmdR.ErrMsg = "" AndAlso TP <> 2, WorkFlowEntry.Version(RID, WorkFlowEntry.Compose(Kept), ""), CmdR.ErrMsg)
+        If Err = "" Then
             C1MessageBox.Show(Application.Current.Resources("C_Add042"), MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
         Else
-            C1MessageBox.Show(CmdR.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            C1MessageBox.Show(Err, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End If
     End Sub
 

@@ -177,54 +177,32 @@ Partial Public Class ReportView
     ''' version it runs on, its record (RRID) and the record it was passed from (TDID). For a new
     ''' record: the start step (the node whose own kind is 起始) of the template's workflow; the
     ''' template's WORKFLOW text becomes a new SYS_WORKFLOW version (WFID) when it differs (MD5)
-    ''' from the latest.
+    ''' from the latest (WorkFlowEntry.Version).
     ''' FlowNodes holds the step, FlowLinks the links leaving it. False when there is no workflow.
     ''' </summary>
     Private Function LoadFlow() As Boolean
-        ClearCmdB()
-        CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Reader
         If FDID <> "" Then
+            ClearCmdB()
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.Reader
             CmdB.CommandText = "SELECT D.WFID,D.NID,D.RRID,D.TRANSFERDATA,W.FW FROM SYS_FLOWDETAIL D LEFT JOIN SYS_WORKFLOW W ON W.WFID=D.WFID WHERE D.ID=@ID"
             CmdB.Parameters.AddWithValue("@ID", FDID)
-        Else
-            CmdB.CommandText = "SELECT WFID,MD5,FW FROM SYS_WORKFLOW WHERE RID=@RID ORDER BY ID DESC LIMIT 1"
-            CmdB.Parameters.AddWithValue("@RID", RID)
-        End If
-        Dim R As DbCommandExecuteResult = CmdB.Execute()
-        If R.ErrMsg <> "" Then
-            C1MessageBox.Show(R.ErrMsg, MsgT3 & "E2112", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
-            Return False
-        End If
-        Dim Row As DataRow = If(R.ReaderResult.Rows.Count > 0, R.ReaderResult.Rows(0), Nothing)
-        If FDID <> "" Then
+            Dim R As DbCommandExecuteResult = CmdB.Execute()
+            If R.ErrMsg <> "" Then
+                C1MessageBox.Show(R.ErrMsg, MsgT3 & "E2112", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                Return False
+            End If
+            Dim Row As DataRow = If(R.ReaderResult.Rows.Count > 0, R.ReaderResult.Rows(0), Nothing)
             If Row Is Nothing Then Return False
             WFID = Row("WFID").ToString : WNID = Row("NID").ToString
             RRID = Row("RRID").ToString : TDID = Row("TRANSFERDATA").ToString
             FlowText = Row("FW").ToString
         Else
             FlowText = Ds.Tables("SYS_TEMPLATE").Rows(0)("WORKFLOW").ToString
-            Dim M As String
-            Using H As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
-                M = BitConverter.ToString(H.ComputeHash(System.Text.Encoding.UTF8.GetBytes(FlowText))).Replace("-", "")
-            End Using
-            If Row IsNot Nothing AndAlso (FlowText = "" OrElse Row("MD5").ToString = M) Then
-                WFID = Row("WFID").ToString : FlowText = Row("FW").ToString
-            ElseIf FlowText <> "" Then
-                WFID = Guid.NewGuid.ToString
-                ClearCmdB()
-                CmdB.CommandText = "INSERT INTO SYS_WORKFLOW(WFID,RID,MD5,FW) VALUES(@WFID,@RID,@MD5,@FW)"
-                CmdB.CommandType = DbCommandType.Text
-                CmdB.ExecuteType = DbExecuteType.NonQuery
-                CmdB.Parameters.AddWithValue("@WFID", WFID)
-                CmdB.Parameters.AddWithValue("@RID", RID)
-                CmdB.Parameters.AddWithValue("@MD5", M)
-                CmdB.Parameters.AddWithValue("@FW", FlowText)
-                R = CmdB.Execute()
-                If R.ErrMsg <> "" Then
-                    C1MessageBox.Show(R.ErrMsg, MsgT3 & "E2112", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
-                    Return False
-                End If
+            Dim E As String = WorkFlowEntry.Version(RID, FlowText, WFID)
+            If E <> "" Then
+                C1MessageBox.Show(E, MsgT3 & "E2112", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                Return False
             End If
             Dim S As WorkFlowEntry = WorkFlowEntry.StartNode(FlowText)
             If S Is Nothing Then Return False

@@ -1,3 +1,5 @@
+Imports System.Data.Wpf.Sqlite
+
 ''' <summary>
 ''' One entry of a stored workflow text (SYS_WORKFLOW.FW): entries are separated by "|" and their
 ''' parts by "▲". A node entry holds "Type=Node"; its part 1 is "ID=&lt;node id&gt;", part 2
@@ -32,6 +34,42 @@ Public Class WorkFlowEntry
     ''' </summary>
     Public Shared Function StartNode(ByVal FW As String) As WorkFlowEntry
         Return Parse(FW).FirstOrDefault(Function(E) E.IsNode AndAlso E.GetSetting(0) = "起始")
+    End Function
+
+    ''' <summary>
+    ''' The SYS_WORKFLOW version of template RID's workflow text FW, which new records run on and a
+    ''' 传递 step hands off to (the newest row): FW becomes a new version (WFID) when it differs
+    ''' (MD5) from the newest; an empty FW takes the newest version's text and WFID. Returns the
+    ''' error text, "" when none.
+    ''' </summary>
+    Public Shared Function Version(ByVal RID As String, ByRef FW As String, ByRef WFID As String) As String
+        ClearCmdB()
+        CmdB.CommandType = DbCommandType.Text
+        CmdB.ExecuteType = DbExecuteType.Reader
+        CmdB.CommandText = "SELECT WFID,MD5,FW FROM SYS_WORKFLOW WHERE RID=@RID ORDER BY ID DESC LIMIT 1"
+        CmdB.Parameters.AddWithValue("@RID", RID)
+        Dim R As DbCommandExecuteResult = CmdB.Execute()
+        If R.ErrMsg <> "" Then Return R.ErrMsg
+        Dim Row As DataRow = If(R.ReaderResult.Rows.Count > 0, R.ReaderResult.Rows(0), Nothing)
+        Dim M As String
+        Using H As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
+            M = BitConverter.ToString(H.ComputeHash(System.Text.Encoding.UTF8.GetBytes(FW))).Replace("-", "")
+        End Using
+        If Row IsNot Nothing AndAlso (FW = "" OrElse Row("MD5").ToString = M) Then
+            WFID = Row("WFID").ToString : FW = Row("FW").ToString
+        ElseIf FW <> "" Then
+            WFID = Guid.NewGuid.ToString
+            ClearCmdB()
+            CmdB.CommandText = "INSERT INTO SYS_WORKFLOW(WFID,RID,MD5,FW) VALUES(@WFID,@RID,@MD5,@FW)"
+            CmdB.CommandType = DbCommandType.Text
+            CmdB.ExecuteType = DbExecuteType.NonQuery
+            CmdB.Parameters.AddWithValue("@WFID", WFID)
+            CmdB.Parameters.AddWithValue("@RID", RID)
+            CmdB.Parameters.AddWithValue("@MD5", M)
+            CmdB.Parameters.AddWithValue("@FW", FW)
+            Return CmdB.Execute().ErrMsg
+        End If
+        Return ""
     End Function
 
     Public Sub New(ByVal Text As String)
