@@ -17,9 +17,10 @@ Partial Public Class ChildWorkFlow
     Public TP As Integer '只直接工作流（=1）显示流程表单、流程附件
     ''' <summary>
     ''' What a node's settings choose from: T the template's fields, L the templates a 传递 node
-    ''' hands off to, U the enabled users, D the departments, S the user groups.
+    ''' hands off to, U the enabled users, D the departments, F what a step may edit
+    ''' (WorkFlowEntry.EditFields).
     ''' </summary>
-    Private T, L, U, D, S As System.Data.Wpf.Sqlite.DataTable
+    Private T, L, U, D, F As System.Data.Wpf.Sqlite.DataTable
     ''' <summary>
     ''' The entries of the workflow text in their stored order, and the entry of each node and link
     ''' shown. Entries that are neither, or links whose ends are not found, are kept unshown.
@@ -42,7 +43,7 @@ Partial Public Class ChildWorkFlow
         CmdB.CommandText = "SELECT FW FROM SYS_WORKFLOW WHERE WFID=@WFID;SELECT WORKFLOW FROM SYS_TEMPLATE WHERE RID=@RID;" &
             "SELECT FIELDNAME,TABLEALIAS || '.' || FIELDALIAS FROM SYS_VIEW_TABLEFIELD WHERE RID=@RID ORDER BY TABLETYPE,TABLESEQ,SEQ;" &
             "SELECT RID,TEMPLATENAME FROM SYS_TEMPLATE ORDER BY TEMPLATENUMBER;SELECT UUID,USERNAME FROM SYS_USER WHERE ISENABLE='1' ORDER BY SEQ;" &
-            "SELECT DID,DEPTNAME FROM SYS_DEPT ORDER BY DEPTNUMBER;SELECT UGID,USERSNAME FROM SYS_USERS ORDER BY SEQ"
+            "SELECT DID,DEPTNAME FROM SYS_DEPT ORDER BY DEPTNUMBER;" & WorkFlowEntry.EditFields
         CmdB.Parameters.AddWithValue("@WFID", WFID)
         CmdB.Parameters.AddWithValue("@RID", RID)
         CmdB.CommandType = DbCommandType.Text
@@ -57,7 +58,7 @@ Partial Public Class ChildWorkFlow
             C1MessageBox.Show(Application.Current.Resources("C_Report091"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
         End If
-        T = Rs(2) : L = Rs(3) : U = Rs(4) : D = Rs(5) : S = Rs(6)
+        T = Rs(2) : L = Rs(3) : U = Rs(4) : D = Rs(5) : F = Rs(6)
         For Each R As DataRow In L.Rows
             CB_RID.Items.Add(New ComboBoxItem With {.Tag = Convert.ToString(R(0)), .Content = Convert.ToString(R(1))})
         Next
@@ -106,7 +107,7 @@ Partial Public Class ChildWorkFlow
         Pick(CB_NT, E.GetSetting(0)) : Pick(CB_HT, E.GetSetting(10)) : Pick(CB_EM, Right(E.GetSetting(13), 2))
         ShowWho(E.GetSetting(12))
         ShowKind()
-        Fill(LB_EF, T, E.GetSetting(2), "全部")
+        Fill(LB_EF, F, E.GetSetting(2), "全部")
         Pick(CB_RID, E.GetSetting(2))
         T_NNF.Text = E.GetSetting(1)
         Fill(LB_DP, T, E.GetSetting(6))
@@ -118,41 +119,38 @@ Partial Public Class ChildWorkFlow
 
     ''' <summary>
     ''' Writes the panel into the shown node's settings, as the flow code reads them: users as
-    ''' "id,id", departments and groups as "'id','id'" (an SQL list), fields by FIELDNAME, a code
-    ''' segment with "=" as "@@@"; a setting left unchosen keeps its value.
+    ''' "id,id", departments as "'id','id'" (an SQL list), fields by FIELDNAME (with 全部, only the
+    ''' detail rows' entries beside it); a setting left unchosen keeps its value.
     ''' </summary>
     Private Sub KeepNode()
         If Cur Is Nothing Then Exit Sub
         Dim Kind As String = Choice(CB_HT, Cur.GetSetting(10)), EF As String = Ticked(LB_EF, "")
-        If InStr("," & EF & ",", ",全部,") > 0 Then EF = "全部"
+        If InStr("," & EF & ",", ",全部,") > 0 Then EF = Join(Split(EF, ",").Where(Function(X) Not T.Rows.Any(Function(R) Convert.ToString(R(0)) = X)).ToArray(), ",")
         Cur.SetSetting(0, Choice(CB_NT, Cur.GetSetting(0)))
         Cur.SetSetting(1, Clean(T_NNF.Text).Replace("=", ""))
         Cur.SetSetting(2, If(Cur.GetSetting(0) = "传递", Choice(CB_RID, Cur.GetSetting(2)), EF))
         Cur.SetSetting(6, Ticked(LB_DP, ""))
         Cur.SetSetting(7, CStr(C_Undo.IsChecked = True)) : Cur.SetSetting(8, CStr(C_Back.IsChecked = True)) : Cur.SetSetting(9, CStr(C_Redo.IsChecked = True))
         Cur.SetSetting(10, Kind)
-        Cur.SetSetting(12, If(Kind = "代码段", Clean(T_HV.Text).Replace("=", "@@@"), Ticked(LB_HV, If(Kind = "部门" OrElse Kind = "用户组", "'", ""))))
+        Cur.SetSetting(12, Ticked(LB_HV, If(Kind = "部门", "'", "")))
         Cur.SetSetting(13, Choice(CB_EM, Cur.GetSetting(13)))
         Cur.SetSetting(15, CStr(C_Mail.IsChecked = True)) : Cur.SetSetting(17, CStr(C_SMS.IsChecked = True)) : Cur.SetSetting(18, CStr(C_JK.IsChecked = True))
         Cur.SetSetting(16, CInt(Val(T_VD.Text)).ToString)
     End Sub
 
     ''' <summary>
-    ''' The handler's choices for its kind: users, departments, groups or fields to tick, code to
-    ''' write; 上步, 起始 and 指定 take none. Value is what is chosen.
+    ''' The handler's choices for its kind: users, departments or fields to tick; 上步, 起始 and 指定
+    ''' take none. Value is what is chosen.
     ''' </summary>
     Private Sub ShowWho(ByVal Value As String)
         Dim Kind As String = Choice(CB_HT, ""), Rows As DataTable = Nothing
         Select Case Kind
             Case "人员" : Rows = U
             Case "部门" : Rows = D
-            Case "用户组" : Rows = S
             Case "字段" : Rows = T
         End Select
         Fill(LB_HV, Rows, Value)
         LB_HV.Visibility = If(Rows Is Nothing, Visibility.Collapsed, Visibility.Visible)
-        T_HV.Visibility = If(Kind = "代码段", Visibility.Visible, Visibility.Collapsed)
-        T_HV.Text = If(Kind = "代码段", Replace(Value, "@@@", "="), "")
     End Sub
 
     ''' <summary>

@@ -23,6 +23,14 @@ Public Class WorkFlowEntry
         "ISREDO=False", "HT=人员", "S11=", "HV=", "EM=抢先", "ISTJ=False", "ISMAIL=False", "VD=0", "ISSMS=False", "ISJK=False"}
 
     ''' <summary>
+    ''' What setting 2 of a step of template @RID may hold, as ChildWorkFlow lists it: each field by
+    ''' FIELDNAME and, after each detail table's (TABLETYPE 2) fields, the right to insert its rows
+    ''' (&lt;TABLENAME&gt;I) and to delete them (&lt;TABLENAME&gt;D), as ReportView's row buttons read them.
+    ''' </summary>
+    Public Const EditFields As String = "SELECT FIELDNAME,TABLEALIAS || '.' || FIELDALIAS,TABLETYPE,TABLESEQ,SEQ FROM SYS_VIEW_TABLEFIELD WHERE RID=@RID UNION ALL " &
+        "SELECT TABLENAME || K,TABLEALIAS || '.' || N,TABLETYPE,SEQ,1000000000 + (K='D') FROM SYS_TABLE,(SELECT 'I' AS K,'插入行' AS N UNION ALL SELECT 'D','删除行') WHERE RID=@RID AND TABLETYPE=2 ORDER BY 3,4,5"
+
+    ''' <summary>
     ''' A node entry with the settings a new node takes.
     ''' </summary>
     Public Shared Function NewNode(ByVal ID As String, ByVal Name As String) As WorkFlowEntry
