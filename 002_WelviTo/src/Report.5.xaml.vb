@@ -184,7 +184,7 @@ Partial Public Class Report
                                                                                                       ' neighbours.
                                                                                                       For i As Integer = 1 To mDV.DataView.Viewport.Rows.Count
                                                                                                           Dim R As DataRow = mDV.DataView.Viewport.Rows(i - 1).DataItem
-                                                                                                          SQLstr = "update " & ListTable & " set SEQ='" & (i * 100).ToString & "' where ID='" & R("ID").ToString.Replace("'", "''") & "'"
+                                                                                                          SQLstr = "update " & MainTable & " set SEQ='" & (i * 100).ToString & "' where ID='" & R("ID").ToString.Replace("'", "''") & "'"
                                                                                                           CmdB.Transaction.Add(New TransactionItem With {.CommandText = SQLstr, .CommandType = DbCommandType.Text})
                                                                                                           ' Writing the same value into the bound row keeps
                                                                                                           ' the grid in step with the table without reloading

@@ -24,7 +24,6 @@ Partial Public Class Report
     Dim UPRID As String
     Dim ViewPur As String
     Dim MainTable As String
-    Dim ListTable As String
     Dim LockMsg As String
     Dim LockSQL As String
     Dim EditPur As Integer

@@ -177,7 +177,6 @@ Partial Public Class Report
 
                 '是否是合计行报表
                 ISSum = PR.Rows(0).Item("ISSUM")
-                ListTable = PR.Rows(0).Item("TABLENAME").ToString
 
                 If TID = "" Then
                     MainTable = PR.Rows(0).Item("TABLENAME").ToString
