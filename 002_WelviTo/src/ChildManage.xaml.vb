@@ -646,7 +646,7 @@ Public Class ChildManage
                         ' RFC 1 adds the same system columns that the rebuild below creates for 主表
                         ' tables. Any other value keeps only ID and SEQ in front of the fields.
                         If RFC = 1 Then
-                            SQL = "ID,CUID,CDID,CUNAME,CDATE,EUID,EUNAME,EDATE,WFID,REPORTLOCK,REPORTEDIT," + SQL
+                            SQL = "ID,SEQ,CUID,CDID,CUNAME,CDATE,EUID,EUNAME,EDATE,WFID,REPORTLOCK,REPORTEDIT," + SQL
                         Else
                             SQL = "ID,SEQ," + SQL
                         End If
@@ -862,7 +862,7 @@ Public Class ChildManage
                     ' Each table type gets its own fixed leading columns, which are placed before
                     ' the fields.
                     If TableType = "主表" Then
-                        SQL = SQL + "ID VARCHAR(50),CUID VARCHAR(50),CDID VARCHAR(50),CUNAME VARCHAR(50),CDATE DATETIME,EUID VARCHAR(50),EUNAME VARCHAR(50),EDATE DATETIME,WFID VARCHAR(50),REPORTLOCK BIT,REPORTEDIT BIT"
+                        SQL = SQL + MainTableColumns
                     ElseIf TableType = "明细表" Then
                         SQL = SQL + "ID VARCHAR(50),SEQ INT"
                     ElseIf TableType = "交叉表" Then

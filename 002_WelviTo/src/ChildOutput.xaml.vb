@@ -1348,7 +1348,7 @@ Partial Public Class ChildOutput
                     Next
                     If WS.Cells(Index, 6).Text = "1" Then
                         TI = New TransactionItem
-                        TI.CommandText = "CREATE TABLE " + TFIDS(Index - 1) + " (ID VARCHAR(50),CUID VARCHAR(50),CDID VARCHAR(50),CUNAME VARCHAR(50),CDATE DATETIME,EUID VARCHAR(50),EUNAME VARCHAR(50),EDATE DATETIME,WFID VARCHAR(50),REPORTLOCK BIT,REPORTEDIT BIT)"
+                        TI.CommandText = "CREATE TABLE " + TFIDS(Index - 1) + " (" + MainTableColumns + ")"
                         TI.CommandType = DbCommandType.Text
                         CmdB.Transaction.Add(TI)
                     Else

@@ -172,7 +172,7 @@ Partial Public Class DesignView
                 TN = NewName(1)
                 Items.Add(Statement("INSERT INTO SYS_TABLE(TID,RID,TABLENAME,TABLEALIAS,TABLESHEET,AREAADDRESS,TABLETYPE,SEQ) VALUES(@TID,@RID,@TABLENAME,@TABLEALIAS,'','',1,10)",
                                "@TID", TID, "@RID", RID, "@TABLENAME", TN, "@TABLEALIAS", Tables.Rows(0)("TEMPLATENAME") & "_主表"))
-                Items.Add(Statement("CREATE TABLE " + TN + " (ID VARCHAR(50),CUID VARCHAR(50),CDID VARCHAR(50),CUNAME VARCHAR(50),CDATE DATETIME,EUID VARCHAR(50),EUNAME VARCHAR(50),EDATE DATETIME,WFID VARCHAR(50),REPORTLOCK BIT,REPORTEDIT BIT)"))
+                Items.Add(Statement("CREATE TABLE " + TN + " (" + MainTableColumns + ")"))
             End If
             Dim Same As DataTable = ReadTemp(Err, "SELECT FIELDALIAS FROM SYS_FIELD WHERE TID=@TID AND FIELDALIAS=@A", "@TID", TID, "@A", A)
             If Same Is Nothing Then Return Err

@@ -262,9 +262,10 @@ Namespace C1.WPF.DataGrid
         Friend Sub New(grid As C1DataGrid)
             _grid = grid
         End Sub
+        ''' <summary>The data rows as shown, without the top and bottom rows (a summary row is one): each DataItem is a bound item.</summary>
         Public ReadOnly Property Rows As IList(Of DataGridRow)
             Get
-                Return _grid.Rows
+                Return _grid.Rows.Skip(_grid.TopRows.Count).Take(_grid.Rows.Count - _grid.TopRows.Count - _grid.BottomRows.Count).ToList()
             End Get
         End Property
     End Class

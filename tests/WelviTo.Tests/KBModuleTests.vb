@@ -92,6 +92,17 @@ Public Class KBModuleTests
     End Sub
 
     <Fact>
+    Public Sub MainTable_AsTheProgramMakesIt_KeepsSaveOrdersSEQAfterID_AsADetailTable()
+        ' The designer, the template import and the table editor make a main table of these columns; Save order sets its SEQ.
+        Dim T As String = KBModule.GetTFID(1, 1)
+        KBModule.ClearCmdB()
+        KBModule.CmdB.CommandText = "CREATE TABLE " & T & " (" & KBModule.MainTableColumns & ")"
+        KBModule.CmdB.ExecuteType = DbExecuteType.NonQuery
+        Assert.Equal("", KBModule.CmdB.Execute().ErrMsg)
+        Assert.Equal({"ID", "SEQ"}, From R As DataRow In Read("SELECT name FROM pragma_table_info('" & T & "') WHERE cid<2 ORDER BY cid").Rows Select CStr(R("name")))
+    End Sub
+
+    <Fact>
     Public Sub EncryptDecrypt_RoundTrip_AndAWrongKeyGivesNothingBack()
         ' AES-256-CBC, key SHA-256 and IV MD5 of the key, Base64: the database helper stores the
         ' administrator's password with the same algorithm.
