@@ -289,7 +289,7 @@ Partial Public Class Home
             ' Server syntax (TOP, CONVERT style 23). Style 23 gives yyyy-mm-dd, so comparing the
             ' texts compares dates. VIEWUSER is matched as a substring, so the user id may appear
             ' anywhere in the list. At most the 10 newest bulletins are shown.
-            CmdB.CommandText = "SELECT ID,date(CDATE,'localtime') AS CDATE,TITLE,WINWIDTH,WINHEIGHT FROM SYS_VIEW_BULLETIN WHERE VIEWUSER LIKE'%" & SqlStr(UUID) & "%' And EDATE >= " & GetDateTimeFormat() & " ORDER BY CDATE DESC LIMIT 10"
+            CmdB.CommandText = "SELECT ID,date(CDATE,'localtime') AS CDATE,TITLE,WINWIDTH,WINHEIGHT FROM SYS_VIEW_BULLETIN WHERE VIEWUSER LIKE'%" & SqlStr(UUID) & "%' And date(EDATE) >= " & GetDateFormat() & " ORDER BY CDATE DESC LIMIT 10"
         Else
             CmdB.CommandText = "SELECT TOP 10 ID,CONVERT(VARCHAR(100),CDATE,23) AS CDATE,TITLE,WINWIDTH,WINHEIGHT FROM SYS_VIEW_BULLETIN WHERE VIEWUSER LIKE'%" & SqlStr(UUID) & "%' And Convert(Varchar(100),EDATE,23) >= Convert(Varchar(100),GetDate(),23) ORDER BY CDATE DESC"
         End If
