@@ -18,7 +18,7 @@ Namespace C1.WPF.DateTimeEditors
         Custom
     End Enum
 
-    ''' <summary>A date picker that can be made read-only.</summary>
+    ''' <summary>A date picker that can be made read-only: no typing, the calendar still opens.</summary>
     Public Class C1DatePicker
         Inherits DatePicker
 
@@ -48,9 +48,8 @@ Namespace C1.WPF.DateTimeEditors
         End Sub
 
         Private Sub ApplyReadOnly()
-            Dim box = TryCast(GetTemplateChild("PART_TextBox"), TextBox), button = TryCast(GetTemplateChild("PART_Button"), UIElement)
+            Dim box = TryCast(GetTemplateChild("PART_TextBox"), TextBox)
             If box IsNot Nothing Then box.IsReadOnly = IsReadOnly
-            If button IsNot Nothing Then button.IsEnabled = Not IsReadOnly
         End Sub
     End Class
 
