@@ -146,7 +146,7 @@ Partial Public Class BasicSys
                 ' user log entry is written.
                 If TreeGroup.SelectedItem Is Nothing Then Exit Sub
                 UserLog("修改分组", GroupName)
-                LoadGroup(CType(TreeGroup.SelectedItem, FrameworkElement).Tag)
+                LoadTreeGroup()
                 C1MessageBox.Show("修改分组完成！", MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
             Else
                 C1MessageBox.Show(RR.ErrMsg, MsgT3 & "E1079", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
