@@ -108,12 +108,12 @@ Public Class KBModuleTests
         ' administrator's password with the same algorithm.
         Assert.Equal("KnMr+LewwFtn16wzVwfSdg==", KBModule.Encrypt("报表,1.0", "k"))
         Assert.Equal("w/pBszD5X3OYyDtLOil/xQ==", KBModule.Encrypt("admin", ""))
-        Dim C As String = KBModule.Encrypt("0001,某公司", "YOUR_ENCRYPTION_KEY")
-        Assert.Equal(C, KBModule.Encrypt("0001,某公司", "YOUR_ENCRYPTION_KEY"))
-        Assert.Equal("0001,某公司", KBModule.Decrypt(C, "YOUR_ENCRYPTION_KEY"))
+        Dim C As String = KBModule.Encrypt("月报 第3期", "test key")
+        Assert.Equal(C, KBModule.Encrypt("月报 第3期", "test key"))
+        Assert.Equal("月报 第3期", KBModule.Decrypt(C, "test key"))
         Assert.Equal("", KBModule.Decrypt(C, "another key"))
-        Assert.Equal("", KBModule.Decrypt("not base64!", "YOUR_ENCRYPTION_KEY"))
-        Assert.Equal("", KBModule.Decrypt("", "YOUR_ENCRYPTION_KEY"))
+        Assert.Equal("", KBModule.Decrypt("not base64!", "test key"))
+        Assert.Equal("", KBModule.Decrypt("", "test key"))
         ' The login compares Encrypt(login name & password, "") with the stored USERPASS.
         Dim Pass As String = CStr(Read("SELECT USERPASS FROM SYS_USER WHERE LOGINNAME='admin'").Rows(0)("USERPASS"))
         Dim Plain As String = KBModule.Decrypt(Pass, "")
