@@ -68,13 +68,13 @@ Public Class KBModuleTests
     <Fact>
     Public Sub ClearCmdB_LeavesNoParametersOrItemsOfTheLastCommand()
         KBModule.CmdB.Parameters.AddWithValue("@X", 1)
-        KBModule.CmdB.Transaction.Add(New TransactionItem With {.CommandText = "DELETE FROM SYS_BASIS"})
+        KBModule.CmdB.Transaction.Add(New TransactionItem With {.CommandText = "DELETE FROM SYS_HOME_GRID"})
         KBModule.ClearCmdB()
-        KBModule.CmdB.CommandText = "SELECT COUNT(*) AS N FROM SYS_BASIS"
+        KBModule.CmdB.CommandText = "SELECT COUNT(*) AS N FROM SYS_HOME_GRID"
         KBModule.CmdB.ExecuteType = DbExecuteType.Reader
         Dim R As DbCommandExecuteResult = KBModule.CmdB.Execute()
         Assert.Equal("", R.ErrMsg)
-        Assert.Equal(24L, CLng(R.ReaderResult.Rows(0)("N")))
+        Assert.Equal(8L, CLng(R.ReaderResult.Rows(0)("N")))
     End Sub
 
     <Fact>
