@@ -84,8 +84,8 @@ Public Module KBModule
     End Function
 
     ''' <summary>
-    ''' The fixed leading columns of a template's main table, as the designer and the template
-    ''' import make it: SEQ (the saved record order) sits after ID, where a detail table has it.
+    ''' The fixed leading columns of a template's main table, as the designer, the template import
+    ''' and the template copy make it: SEQ (the saved record order) sits after ID, where a detail table has it.
     ''' </summary>
     Public Const MainTableColumns As String = "ID VARCHAR(50),SEQ INT,CUID VARCHAR(50),CDID VARCHAR(50),CUNAME VARCHAR(50),CDATE DATETIME,EUID VARCHAR(50),EUNAME VARCHAR(50),EDATE DATETIME,WFID VARCHAR(50),REPORTLOCK BIT,REPORTEDIT BIT"
 

@@ -215,7 +215,7 @@ Partial Public Class ReportCopy
                                         " VALUES('" & r & "','" & Guid.NewGuid.ToString() & "','" & ar(0) & "','" & tName & "_主表','','',1,1,'','',0,'0','0','','','0','','0','0',0,'','','')"
                 ClassData.CommandType = DbCommandType.Text : CmdB.Transaction.Add(ClassData)
                 ClassData = New TransactionItem()
-                ClassData.CommandText = "CREATE TABLE " & ar(0) & " (ID VARCHAR(50),SEQ INT,CUID VARCHAR(50),CDID VARCHAR(50),CUNAME VARCHAR(50),CDATE DATETIME,EUID VARCHAR(50),EUNAME VARCHAR(50),EDATE DATETIME,WFID VARCHAR(50))"
+                ClassData.CommandText = "CREATE TABLE " & ar(0) & " (" & MainTableColumns & ")"
                 ClassData.CommandType = DbCommandType.Text : CmdB.Transaction.Add(ClassData)
             Else
 
