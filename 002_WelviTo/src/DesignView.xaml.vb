@@ -62,28 +62,21 @@ Partial Public Class DesignView
     ''' file yet keeps the empty workbook the view starts with.
     ''' </summary>
     Private Sub LoadTemp()
-        ClearCmdB()
-        CmdB.CommandText = "SELECT FILES FROM SYS_TEMPLATE WHERE RID=@RID"
-        CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Reader
-        CmdB.Parameters.Clear()
-        CmdB.Parameters.AddWithValue("@RID", RID)
-        Dim Result As DbCommandExecuteResult = CmdB.Execute
-        If Result.ErrMsg = "" Then
-            If Result.ReaderResult.Rows.Count > 0 Then
-                Dim Files As Object = Result.ReaderResult.Rows(0)("FILES")
-                If Files IsNot Nothing AndAlso Not IsDBNull(Files) Then
-                    Try
-                        SetBook(CType(Files, Byte()))
-                    Catch ex As Exception
-                        C1MessageBox.Show(ex.Message, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
-                    End Try
-                End If
+        Dim Err As String = ""
+        Dim Temp As DataTable = ReadTemp(Err, "SELECT FILES FROM SYS_TEMPLATE WHERE RID=@RID")
+        If Temp Is Nothing Then
+            C1MessageBox.Show(Err, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        ElseIf Temp.Rows.Count > 0 Then
+            Dim Files As Object = Temp.Rows(0)("FILES")
+            If Files IsNot Nothing AndAlso Not IsDBNull(Files) Then
+                Try
+                    SetBook(CType(Files, Byte()))
+                Catch ex As Exception
+                    C1MessageBox.Show(ex.Message, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                End Try
             End If
-        Else
-            C1MessageBox.Show(Result.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End If
-        Result.ReaderResult = Nothing
+        Temp = Nothing
         GC.Collect()
     End Sub
 
@@ -326,19 +319,13 @@ Partial Public Class DesignView
     ''' The template's workflow: its newest SYS_WORKFLOW row (WFID empty when it has none yet).
     ''' </summary>
     Private Sub B_Workflow_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_Workflow.Click
-        Dim WFID As String = ""
-        ClearCmdB()
-        CmdB.CommandText = "SELECT WFID FROM SYS_WORKFLOW WHERE RID=@RID ORDER BY ID DESC"
-        CmdB.CommandType = DbCommandType.Text
-        CmdB.ExecuteType = DbExecuteType.Reader
-        CmdB.Parameters.Clear()
-        CmdB.Parameters.AddWithValue("@RID", RID)
-        Dim Result As DbCommandExecuteResult = CmdB.Execute
-        If Result.ErrMsg <> "" Then
-            C1MessageBox.Show(Result.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+        Dim WFID As String = "", Err As String = ""
+        Dim Flows As DataTable = ReadTemp(Err, "SELECT WFID FROM SYS_WORKFLOW WHERE RID=@RID ORDER BY ID DESC")
+        If Flows Is Nothing Then
+            C1MessageBox.Show(Err, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             Exit Sub
         End If
-        If Result.ReaderResult.Rows.Count > 0 Then WFID = Result.ReaderResult.Rows(0)("WFID") & ""
+        If Flows.Rows.Count > 0 Then WFID = Flows.Rows(0)("WFID") & ""
         Dim W As New C1Window, C As New ChildWorkFlow
         C.RID = RID
         C.WFID = WFID
