@@ -355,14 +355,7 @@ Partial Public Class Report
     ''' ChildManage drops a table it removes.
     ''' </summary>
     Private Sub PromptContentOKButton(sender As Object, e As System.Windows.RoutedEventArgs)
-        ' The OK button sits inside the Prompt, whose fields say which code was asked for.
-        Dim P As FrameworkElement = sender
-        Do Until TypeOf P Is Prompt
-            P = P.Parent
-        Loop
-        Dim PT As Prompt = P
-        If PT.T_NR.Text = "" OrElse Not PT.BT.EndsWith(System.Windows.Application.Current.Resources("C_Report106") & PT.T_NR.Text) Then Exit Sub
-        PT.W.Close()
+        If Not PromptCodeTyped(sender) Then Exit Sub
         ClearCmdB()
         CmdB.CommandText = "SELECT TABLENAME FROM SYS_TABLE WHERE RID=@RID"
         CmdB.CommandType = DbCommandType.Text

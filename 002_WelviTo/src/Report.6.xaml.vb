@@ -336,19 +336,28 @@ Partial Public Class Report
     End Function
 
     ''' <summary>
+    ''' A delete prompt's check, for its OK button Sender: True, with the prompt closed, once the code
+    ''' shown (after C_Report106) is typed.
+    ''' </summary>
+    Private Function PromptCodeTyped(ByVal Sender As Object) As Boolean
+        ' The OK button sits inside the Prompt, whose fields say which code was asked for.
+        Dim P As FrameworkElement = Sender
+        Do Until TypeOf P Is Prompt
+            P = P.Parent
+        Loop
+        Dim PT As Prompt = P
+        If PT.T_NR.Text = "" OrElse Not PT.BT.EndsWith(Application.Current.Resources("C_Report106") & PT.T_NR.Text) Then Return False
+        PT.W.Close()
+        Return True
+    End Function
+
+    ''' <summary>
     ''' The delete prompt's OK: once the code shown is typed, the selected records are deleted
     ''' (DelData) with what it reads of the template: its tables, fields, delete formulas, auto-number
     ''' formulas and workflow steps (the latest step first).
     ''' </summary>
     Private Sub PT_OKButton_Click(sender As Object, e As RoutedEventArgs)
-        ' The OK button sits inside the Prompt, whose fields say which code was asked for.
-        Dim P As FrameworkElement = sender
-        Do Until TypeOf P Is Prompt
-            P = P.Parent
-        Loop
-        Dim PT As Prompt = P
-        If PT.T_NR.Text = "" OrElse Not PT.BT.EndsWith(Application.Current.Resources("C_Report106") & PT.T_NR.Text) Then Exit Sub
-        PT.W.Close()
+        If Not PromptCodeTyped(sender) Then Exit Sub
         Dim DV As SCDataView = GridQY.Children(0)
         Dim TreeGroup As C1TreeView = CType(GridGT.Children(0), SCTreeView).TreeGroup
         Dim RID As String = GetTreeID(TreeGroup)
