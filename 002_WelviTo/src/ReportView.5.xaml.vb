@@ -236,7 +236,6 @@ Partial Public Class ReportView
                     TRS.Parameters.AddWithValue("@LID", LockID)
                     TRS.Parameters.AddWithValue("@RID", RID)
                     TRS.Parameters.AddWithValue("@RRID", ID)
-                    ' @UUID takes the control's Uid property, while @CUID above takes UUID.
                     TRS.Parameters.AddWithValue("@UUID", UUID)
                     TRS.Parameters.AddWithValue("@USERNAME", UserName)
                     TRS.CommandType = DbCommandType.Text
