@@ -151,7 +151,7 @@ Public Module KBModule
     ''' Runs one SELECT on its own command, so CmdB keeps what its caller set. Nothing on error.
     ''' Params are name, value pairs.
     ''' </summary>
-    Private Function Query(ByVal Text As String, ByVal ParamArray Params() As Object) As DataTable
+    Friend Function Query(ByVal Text As String, ByVal ParamArray Params() As Object) As DataTable
         Dim C As New DbCommand
         C.CommandText = Text
         C.CommandType = DbCommandType.Text

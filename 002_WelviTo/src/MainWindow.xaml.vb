@@ -195,17 +195,13 @@ Public Class MainWindow
     ''' <summary>
     ''' The new-task check: counts the user's pending tasks (NT=0) that the task list has not yet
     ''' marked read in SYS_FLOWREAD. With any, PopTip shows and NewTaskTimer makes TaskPop blink.
-    ''' It uses a command of its own, so a poll never replaces CmdB under other code.
+    ''' It reads through KBModule.Query, a command of its own, so a poll never replaces CmdB under
+    ''' other code.
     ''' </summary>
     Private Sub NewTaskPoll()
-        Dim Cmd As New DbCommand
-        Cmd.CommandText = "SELECT COUNT(ID) FROM SYS_FLOWDETAIL WHERE UUID LIKE @TUID AND NT=0 AND ID NOT IN (SELECT FDID FROM SYS_FLOWREAD WHERE UUID=@UUID)"
-        Cmd.Parameters.AddWithValue("@TUID", "%" & UUID & ",%")
-        Cmd.Parameters.AddWithValue("@UUID", UUID)
-        Cmd.CommandType = DbCommandType.Text
-        Cmd.ExecuteType = DbExecuteType.Reader
-        Dim CmdR As DbCommandExecuteResult = Cmd.Execute()
-        If CmdR.ErrMsg = "" AndAlso CmdR.ReaderResult.Rows(0).Item(0) > 0 Then
+        Dim T As DataTable = Query("SELECT COUNT(ID) FROM SYS_FLOWDETAIL WHERE UUID LIKE @TUID AND NT=0 AND ID NOT IN (SELECT FDID FROM SYS_FLOWREAD WHERE UUID=@UUID)",
+                                   "@TUID", "%" & UUID & ",%", "@UUID", UUID)
+        If T IsNot Nothing AndAlso T.Rows(0).Item(0) > 0 Then
             PopTip.Visibility = Windows.Visibility.Visible
             NewTaskTimer.Start()
         End If
