@@ -98,6 +98,21 @@ Public Class KBModuleTests
     End Sub
 
     <Fact>
+    Public Sub WorkFlowEditFields_OfferEachDetailTablesRowInsertAndDelete_AsTheRowButtonsReadThem()
+        ' What ChildWorkFlow offers a step to edit (its setting 2), for a template A with a main table T_1 and a detail table (TABLETYPE 2) T_2.
+        Read("INSERT INTO SYS_TABLE(TID,RID,TABLENAME,TABLETYPE,SEQ) VALUES('t1','A','T_1',1,10),('t2','A','T_2',2,20)")
+        Read("INSERT INTO SYS_FIELD(FID,TID,FIELDNAME,SEQ) VALUES('f1','t1','F_1',10),('f2','t2','F_2',10)")
+        KBModule.ClearCmdB()
+        KBModule.CmdB.CommandText = WorkFlowEntry.EditFields
+        KBModule.CmdB.ExecuteType = DbExecuteType.Reader
+        KBModule.CmdB.Parameters.AddWithValue("@RID", "A")
+        Dim R As DbCommandExecuteResult = KBModule.CmdB.Execute()
+        Assert.Equal("", R.ErrMsg)
+        ' ReportView's insert and delete row buttons look for "<TABLENAME>I" and "<TABLENAME>D".
+        Assert.Equal({"F_1", "F_2", "T_2I", "T_2D"}, From Row As DataRow In R.ReaderResult.Rows Select CStr(Row(0)))
+    End Sub
+
+    <Fact>
     Public Sub TemplateIsApp_KeepsChildPropertysChoiceZeroToFour()
         Read("INSERT INTO SYS_TEMPLATE(RID,ISAPP) VALUES('r',3)")
         Assert.Equal(3L, CLng(Read("SELECT ISAPP FROM SYS_TEMPLATE WHERE RID='r'").Rows(0)("ISAPP")))
