@@ -240,7 +240,7 @@ namespace System.Data.Wpf.Sqlite
             if (insert.Success) sql = SkipIdentity(sql, insert, parameters);
             using (SQLiteCommand command = new SQLiteCommand(sql, connection))
             {
-                if (parameters != null) parameters.Bind(command, Mask(sql), FlagParameters(sql));
+                if (parameters != null) parameters.Bind(command, Mask(sql), () => FlagParameters(sql));
                 if (tables == null)
                 {
                     command.ExecuteNonQuery();

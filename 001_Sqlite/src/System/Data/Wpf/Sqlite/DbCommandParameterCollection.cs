@@ -42,10 +42,12 @@ namespace System.Data.Wpf.Sqlite
         /// under the statement's own spelling, since SQLite matches names exactly. A name with no
         /// parameter stays unbound and the statement fails with SQLite's message. maskedText is the
         /// statement with its literals blanked, so names inside quotes are not taken. A name in
-        /// flags, given the text True or False (any case), is bound as 1 or 0.
+        /// flags, given the text True or False (any case), is bound as 1 or 0; flags is asked for
+        /// these names once, and only when a parameter holds such text.
         /// </summary>
-        internal void Bind(SQLiteCommand command, string maskedText, ISet<string> flags = null)
+        internal void Bind(SQLiteCommand command, string maskedText, Func<ISet<string>> flags = null)
         {
+            ISet<string> flagNames = null;
             foreach (Match match in ParameterName.Matches(maskedText))
             {
                 if (command.Parameters.Contains(match.Value)) continue;
@@ -54,10 +56,11 @@ namespace System.Data.Wpf.Sqlite
                     if (string.Equals(parameter.Key, match.Value, StringComparison.OrdinalIgnoreCase))
                     {
                         object value = parameter.Value ?? DBNull.Value;
-                        if (flags != null && flags.Contains(match.Value))
+                        bool yes = string.Equals(value as string, "True", StringComparison.OrdinalIgnoreCase);
+                        if (flags != null && (yes || string.Equals(value as string, "False", StringComparison.OrdinalIgnoreCase)))
                         {
-                            if (string.Equals(value as string, "True", StringComparison.OrdinalIgnoreCase)) value = 1;
-                            else if (string.Equals(value as string, "False", StringComparison.OrdinalIgnoreCase)) value = 0;
+                            if (flagNames == null) flagNames = flags();
+                            if (flagNames.Contains(match.Value)) value = yes ? 1 : 0;
                         }
                         command.Parameters.AddWithValue(match.Value, value);
                         break;
