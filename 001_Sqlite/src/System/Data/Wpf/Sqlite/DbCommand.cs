@@ -205,13 +205,7 @@ namespace System.Data.Wpf.Sqlite
             {
                 int open = condition.Index + condition.Length;
                 int close = ScopeEnd(masked, open);
-                string query = "SELECT EXISTS(" + sql.Substring(open, close - open) + ")";
-                bool exists;
-                using (SQLiteCommand command = new SQLiteCommand(query, connection))
-                {
-                    if (parameters != null) parameters.Bind(command, Mask(query));
-                    exists = Convert.ToInt64(command.ExecuteScalar()) != 0;
-                }
+                bool exists = Convert.ToInt64(Scalar("SELECT EXISTS(" + sql.Substring(open, close - open) + ")", parameters)) != 0;
                 if (condition.Groups[1].Success) exists = !exists;
                 string rest = sql.Substring(close + 1);
                 int otherwise = ElseIndex(Mask(rest));
@@ -222,13 +216,7 @@ namespace System.Data.Wpf.Sqlite
             Match restore = Restore.Match(masked);
             if (restore.Success)
             {
-                string query = "SELECT " + sql.Substring(restore.Index + restore.Length);
-                string file;
-                using (SQLiteCommand command = new SQLiteCommand(query, connection))
-                {
-                    if (parameters != null) parameters.Bind(command, Mask(query));
-                    file = Convert.ToString(command.ExecuteScalar());
-                }
+                string file = Convert.ToString(Scalar("SELECT " + sql.Substring(restore.Index + restore.Length), parameters));
                 using (SQLiteConnection source = new SQLiteConnection(new SQLiteConnectionStringBuilder { DataSource = file, FailIfMissing = true, ReadOnly = true }.ConnectionString))
                 {
                     source.Open();
@@ -250,6 +238,18 @@ namespace System.Data.Wpf.Sqlite
                 {
                     if (reader.FieldCount > 0) tables.Add(Read(reader));
                 }
+            }
+        }
+
+        /// <summary>
+        /// The first value the query gives, with its parameters bound.
+        /// </summary>
+        private static object Scalar(string query, DbCommandParameterCollection parameters)
+        {
+            using (SQLiteCommand command = new SQLiteCommand(query, connection))
+            {
+                if (parameters != null) parameters.Bind(command, Mask(query));
+                return command.ExecuteScalar();
             }
         }
 
