@@ -119,10 +119,8 @@ namespace Norritia.WPF.Flow
                 else
                 {
                     flow.SelectedItems.Remove(this);
-                    DetachAdorner(flow);
-                    // The pins shown for a selected node go with its selection.
-                    if (flow.nodeAdorner != null && flow.nodeAdorner.Node == this)
-                        flow.HideNodeAdorner();
+                    // The handles, and the pins shown for a selected node, go with its selection.
+                    Detach();
                 }
 
                 if (flow.CanSendSelectionChangedEvent)
