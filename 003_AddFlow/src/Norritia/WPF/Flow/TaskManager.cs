@@ -20,7 +20,6 @@ namespace Norritia.WPF.Flow
     int actionDepth = 0;
     Action actionCode = Action.None;
     int groupCounter = 0;
-    int currentGroup = 0;
     bool skipUndo = false;
     // True while Undo or Redo runs: the tasks then call the same methods that record tasks
     bool isRunning = false;
@@ -83,7 +82,7 @@ namespace Norritia.WPF.Flow
     {
       if (actionDepth == 0) {
         actionCode = code;
-        currentGroup = ++groupCounter;
+        groupCounter++;
       }
       actionDepth++;
     }
@@ -113,7 +112,7 @@ namespace Norritia.WPF.Flow
         return;
       tasks.RemoveRange(position, tasks.Count - position);
       if (actionDepth > 0) {
-        task.Group = currentGroup;
+        task.Group = groupCounter;
         task.GroupCode = actionCode;
       }
       tasks.Add(task);
