@@ -174,16 +174,7 @@ namespace AddFlow.Internals
         protected override void Complete(Rect r)
         {
             Node node = new Node(r.Left, r.Top, r.Width, r.Height, addFlow.NodeModel.Text, addFlow);
-            // A node drawn by the user raises the creation events even with IsInteractiveEventsOnly.
-            addFlow.forceEvents = true;
-            try
-            {
-                addFlow.AddNode(node);
-            }
-            finally
-            {
-                addFlow.forceEvents = false;
-            }
+            addFlow.AddDrawnItem(() => addFlow.AddNode(node));
         }
 
         protected override void Finish()
@@ -206,15 +197,7 @@ namespace AddFlow.Internals
         protected override void Complete(Rect r)
         {
             Caption caption = new Caption(r.Left, r.Top, r.Width, r.Height, addFlow.CaptionModel.Text, null, addFlow);
-            addFlow.forceEvents = true;
-            try
-            {
-                addFlow.AddCaption(caption);
-            }
-            finally
-            {
-                addFlow.forceEvents = false;
-            }
+            addFlow.AddDrawnItem(() => addFlow.AddCaption(caption));
         }
 
         protected override void Finish()

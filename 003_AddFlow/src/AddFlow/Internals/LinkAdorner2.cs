@@ -119,16 +119,7 @@ namespace AddFlow.Internals
             if (!addFlow.ValidateOutgoingLink(link, org) || !addFlow.ValidateIncomingLink(link, dst))
                 return;
 
-            // A link drawn by the user raises the creation events even with IsInteractiveEventsOnly.
-            addFlow.forceEvents = true;
-            try
-            {
-                addFlow.AddLink(link);
-            }
-            finally
-            {
-                addFlow.forceEvents = false;
-            }
+            addFlow.AddDrawnItem(() => addFlow.AddLink(link));
         }
 
         private void Close()

@@ -985,6 +985,22 @@ namespace Norritia.WPF.Flow
             AddCaptionInternal(caption);
         }
         /// <summary>
+        /// Runs add, the add of an item the user has drawn, with forceEvents set: such an item
+        /// raises the creation events even with IsInteractiveEventsOnly.
+        /// </summary>
+        internal void AddDrawnItem(System.Action add)
+        {
+            forceEvents = true;
+            try
+            {
+                add();
+            }
+            finally
+            {
+                forceEvents = false;
+            }
+        }
+        /// <summary>
         /// Remove a Caption from the AddFlow
         /// </summary>
         /// <param name="caption">Caption to remove</param>
