@@ -210,15 +210,6 @@ Namespace SpreadsheetGear
         Friend Shared Function FromArgb(argb As Integer) As Color
             Return New Color((argb >> 24) And 255, (argb >> 16) And 255, (argb >> 8) And 255, argb And 255)
         End Function
-        Public Shared Operator =(x As Color, y As Color) As Boolean
-            Return x.ToArgb() = y.ToArgb()
-        End Operator
-        Public Shared Operator <>(x As Color, y As Color) As Boolean
-            Return x.ToArgb() <> y.ToArgb()
-        End Operator
-        Public Overrides Function ToString() As String
-            Return String.Format("Color [A={0}, R={1}, G={2}, B={3}]", A, R, G, B)
-        End Function
     End Structure
 End Namespace
 

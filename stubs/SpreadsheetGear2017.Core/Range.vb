@@ -1261,11 +1261,6 @@ Namespace SpreadsheetGear
                 Return _link.Address
             End Get
         End Property
-        Public ReadOnly Property SubAddress As String
-            Get
-                Return _link.SubAddress
-            End Get
-        End Property
         Public ReadOnly Property ScreenTip As String
             Get
                 Return _link.ScreenTip

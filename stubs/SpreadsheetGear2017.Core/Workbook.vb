@@ -254,16 +254,10 @@ Namespace SpreadsheetGear
     End Class
 
     Public Class ISheets
-        Implements IEnumerable
         Private ReadOnly _wb As IWorkbook
         Friend Sub New(wb As IWorkbook)
             _wb = wb
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _wb.SheetList.Count
-            End Get
-        End Property
         Default Public ReadOnly Property Item(index As Integer) As ISheet
             Get
                 Return _wb.Worksheets(index)
@@ -274,9 +268,6 @@ Namespace SpreadsheetGear
                 Return _wb.FindSheet(name)
             End Get
         End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _wb.SheetList.ToArray().GetEnumerator()
-        End Function
     End Class
 
     Public Class ISheet
