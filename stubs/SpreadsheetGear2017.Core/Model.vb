@@ -60,22 +60,11 @@ Namespace SpreadsheetGear
         Public Const MaxCol As Integer = 16383
 
         Public Function ColName(c As Integer) As String
-            Dim s = ""
-            c += 1
-            Do While c > 0
-                Dim m = (c - 1) Mod 26
-                s = ChrW(65 + m) & s
-                c = (c - m - 1) \ 26
-            Loop
-            Return s
+            Return NPOI.SS.Util.CellReference.ConvertNumToColString(c)
         End Function
 
         Public Function ColIndex(s As String) As Integer
-            Dim c = 0
-            For Each ch In s.ToUpperInvariant()
-                c = c * 26 + (AscW(ch) - 64)
-            Next
-            Return c - 1
+            Return NPOI.SS.Util.CellReference.ConvertColStringToIndex(s)
         End Function
 
         Public Function Address(r As Rect) As String
