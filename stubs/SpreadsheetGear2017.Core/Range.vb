@@ -253,14 +253,15 @@ Namespace SpreadsheetGear
                             x.Value = Nothing
                             Book.CellChanged(Sheet, p.Row, p.Col)
                         Else
-                            SetCellValue(p.Row, p.Col, ParseEntry(s, p.Row, p.Col))
+                            SetCellValue(p.Row, p.Col, ParseEntry(s))
                         End If
                     Next
                 Next
             End Set
         End Property
 
-        Private Function ParseEntry(s As String, r As Integer, c As Integer) As Object
+        ''' <summary>What a typed entry is read as: a number, TRUE or FALSE, a date, else the text as typed (Nothing when empty).</summary>
+        Friend Function ParseEntry(s As String) As Object
             Dim d As Double
             If s = "" Then Return Nothing
             If s.StartsWith("'") Then Return s

@@ -207,10 +207,7 @@ Namespace SpreadsheetGear.Windows.Controls
             Dim cell = ActiveCell()
             Dim f = cell.Formula
             If cell.HasFormula OrElse cell.ValueType <> SpreadsheetGear.ValueType.Text Then Return f
-            Dim culture = _book.WorkbookSet.Culture, d As Double, t As Date
-            If f.StartsWith("=") OrElse f.StartsWith("'") OrElse Double.TryParse(f, NumberStyles.Float Or NumberStyles.AllowThousands, culture, d) OrElse
-               f.Equals("TRUE", StringComparison.OrdinalIgnoreCase) OrElse f.Equals("FALSE", StringComparison.OrdinalIgnoreCase) OrElse
-               ((f.Contains("-") OrElse f.Contains("/") OrElse f.Contains(":")) AndAlso Date.TryParse(f, culture, DateTimeStyles.None, t)) Then Return "'" & f
+            If f.StartsWith("=") OrElse f.StartsWith("'") OrElse (f <> "" AndAlso TypeOf cell.ParseEntry(f) IsNot String) Then Return "'" & f
             Return f
         End Function
 
