@@ -314,7 +314,7 @@ Namespace SpreadsheetGear.Windows.Controls
             EndEdit()
         End Sub
 
-        Private Shared Function Within(d As DependencyObject, test As Func(Of DependencyObject, Boolean)) As Boolean
+        Friend Shared Function Within(d As DependencyObject, test As Func(Of DependencyObject, Boolean)) As Boolean
             Do While d IsNot Nothing
                 If test(d) Then Return True
                 d = If(TryCast(d, Visual) IsNot Nothing, VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
@@ -1355,12 +1355,7 @@ Namespace SpreadsheetGear.Windows.Controls
 
         Private Sub BoxLeft(sender As Object, e As KeyboardFocusChangedEventArgs)
             Dim target = TryCast(e.NewFocus, DependencyObject)
-            If _view Is Nothing OrElse Not _view.IsEditing OrElse target Is Nothing Then Return
-            Dim d = target
-            Do While d IsNot Nothing
-                If d Is _view Then Return
-                d = If(TryCast(d, Visual) IsNot Nothing, VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
-            Loop
+            If _view Is Nothing OrElse Not _view.IsEditing OrElse target Is Nothing OrElse WorkbookView.Within(target, Function(d) d Is _view) Then Return
             _view.EndEdit()
         End Sub
 
