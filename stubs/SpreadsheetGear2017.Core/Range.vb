@@ -142,6 +142,10 @@ Namespace SpreadsheetGear
             If range.Sheet IsNot Sheet Then Throw New ArgumentException("The ranges are on different sheets.")
             Return New IRange(Sheet, Areas.Concat(range.Areas))
         End Function
+        ''' <summary>The blocks left of the regions once this range's areas are taken out.</summary>
+        Friend Function Outside(regions As List(Of Rect)) As List(Of Rect)
+            Return regions.SelectMany(Function(g) Areas.Aggregate(New List(Of Rect) From {g}, Function(acc, a) acc.SelectMany(Function(x) x.Minus(a)).ToList())).ToList()
+        End Function
 
         ''' <summary>The cell positions of one block: all of them, or only the cells that exist when the block is large.</summary>
         Friend Iterator Function Positions(a As Rect, Optional existingOnly As Boolean = False) As IEnumerable(Of (Row As Integer, Col As Integer))
@@ -1046,7 +1050,7 @@ Namespace SpreadsheetGear
         End Sub
         Public Sub Delete()
             For Each v In _range.Sheet.Validations
-                Dim rest = v.Regions.SelectMany(Function(g) _range.Areas.Aggregate(New List(Of Rect) From {g}, Function(acc, a) acc.SelectMany(Function(x) x.Minus(a)).ToList())).ToList()
+                Dim rest = _range.Outside(v.Regions)
                 v.Regions.Clear() : v.Regions.AddRange(rest)
             Next
             _range.Sheet.Validations.RemoveAll(Function(v) v.Regions.Count = 0)
@@ -1169,7 +1173,7 @@ Namespace SpreadsheetGear
         End Function
         Public Sub Delete()
             For Each f In _range.Sheet.FormatRules
-                Dim rest = f.Regions.SelectMany(Function(g) _range.Areas.Aggregate(New List(Of Rect) From {g}, Function(acc, a) acc.SelectMany(Function(x) x.Minus(a)).ToList())).ToList()
+                Dim rest = _range.Outside(f.Regions)
                 f.Regions.Clear() : f.Regions.AddRange(rest)
             Next
             _range.Sheet.FormatRules.RemoveAll(Function(f) f.Regions.Count = 0)
