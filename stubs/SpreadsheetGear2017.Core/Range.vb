@@ -656,11 +656,7 @@ Namespace SpreadsheetGear
                     If Sheet.RowStyles.TryGetValue(i, s) Then dst.RowStyles(i + dr) = s Else dst.RowStyles.Remove(i + dr)
                 Next
             End If
-            If formats Then
-                Dim merges = Sheet.Merges.Where(Function(m) src.Intersect(m).HasValue).Select(Function(m) m.Offset(dr, dc)).ToList()
-                dst.Merges.RemoveAll(Function(m) target.Intersect(m).HasValue)
-                dst.Merges.AddRange(merges)
-            End If
+            CopyAreas(dst, Function(x) x.Offset(dr, dc), pasteType)
             If Not skipBlanks Then
                 For Each kv In dst.CellsIn(target)
                     If pasteType = PasteType.All Then
@@ -685,12 +681,6 @@ Namespace SpreadsheetGear
                 If formats Then x.Style = it.Cell.Style
                 dst.Tidy(it.Row + dr, it.Col + dc)
             Next
-            If pasteType = PasteType.All AndAlso dst Is Sheet Then
-                For Each v In Sheet.Validations
-                    Dim add = v.Regions.Select(Function(g) src.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) x.Value.Offset(dr, dc)).ToList()
-                    v.Regions.AddRange(add)
-                Next
-            End If
             dst.Book.Changed()
         End Sub
 
@@ -738,11 +728,7 @@ Namespace SpreadsheetGear
                                                   End Function)
                          End Function
             Dim items = Positions(src).Select(Function(p) (p.Row, p.Col, Cell:=Sheet.GetCell(p.Row, p.Col)?.Copy())).ToList()
-            If formats Then
-                Dim merges = Sheet.Merges.Where(Function(m) src.Intersect(m).HasValue).Select(moved).ToList()
-                dst.Merges.RemoveAll(Function(m) moved(src).Intersect(m).HasValue)
-                dst.Merges.AddRange(merges)
-            End If
+            CopyAreas(dst, moved, pasteType)
             Dim num = Function(v As Object) As Double?
                           If v Is Nothing Then Return 0
                           Return If(TypeOf v Is Double, CDbl(v), CType(Nothing, Double?))
@@ -776,12 +762,21 @@ Namespace SpreadsheetGear
                 If formats Then x.Style = sc?.Style
                 dst.Tidy(tp.Row, tp.Col)
             Next
+            dst.Book.Changed()
+        End Sub
+
+        ''' <summary>Copy's merges (formats) and validation (all, on the same sheet), put where move puts a block of this range.</summary>
+        Private Sub CopyAreas(dst As IWorksheet, move As Func(Of Rect, Rect), pasteType As PasteType)
+            If pasteType = PasteType.All OrElse pasteType = PasteType.Formats Then
+                Dim merges = Sheet.Merges.Where(Function(m) R.Intersect(m).HasValue).Select(move).ToList()
+                dst.Merges.RemoveAll(Function(m) move(R).Intersect(m).HasValue)
+                dst.Merges.AddRange(merges)
+            End If
             If pasteType = PasteType.All AndAlso dst Is Sheet Then
                 For Each v In Sheet.Validations
-                    v.Regions.AddRange(v.Regions.Select(Function(g) src.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) moved(x.Value)).ToList())
+                    v.Regions.AddRange(v.Regions.Select(Function(g) R.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) move(x.Value)).ToList())
                 Next
             End If
-            dst.Book.Changed()
         End Sub
 
         ''' <summary>Sorts the rows of the range by up to three key columns (counted from the range's first column).</summary>
