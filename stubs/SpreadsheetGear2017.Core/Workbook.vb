@@ -467,18 +467,12 @@ Namespace SpreadsheetGear
                 Return If(index = 0, _normal, Nothing)
             End Get
         End Property
-        Default Public ReadOnly Property Item(name As String) As IStyle
-            Get
-                Return If(String.Equals(name, "Normal", StringComparison.OrdinalIgnoreCase), _normal, Nothing)
-            End Get
-        End Property
     End Class
 
     Public Class IStyle
         Friend Sub New(wb As IWorkbook)
             Font = New IFont(Function() wb.DefaultStyle, Sub(change) change(wb.DefaultStyle))
         End Sub
-        Public ReadOnly Property Name As String = "Normal"
         Public ReadOnly Property Font As IFont
     End Class
 
