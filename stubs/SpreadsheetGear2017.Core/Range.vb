@@ -142,6 +142,10 @@ Namespace SpreadsheetGear
             If range.Sheet IsNot Sheet Then Throw New ArgumentException("The ranges are on different sheets.")
             Return New IRange(Sheet, Areas.Concat(range.Areas))
         End Function
+        ''' <summary>The blocks left of the regions once this range's areas are taken out.</summary>
+        Friend Function Outside(regions As List(Of Rect)) As List(Of Rect)
+            Return regions.SelectMany(Function(g) Areas.Aggregate(New List(Of Rect) From {g}, Function(acc, a) acc.SelectMany(Function(x) x.Minus(a)).ToList())).ToList()
+        End Function
 
         ''' <summary>The cell positions of one block: all of them, or only the cells that exist when the block is large.</summary>
         Friend Iterator Function Positions(a As Rect, Optional existingOnly As Boolean = False) As IEnumerable(Of (Row As Integer, Col As Integer))
@@ -253,14 +257,15 @@ Namespace SpreadsheetGear
                             x.Value = Nothing
                             Book.CellChanged(Sheet, p.Row, p.Col)
                         Else
-                            SetCellValue(p.Row, p.Col, ParseEntry(s, p.Row, p.Col))
+                            SetCellValue(p.Row, p.Col, ParseEntry(s))
                         End If
                     Next
                 Next
             End Set
         End Property
 
-        Private Function ParseEntry(s As String, r As Integer, c As Integer) As Object
+        ''' <summary>What a typed entry is read as: a number, TRUE or FALSE, a date, else the text as typed (Nothing when empty).</summary>
+        Friend Function ParseEntry(s As String) As Object
             Dim d As Double
             If s = "" Then Return Nothing
             If s.StartsWith("'") Then Return s
@@ -651,11 +656,7 @@ Namespace SpreadsheetGear
                     If Sheet.RowStyles.TryGetValue(i, s) Then dst.RowStyles(i + dr) = s Else dst.RowStyles.Remove(i + dr)
                 Next
             End If
-            If formats Then
-                Dim merges = Sheet.Merges.Where(Function(m) src.Intersect(m).HasValue).Select(Function(m) m.Offset(dr, dc)).ToList()
-                dst.Merges.RemoveAll(Function(m) target.Intersect(m).HasValue)
-                dst.Merges.AddRange(merges)
-            End If
+            CopyAreas(dst, Function(x) x.Offset(dr, dc), pasteType)
             If Not skipBlanks Then
                 For Each kv In dst.CellsIn(target)
                     If pasteType = PasteType.All Then
@@ -680,12 +681,6 @@ Namespace SpreadsheetGear
                 If formats Then x.Style = it.Cell.Style
                 dst.Tidy(it.Row + dr, it.Col + dc)
             Next
-            If pasteType = PasteType.All AndAlso dst Is Sheet Then
-                For Each v In Sheet.Validations
-                    Dim add = v.Regions.Select(Function(g) src.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) x.Value.Offset(dr, dc)).ToList()
-                    v.Regions.AddRange(add)
-                Next
-            End If
             dst.Book.Changed()
         End Sub
 
@@ -733,11 +728,7 @@ Namespace SpreadsheetGear
                                                   End Function)
                          End Function
             Dim items = Positions(src).Select(Function(p) (p.Row, p.Col, Cell:=Sheet.GetCell(p.Row, p.Col)?.Copy())).ToList()
-            If formats Then
-                Dim merges = Sheet.Merges.Where(Function(m) src.Intersect(m).HasValue).Select(moved).ToList()
-                dst.Merges.RemoveAll(Function(m) moved(src).Intersect(m).HasValue)
-                dst.Merges.AddRange(merges)
-            End If
+            CopyAreas(dst, moved, pasteType)
             Dim num = Function(v As Object) As Double?
                           If v Is Nothing Then Return 0
                           Return If(TypeOf v Is Double, CDbl(v), CType(Nothing, Double?))
@@ -771,12 +762,21 @@ Namespace SpreadsheetGear
                 If formats Then x.Style = sc?.Style
                 dst.Tidy(tp.Row, tp.Col)
             Next
+            dst.Book.Changed()
+        End Sub
+
+        ''' <summary>Copy's merges (formats) and validation (all, on the same sheet), put where move puts a block of this range.</summary>
+        Private Sub CopyAreas(dst As IWorksheet, move As Func(Of Rect, Rect), pasteType As PasteType)
+            If pasteType = PasteType.All OrElse pasteType = PasteType.Formats Then
+                Dim merges = Sheet.Merges.Where(Function(m) R.Intersect(m).HasValue).Select(move).ToList()
+                dst.Merges.RemoveAll(Function(m) move(R).Intersect(m).HasValue)
+                dst.Merges.AddRange(merges)
+            End If
             If pasteType = PasteType.All AndAlso dst Is Sheet Then
                 For Each v In Sheet.Validations
-                    v.Regions.AddRange(v.Regions.Select(Function(g) src.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) moved(x.Value)).ToList())
+                    v.Regions.AddRange(v.Regions.Select(Function(g) R.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) move(x.Value)).ToList())
                 Next
             End If
-            dst.Book.Changed()
         End Sub
 
         ''' <summary>Sorts the rows of the range by up to three key columns (counted from the range's first column).</summary>
@@ -1045,7 +1045,7 @@ Namespace SpreadsheetGear
         End Sub
         Public Sub Delete()
             For Each v In _range.Sheet.Validations
-                Dim rest = v.Regions.SelectMany(Function(g) _range.Areas.Aggregate(New List(Of Rect) From {g}, Function(acc, a) acc.SelectMany(Function(x) x.Minus(a)).ToList())).ToList()
+                Dim rest = _range.Outside(v.Regions)
                 v.Regions.Clear() : v.Regions.AddRange(rest)
             Next
             _range.Sheet.Validations.RemoveAll(Function(v) v.Regions.Count = 0)
@@ -1168,7 +1168,7 @@ Namespace SpreadsheetGear
         End Function
         Public Sub Delete()
             For Each f In _range.Sheet.FormatRules
-                Dim rest = f.Regions.SelectMany(Function(g) _range.Areas.Aggregate(New List(Of Rect) From {g}, Function(acc, a) acc.SelectMany(Function(x) x.Minus(a)).ToList())).ToList()
+                Dim rest = _range.Outside(f.Regions)
                 f.Regions.Clear() : f.Regions.AddRange(rest)
             Next
             _range.Sheet.FormatRules.RemoveAll(Function(f) f.Regions.Count = 0)
@@ -1259,11 +1259,6 @@ Namespace SpreadsheetGear
         Public ReadOnly Property Address As String
             Get
                 Return _link.Address
-            End Get
-        End Property
-        Public ReadOnly Property SubAddress As String
-            Get
-                Return _link.SubAddress
             End Get
         End Property
         Public ReadOnly Property ScreenTip As String

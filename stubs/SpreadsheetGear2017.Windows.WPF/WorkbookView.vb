@@ -207,10 +207,7 @@ Namespace SpreadsheetGear.Windows.Controls
             Dim cell = ActiveCell()
             Dim f = cell.Formula
             If cell.HasFormula OrElse cell.ValueType <> SpreadsheetGear.ValueType.Text Then Return f
-            Dim culture = _book.WorkbookSet.Culture, d As Double, t As Date
-            If f.StartsWith("=") OrElse f.StartsWith("'") OrElse Double.TryParse(f, NumberStyles.Float Or NumberStyles.AllowThousands, culture, d) OrElse
-               f.Equals("TRUE", StringComparison.OrdinalIgnoreCase) OrElse f.Equals("FALSE", StringComparison.OrdinalIgnoreCase) OrElse
-               ((f.Contains("-") OrElse f.Contains("/") OrElse f.Contains(":")) AndAlso Date.TryParse(f, culture, DateTimeStyles.None, t)) Then Return "'" & f
+            If f.StartsWith("=") OrElse f.StartsWith("'") OrElse (f <> "" AndAlso TypeOf cell.ParseEntry(f) IsNot String) Then Return "'" & f
             Return f
         End Function
 
@@ -317,7 +314,7 @@ Namespace SpreadsheetGear.Windows.Controls
             EndEdit()
         End Sub
 
-        Private Shared Function Within(d As DependencyObject, test As Func(Of DependencyObject, Boolean)) As Boolean
+        Friend Shared Function Within(d As DependencyObject, test As Func(Of DependencyObject, Boolean)) As Boolean
             Do While d IsNot Nothing
                 If test(d) Then Return True
                 d = If(TryCast(d, Visual) IsNot Nothing, VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
@@ -1358,12 +1355,7 @@ Namespace SpreadsheetGear.Windows.Controls
 
         Private Sub BoxLeft(sender As Object, e As KeyboardFocusChangedEventArgs)
             Dim target = TryCast(e.NewFocus, DependencyObject)
-            If _view Is Nothing OrElse Not _view.IsEditing OrElse target Is Nothing Then Return
-            Dim d = target
-            Do While d IsNot Nothing
-                If d Is _view Then Return
-                d = If(TryCast(d, Visual) IsNot Nothing, VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
-            Loop
+            If _view Is Nothing OrElse Not _view.IsEditing OrElse target Is Nothing OrElse WorkbookView.Within(target, Function(d) d Is _view) Then Return
             _view.EndEdit()
         End Sub
 
