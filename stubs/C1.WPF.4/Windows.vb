@@ -49,7 +49,6 @@ Namespace C1.WPF
 
         Public Shared ReadOnly ShowMaximizeButtonProperty As DependencyProperty = Reg(Of C1Window, Boolean)("ShowMaximizeButton", True)
         Public Shared ReadOnly ShowMinimizeButtonProperty As DependencyProperty = Reg(Of C1Window, Boolean)("ShowMinimizeButton", True)
-        Public Shared ReadOnly ShowCloseButtonProperty As DependencyProperty = Reg(Of C1Window, Boolean)("ShowCloseButton", True)
         Public Shared ReadOnly HeaderFontSizeProperty As DependencyProperty = Reg(Of C1Window, Double)("HeaderFontSize", 12.0)
         Public Shared ReadOnly IsResizableProperty As DependencyProperty = Reg(Of C1Window, Boolean)("IsResizable", True, Sub(w, v) w.ApplyResizeMode())
         Public Shared ReadOnly IsDraggableProperty As DependencyProperty = Reg(Of C1Window, Boolean)("IsDraggable", True)
@@ -64,16 +63,16 @@ Namespace C1.WPF
         Private _restoreSize As Size
 
         Shared Sub New()
-            Dim headerButton = Function(name As String, glyph As Char, flag As DependencyProperty) El(GetType(Button), name).
+            Dim headerButton = Function(name As String, glyph As Char) El(GetType(Button), name).
                 Set(DockPanel.DockProperty, Dock.Right).Set(ContentProperty, CStr(glyph)).Set(WidthProperty, 30.0).Set(PaddingProperty, New Thickness(0, 2, 0, 2)).
-                Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent).Set(FocusableProperty, False).Tb(VisibilityProperty, flag, BoolToVisibility)
+                Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent).Set(FocusableProperty, False)
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1Window), New FrameworkPropertyMetadata(GetType(C1Window)))
             UseTemplate(GetType(C1Window), El(GetType(Border)).Tb(Border.BackgroundProperty, BackgroundProperty).Tb(Border.BorderBrushProperty, BorderBrushProperty).
                 Tb(Border.BorderThicknessProperty, BorderThicknessProperty).Add(El(GetType(DockPanel)).Add(
                     El(GetType(DockPanel), "PART_Header").Set(DockPanel.DockProperty, Dock.Top).Set(Panel.BackgroundProperty, New SolidColorBrush(Color.FromRgb(&HE4, &HE9, &HF0))).Add(
-                        headerButton("PART_Close", ChrW(&H2715), ShowCloseButtonProperty),
-                        headerButton("PART_Maximize", ChrW(&H25A1), ShowMaximizeButtonProperty),
-                        headerButton("PART_Minimize", ChrW(&H2013), ShowMinimizeButtonProperty),
+                        headerButton("PART_Close", ChrW(&H2715)),
+                        headerButton("PART_Maximize", ChrW(&H25A1)).Tb(VisibilityProperty, ShowMaximizeButtonProperty, BoolToVisibility),
+                        headerButton("PART_Minimize", ChrW(&H2013)).Tb(VisibilityProperty, ShowMinimizeButtonProperty, BoolToVisibility),
                         El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, HeaderProperty).Set(MarginProperty, New Thickness(8, 4, 8, 4)).
                             Set(VerticalAlignmentProperty, VerticalAlignment.Center).Tb(TextElement.FontSizeProperty, HeaderFontSizeProperty)),
                     El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, ContentProperty).Tb(MarginProperty, PaddingProperty))))
@@ -100,14 +99,6 @@ Namespace C1.WPF
             End Get
             Set(value As Boolean)
                 SetValue(ShowMinimizeButtonProperty, value)
-            End Set
-        End Property
-        Public Property ShowCloseButton As Boolean
-            Get
-                Return CBool(GetValue(ShowCloseButtonProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(ShowCloseButtonProperty, value)
             End Set
         End Property
         Public Property HeaderFontSize As Double
