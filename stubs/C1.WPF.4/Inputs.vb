@@ -104,7 +104,7 @@ Namespace C1.WPF
 
     ''' <summary>
     ''' A number box: Value kept between Minimum and Maximum, shown with Format, changed by typing or by the
-    ''' up and down buttons (Increment). ValueChanged reports old and new value.
+    ''' up and down buttons (Increment). ValueChanged reports the new value.
     ''' </summary>
     <TemplatePart(Name:="PART_Text", Type:=GetType(TextBox))>
     Public Class C1NumericBox
@@ -193,12 +193,12 @@ Namespace C1.WPF
         End Function
 
         Private Shared Sub ValueChangedCallback(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-            DirectCast(d, C1NumericBox).OnValueChanged(CDbl(e.OldValue), CDbl(e.NewValue))
+            DirectCast(d, C1NumericBox).OnValueChanged(CDbl(e.NewValue))
         End Sub
 
-        Private Sub OnValueChanged(oldValue As Double, newValue As Double)
+        Private Sub OnValueChanged(newValue As Double)
             ShowValue()
-            RaiseEvent ValueChanged(Me, New PropertyChangedEventArgs(Of Double)(oldValue, newValue))
+            RaiseEvent ValueChanged(Me, New PropertyChangedEventArgs(Of Double)(newValue))
         End Sub
 
         Public Overrides Sub OnApplyTemplate()

@@ -102,7 +102,7 @@ Namespace C1.WPF
 
     ''' <summary>
     ''' A combo box. When its items are C1ComboBoxItem controls, SelectedItem is the selected item control.
-    ''' SelectedIndexChanged, SelectedItemChanged and SelectedValueChanged report old and new values.
+    ''' SelectedIndexChanged, SelectedItemChanged and SelectedValueChanged report the new values.
     ''' </summary>
     Public Class C1ComboBox
         Inherits ComboBox
@@ -133,19 +133,16 @@ Namespace C1.WPF
             MyBase.OnSelectionChanged(e)
             Dim index As Integer = SelectedIndex, item As Object = SelectedItem, value As Object = SelectedValue
             If index <> _lastIndex Then
-                Dim old As Integer = _lastIndex
                 _lastIndex = index
-                RaiseEvent SelectedIndexChanged(Me, New PropertyChangedEventArgs(Of Integer)(old, index))
+                RaiseEvent SelectedIndexChanged(Me, New PropertyChangedEventArgs(Of Integer)(index))
             End If
             If item IsNot _lastItem Then
-                Dim old As Object = _lastItem
                 _lastItem = item
-                RaiseEvent SelectedItemChanged(Me, New PropertyChangedEventArgs(Of Object)(old, item))
+                RaiseEvent SelectedItemChanged(Me, New PropertyChangedEventArgs(Of Object)(item))
             End If
             If Not Equals(value, _lastValue) Then
-                Dim old As Object = _lastValue
                 _lastValue = value
-                RaiseEvent SelectedValueChanged(Me, New PropertyChangedEventArgs(Of Object)(old, value))
+                RaiseEvent SelectedValueChanged(Me, New PropertyChangedEventArgs(Of Object)(value))
             End If
         End Sub
     End Class

@@ -5,14 +5,12 @@ Imports System.Windows.Documents
 
 Namespace C1.WPF
 
-    ''' <summary>Old and new value of a changed property.</summary>
+    ''' <summary>New value of a changed property.</summary>
     Public Class PropertyChangedEventArgs(Of T)
         Inherits EventArgs
-        Public Sub New(oldValue As T, newValue As T)
-            Me.OldValue = oldValue
+        Public Sub New(newValue As T)
             Me.NewValue = newValue
         End Sub
-        Public ReadOnly Property OldValue As T
         Public ReadOnly Property NewValue As T
     End Class
 
@@ -274,7 +272,7 @@ Namespace C1.WPF
                 Width = _restoreSize.Width
                 Height = _restoreSize.Height
             End If
-            RaiseEvent WindowStateChanged(Me, New PropertyChangedEventArgs(Of C1WindowState)(old, _state))
+            RaiseEvent WindowStateChanged(Me, New PropertyChangedEventArgs(Of C1WindowState)(_state))
         End Sub
 
         Private Sub HostClosing(sender As Object, e As CancelEventArgs)

@@ -14,7 +14,7 @@ Namespace C1.WPF.Extended
         Inherits Control
 
         Public Shared ReadOnly SelectedColorProperty As DependencyProperty = DependencyProperty.Register("SelectedColor", GetType(Color), GetType(C1ColorPicker),
-            New FrameworkPropertyMetadata(Colors.Black, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, Sub(d, e) DirectCast(d, C1ColorPicker).OnSelectedColorChanged(DirectCast(e.OldValue, Color), DirectCast(e.NewValue, Color))))
+            New FrameworkPropertyMetadata(Colors.Black, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, Sub(d, e) DirectCast(d, C1ColorPicker).OnSelectedColorChanged(DirectCast(e.NewValue, Color))))
 
         Private _swatch As Border
         Private _popup As Popup
@@ -69,9 +69,9 @@ Namespace C1.WPF.Extended
             ShowColor()
         End Sub
 
-        Private Sub OnSelectedColorChanged(oldColor As Color, newColor As Color)
+        Private Sub OnSelectedColorChanged(newColor As Color)
             ShowColor()
-            RaiseEvent SelectedColorChanged(Me, New PropertyChangedEventArgs(Of Color)(oldColor, newColor))
+            RaiseEvent SelectedColorChanged(Me, New PropertyChangedEventArgs(Of Color)(newColor))
         End Sub
 
         Private Sub ShowColor()

@@ -27,7 +27,6 @@ Namespace C1.WPF.TileView
         Public Shared ReadOnly GroupHeaderPaneVisibleProperty As DependencyProperty = Reg(Of C1TileView, Visibility)("GroupHeaderPaneVisible", Visibility.Visible)
 
         Friend Panel As TilePanel
-        Private _lastIndex As Integer = -1
 
         Private Shared ReadOnly Tiles As New ItemsPanelTemplate(New FrameworkElementFactory(GetType(TilePanel)))
         Public Sub New()
@@ -85,10 +84,8 @@ Namespace C1.WPF.TileView
         End Function
 
         Private Sub OnMaximizedIndexChanged()
-            Dim old As Integer = _lastIndex
-            _lastIndex = MaximizedIndex
             Relayout()
-            RaiseEvent MaximizedIndexChanged(Me, New PropertyChangedEventArgs(Of Integer)(old, MaximizedIndex))
+            RaiseEvent MaximizedIndexChanged(Me, New PropertyChangedEventArgs(Of Integer)(MaximizedIndex))
         End Sub
 
         Friend Sub Relayout()
