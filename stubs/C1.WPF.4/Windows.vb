@@ -338,13 +338,6 @@ Namespace C1.WPF
         Public Shared Sub Show(messageBoxText As String, Optional title As String = "", Optional button As C1MessageBoxButton = C1MessageBoxButton.OK, Optional icon As C1MessageBoxIcon = C1MessageBoxIcon.None, Optional callback As Action(Of MessageBoxResult) = Nothing, Optional defaultResult As MessageBoxResult = MessageBoxResult.None)
             Dim win As New C1Window With {.Header = title, .ShowMinimizeButton = False, .ShowMaximizeButton = False, .IsResizable = False}
             If WindowStyle IsNot Nothing AndAlso WindowStyle.TargetType.IsInstanceOfType(win) Then win.Style = WindowStyle
-            Dim result As MessageBoxResult
-            Select Case button
-                Case C1MessageBoxButton.OKCancel, C1MessageBoxButton.YesNoCancel : result = MessageBoxResult.Cancel
-                Case C1MessageBoxButton.YesNo : result = MessageBoxResult.No
-                Case Else : result = MessageBoxResult.OK
-            End Select
-
             Dim panel As New Grid With {.Margin = New Thickness(12), .MinWidth = 240}
             panel.ColumnDefinitions.Add(New ColumnDefinition With {.Width = GridLength.Auto})
             panel.ColumnDefinitions.Add(New ColumnDefinition)
@@ -368,6 +361,8 @@ Namespace C1.WPF
                 Case C1MessageBoxButton.YesNoCancel : choices.AddRange({MessageBoxResult.Yes, MessageBoxResult.No, MessageBoxResult.Cancel})
                 Case Else : choices.Add(MessageBoxResult.OK)
             End Select
+            ' Until a button is pressed the answer is the last button's: Cancel, No or OK.
+            Dim result As MessageBoxResult = choices(choices.Count - 1)
             Dim def As MessageBoxResult = If(choices.Contains(defaultResult), defaultResult, choices(0))
             For Each choice In choices
                 Dim c As MessageBoxResult = choice
