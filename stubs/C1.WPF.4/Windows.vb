@@ -335,7 +335,7 @@ Namespace C1.WPF
         ''' <summary>Style for the box's C1Window.</summary>
         Public Shared Property WindowStyle As Style
 
-        Public Shared Sub Show(messageBoxText As String, Optional title As String = "", Optional button As C1MessageBoxButton = C1MessageBoxButton.OK, Optional icon As C1MessageBoxIcon = C1MessageBoxIcon.None, Optional callback As Action(Of MessageBoxResult) = Nothing, Optional defaultResult As MessageBoxResult = MessageBoxResult.None)
+        Public Shared Sub Show(messageBoxText As String, Optional title As String = "", Optional button As C1MessageBoxButton = C1MessageBoxButton.OK, Optional icon As C1MessageBoxIcon = C1MessageBoxIcon.None, Optional callback As Action(Of MessageBoxResult) = Nothing)
             Dim win As New C1Window With {.Header = title, .ShowMinimizeButton = False, .ShowMaximizeButton = False, .IsResizable = False}
             If WindowStyle IsNot Nothing AndAlso WindowStyle.TargetType.IsInstanceOfType(win) Then win.Style = WindowStyle
             Dim panel As New Grid With {.Margin = New Thickness(12), .MinWidth = 240}
@@ -363,10 +363,9 @@ Namespace C1.WPF
             End Select
             ' Until a button is pressed the answer is the last button's: Cancel, No or OK.
             Dim result As MessageBoxResult = choices(choices.Count - 1)
-            Dim def As MessageBoxResult = If(choices.Contains(defaultResult), defaultResult, choices(0))
             For Each choice In choices
                 Dim c As MessageBoxResult = choice
-                Dim b As New Button With {.Content = c.ToString(), .MinWidth = 72, .Margin = New Thickness(6, 0, 0, 0), .IsDefault = (c = def), .IsCancel = (c = result AndAlso choices.Count > 1)}
+                Dim b As New Button With {.Content = c.ToString(), .MinWidth = 72, .Margin = New Thickness(6, 0, 0, 0), .IsDefault = (c = choices(0)), .IsCancel = (c = result AndAlso choices.Count > 1)}
                 AddHandler b.Click, Sub(s, e)
                                         result = c
                                         win.Close()
