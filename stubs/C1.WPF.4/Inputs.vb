@@ -332,11 +332,9 @@ Namespace C1.WPF
     ''' <summary>Data of a drop on a registered target.</summary>
     Public Class DragDropEventArgs
         Inherits EventArgs
-        Public Sub New(dropTarget As UIElement, data As IDataObject)
-            Me.DropTarget = dropTarget
+        Public Sub New(data As IDataObject)
             Me.Data = data
         End Sub
-        Public ReadOnly Property DropTarget As UIElement
         Public ReadOnly Property Data As IDataObject
     End Class
 
@@ -351,7 +349,7 @@ Namespace C1.WPF
         End Sub
 
         Private Sub OnDrop(sender As Object, e As DragEventArgs)
-            RaiseEvent DragDrop(Me, New DragDropEventArgs(DirectCast(sender, UIElement), e.Data))
+            RaiseEvent DragDrop(Me, New DragDropEventArgs(e.Data))
         End Sub
     End Class
 
