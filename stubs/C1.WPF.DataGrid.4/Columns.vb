@@ -106,14 +106,6 @@ Namespace C1.WPF.DataGrid
                 Inner.CanUserSort = value
             End Set
         End Property
-        Public Property CanUserResize As Boolean
-            Get
-                Return Inner.CanUserResize
-            End Get
-            Set(value As Boolean)
-                Inner.CanUserResize = value
-            End Set
-        End Property
         ''' <summary>Whether the header offers a filter box (when the grid's CanUserFilter is on too).</summary>
         Public Property CanUserFilter As Boolean = True
         ''' <summary>Path of the value sorting uses; unless set, the binding's path.</summary>
