@@ -808,13 +808,12 @@ Namespace C1.WPF.DataGrid
         Private Sub InnerSelectionChanged(sender As Object, e As SelectionChangedEventArgs)
             If e.OriginalSource IsNot Inner Then Return
             e.Handled = True
-            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(RowsOf(e.AddedItems), RowsOf(e.RemovedItems)))
+            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(RowsOf(e.AddedItems)))
         End Sub
 
         Private Sub InnerSelectedCellsChanged(sender As Object, e As W.SelectedCellsChangedEventArgs)
             If Inner.SelectionUnit = W.DataGridSelectionUnit.FullRow Then Return
-            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(
-                RowsOf(e.AddedCells.Select(Function(c) c.Item).Distinct().ToList()), RowsOf(e.RemovedCells.Select(Function(c) c.Item).Distinct().ToList())))
+            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(RowsOf(e.AddedCells.Select(Function(c) c.Item).Distinct().ToList())))
         End Sub
 
         Private Sub InnerBeginningEdit(sender As Object, e As W.DataGridBeginningEditEventArgs)

@@ -390,12 +390,10 @@ Namespace C1.WPF.DataGrid
 
     Public Class DataGridSelectionChangedEventArgs
         Inherits EventArgs
-        Public Sub New(addedRanges As DataGridCellsRangeCollection, removedRanges As DataGridCellsRangeCollection)
+        Public Sub New(addedRanges As DataGridCellsRangeCollection)
             Me.AddedRanges = addedRanges
-            Me.RemovedRanges = removedRanges
         End Sub
         Public ReadOnly Property AddedRanges As DataGridCellsRangeCollection
-        Public ReadOnly Property RemovedRanges As DataGridCellsRangeCollection
     End Class
 
 End Namespace
