@@ -9,7 +9,6 @@ Namespace C1.WPF.C1Chart
     Public Class Axis
         Friend Chart As C1Chart
         Private _foreground As Brush = Brushes.Black
-        Private _gridThickness As Double
 
         ''' <summary>Angle of the axis labels, in degrees.</summary>
         Public Property AnnoAngle As Double
@@ -22,15 +21,8 @@ Namespace C1.WPF.C1Chart
                 Chart?.Changed()
             End Set
         End Property
+        ''' <summary>Width of the grid lines (kept; the placeholder draws no grid).</summary>
         Public Property MajorGridStrokeThickness As Double
-            Get
-                Return _gridThickness
-            End Get
-            Set(value As Double)
-                _gridThickness = value
-                Chart?.Changed()
-            End Set
-        End Property
     End Class
 
     Public Class ChartView
