@@ -657,7 +657,7 @@ Namespace C1.WPF.DataGrid
             popup.PlacementTarget = button
             button.SetBinding(ToggleButton.IsCheckedProperty, New Binding("IsOpen") With {.Source = popup, .Mode = BindingMode.TwoWay})
             AddHandler popup.Opened, Sub(s, e)
-                                         RaiseEvent FilterOpened(Me, New DataGridColumnValueEventArgs(Of IDataGridFilter)(column, New TextFilter(column)))
+                                         RaiseEvent FilterOpened(Me, New DataGridColumnValueEventArgs(Of IDataGridFilter)())
                                          box.Focus()
                                      End Sub
             AddHandler box.TextChanged, Sub(s, e)
@@ -672,20 +672,6 @@ Namespace C1.WPF.DataGrid
             panel.Children.Add(New ContentPresenter With {.Content = column.Header, .VerticalAlignment = VerticalAlignment.Center})
             Return panel
         End Function
-
-        ''' <summary>The filter of one column: rows whose text in the column contains Text.</summary>
-        Private NotInheritable Class TextFilter
-            Implements IDataGridFilter
-            Private ReadOnly _column As DataGridColumn
-            Public Sub New(column As DataGridColumn)
-                _column = column
-            End Sub
-            Public ReadOnly Property Text As String
-                Get
-                    Return _column.FilterText
-                End Get
-            End Property
-        End Class
 #End Region
 
 #Region "Inner grid"

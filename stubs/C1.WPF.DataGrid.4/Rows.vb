@@ -107,7 +107,7 @@ Namespace C1.WPF.DataGrid
         TimeOnly
     End Enum
 
-    ''' <summary>A column filter (handed to FilterOpened).</summary>
+    ''' <summary>A column filter (the type FilterOpened names).</summary>
     Public Interface IDataGridFilter
     End Interface
 
@@ -357,14 +357,9 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property EditingElement As FrameworkElement
     End Class
 
+    ''' <summary>Data of FilterOpened (the program's handlers read none).</summary>
     Public Class DataGridColumnValueEventArgs(Of T)
         Inherits EventArgs
-        Public Sub New(column As DataGridColumn, value As T)
-            Me.Column = column
-            Me.Value = value
-        End Sub
-        Public ReadOnly Property Column As DataGridColumn
-        Public Property Value As T
     End Class
 
     Public Class DataGridGroupChangedEventArgs
