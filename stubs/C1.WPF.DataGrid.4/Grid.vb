@@ -803,11 +803,7 @@ Namespace C1.WPF.DataGrid
         End Sub
 
         Private Sub InnerBeginningEdit(sender As Object, e As W.DataGridBeginningEditEventArgs)
-            Dim col = TryCast(e.Column, CellColumn)
-            If col Is Nothing Then Return
-            Dim args As New DataGridBeginningEditEventArgs(RowFor(e.Row.Item), col.Owner)
-            RaiseEvent BeginningEdit(Me, args)
-            If args.Cancel Then e.Cancel = True
+            If TypeOf e.Column Is CellColumn Then RaiseEvent BeginningEdit(Me, New DataGridBeginningEditEventArgs())
         End Sub
 
         Private Sub InnerPreparingCellForEdit(sender As Object, e As W.DataGridPreparingCellForEditEventArgs)

@@ -333,15 +333,9 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property Cell As DataGridCell
     End Class
 
+    ''' <summary>Data of BeginningEdit (the program's handler reads none).</summary>
     Public Class DataGridBeginningEditEventArgs
         Inherits EventArgs
-        Public Sub New(row As DataGridRow, column As DataGridColumn)
-            Me.Row = row
-            Me.Column = column
-        End Sub
-        Public ReadOnly Property Row As DataGridRow
-        Public ReadOnly Property Column As DataGridColumn
-        Public Property Cancel As Boolean
     End Class
 
     Public Class DataGridBeganEditEventArgs
