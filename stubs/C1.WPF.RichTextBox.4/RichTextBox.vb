@@ -6,12 +6,9 @@ Imports C1.WPF.RichTextBox.Documents
 
 Namespace C1.WPF.RichTextBox
 
+    ''' <summary>Data of RequestNavigate (the program's handler reads none).</summary>
     Public Class RequestNavigateEventArgs
         Inherits EventArgs
-        Public Sub New(uri As Uri)
-            Me.Uri = uri
-        End Sub
-        Public ReadOnly Property Uri As Uri
     End Class
 
     ''' <summary>
@@ -24,7 +21,7 @@ Namespace C1.WPF.RichTextBox
         Public Sub New()
             IsDocumentEnabled = True
             [AddHandler](Hyperlink.RequestNavigateEvent, New RequestNavigateEventHandler(Sub(s, e)
-                                                                                           RaiseEvent RequestNavigate(Me, New RequestNavigateEventArgs(e.Uri))
+                                                                                           RaiseEvent RequestNavigate(Me, New RequestNavigateEventArgs())
                                                                                            e.Handled = True
                                                                                        End Sub))
         End Sub
