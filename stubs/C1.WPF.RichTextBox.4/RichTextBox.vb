@@ -340,35 +340,19 @@ Namespace C1.WPF.RichTextBox.Documents
             End Set
         End Property
 
-        Public Property Foreground As Brush
-            Get
-                Return TryCast(Read(TextElement.ForegroundProperty), Brush)
-            End Get
+        Public WriteOnly Property Foreground As Brush
             Set(value As Brush)
                 Apply(TextElement.ForegroundProperty, If(value, _box.Foreground))
             End Set
         End Property
 
-        Public Property InlineBackground As Brush
-            Get
-                Return TryCast(Read(TextElement.BackgroundProperty), Brush)
-            End Get
+        Public WriteOnly Property InlineBackground As Brush
             Set(value As Brush)
                 Apply(TextElement.BackgroundProperty, value)
             End Set
         End Property
 
-        Public Property TextAlignment As C1TextAlignment?
-            Get
-                Dim v = Read(Paragraph.TextAlignmentProperty)
-                If Not TypeOf v Is TextAlignment Then Return Nothing
-                Select Case DirectCast(v, TextAlignment)
-                    Case Windows.TextAlignment.Center : Return C1TextAlignment.Center
-                    Case Windows.TextAlignment.Right : Return C1TextAlignment.Right
-                    Case Windows.TextAlignment.Justify : Return C1TextAlignment.Justify
-                    Case Else : Return C1TextAlignment.Left
-                End Select
-            End Get
+        Public WriteOnly Property TextAlignment As C1TextAlignment?
             Set(value As C1TextAlignment?)
                 If Not value.HasValue Then Return
                 Dim a As TextAlignment() = {Windows.TextAlignment.Left, Windows.TextAlignment.Center, Windows.TextAlignment.Right, Windows.TextAlignment.Justify}
