@@ -743,9 +743,7 @@ Namespace C1.WPF.DataGrid
             Select Case _selectionMode
                 Case DataGridSelectionMode.SingleCell, DataGridSelectionMode.SingleColumn
                     Inner.SelectionMode = W.DataGridSelectionMode.Single : Inner.SelectionUnit = W.DataGridSelectionUnit.Cell
-                Case DataGridSelectionMode.SingleRange
-                    Inner.SelectionMode = W.DataGridSelectionMode.Extended : Inner.SelectionUnit = W.DataGridSelectionUnit.CellOrRowHeader
-                Case DataGridSelectionMode.MultiColumn, DataGridSelectionMode.MultiRange
+                Case DataGridSelectionMode.SingleRange, DataGridSelectionMode.MultiColumn, DataGridSelectionMode.MultiRange
                     Inner.SelectionMode = W.DataGridSelectionMode.Extended : Inner.SelectionUnit = W.DataGridSelectionUnit.CellOrRowHeader
                 Case DataGridSelectionMode.MultiRow
                     Inner.SelectionMode = W.DataGridSelectionMode.Extended : Inner.SelectionUnit = W.DataGridSelectionUnit.FullRow
