@@ -701,14 +701,15 @@ Namespace C1.WPF.DataGrid
             Dim shown As New HashSet(Of String)(Columns.OfType(Of DataGridBoundColumn)().Select(Function(c) If(c.Path, "").Trim("["c, "]"c)), StringComparer.OrdinalIgnoreCase)
             Dim props As PropertyDescriptorCollection = Nothing
             Dim typed = TryCast(Inner.ItemsSource, ITypedList)
+            Dim first As Object = Nothing
             If typed IsNot Nothing Then
                 props = typed.GetItemProperties(Nothing)
             Else
-                Dim first = Inner.ItemsSource.Cast(Of Object)().FirstOrDefault()
+                first = Inner.ItemsSource.Cast(Of Object)().FirstOrDefault()
                 If first IsNot Nothing AndAlso Not TypeOf first Is String AndAlso Not first.GetType().IsPrimitive Then props = TypeDescriptor.GetProperties(first)
             End If
             If props Is Nothing Then Return
-            Dim indexed As Boolean = typed IsNot Nothing OrElse TypeOf Inner.ItemsSource.Cast(Of Object)().FirstOrDefault() Is ICustomTypeDescriptor
+            Dim indexed As Boolean = typed IsNot Nothing OrElse TypeOf first Is ICustomTypeDescriptor
             For Each pd As PropertyDescriptor In props
                 If shown.Contains(pd.Name) Then Continue For
                 Dim t As Type = If(Nullable.GetUnderlyingType(pd.PropertyType), pd.PropertyType)
