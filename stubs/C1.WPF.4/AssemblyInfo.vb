@@ -7,12 +7,9 @@ Imports System.Windows.Markup
 <Assembly: InternalsVisibleTo("C1.WPF.DataGrid.4")>
 <Assembly: InternalsVisibleTo("C1.WPF.DataGrid.Filters.4")>
 <Assembly: InternalsVisibleTo("C1.WPF.Extended.4")>
-<Assembly: InternalsVisibleTo("C1.WPF.C1Chart.4")>
 <Assembly: InternalsVisibleTo("C1.WPF.DateTimeEditors.4")>
 <Assembly: InternalsVisibleTo("C1.WPF.Toolbar.4")>
 <Assembly: InternalsVisibleTo("C1.WPF.TileView.4")>
-<Assembly: InternalsVisibleTo("C1.WPF.RichTextBox.4")>
-<Assembly: InternalsVisibleTo("C1.WPF.BarCode.4")>
 
 Namespace C1.WPF
 
