@@ -10,7 +10,7 @@ Namespace C1.WPF.C1Chart
         Friend Chart As C1Chart
         Private _foreground As Brush = Brushes.Black
 
-        ''' <summary>Angle of the axis labels, in degrees.</summary>
+        ''' <summary>Angle of the axis labels, in degrees (kept; the placeholder draws no labels).</summary>
         Public Property AnnoAngle As Double
         Public Property Foreground As Brush
             Get

@@ -128,7 +128,7 @@ Namespace C1.WPF.DataGrid
         End Property
         ''' <summary>Style given to the element each cell shows (when it fits the element's type).</summary>
         Public Property CellContentStyle As Style
-        ''' <summary>Whether selecting a cell starts editing it.</summary>
+        ''' <summary>Whether selecting a cell starts editing it (kept; the stand-in does not act on it).</summary>
         Public Property EditOnSelection As Boolean
 
         Friend Overridable Function DefaultName() As String

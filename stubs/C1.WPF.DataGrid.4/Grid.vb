@@ -258,7 +258,7 @@ Namespace C1.WPF.DataGrid
                 Inner.ColumnWidth = value.ToWpf()
             End Set
         End Property
-        ''' <summary>Whether the last column takes the width left over (otherwise columns keep their widths).</summary>
+        ''' <summary>Whether the last column takes the width left over (kept; the stand-in does not act on it).</summary>
         Public Property ColumnWidthLastGrow As Boolean = True
         Public Property FrozenColumnCount As Integer
             Get
