@@ -5,14 +5,12 @@ Imports System.Windows.Documents
 
 Namespace C1.WPF
 
-    ''' <summary>Old and new value of a changed property.</summary>
+    ''' <summary>New value of a changed property.</summary>
     Public Class PropertyChangedEventArgs(Of T)
         Inherits EventArgs
-        Public Sub New(oldValue As T, newValue As T)
-            Me.OldValue = oldValue
+        Public Sub New(newValue As T)
             Me.NewValue = newValue
         End Sub
-        Public ReadOnly Property OldValue As T
         Public ReadOnly Property NewValue As T
     End Class
 
@@ -49,7 +47,6 @@ Namespace C1.WPF
 
         Public Shared ReadOnly ShowMaximizeButtonProperty As DependencyProperty = Reg(Of C1Window, Boolean)("ShowMaximizeButton", True)
         Public Shared ReadOnly ShowMinimizeButtonProperty As DependencyProperty = Reg(Of C1Window, Boolean)("ShowMinimizeButton", True)
-        Public Shared ReadOnly ShowCloseButtonProperty As DependencyProperty = Reg(Of C1Window, Boolean)("ShowCloseButton", True)
         Public Shared ReadOnly HeaderFontSizeProperty As DependencyProperty = Reg(Of C1Window, Double)("HeaderFontSize", 12.0)
         Public Shared ReadOnly IsResizableProperty As DependencyProperty = Reg(Of C1Window, Boolean)("IsResizable", True, Sub(w, v) w.ApplyResizeMode())
         Public Shared ReadOnly IsDraggableProperty As DependencyProperty = Reg(Of C1Window, Boolean)("IsDraggable", True)
@@ -64,16 +61,16 @@ Namespace C1.WPF
         Private _restoreSize As Size
 
         Shared Sub New()
-            Dim headerButton = Function(name As String, glyph As Char, flag As DependencyProperty) El(GetType(Button), name).
+            Dim headerButton = Function(name As String, glyph As Char) El(GetType(Button), name).
                 Set(DockPanel.DockProperty, Dock.Right).Set(ContentProperty, CStr(glyph)).Set(WidthProperty, 30.0).Set(PaddingProperty, New Thickness(0, 2, 0, 2)).
-                Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent).Set(FocusableProperty, False).Tb(VisibilityProperty, flag, BoolToVisibility)
+                Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent).Set(FocusableProperty, False)
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1Window), New FrameworkPropertyMetadata(GetType(C1Window)))
             UseTemplate(GetType(C1Window), El(GetType(Border)).Tb(Border.BackgroundProperty, BackgroundProperty).Tb(Border.BorderBrushProperty, BorderBrushProperty).
                 Tb(Border.BorderThicknessProperty, BorderThicknessProperty).Add(El(GetType(DockPanel)).Add(
                     El(GetType(DockPanel), "PART_Header").Set(DockPanel.DockProperty, Dock.Top).Set(Panel.BackgroundProperty, New SolidColorBrush(Color.FromRgb(&HE4, &HE9, &HF0))).Add(
-                        headerButton("PART_Close", ChrW(&H2715), ShowCloseButtonProperty),
-                        headerButton("PART_Maximize", ChrW(&H25A1), ShowMaximizeButtonProperty),
-                        headerButton("PART_Minimize", ChrW(&H2013), ShowMinimizeButtonProperty),
+                        headerButton("PART_Close", ChrW(&H2715)),
+                        headerButton("PART_Maximize", ChrW(&H25A1)).Tb(VisibilityProperty, ShowMaximizeButtonProperty, BoolToVisibility),
+                        headerButton("PART_Minimize", ChrW(&H2013)).Tb(VisibilityProperty, ShowMinimizeButtonProperty, BoolToVisibility),
                         El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, HeaderProperty).Set(MarginProperty, New Thickness(8, 4, 8, 4)).
                             Set(VerticalAlignmentProperty, VerticalAlignment.Center).Tb(TextElement.FontSizeProperty, HeaderFontSizeProperty)),
                     El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, ContentProperty).Tb(MarginProperty, PaddingProperty))))
@@ -100,14 +97,6 @@ Namespace C1.WPF
             End Get
             Set(value As Boolean)
                 SetValue(ShowMinimizeButtonProperty, value)
-            End Set
-        End Property
-        Public Property ShowCloseButton As Boolean
-            Get
-                Return CBool(GetValue(ShowCloseButtonProperty))
-            End Get
-            Set(value As Boolean)
-                SetValue(ShowCloseButtonProperty, value)
             End Set
         End Property
         Public Property HeaderFontSize As Double
@@ -283,7 +272,7 @@ Namespace C1.WPF
                 Width = _restoreSize.Width
                 Height = _restoreSize.Height
             End If
-            RaiseEvent WindowStateChanged(Me, New PropertyChangedEventArgs(Of C1WindowState)(old, _state))
+            RaiseEvent WindowStateChanged(Me, New PropertyChangedEventArgs(Of C1WindowState)(_state))
         End Sub
 
         Private Sub HostClosing(sender As Object, e As CancelEventArgs)
@@ -346,16 +335,9 @@ Namespace C1.WPF
         ''' <summary>Style for the box's C1Window.</summary>
         Public Shared Property WindowStyle As Style
 
-        Public Shared Sub Show(messageBoxText As String, Optional title As String = "", Optional button As C1MessageBoxButton = C1MessageBoxButton.OK, Optional icon As C1MessageBoxIcon = C1MessageBoxIcon.None, Optional callback As Action(Of MessageBoxResult) = Nothing, Optional defaultResult As MessageBoxResult = MessageBoxResult.None)
+        Public Shared Sub Show(messageBoxText As String, Optional title As String = "", Optional button As C1MessageBoxButton = C1MessageBoxButton.OK, Optional icon As C1MessageBoxIcon = C1MessageBoxIcon.None, Optional callback As Action(Of MessageBoxResult) = Nothing)
             Dim win As New C1Window With {.Header = title, .ShowMinimizeButton = False, .ShowMaximizeButton = False, .IsResizable = False}
             If WindowStyle IsNot Nothing AndAlso WindowStyle.TargetType.IsInstanceOfType(win) Then win.Style = WindowStyle
-            Dim result As MessageBoxResult
-            Select Case button
-                Case C1MessageBoxButton.OKCancel, C1MessageBoxButton.YesNoCancel : result = MessageBoxResult.Cancel
-                Case C1MessageBoxButton.YesNo : result = MessageBoxResult.No
-                Case Else : result = MessageBoxResult.OK
-            End Select
-
             Dim panel As New Grid With {.Margin = New Thickness(12), .MinWidth = 240}
             panel.ColumnDefinitions.Add(New ColumnDefinition With {.Width = GridLength.Auto})
             panel.ColumnDefinitions.Add(New ColumnDefinition)
@@ -379,10 +361,11 @@ Namespace C1.WPF
                 Case C1MessageBoxButton.YesNoCancel : choices.AddRange({MessageBoxResult.Yes, MessageBoxResult.No, MessageBoxResult.Cancel})
                 Case Else : choices.Add(MessageBoxResult.OK)
             End Select
-            Dim def As MessageBoxResult = If(choices.Contains(defaultResult), defaultResult, choices(0))
+            ' Until a button is pressed the answer is the last button's: Cancel, No or OK.
+            Dim result As MessageBoxResult = choices(choices.Count - 1)
             For Each choice In choices
                 Dim c As MessageBoxResult = choice
-                Dim b As New Button With {.Content = c.ToString(), .MinWidth = 72, .Margin = New Thickness(6, 0, 0, 0), .IsDefault = (c = def), .IsCancel = (c = result AndAlso choices.Count > 1)}
+                Dim b As New Button With {.Content = c.ToString(), .MinWidth = 72, .Margin = New Thickness(6, 0, 0, 0), .IsDefault = (c = choices(0)), .IsCancel = (c = result AndAlso choices.Count > 1)}
                 AddHandler b.Click, Sub(s, e)
                                         result = c
                                         win.Close()

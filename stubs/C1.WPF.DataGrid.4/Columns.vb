@@ -106,14 +106,6 @@ Namespace C1.WPF.DataGrid
                 Inner.CanUserSort = value
             End Set
         End Property
-        Public Property CanUserResize As Boolean
-            Get
-                Return Inner.CanUserResize
-            End Get
-            Set(value As Boolean)
-                Inner.CanUserResize = value
-            End Set
-        End Property
         ''' <summary>Whether the header offers a filter box (when the grid's CanUserFilter is on too).</summary>
         Public Property CanUserFilter As Boolean = True
         ''' <summary>Path of the value sorting uses; unless set, the binding's path.</summary>
@@ -136,7 +128,7 @@ Namespace C1.WPF.DataGrid
         End Property
         ''' <summary>Style given to the element each cell shows (when it fits the element's type).</summary>
         Public Property CellContentStyle As Style
-        ''' <summary>Whether selecting a cell starts editing it.</summary>
+        ''' <summary>Whether selecting a cell starts editing it (kept; the stand-in does not act on it).</summary>
         Public Property EditOnSelection As Boolean
 
         Friend Overridable Function DefaultName() As String

@@ -258,7 +258,7 @@ Namespace C1.WPF.DataGrid
                 Inner.ColumnWidth = value.ToWpf()
             End Set
         End Property
-        ''' <summary>Whether the last column takes the width left over (otherwise columns keep their widths).</summary>
+        ''' <summary>Whether the last column takes the width left over (kept; the stand-in does not act on it).</summary>
         Public Property ColumnWidthLastGrow As Boolean = True
         Public Property FrozenColumnCount As Integer
             Get
@@ -657,7 +657,7 @@ Namespace C1.WPF.DataGrid
             popup.PlacementTarget = button
             button.SetBinding(ToggleButton.IsCheckedProperty, New Binding("IsOpen") With {.Source = popup, .Mode = BindingMode.TwoWay})
             AddHandler popup.Opened, Sub(s, e)
-                                         RaiseEvent FilterOpened(Me, New DataGridColumnValueEventArgs(Of IDataGridFilter)(column, New TextFilter(column)))
+                                         RaiseEvent FilterOpened(Me, New DataGridColumnValueEventArgs(Of IDataGridFilter)())
                                          box.Focus()
                                      End Sub
             AddHandler box.TextChanged, Sub(s, e)
@@ -672,20 +672,6 @@ Namespace C1.WPF.DataGrid
             panel.Children.Add(New ContentPresenter With {.Content = column.Header, .VerticalAlignment = VerticalAlignment.Center})
             Return panel
         End Function
-
-        ''' <summary>The filter of one column: rows whose text in the column contains Text.</summary>
-        Private NotInheritable Class TextFilter
-            Implements IDataGridFilter
-            Private ReadOnly _column As DataGridColumn
-            Public Sub New(column As DataGridColumn)
-                _column = column
-            End Sub
-            Public ReadOnly Property Text As String
-                Get
-                    Return _column.FilterText
-                End Get
-            End Property
-        End Class
 #End Region
 
 #Region "Inner grid"
@@ -715,14 +701,15 @@ Namespace C1.WPF.DataGrid
             Dim shown As New HashSet(Of String)(Columns.OfType(Of DataGridBoundColumn)().Select(Function(c) If(c.Path, "").Trim("["c, "]"c)), StringComparer.OrdinalIgnoreCase)
             Dim props As PropertyDescriptorCollection = Nothing
             Dim typed = TryCast(Inner.ItemsSource, ITypedList)
+            Dim first As Object = Nothing
             If typed IsNot Nothing Then
                 props = typed.GetItemProperties(Nothing)
             Else
-                Dim first = Inner.ItemsSource.Cast(Of Object)().FirstOrDefault()
+                first = Inner.ItemsSource.Cast(Of Object)().FirstOrDefault()
                 If first IsNot Nothing AndAlso Not TypeOf first Is String AndAlso Not first.GetType().IsPrimitive Then props = TypeDescriptor.GetProperties(first)
             End If
             If props Is Nothing Then Return
-            Dim indexed As Boolean = typed IsNot Nothing OrElse TypeOf Inner.ItemsSource.Cast(Of Object)().FirstOrDefault() Is ICustomTypeDescriptor
+            Dim indexed As Boolean = typed IsNot Nothing OrElse TypeOf first Is ICustomTypeDescriptor
             For Each pd As PropertyDescriptor In props
                 If shown.Contains(pd.Name) Then Continue For
                 Dim t As Type = If(Nullable.GetUnderlyingType(pd.PropertyType), pd.PropertyType)
@@ -757,9 +744,7 @@ Namespace C1.WPF.DataGrid
             Select Case _selectionMode
                 Case DataGridSelectionMode.SingleCell, DataGridSelectionMode.SingleColumn
                     Inner.SelectionMode = W.DataGridSelectionMode.Single : Inner.SelectionUnit = W.DataGridSelectionUnit.Cell
-                Case DataGridSelectionMode.SingleRange
-                    Inner.SelectionMode = W.DataGridSelectionMode.Extended : Inner.SelectionUnit = W.DataGridSelectionUnit.CellOrRowHeader
-                Case DataGridSelectionMode.MultiColumn, DataGridSelectionMode.MultiRange
+                Case DataGridSelectionMode.SingleRange, DataGridSelectionMode.MultiColumn, DataGridSelectionMode.MultiRange
                     Inner.SelectionMode = W.DataGridSelectionMode.Extended : Inner.SelectionUnit = W.DataGridSelectionUnit.CellOrRowHeader
                 Case DataGridSelectionMode.MultiRow
                     Inner.SelectionMode = W.DataGridSelectionMode.Extended : Inner.SelectionUnit = W.DataGridSelectionUnit.FullRow
@@ -808,21 +793,16 @@ Namespace C1.WPF.DataGrid
         Private Sub InnerSelectionChanged(sender As Object, e As SelectionChangedEventArgs)
             If e.OriginalSource IsNot Inner Then Return
             e.Handled = True
-            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(RowsOf(e.AddedItems), RowsOf(e.RemovedItems)))
+            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(RowsOf(e.AddedItems)))
         End Sub
 
         Private Sub InnerSelectedCellsChanged(sender As Object, e As W.SelectedCellsChangedEventArgs)
             If Inner.SelectionUnit = W.DataGridSelectionUnit.FullRow Then Return
-            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(
-                RowsOf(e.AddedCells.Select(Function(c) c.Item).Distinct().ToList()), RowsOf(e.RemovedCells.Select(Function(c) c.Item).Distinct().ToList())))
+            RaiseEvent SelectionChanged(Me, New DataGridSelectionChangedEventArgs(RowsOf(e.AddedCells.Select(Function(c) c.Item).Distinct().ToList())))
         End Sub
 
         Private Sub InnerBeginningEdit(sender As Object, e As W.DataGridBeginningEditEventArgs)
-            Dim col = TryCast(e.Column, CellColumn)
-            If col Is Nothing Then Return
-            Dim args As New DataGridBeginningEditEventArgs(RowFor(e.Row.Item), col.Owner)
-            RaiseEvent BeginningEdit(Me, args)
-            If args.Cancel Then e.Cancel = True
+            If TypeOf e.Column Is CellColumn Then RaiseEvent BeginningEdit(Me, New DataGridBeginningEditEventArgs())
         End Sub
 
         Private Sub InnerPreparingCellForEdit(sender As Object, e As W.DataGridPreparingCellForEditEventArgs)

@@ -107,7 +107,7 @@ Namespace C1.WPF.DataGrid
         TimeOnly
     End Enum
 
-    ''' <summary>A column filter (handed to FilterOpened).</summary>
+    ''' <summary>A column filter (the type FilterOpened names).</summary>
     Public Interface IDataGridFilter
     End Interface
 
@@ -333,15 +333,9 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property Cell As DataGridCell
     End Class
 
+    ''' <summary>Data of BeginningEdit (the program's handler reads none).</summary>
     Public Class DataGridBeginningEditEventArgs
         Inherits EventArgs
-        Public Sub New(row As DataGridRow, column As DataGridColumn)
-            Me.Row = row
-            Me.Column = column
-        End Sub
-        Public ReadOnly Property Row As DataGridRow
-        Public ReadOnly Property Column As DataGridColumn
-        Public Property Cancel As Boolean
     End Class
 
     Public Class DataGridBeganEditEventArgs
@@ -357,14 +351,9 @@ Namespace C1.WPF.DataGrid
         Public ReadOnly Property EditingElement As FrameworkElement
     End Class
 
+    ''' <summary>Data of FilterOpened (the program's handlers read none).</summary>
     Public Class DataGridColumnValueEventArgs(Of T)
         Inherits EventArgs
-        Public Sub New(column As DataGridColumn, value As T)
-            Me.Column = column
-            Me.Value = value
-        End Sub
-        Public ReadOnly Property Column As DataGridColumn
-        Public Property Value As T
     End Class
 
     Public Class DataGridGroupChangedEventArgs
@@ -390,12 +379,10 @@ Namespace C1.WPF.DataGrid
 
     Public Class DataGridSelectionChangedEventArgs
         Inherits EventArgs
-        Public Sub New(addedRanges As DataGridCellsRangeCollection, removedRanges As DataGridCellsRangeCollection)
+        Public Sub New(addedRanges As DataGridCellsRangeCollection)
             Me.AddedRanges = addedRanges
-            Me.RemovedRanges = removedRanges
         End Sub
         Public ReadOnly Property AddedRanges As DataGridCellsRangeCollection
-        Public ReadOnly Property RemovedRanges As DataGridCellsRangeCollection
     End Class
 
 End Namespace
