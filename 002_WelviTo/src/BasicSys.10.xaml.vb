@@ -130,33 +130,38 @@ Partial Public Class BasicSys
 
 
     ''' <summary>
-    ''' R_D, R_M, R_Y and R_A pass 1, 2, 3 and 4 to LoadLog.
+    ''' R_D, R_M, R_Y and R_A pass 1, 2, 3 and 4 to LoadDataLog while the operation log (R_L) is
+    ''' showing, otherwise to LoadMsgLog.
     ''' </summary>
     Private Sub R_D_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_D.Click
-        LoadLog(1)
+        If R_L.IsChecked.GetValueOrDefault Then
+            LoadDataLog(1)
+        Else
+            LoadMsgLog(1)
+        End If
     End Sub
 
     Private Sub R_M_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_M.Click
-        LoadLog(2)
+        If R_L.IsChecked.GetValueOrDefault Then
+            LoadDataLog(2)
+        Else
+            LoadMsgLog(2)
+        End If
     End Sub
 
     Private Sub R_Y_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_Y.Click
-        LoadLog(3)
+        If R_L.IsChecked.GetValueOrDefault Then
+            LoadDataLog(3)
+        Else
+            LoadMsgLog(3)
+        End If
     End Sub
 
     Private Sub R_A_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles R_A.Click
-        LoadLog(4)
-    End Sub
-
-    ''' <summary>
-    ''' Loads the period Type into the operation log while R_L is checked, otherwise into the
-    ''' message log.
-    ''' </summary>
-    Private Sub LoadLog(Type As Integer)
         If R_L.IsChecked.GetValueOrDefault Then
-            LoadDataLog(Type)
+            LoadDataLog(4)
         Else
-            LoadMsgLog(Type)
+            LoadMsgLog(4)
         End If
     End Sub
 
@@ -183,14 +188,29 @@ Partial Public Class BasicSys
 
     Private Sub B_Log_Refresh_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles B_Log_Refresh.Click
         ' Checks run in the order D, M, Y. If none of them is checked, the value 4 is used.
+        ' R_L loads the operation log, otherwise the message log loads.
         If R_D.IsChecked.GetValueOrDefault Then
-            LoadLog(1)
+            If R_L.IsChecked.GetValueOrDefault Then
+                LoadDataLog(1)
+            Else
+                LoadMsgLog(1)
+            End If
         ElseIf R_M.IsChecked.GetValueOrDefault Then
-            LoadLog(2)
+            If R_L.IsChecked.GetValueOrDefault Then
+                LoadDataLog(2)
+            Else
+                LoadMsgLog(2)
+            End If
         ElseIf R_Y.IsChecked.GetValueOrDefault Then
-            LoadLog(3)
+            If R_L.IsChecked.GetValueOrDefault Then
+                LoadDataLog(3)
+            Else
+                LoadMsgLog(3)
+            End If
+        ElseIf R_L.IsChecked.GetValueOrDefault Then
+            LoadDataLog(4)
         Else
-            LoadLog(4)
+            LoadMsgLog(4)
         End If
     End Sub
 

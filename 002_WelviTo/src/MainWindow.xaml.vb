@@ -599,7 +599,22 @@ Public Class MainWindow
         ' Exactly one news item opens directly in a reader. Zero or several items open the news
         ' list.
         If NEWS.Count = 1 Then
-            NewsW.OpenNews(NEWS(0)("id"), NEWS(0)("title"))
+            Dim id As String
+            id = NEWS(0)("id")
+            Dim T As New C1Window
+            Dim P As New ChildPublish
+            T.Style = Application.Current.Resources("C1WindowStyle")
+            P.T = 4
+            P.ID = id
+            P.W = T
+            T.Width = 680
+            T.Height = 520
+            T.Content = P
+            T.ShowMaximizeButton = False
+            T.ShowMinimizeButton = False
+            T.Header = NEWS(0)("title")
+            T.CenterOnScreen()
+            T.ShowModal()
         Else
             Dim C As New C1Window
             Dim CP As New NewsW

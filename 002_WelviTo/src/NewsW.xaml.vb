@@ -29,25 +29,18 @@ Partial Public Class NewsW
     Private Sub ShowNews()
         Dim LI As ListBoxItem = NewsList.SelectedItem
         If LI Is Nothing Then Exit Sub
-        OpenNews(LI.Tag, LI.Content)
-    End Sub
-
-    ''' <summary>
-    ''' Opens the news item ID in ChildPublish under Title; MainWindow opens a lone item so.
-    ''' </summary>
-    Friend Shared Sub OpenNews(ByVal ID As String, ByVal Title As Object)
         Dim T As New C1Window
         Dim P As New ChildPublish
         T.Style = Application.Current.Resources("C1WindowStyle")
         P.T = 4
-        P.ID = ID
+        P.ID = LI.Tag
         P.W = T
         T.Width = 680
         T.Height = 520
         T.Content = P
         T.ShowMaximizeButton = False
         T.ShowMinimizeButton = False
-        T.Header = Title
+        T.Header = LI.Content
         T.CenterOnScreen()
         T.ShowModal()
     End Sub
