@@ -1240,10 +1240,11 @@ Namespace SpreadsheetGear.Windows.Controls
             Dim w As New Window With {.Title = ActiveWorksheet.Name, .Owner = Window.GetWindow(Me), .Content = New ScrollViewer With {.HorizontalScrollBarVisibility = ScrollBarVisibility.Auto, .Content = page}}
             w.ShowDialog()
         End Sub
-        ''' <summary>The cells of the sheet's print area (its first block; else the used range) as the view draws them, from the area's top-left corner.</summary>
+        ''' <summary>The cells of the sheet's print area within the used range (its first block; else the used range) as the view draws
+        ''' them, with the pictures to print at their places over them, from the area's top-left corner.</summary>
         Private Function PrintDrawing() As DrawingVisual
-            Dim ws = ActiveWorksheet, keep = Scroll
-            Dim area = If(ws.Cells(ws.PageSetup.PrintArea), ws.UsedRange).R
+            Dim ws = ActiveWorksheet, keep = Scroll, s = Scale()
+            Dim area = If(ws.Cells(ws.PageSetup.PrintArea)?.Intersect(ws.UsedRange), ws.UsedRange).R
             Dim v As New DrawingVisual
             _scroll(ws) = (0, 0)
             Using dc = v.RenderOpen()
@@ -1251,6 +1252,10 @@ Namespace SpreadsheetGear.Windows.Controls
                 dc.PushTransform(New TranslateTransform(-b.X, -b.Y))
                 dc.PushClip(New RectangleGeometry(b))
                 DrawCells(dc, ws, Enumerable.Range(area.R1, area.Rows).ToList(), Enumerable.Range(area.C1, area.Cols).ToList())
+                For Each sh In ws.ShapeList.Where(Function(x) x.Visible AndAlso x.PrintObject AndAlso x.Type = ShapeType.Picture)
+                    Dim img = Picture(sh.PictureData)
+                    If img IsNot Nothing Then dc.DrawImage(img, New WRect(ShapeStart(ColAxis(), sh.Left), ShapeStart(RowAxis(), sh.Top), Math.Max(1, sh.Width * s), Math.Max(1, sh.Height * s)))
+                Next
             End Using
             _scroll(ws) = keep
             Return v
