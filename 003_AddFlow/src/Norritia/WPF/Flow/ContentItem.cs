@@ -769,7 +769,7 @@ namespace Norritia.WPF.Flow
 					{
 						case DockStyle.Top :
 						{
-							sizeSize = new Size(nWidth - nLefts - nRights, nCH);
+							sizeSize = new Size(Math.Max(0, nWidth - nLefts - nRights), nCH);
 							ptLocation = new Point(nX + nLefts, nY + nTopes);
 							
 							nTopes += nCH;
@@ -777,7 +777,7 @@ namespace Norritia.WPF.Flow
 						}
 						case DockStyle.Bottom :
 						{
-							sizeSize = new Size(nWidth- nLefts - nRights, nCH);
+							sizeSize = new Size(Math.Max(0, nWidth- nLefts - nRights), nCH);
 							ptLocation = new Point(nX + nLefts, nY + nHeight - nBottoms - nCH);
 							
 							nBottoms += nCH;
@@ -785,7 +785,7 @@ namespace Norritia.WPF.Flow
 						}
 						case DockStyle.Left :
 						{
-							sizeSize = new Size(nCW, nHeight - nTopes - nBottoms);
+							sizeSize = new Size(nCW, Math.Max(0, nHeight - nTopes - nBottoms));
 							ptLocation = new Point(nX + nLefts, nY + nTopes);
 							
 							nLefts += nCW;
@@ -793,7 +793,7 @@ namespace Norritia.WPF.Flow
 						}
 						case DockStyle.Right :
 						{
-							sizeSize = new Size(nCW, nHeight - nTopes - nBottoms);
+							sizeSize = new Size(nCW, Math.Max(0, nHeight - nTopes - nBottoms));
 							ptLocation = new Point(nX + nWidth - nRights - nCW, nY + nTopes);
 							
 							nRights += nCW;
@@ -803,7 +803,7 @@ namespace Norritia.WPF.Flow
 						// the remaining space. A later caption therefore overlaps it.
 						case DockStyle.Fill :
 						{
-							sizeSize = new Size(nWidth - nLefts - nRights, nHeight - nTopes - nBottoms);
+							sizeSize = new Size(Math.Max(0, nWidth - nLefts - nRights), Math.Max(0, nHeight - nTopes - nBottoms));
 							ptLocation = new Point(nX + nLefts, nY + nTopes);
 							break;
 						}
