@@ -114,8 +114,8 @@ namespace Norritia.WPF.Flow
       // With no AddFlow there is no model to compare against, so any layout counts as a change.
       if (AddFlow == null)
         return (PinsLayout != null);
-      // A null own layout or a null model layout both report false, even when the other side has
-      // points.
+      // When only one side has a layout, that counts as a difference; when neither has one, there
+      // is none.
       if (PinsLayout != null)
         if (AddFlow.NodeModel.PinsLayout != null) {
           if (PinsLayout.Count != AddFlow.NodeModel.PinsLayout.Count)
@@ -125,7 +125,7 @@ namespace Norritia.WPF.Flow
               return true;
           return false;
         }
-      return false;
+      return (PinsLayout != null) != (AddFlow.NodeModel.PinsLayout != null);
     }
 
     /// <summary>
