@@ -112,15 +112,15 @@ namespace Norritia.WPF.Flow
         internal PinAdorner nodeAdorner;
         internal EditTimer inPlaceEditor;
         private ContentItem pressedNode;
-        private TranslateTransform AB;
-        private ScaleTransform BB;
-        private double DB;
-        private double EB;
+        private TranslateTransform offsetTransform;
+        private ScaleTransform zoomTransform;
+        private double viewportWidth;
+        private double viewportHeight;
         private bool isVirtualizing;
         internal ToolTipContentProviderDelegate tooltipProvider;
-        private ScrollViewer QD;
-        private bool RD;
-        private bool SD;
+        private ScrollViewer scrollOwner;
+        private bool canHorizontallyScroll;
+        private bool canVerticallyScroll;
         private double moveStartDistance = 8d;
         internal bool jumpsDirty = true;
         internal LinkPathEditor linkJumpCalculator = new LinkPathEditor();
@@ -251,10 +251,10 @@ namespace Norritia.WPF.Flow
             // screen pixels, and code divides them by the scale factors to get diagram
             // coordinates.
             TransformGroup transformGroup = new TransformGroup();
-            BB = new ScaleTransform();
-            AB = new TranslateTransform();
-            transformGroup.Children.Add(BB);
-            transformGroup.Children.Add(AB);
+            zoomTransform = new ScaleTransform();
+            offsetTransform = new TranslateTransform();
+            transformGroup.Children.Add(zoomTransform);
+            transformGroup.Children.Add(offsetTransform);
             this.RenderTransform = transformGroup;
         }
 
@@ -1512,8 +1512,8 @@ namespace Norritia.WPF.Flow
                 double zoom = (double)args.NewValue;
                 // Zoom is applied only through the scale transform; item coordinates stay in
                 // diagram units.
-                addFlow.BB.ScaleX = zoom;
-                addFlow.BB.ScaleY = zoom;
+                addFlow.zoomTransform.ScaleX = zoom;
+                addFlow.zoomTransform.ScaleY = zoom;
                 // rebuild adorners of selected items at the new scale
                 foreach (Item item in addFlow.SelectedItems)
                 {
@@ -1558,11 +1558,11 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return this.QD;
+                return this.scrollOwner;
             }
             set
             {
-                this.QD = value;
+                this.scrollOwner = value;
             }
         }
         /// <summary>
@@ -1572,11 +1572,11 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return this.RD;
+                return this.canHorizontallyScroll;
             }
             set
             {
-                this.RD = value;
+                this.canHorizontallyScroll = value;
             }
         }
         /// <summary>
@@ -1586,11 +1586,11 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return this.SD;
+                return this.canVerticallyScroll;
             }
             set
             {
-                this.SD = value;
+                this.canVerticallyScroll = value;
             }
         }
         /// <summary>
@@ -1602,7 +1602,7 @@ namespace Norritia.WPF.Flow
             {
                 // The extra viewport width makes the largest scroll offset equal to the scaled
                 // diagram width.
-                return Extent.Width * BB.ScaleX + ViewportWidth;
+                return Extent.Width * zoomTransform.ScaleX + ViewportWidth;
             }
         }
         /// <summary>
@@ -1612,7 +1612,7 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return Extent.Height * BB.ScaleY + ViewportHeight;
+                return Extent.Height * zoomTransform.ScaleY + ViewportHeight;
             }
         }
         /// <summary>
@@ -1622,7 +1622,7 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return -AB.X;
+                return -offsetTransform.X;
             }
         }
         /// <summary>
@@ -1632,7 +1632,7 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return -AB.Y;
+                return -offsetTransform.Y;
             }
         }
         /// <summary>
@@ -1642,7 +1642,7 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return DB;
+                return viewportWidth;
             }
         }
         /// <summary>
@@ -1652,7 +1652,7 @@ namespace Norritia.WPF.Flow
         {
             get
             {
-                return EB;
+                return viewportHeight;
             }
         }
         /// <summary>
@@ -1660,14 +1660,14 @@ namespace Norritia.WPF.Flow
         /// </summary>
         public void LineDown()
         {
-            SetVerticalOffset(VerticalOffset + (ScrollIncrement.Height * BB.ScaleX));
+            SetVerticalOffset(VerticalOffset + (ScrollIncrement.Height * zoomTransform.ScaleX));
         }
         /// <summary>
         /// IScrollInfo.LineLeft;
         /// </summary>
         public void LineLeft()
         {
-            SetHorizontalOffset(HorizontalOffset - (ScrollIncrement.Width * BB.ScaleX));
+            SetHorizontalOffset(HorizontalOffset - (ScrollIncrement.Width * zoomTransform.ScaleX));
         }
         /// <summary>
         /// IScrollInfo.LineRight;
@@ -1676,42 +1676,42 @@ namespace Norritia.WPF.Flow
         {
             // ScrollIncrement is in diagram units and is scaled to pixels: 50 at zoom 2 scrolls
             // 100 pixels.
-            SetHorizontalOffset(HorizontalOffset + (ScrollIncrement.Width * BB.ScaleX));
+            SetHorizontalOffset(HorizontalOffset + (ScrollIncrement.Width * zoomTransform.ScaleX));
         }
         /// <summary>
         /// IScrollInfo.LineUp;
         /// </summary>
         public void LineUp()
         {
-            SetVerticalOffset(VerticalOffset - (ScrollIncrement.Height * BB.ScaleY));
+            SetVerticalOffset(VerticalOffset - (ScrollIncrement.Height * zoomTransform.ScaleY));
         }
         /// <summary>
         /// IScrollInfo.MouseWheelDown;
         /// </summary>
         public void MouseWheelDown()
         {
-            SetVerticalOffset(VerticalOffset + (ScrollIncrement.Height * BB.ScaleY));
+            SetVerticalOffset(VerticalOffset + (ScrollIncrement.Height * zoomTransform.ScaleY));
         }
         /// <summary>
         /// IScrollInfo.MouseWheelLeft;
         /// </summary>
         public void MouseWheelLeft()
         {
-            SetHorizontalOffset(HorizontalOffset - (ScrollIncrement.Width * BB.ScaleX));
+            SetHorizontalOffset(HorizontalOffset - (ScrollIncrement.Width * zoomTransform.ScaleX));
         }
         /// <summary>
         /// IScrollInfo.MouseWheelRight;
         /// </summary>
         public void MouseWheelRight()
         {
-            SetHorizontalOffset(HorizontalOffset + (ScrollIncrement.Width * BB.ScaleX));
+            SetHorizontalOffset(HorizontalOffset + (ScrollIncrement.Width * zoomTransform.ScaleX));
         }
         /// <summary>
         /// IScrollInfo.MouseWheelUp;
         /// </summary>
         public void MouseWheelUp()
         {
-            SetVerticalOffset(VerticalOffset - (ScrollIncrement.Height * BB.ScaleX));
+            SetVerticalOffset(VerticalOffset - (ScrollIncrement.Height * zoomTransform.ScaleX));
         }
         /// <summary>
         /// IScrollInfo.PageDown;
@@ -1762,7 +1762,7 @@ namespace Norritia.WPF.Flow
             // viewport, ExtentWidth is 900 and the largest offset is 500. The translate transform
             // stores the negated value, and HorizontalOffset reads it back as positive.
             double num = System.Math.Max(System.Math.Min(offset, ExtentWidth - ViewportWidth), 0.0);
-            this.AB.X = -num;
+            this.offsetTransform.X = -num;
             if (this.ScrollOwner != null)
             {
                 this.ScrollOwner.InvalidateScrollInfo();
@@ -1784,7 +1784,7 @@ namespace Norritia.WPF.Flow
             // Clamped the same way as the horizontal offset: between 0 and the scaled diagram
             // height.
             double num = System.Math.Max(System.Math.Min(offset, ExtentHeight - ViewportHeight), 0.0);
-            this.AB.Y = -num;
+            this.offsetTransform.Y = -num;
             if (this.ScrollOwner != null)
             {
                 this.ScrollOwner.InvalidateScrollInfo();
@@ -1916,8 +1916,8 @@ namespace Norritia.WPF.Flow
             // The available size becomes the viewport size. IScrollInfo reads it through
             // ViewportWidth and ViewportHeight, and the scroll clamps, paging and
             // zoom-to-rectangle all depend on it.
-            this.DB = availableSize.Width;
-            this.EB = availableSize.Height;
+            this.viewportWidth = availableSize.Width;
+            this.viewportHeight = availableSize.Height;
             // Every measure pass ends an in-place edit that is in progress.
             if (IsInPlaceEditing)
             {
@@ -1949,7 +1949,7 @@ namespace Norritia.WPF.Flow
             // The desired size is given in unscaled units because the render transform scales the
             // control afterwards. Dividing by the scale turns ExtentWidth back into the diagram
             // size plus one viewport expressed in diagram units at the current zoom.
-            return new Size(ExtentWidth / BB.ScaleX, ExtentHeight / BB.ScaleY);
+            return new Size(ExtentWidth / zoomTransform.ScaleX, ExtentHeight / zoomTransform.ScaleY);
         }
         private void UpdateVisuals()
         {
@@ -2057,10 +2057,10 @@ namespace Norritia.WPF.Flow
             // Turns the scaled scroll position back into diagram coordinates. At zoom 2, with
             // offsets (200, 100) and an 800 x 600 viewport, the visible diagram area is (100, 50,
             // 400, 300). Both margins are zero, so the rectangle matches the viewport exactly.
-            double x = (HorizontalOffset - hMargin) / BB.ScaleX;
-            double y = (VerticalOffset - vMargin) / BB.ScaleY;
-            double width = (ViewportWidth + 2 * hMargin) / BB.ScaleX;
-            double height = (ViewportHeight + 2 * vMargin) / BB.ScaleY;
+            double x = (HorizontalOffset - hMargin) / zoomTransform.ScaleX;
+            double y = (VerticalOffset - vMargin) / zoomTransform.ScaleY;
+            double width = (ViewportWidth + 2 * hMargin) / zoomTransform.ScaleX;
+            double height = (ViewportHeight + 2 * vMargin) / zoomTransform.ScaleY;
             return new Rect(x, y, width, height);
         }
         /// <summary>
@@ -3206,7 +3206,7 @@ namespace Norritia.WPF.Flow
         /// <returns></returns>
         internal Point SnapToGrid(Point p)
         {
-            Size zn = GridSize;
+            Size gridSize = GridSize;
             // Coordinates are cut to whole units before snapping. Each axis then rounds to the
             // nearest multiple of the cell size, and an exact half rounds up. On a 16-unit grid, x
             // = 23 has remainder 7 and snaps down to 16; x = 24 has remainder 8 and snaps up to
@@ -3218,26 +3218,26 @@ namespace Norritia.WPF.Flow
             {
                 // Math.Max keeps the divisor at 1 or more. A cell size between 0 and 1 truncates
                 // to zero, and this stops it causing a division by zero.
-                n = x % Math.Max(1, (int)zn.Width);
-                if (n < zn.Width / 2)
+                n = x % Math.Max(1, (int)gridSize.Width);
+                if (n < gridSize.Width / 2)
                 {
                     x -= n;
                 }
                 else
                 {
-                    x += (int)zn.Width - n;
+                    x += (int)gridSize.Width - n;
                 }
             }
             if (GridSize.Height > 0)
             {
-                n = y % Math.Max(1, (int)zn.Height);
-                if (n < zn.Height / 2)
+                n = y % Math.Max(1, (int)gridSize.Height);
+                if (n < gridSize.Height / 2)
                 {
                     y -= n;
                 }
                 else
                 {
-                    y += (int)zn.Height - n;
+                    y += (int)gridSize.Height - n;
                 }
             }
             return new Point(x, y);
