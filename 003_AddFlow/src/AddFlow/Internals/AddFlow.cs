@@ -34,7 +34,7 @@ using Norritia.WPF.Flow;
 			Item = node;
             AddFlow = node.AddFlow;
 
-			zOrder = node.zm;
+			zOrder = node.ZIndex;
 
 			if (AddFlow != null)
 			{
@@ -80,7 +80,7 @@ using Norritia.WPF.Flow;
             // The stacking value is assigned after the node is added again, so the saved value
             // replaces whatever the add left in place.
             AddFlow.AddNodeInternal(node);
-			node.zm = zOrder;
+			node.ZIndex = zOrder;
 
 			AddFlow.SetHorizontalOffset(horizontalOffset);
 			AddFlow.SetVerticalOffset(verticalOffset);
@@ -175,7 +175,7 @@ using Norritia.WPF.Flow;
 			Code = Action.CaptionRemove;
 			Item = caption;
 			AddFlow = caption.AddFlow;
-			zOrder = caption.zm;
+			zOrder = caption.ZIndex;
 
             if (AddFlow != null)
             {
@@ -218,7 +218,7 @@ using Norritia.WPF.Flow;
 
 			// This is set after AddCaptionInternal so the saved stacking value wins over anything
 			// the add assigned.
-			caption.zm = zOrder; // restore zOrder
+			caption.ZIndex = zOrder; // restore zOrder
 
             AddFlow.SetHorizontalOffset(horizontalOffset); // restore horizontal scrollbar offset
             AddFlow.SetVerticalOffset(verticalOffset);   // restore vertical scrollbar offset
@@ -316,20 +316,21 @@ using Norritia.WPF.Flow;
 
 			savedBounds = oldBounds;
 
-			// Each endpoint of an attached link is recorded only while its flag (zo for the
-			// destination end, zn for the origin end) is false. A link whose origin and
+			// Each endpoint of an attached link is recorded only while it is not derived from the
+			// node (NoDefaultDstConnectionPoint for the destination end,
+			// NoDefaultOrgConnectionPoint for the origin end). A link whose origin and
 			// destination are both this node can add two points.
 			foreach (Link link in node.Links)
 			{
 				if (link.Dst == node)
 				{
-					if (!link.zo)
+					if (!link.NoDefaultDstConnectionPoint)
 						linkEndPoints.Add(link.Points[link.Points.Count - 1]);
 				}
 
 				if (link.Org == node)
 				{
-					if (!link.zn)
+					if (!link.NoDefaultOrgConnectionPoint)
                         linkEndPoints.Add(link.Points[0]);
 				}
 			}
@@ -367,13 +368,13 @@ using Norritia.WPF.Flow;
 			{
 				if (link.Dst == node)
 				{
-					if (!link.zo)
+					if (!link.NoDefaultDstConnectionPoint)
 						listCurrent.Add(link.Points[link.Points.Count - 1]);
 				}
 
 				if (link.Org == node)
 				{
-					if (!link.zn)
+					if (!link.NoDefaultOrgConnectionPoint)
 						listCurrent.Add(link.Points[0]);
 				}
 			}
@@ -391,7 +392,7 @@ using Norritia.WPF.Flow;
 
             if (node.IsSelected && node.adorner != null)
                 // Update adorners for port(s) anchored stuff 
-                node.adorner.pf(AddFlow);
+                node.adorner.Reposition(AddFlow);
 
             // Recompute the links
 			foreach (Link link in node.Links)
@@ -400,7 +401,7 @@ using Norritia.WPF.Flow;
 
 				if (link.IsSelected && link.LinkAdorner != null)
                 // Update adorners for middle points 
-					link.LinkAdorner.ng(node.AddFlow);
+					link.LinkAdorner.Reposition(node.AddFlow);
 			}
 
 			AddFlow.SetHorizontalOffset(horizontalOffset);
@@ -470,7 +471,7 @@ using Norritia.WPF.Flow;
 
             // Update adorners
             if (caption.IsSelected && caption.adorner != null)
-                caption.adorner.pf(AddFlow);
+                caption.adorner.Reposition(AddFlow);
 
             AddFlow.SetHorizontalOffset(horizontalOffset);
             AddFlow.SetVerticalOffset(verticalOffset);
@@ -1106,8 +1107,7 @@ using Norritia.WPF.Flow;
 
 
     /// <summary>
-    /// Swaps a stacking value read through dl with the saved one written through dn. Each call
-    /// reverses the one before.
+    /// Swaps the item's ZIndex with the saved one. Each call reverses the one before.
     /// </summary>
     internal class ItemZOrderTask : Task
     {
@@ -1118,7 +1118,7 @@ using Norritia.WPF.Flow;
             Code = Action.ZOrder;
             Item = item;
 
-            zOrder = Item.dl();
+            zOrder = Item.ZIndex;
         }
 
         public override void Redo()
@@ -1128,9 +1128,9 @@ using Norritia.WPF.Flow;
 
         public override void Undo()
         {
-            int id = Item.dl();
+            int id = Item.ZIndex;
 
-            Item.dn(zOrder);
+            Item.ZIndex = zOrder;
 
             zOrder = id;
         }

@@ -39,7 +39,7 @@ namespace AddFlow.Internals
             Vector direction = GetDirection(addFlow, true);
             if (!addFlow.CanDragScroll || direction.LengthSquared == 0)
             {
-                ca();
+                Stop();
                 return false;
             }
             if (this.tickHandler != handler)
@@ -64,7 +64,7 @@ namespace AddFlow.Internals
             Vector direction = GetDirection(addFlow, horizontal);
             if (direction.LengthSquared == 0)
             {
-                ca();
+                Stop();
                 return new Point(0, 0);
             }
             double h = addFlow.HorizontalOffset;
@@ -81,7 +81,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Stops auto scrolling
         /// </summary>
-        internal void ca()
+        internal void Stop()
         {
             this.timer.Stop();
             if (this.tickHandler != null)

@@ -128,7 +128,7 @@ namespace AddFlow.Internals
             if (isDone)
                 return;
             isDone = true;
-            addFlow.AutoScrollManager.ca();
+            addFlow.AutoScrollManager.Stop();
             if (this.IsMouseCaptured)
                 this.ReleaseMouseCapture();
             AdornerLayer al = AdornerLayer.GetAdornerLayer(addFlow);

@@ -26,7 +26,7 @@ namespace AddFlow.Internals
         {
             this.timer.Stop();
             if (this.adorner != null && this.contentItem != null && this.contentItem.IsEditing)
-                this.adorner.lb(this.contentItem, true);
+                this.adorner.EndEdit(this.contentItem, true);
         }
 
         /// <summary>
@@ -66,7 +66,7 @@ namespace AddFlow.Internals
             /// <summary>
             /// Tick of the delay: the item is edited if it is still selected and editable.
             /// </summary>
-            internal void zl(object sender, EventArgs e)
+            internal void OnTick(object sender, EventArgs e)
             {
                 this.owner.timer.Stop();
                 ContentItem item = this.owner.contentItem;

@@ -29,7 +29,7 @@ namespace AddFlow.Internals
             this.timer = new DispatcherTimer();
             // The edit starts only after this delay, about half a second.
             this.timer.Interval = TimeSpan.FromMilliseconds(510);
-            this.timer.Tick += new EventHandler(state.zl);
+            this.timer.Tick += new EventHandler(state.OnTick);
         }
 
         // State shared with the timer tick handler

@@ -91,14 +91,6 @@ namespace AddFlow.Internals
         }
 
         /// <summary>
-        /// RotatePoint, under the name Pin uses
-        /// </summary>
-        static internal Point jz(Point p, Point center, double angle)
-        {
-            return RotatePoint(p, center, angle);
-        }
-
-        /// <summary>
         /// Rotates every point of the collection in place (see RotatePoint)
         /// </summary>
         static internal void RotatePoints(PointCollection points, Point center, double angle)

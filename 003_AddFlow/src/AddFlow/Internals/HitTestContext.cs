@@ -12,7 +12,7 @@ namespace AddFlow.Internals
     /// </summary>
     internal class HitTestContext
     {
-        private AddFlow ui;
+        private AddFlow addFlow;
         /// <summary>
         /// By default only selectable items are hit-tested.
         /// </summary>
@@ -21,7 +21,7 @@ namespace AddFlow.Internals
 
         public HitTestContext(AddFlow addFlow)
         {
-            this.ui = addFlow;
+            this.addFlow = addFlow;
         }
 
         internal Item HitItem
@@ -41,9 +41,9 @@ namespace AddFlow.Internals
             this.hitTestMode = itemSet;
             this.hitItem = null;
             // Items are in stacking order, so the last one is on top.
-            for (int i = this.ui.Items.Count - 1; i >= 0; i--)
+            for (int i = this.addFlow.Items.Count - 1; i >= 0; i--)
             {
-                Item item = this.ui.Items[i];
+                Item item = this.addFlow.Items[i];
                 if (!item.IsHitTestVisible)
                     continue;
                 if (this.hitTestMode == ItemSet.SelectableItems && !item.IsSelectable)

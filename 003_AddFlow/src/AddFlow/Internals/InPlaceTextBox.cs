@@ -13,7 +13,7 @@ namespace AddFlow.Internals
     /// </summary>
     internal class InPlaceTextBox : TextBox
     {
-        private InPlaceTextboxAdorner addornerLayer;
+        private InPlaceTextboxAdorner textboxAdorner;
         private bool escapeWasPressed = false;
         private ContentItem contentItem;
 
@@ -22,14 +22,14 @@ namespace AddFlow.Internals
         /// <summary>
         /// If the item is not attached to a control, the box is left unplaced and unstyled.
         /// </summary>
-        internal InPlaceTextBox(InPlaceTextboxAdorner addornerLayer, ContentItem contentItem)
+        internal InPlaceTextBox(InPlaceTextboxAdorner textboxAdorner, ContentItem contentItem)
         {
             escapeWasPressed = false;
             this.ContentItem = contentItem;
-            this.addornerLayer = addornerLayer;
+            this.textboxAdorner = textboxAdorner;
 
-            AddFlow ui = this.ContentItem.AddFlow;
-            if (ui == null)
+            AddFlow flow = this.ContentItem.AddFlow;
+            if (flow == null)
                 return;
 
             Rect rect = this.ContentItem.Bounds;
@@ -40,7 +40,7 @@ namespace AddFlow.Internals
 
             // Only the position is scaled here; size is scaled later by the ScaleTransform.
             // Example: X 100 at zoom 2 gives Left 200, while Width 50 stays 50 and renders as 100.
-            double closestZoom = ui.Zoom;
+            double closestZoom = flow.Zoom;
             rect.X = rect.X * closestZoom;
             rect.Y = rect.Y * closestZoom;
 
@@ -126,7 +126,7 @@ namespace AddFlow.Internals
                 if (this.ContentItem != null && this.ContentItem.AddFlow != null)
                 {
                     // The false argument ends editing without taking the text.
-                    this.addornerLayer.lb(this.ContentItem, false);
+                    this.textboxAdorner.EndEdit(this.ContentItem, false);
                 }
             }
         }
@@ -138,7 +138,7 @@ namespace AddFlow.Internals
             // The true argument ends editing and keeps the text, unless Escape was pressed first.
             if (!this.escapeWasPressed && this.ContentItem != null && this.ContentItem.AddFlow != null)
             {
-                this.addornerLayer.lb(this.ContentItem, true);
+                this.textboxAdorner.EndEdit(this.ContentItem, true);
             }
         }
     }

@@ -9,7 +9,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Puts the text box over the item and gives it the focus.
         /// </summary>
-        private void la(ContentItem item)
+        private void ShowTextBox(ContentItem item)
         {
             this.textBox = new InPlaceTextBox(this, item);
             this.child.Children.Add(this.textBox);
@@ -22,7 +22,7 @@ namespace AddFlow.Internals
         /// change or refuse it; the item then takes it, as an undoable step. Without commit, or
         /// when refused, the item keeps its text and CancelEdit is raised.
         /// </summary>
-        internal void lb(ContentItem item, bool commit)
+        internal void EndEdit(ContentItem item, bool commit)
         {
             // The box losing the focus as it goes away calls this again.
             if (!item.IsEditing)

@@ -40,7 +40,7 @@ namespace AddFlow.Internals
         {
             // Waits for Loaded because the box needs the adorner in the visual tree before it is
             // built.
-            this.la(contentItem);
+            this.ShowTextBox(contentItem);
         }
 
         protected override int VisualChildrenCount

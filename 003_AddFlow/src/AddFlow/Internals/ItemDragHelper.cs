@@ -90,7 +90,7 @@ namespace AddFlow.Internals
                 return;
             addFlow.IsMoving = false;
             addFlow.TaskManager.EndAction();
-            addFlow.AutoScrollManager.ca();
+            addFlow.AutoScrollManager.Stop();
             // The pins, not shown during the move, are shown again at their new place.
             foreach (ContentItem item in addFlow.SelectedItems.OfType<ContentItem>())
             {

@@ -19,7 +19,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Builds one stretch handle on each point of the link.
         /// </summary>
-        private void nf(AddFlow flow)
+        private void CreateHandles(AddFlow flow)
         {
             this.listThumbs = new List<Thumb>();
             if (this.currentLink.Points == null)
@@ -44,7 +44,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Returns the centre of a handle, in diagram coordinates
         /// </summary>
-        private Point nk(Thumb thumb)
+        private Point HandleCenter(Thumb thumb)
         {
             return new Point(Canvas.GetLeft(thumb) + thumb.Width / 2, Canvas.GetTop(thumb) + thumb.Height / 2);
         }
@@ -67,7 +67,7 @@ namespace AddFlow.Internals
                     thumb.DragCompleted -= this.HandleEndStretch;
                     this.adornerCanvas.Children.Remove(thumb);
                 }
-                nf(flow);
+                CreateHandles(flow);
                 return;
             }
             for (int i = 0; i < points.Count; i++)
@@ -79,19 +79,11 @@ namespace AddFlow.Internals
         }
 
         /// <summary>
-        /// Reposition, under the name the undo steps use
-        /// </summary>
-        internal void ng(AddFlow flow)
-        {
-            Reposition(flow);
-        }
-
-        /// <summary>
         /// Begins a stretch from a handle: an end handle moves an end of the link (which may then
         /// go to another node), another handle moves a point. The stretch takes place when the
         /// control and the link allow it and no SelectedLinkStretching handler cancels it.
         /// </summary>
-        private void no(AddFlow flow, Thumb thumb)
+        private void BeginStretch(AddFlow flow, Thumb thumb)
         {
             Link link = this.currentLink;
             this.handleIndex = this.listThumbs.IndexOf(thumb);
@@ -126,7 +118,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Moves the dragged point to p, keeping the segments of the line style aligned.
         /// </summary>
-        private void np(AddFlow flow, Point p)
+        private void StretchTo(AddFlow flow, Point p)
         {
             // Kept for the auto-scroll ticks, which move the point on from the last one.
             this.beginStretchPoint = p;
@@ -170,9 +162,9 @@ namespace AddFlow.Internals
         /// nearly in line with its neighbours (within RemovePointDistance) is removed. The route is
         /// then worked out again, which brings an end that has to stay on its node back to it.
         /// </summary>
-        private void nq(AddFlow flow, Thumb thumb)
+        private void EndStretch(AddFlow flow, Thumb thumb)
         {
-            flow.AutoScrollManager.ca();
+            flow.AutoScrollManager.Stop();
             if (!this.isStretching)
             {
                 this.stretchHandle = StretchHandle.None;

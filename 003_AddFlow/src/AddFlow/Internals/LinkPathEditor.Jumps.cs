@@ -57,7 +57,7 @@ namespace AddFlow.Internals
             foreach (object o in this.pointList)
             {
                 JoinPoint joinPoint = (JoinPoint)o;
-                if (joinPoint.lt())
+                if (joinPoint.IsEnd())
                 {
                     active.Remove(joinPoint.Segment);
                     continue;
@@ -114,7 +114,7 @@ namespace AddFlow.Internals
             /// <summary>
             /// True when the point starts its segment
             /// </summary>
-            internal bool ls()
+            internal bool IsStart()
             {
                 return this.kind == PointKind.Start;
             }
@@ -122,7 +122,7 @@ namespace AddFlow.Internals
             /// <summary>
             /// True when the point ends its segment
             /// </summary>
-            internal bool lt()
+            internal bool IsEnd()
             {
                 return this.kind == PointKind.End;
             }
@@ -130,7 +130,7 @@ namespace AddFlow.Internals
             /// <summary>
             /// Returns the other end of the point's segment
             /// </summary>
-            internal Point lr()
+            internal Point OtherEnd()
             {
                 return this.Segment.P1 == this.Point ? this.Segment.P2 : this.Segment.P1;
             }

@@ -83,11 +83,11 @@ namespace AddFlow.Internals
                 // Coordinates are cut to whole numbers for display only.
                 String coords = (int)this.Point.X + ResourceStrings.fi(786) + (int)this.Point.Y;
                 String line;
-                if (this.ls())
+                if (this.IsStart())
                 {
                     line = ResourceStrings.fi(789) + coords + ResourceStrings.fi(794) + this.Segment.ToString();
                 }
-                else if (this.lt())
+                else if (this.IsEnd())
                 {
                     line = ResourceStrings.fi(797) + coords + ResourceStrings.fi(794) + this.Segment.ToString();
                 }
@@ -230,8 +230,8 @@ namespace AddFlow.Internals
                     return 1;
                 if (joinPoint1.Segment != null && joinPoint2.Segment != null)
                 {
-                    Point other1 = joinPoint1.lr();
-                    Point other2 = joinPoint2.lr();
+                    Point other1 = joinPoint1.OtherEnd();
+                    Point other2 = joinPoint2.OtherEnd();
                     if (other1.Y < other2.Y)
                         return -1;
                     if (other1.Y > other2.Y)
@@ -265,7 +265,7 @@ namespace AddFlow.Internals
             int i = descendants.Add(this.adornerCanvas);
 
             this.currentLink = link;
-            this.nf(this.parentFlow);
+            this.CreateHandles(this.parentFlow);
 
             this.Unloaded += new RoutedEventHandler(this.LinkAdorner_Unloaded);
         }
@@ -310,20 +310,20 @@ namespace AddFlow.Internals
             this.parentFlow.IsStretching = true;
 
             Thumb thumb = sender as Thumb;
-            Point p = this.nk(thumb);
+            Point p = this.HandleCenter(thumb);
             // The start point is snapped too, so auto-scroll offsets are added to a grid point.
             if (this.parentFlow.GridSnap)
             {
                 p = this.parentFlow.SnapToGrid(p);
             }
             this.beginStretchPoint = p;
-            this.no(this.parentFlow, thumb);
+            this.BeginStretch(this.parentFlow, thumb);
         }
 
         private void HandleStretch(object sender, DragDeltaEventArgs args)
         {
             Thumb thumb = sender as Thumb;
-            Point p = this.nk(thumb);
+            Point p = this.HandleCenter(thumb);
             // The drag change is added to the handle position each time, not summed up since the
             // drag began.
             p.X += args.HorizontalChange;
@@ -338,7 +338,7 @@ namespace AddFlow.Internals
             if (!this.parentFlow.AutoScrollManager.TryAutoScroll(this.parentFlow,
                     new EventHandler(this.TimerScrollOnTick)))
             {
-                this.np(this.parentFlow, p);
+                this.StretchTo(this.parentFlow, p);
             }
         }
 
@@ -349,7 +349,7 @@ namespace AddFlow.Internals
             this.parentFlow.IsStretching = false;
 
             Thumb thumb = sender as Thumb;
-            this.nq(this.parentFlow, thumb); 
+            this.EndStretch(this.parentFlow, thumb); 
         }
 
         private void TimerScrollOnTick(object sender, EventArgs args)
@@ -361,12 +361,12 @@ namespace AddFlow.Internals
                 // The link is moved to the stretch start point plus the scroll offset.
                 Point p = new Point(beginStretchPoint.X + autoScroll.X, beginStretchPoint.Y + autoScroll.Y);
 
-                this.np(this.parentFlow, p);
+                this.StretchTo(this.parentFlow, p);
             }
             else
             {
                 // Stops the scroll timer once stretching is over.
-                this.parentFlow.AutoScrollManager.ca();
+                this.parentFlow.AutoScrollManager.Stop();
             }
         }
 

@@ -41,7 +41,7 @@ namespace AddFlow.Internals
         /// Builds the handles: eight resize handles when the item can be resized, and a rotation
         /// handle above it when it can be rotated.
         /// </summary>
-        private void pe(AddFlow flow)
+        private void CreateHandles(AddFlow flow)
         {
             thumbs = new List<Thumb>();
             if (ContentItem.IsXSizeable || ContentItem.IsYSizeable)
@@ -82,7 +82,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Returns the centre of a handle, in diagram coordinates
         /// </summary>
-        private Point ph(Thumb thumb)
+        private Point HandleCenter(Thumb thumb)
         {
             return new Point(Canvas.GetLeft(thumb) + thumb.Width / 2, Canvas.GetTop(thumb) + thumb.Height / 2);
         }
@@ -117,14 +117,6 @@ namespace AddFlow.Internals
         }
 
         /// <summary>
-        /// Reposition, under the name the undo steps use
-        /// </summary>
-        internal void pf(AddFlow flow)
-        {
-            Reposition(flow);
-        }
-
-        /// <summary>
         /// Shows the pins of the node, from which links are drawn
         /// </summary>
         private void ShowPins(AddFlow flow)
@@ -150,12 +142,12 @@ namespace AddFlow.Internals
         #region Resize
 
         /// <summary>
-        /// Begins a resize. flag is set when a SelectedItemsLayouting handler cancels it.
+        /// Begins a resize. isCancelled is set when a SelectedItemsLayouting handler cancels it.
         /// </summary>
-        private void oy(AddFlow flow, Point point)
+        private void BeginResize(AddFlow flow, Point point)
         {
-            flag = flow.ConfirmSelectedItemsLayout();
-            if (flag)
+            isCancelled = flow.ConfirmSelectedItemsLayout();
+            if (isCancelled)
                 return;
             ContentItem.StartBounds = ContentItem.Bounds;
             startPosition = point;
@@ -167,12 +159,12 @@ namespace AddFlow.Internals
         /// where it was when the resize began. Only the axes the item allows change, and the
         /// bounds stay in the positive area.
         /// </summary>
-        private void pa(AddFlow flow, Point point, HandleIndex handle)
+        private void ResizeTo(AddFlow flow, Point point, HandleIndex handle)
         {
             // Kept for the auto-scroll ticks, which resize from the last point.
             mousePosition = point;
             int h = (int)handle;
-            if (flag || h < 0 || h >= HandlePositions.Length)
+            if (isCancelled || h < 0 || h >= HandlePositions.Length)
                 return;
 
             Rect start = ContentItem.StartBounds;
@@ -200,12 +192,12 @@ namespace AddFlow.Internals
         /// <summary>
         /// Ends a resize
         /// </summary>
-        private void oz(AddFlow flow)
+        private void EndResize(AddFlow flow)
         {
-            if (!flag)
+            if (!isCancelled)
                 flow.TaskManager.EndAction();
-            flag = false;
-            flow.AutoScrollManager.ca();
+            isCancelled = false;
+            flow.AutoScrollManager.Stop();
             Reposition(flow);
             ShowPins(flow);
             flow.jumpsDirty = true;
@@ -218,13 +210,13 @@ namespace AddFlow.Internals
         #region Rotation
 
         /// <summary>
-        /// Begins a rotation from mousePosition. flag is set when a SelectedItemsRotating handler
+        /// Begins a rotation from mousePosition. isCancelled is set when a SelectedItemsRotating handler
         /// cancels it.
         /// </summary>
-        private void pb(AddFlow flow)
+        private void BeginRotate(AddFlow flow)
         {
-            flag = flow.ConfirmSelectedItemsRotate();
-            if (flag)
+            isCancelled = flow.ConfirmSelectedItemsRotate();
+            if (isCancelled)
                 return;
             startPosition = mousePosition;
             startAngle = ContentItem.RotationAngle;
@@ -235,9 +227,9 @@ namespace AddFlow.Internals
         /// Turns the item around its centre by the angle the mouse has turned since the rotation
         /// began.
         /// </summary>
-        private void pc(AddFlow flow, Point point)
+        private void RotateTo(AddFlow flow, Point point)
         {
-            if (flag)
+            if (isCancelled)
                 return;
             Point center = GeometryPointExtractor.GetCenter(ContentItem.Bounds);
             double a0 = Math.Atan2(startPosition.Y - center.Y, startPosition.X - center.X);
@@ -251,11 +243,11 @@ namespace AddFlow.Internals
         /// <summary>
         /// Ends a rotation
         /// </summary>
-        private void pd(AddFlow flow)
+        private void EndRotate(AddFlow flow)
         {
-            if (!flag)
+            if (!isCancelled)
                 flow.TaskManager.EndAction();
-            flag = false;
+            isCancelled = false;
             Reposition(flow);
             ShowPins(flow);
             flow.jumpsDirty = true;

@@ -78,7 +78,7 @@ namespace AddFlow.Internals
         /// <summary>
         /// Set and cleared by code not shown in this file.
         /// </summary>
-        private bool flag;
+        private bool isCancelled;
         private ContentItem contentItem;
 
         #endregion
@@ -99,7 +99,7 @@ namespace AddFlow.Internals
             visuals.Add(canvas);
 
             this.ContentItem = item;
-            pe(addFlow);
+            CreateHandles(addFlow);
             // Detaching the drag handlers on unload keeps the thumbs from holding this adorner
             // alive through their events.
             Unloaded += this.NodeAdorner_Unloaded;
@@ -200,8 +200,8 @@ namespace AddFlow.Internals
                             addFlow.HideNodeAdorner();
                         }
                         var thumb = sender as Thumb;
-                        Point point = ph(thumb);
-                        oy(addFlow, point);
+                        Point point = HandleCenter(thumb);
+                        BeginResize(addFlow, point);
                     }
                 }
             }
@@ -221,7 +221,7 @@ namespace AddFlow.Internals
                 {
                     if (addFlow.CanSizeItems)
                     {
-                        var point = ph(thumb);
+                        var point = HandleCenter(thumb);
                         // The change is added to the handle's own position rather than to the
                         // mouse position, so the handle moves by exactly the drag amount.
                         point.X += e.HorizontalChange;
@@ -238,7 +238,7 @@ namespace AddFlow.Internals
                         // the resize would be applied twice for one move.
                         if (!addFlow.AutoScrollManager.TryAutoScroll(addFlow, this.TimerScrollOnTick))
                         {
-                            pa(addFlow, point, (HandleIndex)thumbs.IndexOf(thumb));
+                            ResizeTo(addFlow, point, (HandleIndex)thumbs.IndexOf(thumb));
                         }
 
                         // Stored even while scrolling so the tick can add its scroll offset to the
@@ -259,7 +259,7 @@ namespace AddFlow.Internals
                 {
                     if (addFlow.CanSizeItems)
                     {
-                        oz(addFlow);
+                        EndResize(addFlow);
                         addFlow.IsResizing = false;
                     }
                 }
@@ -279,11 +279,11 @@ namespace AddFlow.Internals
             {
                 Point delta = addFlow.AutoScrollManager.GetScrollDelta(addFlow, true);
                 var point = new Point(mousePosition.X + delta.X, mousePosition.Y + delta.Y);
-                pa(addFlow, point, (HandleIndex)thumbs.IndexOf(currentThumb));
+                ResizeTo(addFlow, point, (HandleIndex)thumbs.IndexOf(currentThumb));
             }
             else
             {
-                addFlow.AutoScrollManager.ca();
+                addFlow.AutoScrollManager.Stop();
             }
         }
 
@@ -310,7 +310,7 @@ namespace AddFlow.Internals
                         // The starting mouse position is kept before pb runs, relative to the same
                         // canvas as the positions read during the drag.
                         this.mousePosition = Mouse.GetPosition(canvas);
-                        pb(addFlow);
+                        BeginRotate(addFlow);
                     }
                 }
             }
@@ -326,7 +326,7 @@ namespace AddFlow.Internals
                     {
                         var currentPosition = Mouse.GetPosition(canvas);
                         mousePosition = currentPosition;
-                        pc(addFlow, currentPosition);
+                        RotateTo(addFlow, currentPosition);
                     }
                 }
             }
@@ -343,7 +343,7 @@ namespace AddFlow.Internals
                     {
                         // IsRotating is cleared before pd runs, so pd sees rotation as finished.
                         addFlow.IsRotating = false;
-                        pd(addFlow);
+                        EndRotate(addFlow);
                     }
                 }
             }

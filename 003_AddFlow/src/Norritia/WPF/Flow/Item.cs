@@ -187,31 +187,6 @@ namespace Norritia.WPF.Flow
         }
 
         /// <summary>
-        /// The stacking position (ZIndex) under the name the undo steps use
-        /// </summary>
-        internal int zm
-        {
-            get { return ZIndex; }
-            set { ZIndex = value; }
-        }
-
-        /// <summary>
-        /// Reads the stacking position (ZIndex), for ItemZOrderTask
-        /// </summary>
-        internal int dl()
-        {
-            return ZIndex;
-        }
-
-        /// <summary>
-        /// Sets the stacking position (ZIndex), for ItemZOrderTask
-        /// </summary>
-        internal void dn(int zIndex)
-        {
-            ZIndex = zIndex;
-        }
-
-        /// <summary>
         /// Set when the item has to be drawn again at the next measure of the control
         /// </summary>
         internal bool NeedsRender

@@ -615,15 +615,6 @@ namespace Norritia.WPF.Flow
                     (Dst.InConnectionMode == ConnectionMode.LinkDecision && !IsAdjustDst));
             }
         }
-        /// <summary>
-        /// True when the destination end is derived from the node (NoDefaultDstConnectionPoint):
-        /// the undo steps of a node then need not keep it
-        /// </summary>
-        internal bool zo { get { return NoDefaultDstConnectionPoint; } }
-        /// <summary>
-        /// The same for the origin end (NoDefaultOrgConnectionPoint)
-        /// </summary>
-        internal bool zn { get { return NoDefaultOrgConnectionPoint; } }
         internal bool IsFirstSegmentHorizontal
         {
             get { return m_blnFirstSegmentHorizontal; }
