@@ -147,7 +147,7 @@ namespace Norritia.WPF.Flow
             }
 
             // Dragging with the left button from an Out pin starts a new link through a
-            // LinkAdorner2 on the control's adorner layer.
+            // LinkDrawAdorner on the control's adorner layer.
             if (e.LeftButton == MouseButtonState.Pressed)
             {
                 AddFlow graph = this.Node.AddFlow;
@@ -157,7 +157,7 @@ namespace Norritia.WPF.Flow
                     AdornerLayer adornerLayer = AdornerLayer.GetAdornerLayer(graph);
                     if (adornerLayer != null)
                     {
-                        global::AddFlow.Internals.LinkAdorner2 creatingLinkAdorner = new global::AddFlow.Internals.LinkAdorner2(graph, this.Node, this);
+                        global::AddFlow.Internals.LinkDrawAdorner creatingLinkAdorner = new global::AddFlow.Internals.LinkDrawAdorner(graph, this.Node, this);
                         if (creatingLinkAdorner != null)
                         {
                             adornerLayer.Add(creatingLinkAdorner);
@@ -254,7 +254,7 @@ namespace Norritia.WPF.Flow
             var x = R.Left + R.Width / 100.0 * Position.X;
             var y = R.Top + R.Height / 100.0 * Position.Y;
             var location = new Point(x, y);
-            location = global::AddFlow.Internals.GeometryPointExtractor.jz(location, R2, rotAngle);
+            location = global::AddFlow.Internals.GeometryPointExtractor.RotatePoint(location, R2, rotAngle);
             return location;
         }
 

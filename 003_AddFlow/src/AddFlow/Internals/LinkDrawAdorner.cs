@@ -15,7 +15,7 @@ namespace AddFlow.Internals
     /// released over another node (on one of its In pins, or anywhere on it) the link is created
     /// between the two nodes if the control allows it.
     /// </summary>
-    internal class LinkAdorner2 : Adorner
+    internal class LinkDrawAdorner : Adorner
     {
         private AddFlow addFlow;
         private Node org;
@@ -26,7 +26,7 @@ namespace AddFlow.Internals
         private VisualCollection visuals;
         private bool isDone;
 
-        internal LinkAdorner2(AddFlow addFlow, Node org, Pin pin)
+        internal LinkDrawAdorner(AddFlow addFlow, Node org, Pin pin)
             : base(addFlow)
         {
             this.addFlow = addFlow;
