@@ -34,8 +34,8 @@ namespace AddFlow.Internals
                 addFlow.IsMoving = true;
                 addFlow.TaskManager.StartAction(Action.ItemLayout);
                 // The pins stay hidden until the move ends.
-                if (addFlow.nodeAdorner != null)
-                    addFlow.HideNodeAdorner();
+                if (addFlow.pinAdorner != null)
+                    addFlow.HidePinAdorner();
             }
 
             ContentItem[] contentItems = addFlow.SelectedItems.OfType<ContentItem>().ToArray();

@@ -124,9 +124,9 @@ namespace AddFlow.Internals
             Node node = ContentItem as Node;
             if (node == null || !node.IsSelected || !flow.CanDrawLink)
                 return;
-            if (flow.nodeAdorner != null)
-                flow.HideNodeAdorner();
-            flow.ShowNodeAdorner(node);
+            if (flow.pinAdorner != null)
+                flow.HidePinAdorner();
+            flow.ShowPinAdorner(node);
         }
 
         internal void ShowAdorner()

@@ -195,9 +195,9 @@ namespace AddFlow.Internals
                     if (addFlow.CanSizeItems)
                     {
                         addFlow.IsResizing = true;
-                        if (addFlow.nodeAdorner != null)
+                        if (addFlow.pinAdorner != null)
                         {
-                            addFlow.HideNodeAdorner();
+                            addFlow.HidePinAdorner();
                         }
                         var thumb = sender as Thumb;
                         Point point = HandleCenter(thumb);
@@ -303,9 +303,9 @@ namespace AddFlow.Internals
                     if (addFlow.CanRotateNode)
                     {
                         addFlow.IsRotating = true;
-                        if (addFlow.nodeAdorner != null)
+                        if (addFlow.pinAdorner != null)
                         {
-                            addFlow.HideNodeAdorner();
+                            addFlow.HidePinAdorner();
                         }
                         // The starting mouse position is kept before pb runs, relative to the same
                         // canvas as the positions read during the drag.

@@ -109,7 +109,7 @@ namespace Norritia.WPF.Flow
         internal Point scrollOwnerMousePoint;
         private Brush gridBrush;
         private PressTarget pressTarget;
-        internal PinAdorner nodeAdorner;
+        internal PinAdorner pinAdorner;
         internal EditTimer inPlaceEditor;
         private ContentItem pressedNode;
         private TranslateTransform offsetTransform;
@@ -3349,28 +3349,28 @@ namespace Norritia.WPF.Flow
             dc.DrawRectangle(this.gridBrush, null, rect);
         }
         /// <summary>
-        /// Create a node adorner.
+        /// Create the adorner that shows the pins of a node.
         /// </summary>
         /// <param name="item"></param>
-        internal void ShowNodeAdorner(Node item)
+        internal void ShowPinAdorner(Node item)
         {
             AdornerLayer myAdornerLayer = AdornerLayer.GetAdornerLayer(this);
             if (myAdornerLayer != null)
             {
-                this.nodeAdorner = new PinAdorner(this, item);
-                myAdornerLayer.Add(this.nodeAdorner);
+                this.pinAdorner = new PinAdorner(this, item);
+                myAdornerLayer.Add(this.pinAdorner);
             }
         }
         /// <summary>
-        /// Remove node adorner.
+        /// Remove the pin adorner.
         /// </summary>
-        internal void HideNodeAdorner()
+        internal void HidePinAdorner()
         {
             AdornerLayer myAdornerLayer = AdornerLayer.GetAdornerLayer(this);
             if (myAdornerLayer != null)
             {
-                myAdornerLayer.Remove(this.nodeAdorner);
-                this.nodeAdorner = null;
+                myAdornerLayer.Remove(this.pinAdorner);
+                this.pinAdorner = null;
             }
         }
         internal void ComputePinBounds(Node n)

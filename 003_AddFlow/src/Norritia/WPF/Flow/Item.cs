@@ -329,8 +329,8 @@ namespace Norritia.WPF.Flow
             if (flow == null)
                 return;
             DetachAdorner(flow);
-            if (flow.nodeAdorner != null && flow.nodeAdorner.Node == this)
-                flow.HideNodeAdorner();
+            if (flow.pinAdorner != null && flow.pinAdorner.Node == this)
+                flow.HidePinAdorner();
         }
 
         /// <summary>
