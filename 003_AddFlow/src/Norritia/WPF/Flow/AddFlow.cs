@@ -1931,11 +1931,11 @@ namespace Norritia.WPF.Flow
             // or rotate is running, so dragging does not pay for the crossing calculation on every
             // mouse move. The flag is cleared first, so the calculation runs once for each time
             // the flag is set.
-            bool hideLinkJumps = CanShowJumps && jumpsDirty && !IsInteractionActive();
-            if (hideLinkJumps)
+            bool updateLinkJumps = CanShowJumps && jumpsDirty && !IsInteractionActive();
+            if (updateLinkJumps)
             {
                 jumpsDirty = false;
-                // remove jumps in all links
+                // recompute the jumps of all links
                 IEnumerable<Link> links = Items.OfType<Link>();
                 this.linkJumpCalculator.UpdateJumps(links);
             }
@@ -1960,7 +1960,7 @@ namespace Norritia.WPF.Flow
                 return;
             }
             // display all items
-            bool hideLinkJumps = CanShowJumps && jumpsDirty && !IsInteractionActive();
+            bool updateLinkJumps = CanShowJumps && jumpsDirty && !IsInteractionActive();
             // Only items flagged NeedsRender are redrawn. Each flag is cleared before Render is
             // called.
             IEnumerable<Item> filter = Items.OfType<Item>().Where(e => e.NeedsRender);
@@ -1972,7 +1972,7 @@ namespace Norritia.WPF.Flow
                 {
                     // When jumps have just been recomputed, every link that crosses a redrawn link
                     // is drawn again as well, because its jump markers depend on that crossing.
-                    if (hideLinkJumps)
+                    if (updateLinkJumps)
                     {
                         Link link = item as Link;
                         if (link.SegmentCrossings != null)
