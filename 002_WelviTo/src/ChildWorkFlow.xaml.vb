@@ -16,11 +16,11 @@ Partial Public Class ChildWorkFlow
     ''' </summary>
     Public TP As Integer '只直接工作流（=1）显示流程表单、流程附件
     ''' <summary>
-    ''' What a node's settings choose from: T the template's fields, L the templates a 传递 node
-    ''' hands off to, U the enabled users, D the departments, F what a step may edit
+    ''' What a node's settings choose from: the template's fields, the templates a 传递 node
+    ''' hands off to, the enabled users, the departments and what a step may edit
     ''' (WorkFlowEntry.EditFields).
     ''' </summary>
-    Private T, L, U, D, F As System.Data.Wpf.Sqlite.DataTable
+    Private TemplateFields, HandOffTemplates, EnabledUsers, Depts, EditableFields As System.Data.Wpf.Sqlite.DataTable
     ''' <summary>
     ''' The entries of the workflow text in their stored order, and the entry of each node and link
     ''' shown. Entries that are neither, or links whose ends are not found, are kept unshown.
@@ -58,8 +58,8 @@ Partial Public Class ChildWorkFlow
             C1MessageBox.Show(Application.Current.Resources("C_Report091"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Exit Sub
         End If
-        T = Rs(2) : L = Rs(3) : U = Rs(4) : D = Rs(5) : F = Rs(6)
-        For Each R As DataRow In L.Rows
+        TemplateFields = Rs(2) : HandOffTemplates = Rs(3) : EnabledUsers = Rs(4) : Depts = Rs(5) : EditableFields = Rs(6)
+        For Each R As DataRow In HandOffTemplates.Rows
             CB_RID.Items.Add(New ComboBoxItem With {.Tag = Convert.ToString(R(0)), .Content = Convert.ToString(R(1))})
         Next
         Dim FW As String = If(Rs(0).Rows.Count > 0, Convert.ToString(Rs(0).Rows(0)(0)), "")
@@ -107,10 +107,10 @@ Partial Public Class ChildWorkFlow
         Pick(CB_NT, E.GetSetting(0)) : Pick(CB_HT, E.GetSetting(10)) : Pick(CB_EM, Right(E.GetSetting(13), 2))
         ShowWho(E.GetSetting(12))
         ShowKind()
-        Fill(LB_EF, F, E.GetSetting(2), "全部")
+        Fill(LB_EF, EditableFields, E.GetSetting(2), "全部")
         Pick(CB_RID, E.GetSetting(2))
         T_NNF.Text = E.GetSetting(1)
-        Fill(LB_DP, T, E.GetSetting(6))
+        Fill(LB_DP, TemplateFields, E.GetSetting(6))
         C_Undo.IsChecked = Flag(E.GetSetting(7)) : C_Back.IsChecked = Flag(E.GetSetting(8)) : C_Redo.IsChecked = Flag(E.GetSetting(9))
         C_Mail.IsChecked = Flag(E.GetSetting(15)) : C_SMS.IsChecked = Flag(E.GetSetting(17)) : C_JK.IsChecked = Flag(E.GetSetting(18))
         T_VD.Text = E.GetSetting(16)
@@ -125,7 +125,7 @@ Partial Public Class ChildWorkFlow
     Private Sub KeepNode()
         If Cur Is Nothing Then Exit Sub
         Dim Kind As String = Choice(CB_HT, Cur.GetSetting(10)), EF As String = Ticked(LB_EF, "")
-        If InStr("," & EF & ",", ",全部,") > 0 Then EF = Join(Split(EF, ",").Where(Function(X) Not T.Rows.Any(Function(R) Convert.ToString(R(0)) = X)).ToArray(), ",")
+        If InStr("," & EF & ",", ",全部,") > 0 Then EF = Join(Split(EF, ",").Where(Function(X) Not TemplateFields.Rows.Any(Function(R) Convert.ToString(R(0)) = X)).ToArray(), ",")
         Cur.SetSetting(0, Choice(CB_NT, Cur.GetSetting(0)))
         Cur.SetSetting(1, Clean(T_NNF.Text).Replace("=", ""))
         Cur.SetSetting(2, If(Cur.GetSetting(0) = "传递", Choice(CB_RID, Cur.GetSetting(2)), EF))
@@ -145,9 +145,9 @@ Partial Public Class ChildWorkFlow
     Private Sub ShowWho(ByVal Value As String)
         Dim Kind As String = Choice(CB_HT, ""), Rows As DataTable = Nothing
         Select Case Kind
-            Case "人员" : Rows = U
-            Case "部门" : Rows = D
-            Case "字段" : Rows = T
+            Case "人员" : Rows = EnabledUsers
+            Case "部门" : Rows = Depts
+            Case "字段" : Rows = TemplateFields
         End Select
         Fill(LB_HV, Rows, Value)
         LB_HV.Visibility = If(Rows Is Nothing, Visibility.Collapsed, Visibility.Visible)
