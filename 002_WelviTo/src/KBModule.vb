@@ -615,56 +615,56 @@ Public Module KBModule
         If VarName <> "" Then Return Text.Replace(VarName, Value & "")
         If Text.IndexOf("#"c) < 0 Then Return Text
         Dim V As New Dictionary(Of String, String)
-        V("#当前日期") = Q(Format(Now, "yyyy-MM-dd"))
-        V("#当前日期时间") = Q(Format(Now, "yyyy-MM-dd HH:mm:ss"))
+        V("#当前日期") = SqlLiteral(Format(Now, "yyyy-MM-dd"))
+        V("#当前日期时间") = SqlLiteral(Format(Now, "yyyy-MM-dd HH:mm:ss"))
         V("#本年天数") = If(Date.IsLeapYear(Now.Year), 366, 365).ToString
         V("#本月天数") = Date.DaysInMonth(Now.Year, Now.Month).ToString
-        V("#唯一GUID") = Q(Guid.NewGuid.ToString)
+        V("#唯一GUID") = SqlLiteral(Guid.NewGuid.ToString)
         Dim U As DataRow = Nothing
         If AUID <> "" AndAlso AUID <> UUID Then
             Dim Dt As DataTable = Query("SELECT U.UUID,U.USERNAME,U.LOGINNAME,U.USERMOBILE,U.USEREMAIL,U.CUSTOMTEXT1,U.CUSTOMTEXT2,U.CUSTOMTEXT3,U.CUSTOMTEXT4,U.CUSTOMTEXT5,U.CUSTOMINT1,U.CUSTOMINT2,U.CUSTOMDATE1,U.CUSTOMDATE2,D.DID,D.DEPTNAME,D.PID,D.DEPTCUSTOMTEXT1,D.DEPTCUSTOMTEXT2,D.DEPTCUSTOMTEXT3 FROM SYS_USER U INNER JOIN SYS_DEPT D ON D.DID=U.DID WHERE U.UUID=@UUID", "@UUID", AUID)
             If Dt IsNot Nothing AndAlso Dt.Rows.Count > 0 Then U = Dt.Rows(0)
         End If
         If U Is Nothing Then
-            V("#当前用户ID") = Q(UUID)
-            V("#当前用户姓名") = Q(UserName)
-            V("#当前用户账户") = Q(UserLogin)
-            V("#当前用户手机") = Q(UserMobile)
-            V("#当前用户邮件") = Q(UserMail)
-            V("#当前用户部门") = Q(UserDeptName)
-            V("#当前用户部门ID") = Q(UserDeptID)
-            V("#当前用户上级部门ID") = Q(SuperDeptID)
-            V("#当前用户自定义字符1") = Q(UserCustomText1)
-            V("#当前用户自定义字符2") = Q(UserCustomText2)
-            V("#当前用户自定义字符3") = Q(UserCustomText3)
-            V("#当前用户自定义字符4") = Q(UserCustomText4)
-            V("#当前用户自定义字符5") = Q(UserCustomText5)
+            V("#当前用户ID") = SqlLiteral(UUID)
+            V("#当前用户姓名") = SqlLiteral(UserName)
+            V("#当前用户账户") = SqlLiteral(UserLogin)
+            V("#当前用户手机") = SqlLiteral(UserMobile)
+            V("#当前用户邮件") = SqlLiteral(UserMail)
+            V("#当前用户部门") = SqlLiteral(UserDeptName)
+            V("#当前用户部门ID") = SqlLiteral(UserDeptID)
+            V("#当前用户上级部门ID") = SqlLiteral(SuperDeptID)
+            V("#当前用户自定义字符1") = SqlLiteral(UserCustomText1)
+            V("#当前用户自定义字符2") = SqlLiteral(UserCustomText2)
+            V("#当前用户自定义字符3") = SqlLiteral(UserCustomText3)
+            V("#当前用户自定义字符4") = SqlLiteral(UserCustomText4)
+            V("#当前用户自定义字符5") = SqlLiteral(UserCustomText5)
             V("#当前用户自定义数值1") = UserCustomInt1.ToString
             V("#当前用户自定义数值2") = UserCustomInt2.ToString
-            V("#当前用户自定义日期1") = Q(Format(UserCustomDate1, "yyyy-MM-dd"))
-            V("#当前用户自定义日期2") = Q(Format(UserCustomDate2, "yyyy-MM-dd"))
-            V("#当前部门自定义字符1") = Q(DeptCustomText1)
-            V("#当前部门自定义字符2") = Q(DeptCustomText2)
-            V("#当前部门自定义字符3") = Q(DeptCustomText3)
+            V("#当前用户自定义日期1") = SqlLiteral(Format(UserCustomDate1, "yyyy-MM-dd"))
+            V("#当前用户自定义日期2") = SqlLiteral(Format(UserCustomDate2, "yyyy-MM-dd"))
+            V("#当前部门自定义字符1") = SqlLiteral(DeptCustomText1)
+            V("#当前部门自定义字符2") = SqlLiteral(DeptCustomText2)
+            V("#当前部门自定义字符3") = SqlLiteral(DeptCustomText3)
         Else
-            V("#当前用户ID") = Q(CellText(U("UUID")))
-            V("#当前用户姓名") = Q(CellText(U("USERNAME")))
-            V("#当前用户账户") = Q(CellText(U("LOGINNAME")))
-            V("#当前用户手机") = Q(CellText(U("USERMOBILE")))
-            V("#当前用户邮件") = Q(CellText(U("USEREMAIL")))
-            V("#当前用户部门") = Q(CellText(U("DEPTNAME")))
-            V("#当前用户部门ID") = Q(CellText(U("DID")))
-            V("#当前用户上级部门ID") = Q(CellText(U("PID")))
+            V("#当前用户ID") = SqlLiteral(CellText(U("UUID")))
+            V("#当前用户姓名") = SqlLiteral(CellText(U("USERNAME")))
+            V("#当前用户账户") = SqlLiteral(CellText(U("LOGINNAME")))
+            V("#当前用户手机") = SqlLiteral(CellText(U("USERMOBILE")))
+            V("#当前用户邮件") = SqlLiteral(CellText(U("USEREMAIL")))
+            V("#当前用户部门") = SqlLiteral(CellText(U("DEPTNAME")))
+            V("#当前用户部门ID") = SqlLiteral(CellText(U("DID")))
+            V("#当前用户上级部门ID") = SqlLiteral(CellText(U("PID")))
             For I As Integer = 1 To 5
-                V("#当前用户自定义字符" & I) = Q(CellText(U("CUSTOMTEXT" & I)))
+                V("#当前用户自定义字符" & I) = SqlLiteral(CellText(U("CUSTOMTEXT" & I)))
             Next
             For I As Integer = 1 To 2
                 V("#当前用户自定义数值" & I) = Val(CellText(U("CUSTOMINT" & I))).ToString
                 Dim D As Object = U("CUSTOMDATE" & I)
-                V("#当前用户自定义日期" & I) = Q(If(IsDate(D), Format(CDate(D), "yyyy-MM-dd"), "1911-01-01"))
+                V("#当前用户自定义日期" & I) = SqlLiteral(If(IsDate(D), Format(CDate(D), "yyyy-MM-dd"), "1911-01-01"))
             Next
             For I As Integer = 1 To 3
-                V("#当前部门自定义字符" & I) = Q(CellText(U("DEPTCUSTOMTEXT" & I)))
+                V("#当前部门自定义字符" & I) = SqlLiteral(CellText(U("DEPTCUSTOMTEXT" & I)))
             Next
         End If
         ' Longer names first, so #当前日期时间 isn't taken for #当前日期 and 时间.
@@ -674,7 +674,7 @@ Public Module KBModule
         Return Text
     End Function
 
-    Private Function Q(ByVal S As String) As String
+    Private Function SqlLiteral(ByVal S As String) As String
         Return "'" & (S & "").Replace("'", "''") & "'"
     End Function
 
