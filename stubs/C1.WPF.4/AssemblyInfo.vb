@@ -42,7 +42,7 @@ Namespace C1.WPF
 
         ''' <summary>Binds dp of the element to property source of the templated control.</summary>
         <Extension>
-        Public Function Tb(f As FrameworkElementFactory, dp As DependencyProperty, source As DependencyProperty, Optional converter As IValueConverter = Nothing, Optional twoWay As Boolean = False) As FrameworkElementFactory
+        Public Function TemplateBinding(f As FrameworkElementFactory, dp As DependencyProperty, source As DependencyProperty, Optional converter As IValueConverter = Nothing, Optional twoWay As Boolean = False) As FrameworkElementFactory
             f.SetBinding(dp, New Binding With {.Path = New PropertyPath(source), .RelativeSource = RelativeSource.TemplatedParent, .Converter = converter,
                                                 .Mode = If(twoWay, BindingMode.TwoWay, BindingMode.OneWay)})
             Return f

@@ -124,10 +124,10 @@ Namespace C1.WPF
             Dim spin = Function(name As String, glyph As Char) El(GetType(RepeatButton), name).Set(ContentControl.ContentProperty, CStr(glyph)).Set(FontSizeProperty, 8.0).
                 Set(PaddingProperty, New Thickness(0)).Set(FocusableProperty, False)
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1NumericBox), New FrameworkPropertyMetadata(GetType(C1NumericBox)))
-            UseTemplate(GetType(C1NumericBox), El(GetType(Border)).Tb(Border.BackgroundProperty, BackgroundProperty).Tb(Border.BorderBrushProperty, BorderBrushProperty).
-                Tb(Border.BorderThicknessProperty, BorderThicknessProperty).Add(El(GetType(DockPanel)).Add(
+            UseTemplate(GetType(C1NumericBox), El(GetType(Border)).TemplateBinding(Border.BackgroundProperty, BackgroundProperty).TemplateBinding(Border.BorderBrushProperty, BorderBrushProperty).
+                TemplateBinding(Border.BorderThicknessProperty, BorderThicknessProperty).Add(El(GetType(DockPanel)).Add(
                     El(GetType(UniformGrid)).Set(DockPanel.DockProperty, Dock.Right).Set(UniformGrid.RowsProperty, 2).Set(WidthProperty, 16.0).
-                        Tb(VisibilityProperty, ShowButtonsProperty, BoolToVisibility).Add(spin("PART_Up", ChrW(&H25B4)), spin("PART_Down", ChrW(&H25BE))),
+                        TemplateBinding(VisibilityProperty, ShowButtonsProperty, BoolToVisibility).Add(spin("PART_Up", ChrW(&H25B4)), spin("PART_Down", ChrW(&H25BE))),
                     El(GetType(TextBox), "PART_Text").Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent).
                         Set(VerticalContentAlignmentProperty, VerticalAlignment.Center).Set(HorizontalContentAlignmentProperty, HorizontalAlignment.Right))))
             BackgroundProperty.OverrideMetadata(GetType(C1NumericBox), New FrameworkPropertyMetadata(Brushes.White))
@@ -255,14 +255,14 @@ Namespace C1.WPF
         Shared Sub New()
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1DropDownButton), New FrameworkPropertyMetadata(GetType(C1DropDownButton)))
             UseTemplate(GetType(C1DropDownButton), El(GetType(Grid)).Add(
-                El(GetType(ToggleButton), "PART_Toggle").Tb(ToggleButton.IsCheckedProperty, IsDropDownOpenProperty, twoWay:=True).Tb(BorderBrushProperty, BorderBrushProperty).
-                    Tb(BorderThicknessProperty, BorderThicknessProperty).Set(HorizontalContentAlignmentProperty, HorizontalAlignment.Stretch).Add(El(GetType(DockPanel)).Add(
+                El(GetType(ToggleButton), "PART_Toggle").TemplateBinding(ToggleButton.IsCheckedProperty, IsDropDownOpenProperty, twoWay:=True).TemplateBinding(BorderBrushProperty, BorderBrushProperty).
+                    TemplateBinding(BorderThicknessProperty, BorderThicknessProperty).Set(HorizontalContentAlignmentProperty, HorizontalAlignment.Stretch).Add(El(GetType(DockPanel)).Add(
                         El(GetType(TextBlock)).Set(DockPanel.DockProperty, Dock.Right).Set(TextBlock.TextProperty, ChrW(&H25BE).ToString()).
                             Set(MarginProperty, New Thickness(4, 0, 2, 0)).Set(VerticalAlignmentProperty, VerticalAlignment.Center),
-                        El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, HeaderProperty).Set(VerticalAlignmentProperty, VerticalAlignment.Center))),
-                El(GetType(Popup), "PART_Popup").Tb(Popup.IsOpenProperty, IsDropDownOpenProperty, twoWay:=True).Set(Popup.PlacementProperty, PlacementMode.Bottom).Add(
+                        El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, HeaderProperty).Set(VerticalAlignmentProperty, VerticalAlignment.Center))),
+                El(GetType(Popup), "PART_Popup").TemplateBinding(Popup.IsOpenProperty, IsDropDownOpenProperty, twoWay:=True).Set(Popup.PlacementProperty, PlacementMode.Bottom).Add(
                     El(GetType(Border)).Set(Border.BackgroundProperty, Brushes.White).Set(Border.BorderBrushProperty, Brushes.Gray).Set(Border.BorderThicknessProperty, New Thickness(1)).Add(
-                        El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, ContentProperty)))))
+                        El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, ContentProperty)))))
         End Sub
 
         Public Sub New()

@@ -65,15 +65,15 @@ Namespace C1.WPF
                 Set(DockPanel.DockProperty, Dock.Right).Set(ContentProperty, CStr(glyph)).Set(WidthProperty, 30.0).Set(PaddingProperty, New Thickness(0, 2, 0, 2)).
                 Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent).Set(FocusableProperty, False)
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1Window), New FrameworkPropertyMetadata(GetType(C1Window)))
-            UseTemplate(GetType(C1Window), El(GetType(Border)).Tb(Border.BackgroundProperty, BackgroundProperty).Tb(Border.BorderBrushProperty, BorderBrushProperty).
-                Tb(Border.BorderThicknessProperty, BorderThicknessProperty).Add(El(GetType(DockPanel)).Add(
+            UseTemplate(GetType(C1Window), El(GetType(Border)).TemplateBinding(Border.BackgroundProperty, BackgroundProperty).TemplateBinding(Border.BorderBrushProperty, BorderBrushProperty).
+                TemplateBinding(Border.BorderThicknessProperty, BorderThicknessProperty).Add(El(GetType(DockPanel)).Add(
                     El(GetType(DockPanel), "PART_Header").Set(DockPanel.DockProperty, Dock.Top).Set(Panel.BackgroundProperty, New SolidColorBrush(Color.FromRgb(&HE4, &HE9, &HF0))).Add(
                         headerButton("PART_Close", ChrW(&H2715)),
-                        headerButton("PART_Maximize", ChrW(&H25A1)).Tb(VisibilityProperty, ShowMaximizeButtonProperty, BoolToVisibility),
-                        headerButton("PART_Minimize", ChrW(&H2013)).Tb(VisibilityProperty, ShowMinimizeButtonProperty, BoolToVisibility),
-                        El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, HeaderProperty).Set(MarginProperty, New Thickness(8, 4, 8, 4)).
-                            Set(VerticalAlignmentProperty, VerticalAlignment.Center).Tb(TextElement.FontSizeProperty, HeaderFontSizeProperty)),
-                    El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, ContentProperty).Tb(MarginProperty, PaddingProperty))))
+                        headerButton("PART_Maximize", ChrW(&H25A1)).TemplateBinding(VisibilityProperty, ShowMaximizeButtonProperty, BoolToVisibility),
+                        headerButton("PART_Minimize", ChrW(&H2013)).TemplateBinding(VisibilityProperty, ShowMinimizeButtonProperty, BoolToVisibility),
+                        El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, HeaderProperty).Set(MarginProperty, New Thickness(8, 4, 8, 4)).
+                            Set(VerticalAlignmentProperty, VerticalAlignment.Center).TemplateBinding(TextElement.FontSizeProperty, HeaderFontSizeProperty)),
+                    El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, ContentProperty).TemplateBinding(MarginProperty, PaddingProperty))))
             BackgroundProperty.OverrideMetadata(GetType(C1Window), New FrameworkPropertyMetadata(Brushes.White))
             BorderBrushProperty.OverrideMetadata(GetType(C1Window), New FrameworkPropertyMetadata(New SolidColorBrush(Color.FromRgb(&H8E, &H99, &HA8))))
             BorderThicknessProperty.OverrideMetadata(GetType(C1Window), New FrameworkPropertyMetadata(New Thickness(1)))

@@ -106,13 +106,13 @@ Namespace C1.WPF.TileView
         Shared Sub New()
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1TileViewItem), New FrameworkPropertyMetadata(GetType(C1TileViewItem)))
             UseTemplate(GetType(C1TileViewItem), El(GetType(Border)).Set(Border.BorderBrushProperty, Brushes.LightSlateGray).Set(Border.BorderThicknessProperty, New Thickness(1)).
-                Set(MarginProperty, New Thickness(2)).Tb(Border.BackgroundProperty, BackgroundProperty).Add(El(GetType(DockPanel)).Add(
+                Set(MarginProperty, New Thickness(2)).TemplateBinding(Border.BackgroundProperty, BackgroundProperty).Add(El(GetType(DockPanel)).Add(
                     El(GetType(DockPanel)).Set(DockPanel.DockProperty, Dock.Top).Set(Panel.BackgroundProperty, New SolidColorBrush(Color.FromRgb(&HE4, &HE9, &HF0))).Add(
                         El(GetType(Button), "PART_Maximize").Set(DockPanel.DockProperty, Dock.Right).Set(ContentControl.ContentProperty, ChrW(&H25A1).ToString()).
                             Set(WidthProperty, 24.0).Set(BorderThicknessProperty, New Thickness(0)).Set(BackgroundProperty, Brushes.Transparent),
-                        El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, HeaderProperty).Tb(ContentPresenter.ContentTemplateProperty, HeaderTemplateProperty).
+                        El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, HeaderProperty).TemplateBinding(ContentPresenter.ContentTemplateProperty, HeaderTemplateProperty).
                             Set(MarginProperty, New Thickness(6, 2, 6, 2)).Set(VerticalAlignmentProperty, VerticalAlignment.Center)),
-                    El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, ContentProperty).Tb(ContentPresenter.ContentTemplateProperty, ContentTemplateProperty))))
+                    El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, ContentProperty).TemplateBinding(ContentPresenter.ContentTemplateProperty, ContentTemplateProperty))))
         End Sub
 
         Public Overrides Sub OnApplyTemplate()

@@ -29,12 +29,12 @@ Namespace C1.WPF.Toolbar
 
         Shared Sub New()
             DefaultStyleKeyProperty.OverrideMetadata(GetType(C1ToolbarButton), New FrameworkPropertyMetadata(GetType(C1ToolbarButton)))
-            UseTemplate(GetType(C1ToolbarButton), El(GetType(Border), "PART_Border").Tb(Border.BackgroundProperty, BackgroundProperty).
-                Tb(Border.PaddingProperty, PaddingProperty).Set(Border.CornerRadiusProperty, New CornerRadius(2)).Add(
+            UseTemplate(GetType(C1ToolbarButton), El(GetType(Border), "PART_Border").TemplateBinding(Border.BackgroundProperty, BackgroundProperty).
+                TemplateBinding(Border.PaddingProperty, PaddingProperty).Set(Border.CornerRadiusProperty, New CornerRadius(2)).Add(
                     El(GetType(StackPanel)).Set(HorizontalAlignmentProperty, HorizontalAlignment.Center).Set(VerticalAlignmentProperty, VerticalAlignment.Center).Add(
                         El(GetType(Controls.Image), "PART_Image").Set(Controls.Image.StretchProperty, Stretch.Uniform).Set(MaxHeightProperty, 32.0).Set(HorizontalAlignmentProperty, HorizontalAlignment.Center),
-                        El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, HeaderProperty).Set(HorizontalAlignmentProperty, HorizontalAlignment.Center),
-                        El(GetType(ContentPresenter)).Tb(ContentPresenter.ContentProperty, ContentProperty).Set(HorizontalAlignmentProperty, HorizontalAlignment.Center))))
+                        El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, HeaderProperty).Set(HorizontalAlignmentProperty, HorizontalAlignment.Center),
+                        El(GetType(ContentPresenter)).TemplateBinding(ContentPresenter.ContentProperty, ContentProperty).Set(HorizontalAlignmentProperty, HorizontalAlignment.Center))))
             BackgroundProperty.OverrideMetadata(GetType(C1ToolbarButton), New FrameworkPropertyMetadata(Brushes.Transparent))
             PaddingProperty.OverrideMetadata(GetType(C1ToolbarButton), New FrameworkPropertyMetadata(New Thickness(3)))
         End Sub
