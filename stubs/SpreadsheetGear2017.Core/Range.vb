@@ -15,7 +15,7 @@ Namespace SpreadsheetGear
         Friend Sub New(ws As IWorksheet, areas As IEnumerable(Of Rect))
             Sheet = ws : Me.Areas = areas.ToList()
         End Sub
-        Friend ReadOnly Property R As Rect
+        Friend ReadOnly Property FirstArea As Rect
             Get
                 Return Areas(0)
             End Get
@@ -39,22 +39,22 @@ Namespace SpreadsheetGear
         End Property
         Public ReadOnly Property Row As Integer
             Get
-                Return R.R1
+                Return FirstArea.R1
             End Get
         End Property
         Public ReadOnly Property Column As Integer
             Get
-                Return R.C1
+                Return FirstArea.C1
             End Get
         End Property
         Public ReadOnly Property RowCount As Integer
             Get
-                Return R.Rows
+                Return FirstArea.Rows
             End Get
         End Property
         Public ReadOnly Property ColumnCount As Integer
             Get
-                Return R.Cols
+                Return FirstArea.Cols
             End Get
         End Property
         Public ReadOnly Property CellCount As Integer
@@ -95,18 +95,18 @@ Namespace SpreadsheetGear
         End Property
         Public ReadOnly Property IsEntireRows As Boolean
             Get
-                Return R.EntireRows
+                Return FirstArea.EntireRows
             End Get
         End Property
         Public ReadOnly Property IsEntireColumns As Boolean
             Get
-                Return R.EntireCols
+                Return FirstArea.EntireCols
             End Get
         End Property
         ''' <summary>The cell at (row, column) counted from the top-left cell of this range.</summary>
         Default Public ReadOnly Property Item(row As Integer, column As Integer) As IRange
             Get
-                Return New IRange(Sheet, New Rect(R.R1 + row, R.C1 + column, R.R1 + row, R.C1 + column))
+                Return New IRange(Sheet, New Rect(FirstArea.R1 + row, FirstArea.C1 + column, FirstArea.R1 + row, FirstArea.C1 + column))
             End Get
         End Property
         ''' <summary>An A1 address ("B2", "A1:C3", "Sheet2!A1", "3:5") or a defined name; Nothing when it names no cells.</summary>
@@ -170,11 +170,11 @@ Namespace SpreadsheetGear
         ''' <summary>One cell: Double, String, Boolean, an error text or Nothing. Several cells: Object(,).</summary>
         Public Property Value As Object
             Get
-                If R.Rows = 1 AndAlso R.Cols = 1 Then Return CellValue(R.R1, R.C1)
-                Dim res(R.Rows - 1, R.Cols - 1) As Object
-                For i = 0 To R.Rows - 1
-                    For j = 0 To R.Cols - 1
-                        res(i, j) = CellValue(R.R1 + i, R.C1 + j)
+                If FirstArea.Rows = 1 AndAlso FirstArea.Cols = 1 Then Return CellValue(FirstArea.R1, FirstArea.C1)
+                Dim res(FirstArea.Rows - 1, FirstArea.Cols - 1) As Object
+                For i = 0 To FirstArea.Rows - 1
+                    For j = 0 To FirstArea.Cols - 1
+                        res(i, j) = CellValue(FirstArea.R1 + i, FirstArea.C1 + j)
                     Next
                 Next
                 Return res
@@ -240,7 +240,7 @@ Namespace SpreadsheetGear
         ''' <summary>"=..." for a formula cell, else the constant as entered; setting it works like typing into the cells.</summary>
         Public Property Formula As String
             Get
-                Dim x = Sheet.GetCell(R.R1, R.C1)
+                Dim x = Sheet.GetCell(FirstArea.R1, FirstArea.C1)
                 If x Is Nothing Then Return ""
                 If x.Formula IsNot Nothing Then Return "=" & x.Formula
                 If TypeOf x.Value Is Double Then Return CDbl(x.Value).ToString("R", Culture)
@@ -280,8 +280,8 @@ Namespace SpreadsheetGear
         ''' <summary>The top-left cell's value as displayed with its number format.</summary>
         Public ReadOnly Property Text As String
             Get
-                Dim v = CellValue(R.R1, R.C1)
-                Return NpoiIO.FormatValue(v, Sheet.StyleAt(R.R1, R.C1).NumberFormat, Culture)
+                Dim v = CellValue(FirstArea.R1, FirstArea.C1)
+                Return NpoiIO.FormatValue(v, Sheet.StyleAt(FirstArea.R1, FirstArea.C1).NumberFormat, Culture)
             End Get
         End Property
         Public ReadOnly Property HasFormula As Boolean
@@ -291,7 +291,7 @@ Namespace SpreadsheetGear
         End Property
         Public ReadOnly Property ValueType As ValueType
             Get
-                Dim x = Sheet.GetCell(R.R1, R.C1)
+                Dim x = Sheet.GetCell(FirstArea.R1, FirstArea.C1)
                 If x Is Nothing Then Return ValueType.Empty
                 If x.Formula IsNot Nothing Then Book.EnsureCalculated()
                 If TypeOf x.Value Is Double Then Return ValueType.Number
@@ -313,7 +313,7 @@ Namespace SpreadsheetGear
 
 #Region "Formats"
         Private Function TopStyle() As StyleDesc
-            Return Sheet.StyleAt(R.R1, R.C1)
+            Return Sheet.StyleAt(FirstArea.R1, FirstArea.C1)
         End Function
 
         ''' <summary>Applies a change to the format of every cell, and of the rows or columns when whole ones are given.</summary>
@@ -438,13 +438,13 @@ Namespace SpreadsheetGear
 
         Public Property Hidden As Boolean
             Get
-                If R.EntireCols AndAlso Not R.EntireRows Then Return Enumerable.Range(R.C1, R.Cols).All(AddressOf Sheet.HiddenCols.Contains)
-                If R.EntireRows AndAlso Not R.EntireCols Then Return Enumerable.Range(R.R1, R.Rows).All(AddressOf Sheet.HiddenRows.Contains)
-                Return Sheet.HiddenRows.Contains(R.R1) OrElse Sheet.HiddenCols.Contains(R.C1)
+                If FirstArea.EntireCols AndAlso Not FirstArea.EntireRows Then Return Enumerable.Range(FirstArea.C1, FirstArea.Cols).All(AddressOf Sheet.HiddenCols.Contains)
+                If FirstArea.EntireRows AndAlso Not FirstArea.EntireCols Then Return Enumerable.Range(FirstArea.R1, FirstArea.Rows).All(AddressOf Sheet.HiddenRows.Contains)
+                Return Sheet.HiddenRows.Contains(FirstArea.R1) OrElse Sheet.HiddenCols.Contains(FirstArea.C1)
             End Get
             Set(value As Boolean)
-                Dim target = If(R.EntireCols AndAlso Not R.EntireRows, Sheet.HiddenCols, Sheet.HiddenRows)
-                Dim first = If(target Is Sheet.HiddenCols, R.C1, R.R1), count = If(target Is Sheet.HiddenCols, R.Cols, R.Rows)
+                Dim target = If(FirstArea.EntireCols AndAlso Not FirstArea.EntireRows, Sheet.HiddenCols, Sheet.HiddenRows)
+                Dim first = If(target Is Sheet.HiddenCols, FirstArea.C1, FirstArea.R1), count = If(target Is Sheet.HiddenCols, FirstArea.Cols, FirstArea.Rows)
                 For i = first To first + count - 1
                     If value Then target.Add(i) Else target.Remove(i)
                 Next
@@ -453,10 +453,10 @@ Namespace SpreadsheetGear
         ''' <summary>Width of the first column in characters.</summary>
         Public Property ColumnWidth As Double
             Get
-                Return Sheet.ColWidth(R.C1)
+                Return Sheet.ColWidth(FirstArea.C1)
             End Get
             Set(value As Double)
-                For j = R.C1 To R.C2
+                For j = FirstArea.C1 To FirstArea.C2
                     Sheet.ColWidths(j) = value
                 Next
                 Book.Touched()
@@ -465,10 +465,10 @@ Namespace SpreadsheetGear
         ''' <summary>Height of the first row in points.</summary>
         Public Property RowHeight As Double
             Get
-                Return Sheet.RowPoints(R.R1)
+                Return Sheet.RowPoints(FirstArea.R1)
             End Get
             Set(value As Double)
-                For i = R.R1 To R.R2
+                For i = FirstArea.R1 To FirstArea.R2
                     Sheet.RowHeights(i) = value
                 Next
                 Book.Touched()
@@ -476,23 +476,23 @@ Namespace SpreadsheetGear
         End Property
         Public ReadOnly Property Width As Double
             Get
-                Return Sheet.ColsPoints(R.C1, R.C2)
+                Return Sheet.ColsPoints(FirstArea.C1, FirstArea.C2)
             End Get
         End Property
         Public ReadOnly Property Height As Double
             Get
-                Return Sheet.RowsPoints(R.R1, R.R2)
+                Return Sheet.RowsPoints(FirstArea.R1, FirstArea.R2)
             End Get
         End Property
         ''' <summary>Sizes whole rows to their font and line count, whole columns to their longest text.</summary>
         Public Sub AutoFit()
-            If R.EntireCols AndAlso Not R.EntireRows Then
-                For Each j In Enumerable.Range(R.C1, R.Cols)
+            If FirstArea.EntireCols AndAlso Not FirstArea.EntireRows Then
+                For Each j In Enumerable.Range(FirstArea.C1, FirstArea.Cols)
                     Dim len = Sheet.CellsIn(New Rect(0, j, A1.MaxRow, j)).Select(Function(kv) New IRange(Sheet, New Rect(CInt(kv.Key \ 16384), j, CInt(kv.Key \ 16384), j)).Text.Length).DefaultIfEmpty(0).Max()
                     If len > 0 Then Sheet.ColWidths(j) = Math.Min(255, len + 1.0)
                 Next
             Else
-                For Each i In Enumerable.Range(R.R1, Math.Min(R.Rows, 10000))
+                For Each i In Enumerable.Range(FirstArea.R1, Math.Min(FirstArea.Rows, 10000))
                     Dim h = Sheet.CellsIn(New Rect(i, 0, i, A1.MaxCol)).Select(Function(kv) If(kv.Value.Style, Sheet.BaseStyle(i, 0)).FontSize * 1.275 * (1 + If(kv.Value.Value Is Nothing, 0, kv.Value.Value.ToString().Count(Function(ch) ch = vbLf)))).DefaultIfEmpty(Sheet.DefaultRowHeight).Max()
                     Sheet.RowHeights(i) = h
                 Next
@@ -505,13 +505,13 @@ Namespace SpreadsheetGear
         ''' <summary>The merged block holding the top-left cell, or this range.</summary>
         Public ReadOnly Property MergeArea As IRange
             Get
-                Dim m = Sheet.MergeAt(R.R1, R.C1)
+                Dim m = Sheet.MergeAt(FirstArea.R1, FirstArea.C1)
                 Return If(m.HasValue, New IRange(Sheet, m.Value), Me)
             End Get
         End Property
         Public Property MergeCells As Boolean
             Get
-                Return Sheet.MergeAt(R.R1, R.C1).HasValue
+                Return Sheet.MergeAt(FirstArea.R1, FirstArea.C1).HasValue
             End Get
             Set(value As Boolean)
                 If value Then Merge() Else UnMerge()
@@ -552,7 +552,7 @@ Namespace SpreadsheetGear
                 Sheet.AutoFilter.ShowAllData()
                 Sheet.FilterArea = Nothing
             Else
-                Sheet.FilterArea = R
+                Sheet.FilterArea = FirstArea
             End If
             Book.Touched()
         End Sub
@@ -564,13 +564,13 @@ Namespace SpreadsheetGear
         ''' <summary>The comment of the top-left cell, or Nothing.</summary>
         Public ReadOnly Property Comment As IComment
             Get
-                Dim x = Sheet.GetCell(R.R1, R.C1)
+                Dim x = Sheet.GetCell(FirstArea.R1, FirstArea.C1)
                 Return If(x Is Nothing OrElse x.Comment Is Nothing, Nothing, New IComment(x.Comment))
             End Get
         End Property
         ''' <summary>Gives the top-left cell the comment text, in place of any it had.</summary>
         Public Function AddComment(text As String) As IComment
-            Sheet.MakeCell(R.R1, R.C1).Comment = If(text, "")
+            Sheet.MakeCell(FirstArea.R1, FirstArea.C1).Comment = If(text, "")
             Book.Touched()
             Return Comment
         End Function
@@ -600,13 +600,13 @@ Namespace SpreadsheetGear
         ''' <summary>Makes this the selection of its sheet, and the sheet the active one.</summary>
         Public Sub [Select]()
             Book.Activate(Sheet)
-            Sheet.Selection = R
+            Sheet.Selection = FirstArea
             Book.OnSelect(Me)
         End Sub
 
         ''' <summary>Deletes the cells and moves the cells below up; whole columns move the columns right of them left.</summary>
         Public Sub Delete()
-            If R.EntireCols AndAlso Not R.EntireRows Then
+            If FirstArea.EntireCols AndAlso Not FirstArea.EntireRows Then
                 For Each a In Areas.OrderByDescending(Function(x) x.C1)
                     Sheet.ShiftCols(a.C1, -a.Cols, a.R1, a.R2)
                 Next
@@ -618,13 +618,13 @@ Namespace SpreadsheetGear
         End Sub
         ''' <summary>Inserts cells above this range, moving the cells below down (whole rows for EntireRow); whole columns go in left of this range.</summary>
         Public Sub Insert(shift As InsertShiftDirection)
-            If R.EntireCols AndAlso Not R.EntireRows Then
+            If FirstArea.EntireCols AndAlso Not FirstArea.EntireRows Then
                 For Each a In Areas.OrderByDescending(Function(x) x.C1)
                     Sheet.ShiftCols(a.C1, a.Cols, a.R1, a.R2)
                 Next
                 Return
             End If
-            If shift = InsertShiftDirection.Right AndAlso Not R.EntireRows Then Throw New NotSupportedException("The SpreadsheetGear stand-in inserts rows, columns and cells shifted down only.")
+            If shift = InsertShiftDirection.Right AndAlso Not FirstArea.EntireRows Then Throw New NotSupportedException("The SpreadsheetGear stand-in inserts rows, columns and cells shifted down only.")
             For Each a In Areas.OrderByDescending(Function(x) x.R1)
                 Sheet.ShiftRows(a.R1, a.Rows, a.C1, a.C2)
             Next
@@ -632,11 +632,11 @@ Namespace SpreadsheetGear
 
         ''' <summary>Copies the cells (values, formulas with relative references moved, formats, merges and validation) to the destination's top-left cell, repeated down and across as often as the source fits into a larger destination.</summary>
         Public Sub Copy(destination As IRange, Optional pasteType As PasteType = PasteType.All, Optional pasteOperation As PasteOperation = PasteOperation.None, Optional skipBlanks As Boolean = False, Optional transpose As Boolean = False)
-            Dim down = Math.Max(1, destination.R.Rows \ R.Rows), across = Math.Max(1, destination.R.Cols \ R.Cols)
+            Dim down = Math.Max(1, destination.FirstArea.Rows \ FirstArea.Rows), across = Math.Max(1, destination.FirstArea.Cols \ FirstArea.Cols)
             If down > 1 OrElse across > 1 Then
                 For i = 0 To down - 1
                     For j = 0 To across - 1
-                        Dim r1 = destination.R.R1 + i * R.Rows, c1 = destination.R.C1 + j * R.Cols
+                        Dim r1 = destination.FirstArea.R1 + i * FirstArea.Rows, c1 = destination.FirstArea.C1 + j * FirstArea.Cols
                         Copy(New IRange(destination.Sheet, New Rect(r1, c1, r1, c1)), pasteType, pasteOperation, skipBlanks, transpose)
                     Next
                 Next
@@ -644,8 +644,8 @@ Namespace SpreadsheetGear
             End If
             If pasteType > PasteType.Values Then Throw New NotSupportedException("The SpreadsheetGear stand-in pastes all, formulas, values or formats only.")
             If pasteOperation <> PasteOperation.None OrElse transpose Then CopyCombined(destination, pasteType, pasteOperation, skipBlanks, transpose) : Return
-            Dim src = R, dst = destination.Sheet
-            Dim dr = destination.R.R1 - src.R1, dc = destination.R.C1 - src.C1
+            Dim src = FirstArea, dst = destination.Sheet
+            Dim dr = destination.FirstArea.R1 - src.R1, dc = destination.FirstArea.C1 - src.C1
             Dim target = src.Offset(dr, dc)
             Dim values = pasteType <> PasteType.Formats, formats = pasteType = PasteType.All OrElse pasteType = PasteType.Formats
             Dim items = Sheet.CellsIn(src).Select(Function(kv) (Row:=CInt(kv.Key \ 16384), Col:=CInt(kv.Key Mod 16384), Cell:=kv.Value.Copy())).ToList()
@@ -701,7 +701,7 @@ Namespace SpreadsheetGear
                         End Function
             found = found.OrderBy(order).ToList()
             If searchDirection = SearchDirection.Previous Then found.Reverse()
-            Dim start = If(after Is Nothing, -1L, order((after.R.R1, after.R.C1)))
+            Dim start = If(after Is Nothing, -1L, order((after.FirstArea.R1, after.FirstArea.C1)))
             Dim idx = found.FindIndex(Function(p) If(searchDirection = SearchDirection.Previous, order(p) < start, order(p) > start))
             Dim hit = found(Math.Max(idx, 0))
             Return New IRange(Sheet, New Rect(hit.Row, hit.Col, hit.Row, hit.Col))
@@ -710,7 +710,7 @@ Namespace SpreadsheetGear
         ''' <summary>Paste special with an operation (the source's numbers are added to, subtracted from, multiplied with or divided into
         ''' the destination's, blanks counting as 0; formulas are joined; text is pasted as it is) or transposed (rows become columns).</summary>
         Private Sub CopyCombined(destination As IRange, pasteType As PasteType, op As PasteOperation, skipBlanks As Boolean, transpose As Boolean)
-            Dim src = R, dst = destination.Sheet, t = destination.R
+            Dim src = FirstArea, dst = destination.Sheet, t = destination.FirstArea
             Dim values = pasteType <> PasteType.Formats, formats = pasteType = PasteType.All OrElse pasteType = PasteType.Formats
             Dim place = Function(r As Integer, c As Integer) As (Row As Integer, Col As Integer)
                             Return If(transpose, (t.R1 + c - src.C1, t.C1 + r - src.R1), (t.R1 + r - src.R1, t.C1 + c - src.C1))
@@ -768,13 +768,13 @@ Namespace SpreadsheetGear
         ''' <summary>Copy's merges (formats) and validation (all, on the same sheet), put where move puts a block of this range.</summary>
         Private Sub CopyAreas(dst As IWorksheet, move As Func(Of Rect, Rect), pasteType As PasteType)
             If pasteType = PasteType.All OrElse pasteType = PasteType.Formats Then
-                Dim merges = Sheet.Merges.Where(Function(m) R.Intersect(m).HasValue).Select(move).ToList()
-                dst.Merges.RemoveAll(Function(m) move(R).Intersect(m).HasValue)
+                Dim merges = Sheet.Merges.Where(Function(m) FirstArea.Intersect(m).HasValue).Select(move).ToList()
+                dst.Merges.RemoveAll(Function(m) move(FirstArea).Intersect(m).HasValue)
                 dst.Merges.AddRange(merges)
             End If
             If pasteType = PasteType.All AndAlso dst Is Sheet Then
                 For Each v In Sheet.Validations
-                    v.Regions.AddRange(v.Regions.Select(Function(g) R.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) move(x.Value)).ToList())
+                    v.Regions.AddRange(v.Regions.Select(Function(g) FirstArea.Intersect(g)).Where(Function(x) x.HasValue).Select(Function(x) move(x.Value)).ToList())
                 Next
             End If
         End Sub
@@ -783,7 +783,7 @@ Namespace SpreadsheetGear
         Public Sub Sort(orientation As SortOrientation, caseSensitive As Boolean, key1 As SortKey, Optional key2 As SortKey = Nothing, Optional key3 As SortKey = Nothing)
             If orientation <> SortOrientation.Rows Then Throw New NotSupportedException("The SpreadsheetGear stand-in sorts rows only.")
             Dim keys = {key1, key2, key3}.Where(Function(k) k IsNot Nothing).ToList()
-            Dim rows = Enumerable.Range(R.R1, R.Rows).Select(Function(i) Enumerable.Range(R.C1, R.Cols).Select(Function(j) Sheet.GetCell(i, j)).ToArray()).ToList()
+            Dim rows = Enumerable.Range(FirstArea.R1, FirstArea.Rows).Select(Function(i) Enumerable.Range(FirstArea.C1, FirstArea.Cols).Select(Function(j) Sheet.GetCell(i, j)).ToArray()).ToList()
             Dim rank = Function(c As Cell, opt As SortDataOption) As (Kind As Integer, Num As Double, Str As String)
                            Dim v = If(c Is Nothing, Nothing, c.Value)
                            Dim d As Double
@@ -809,15 +809,15 @@ Namespace SpreadsheetGear
                                                                                                   Return If(res <> 0, res, x.Item2.CompareTo(y.Item2))
                                                                                               End Function)).ToList()
             For i = 0 To sorted.Count - 1
-                Dim fromRow = R.R1 + sorted(i).Item2
-                For j = 0 To R.Cols - 1
+                Dim fromRow = FirstArea.R1 + sorted(i).Item2
+                For j = 0 To FirstArea.Cols - 1
                     Dim c = sorted(i).Item1(j)
-                    Dim k = IWorksheet.Key(R.R1 + i, R.C1 + j)
+                    Dim k = IWorksheet.Key(FirstArea.R1 + i, FirstArea.C1 + j)
                     If c Is Nothing Then
                         Sheet.CellMap.Remove(k)
                     Else
                         Dim n = c.Copy()
-                        If n.Formula IsNot Nothing Then n.Formula = A1.OffsetFormula(n.Formula, R.R1 + i - fromRow, 0)
+                        If n.Formula IsNot Nothing Then n.Formula = A1.OffsetFormula(n.Formula, FirstArea.R1 + i - fromRow, 0)
                         Sheet.CellMap(k) = n
                     End If
                 Next
@@ -988,7 +988,7 @@ Namespace SpreadsheetGear
             Next
         End Sub
         Private Function Top() As StyleDesc
-            Return _range.Sheet.StyleAt(_range.R.R1, _range.R.C1)
+            Return _range.Sheet.StyleAt(_range.FirstArea.R1, _range.FirstArea.C1)
         End Function
         Public Property LineStyle As LineStyle
             Get
@@ -1026,7 +1026,7 @@ Namespace SpreadsheetGear
             _range = range
         End Sub
         Friend Function Rule() As ValidationRule
-            Return _range.Sheet.Validations.FirstOrDefault(Function(v) v.Regions.Any(Function(g) g.Contains(_range.R.R1, _range.R.C1)))
+            Return _range.Sheet.Validations.FirstOrDefault(Function(v) v.Regions.Any(Function(g) g.Contains(_range.FirstArea.R1, _range.FirstArea.C1)))
         End Function
         Private Function Read() As ValidationRule
             Return If(Rule(), New ValidationRule With {.Type = ValidationType.AnyValue})
@@ -1148,7 +1148,7 @@ Namespace SpreadsheetGear
             _range = range
         End Sub
         Private Function List() As List(Of FormatRule)
-            Return _range.Sheet.FormatRules.Where(Function(f) f.Regions.Any(Function(g) g.Contains(_range.R.R1, _range.R.C1))).ToList()
+            Return _range.Sheet.FormatRules.Where(Function(f) f.Regions.Any(Function(g) g.Contains(_range.FirstArea.R1, _range.FirstArea.C1))).ToList()
         End Function
         Public ReadOnly Property Count As Integer
             Get
@@ -1242,8 +1242,8 @@ Namespace SpreadsheetGear
         ''' <summary>Replaces the links on the anchor; the cell shows textToDisplay (or the address).</summary>
         Public Function Add(anchor As IRange, address As String, Optional subAddress As String = "", Optional screenTip As String = "", Optional textToDisplay As String = "") As IHyperlink
             Dim ws = anchor.Sheet
-            ws.Links.RemoveAll(Function(x) anchor.R.Intersect(x.Area).HasValue)
-            Dim l As New LinkData With {.Area = anchor.R, .Address = If(address, ""), .SubAddress = If(subAddress, ""), .ScreenTip = If(screenTip, ""), .TextToDisplay = If(textToDisplay, "")}
+            ws.Links.RemoveAll(Function(x) anchor.FirstArea.Intersect(x.Area).HasValue)
+            Dim l As New LinkData With {.Area = anchor.FirstArea, .Address = If(address, ""), .SubAddress = If(subAddress, ""), .ScreenTip = If(screenTip, ""), .TextToDisplay = If(textToDisplay, "")}
             ws.Links.Add(l)
             Dim shown = If(l.TextToDisplay <> "", l.TextToDisplay, If(l.Address <> "", l.Address, l.SubAddress))
             anchor(0, 0).Value = shown

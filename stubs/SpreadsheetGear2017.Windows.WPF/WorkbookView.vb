@@ -396,7 +396,7 @@ Namespace SpreadsheetGear.Windows.Controls
 
         ''' <summary>False when the sheet is protected and a cell of the range is locked.</summary>
         Private Shared Function Editable(range As IRange) As Boolean
-            Dim ws = range.Worksheet, x = range.R
+            Dim ws = range.Worksheet, x = range.FirstArea
             If Not ws.ProtectContents Then Return True
             Dim cells = ws.CellsIn(x)
             If cells.Any(Function(kv) ws.StyleAt(CInt(kv.Key \ 16384), CInt(kv.Key Mod 16384)).Locked) Then Return False
@@ -434,8 +434,8 @@ Namespace SpreadsheetGear.Windows.Controls
                     If Not Editable(changed) Then Complain("Operation cannot be performed on a protected worksheet.") : Return
                     _clip.Copy(target(0, 0), pasteType, pasteOperation, skipBlanks, transpose)
                     If _cut Then
-                        For Each p In _clip.Positions(_clip.R, True).ToList()
-                            If _clip.Sheet IsNot target.Sheet OrElse Not changed.R.Contains(p.Row, p.Col) Then _clip.Sheet.CellMap.Remove(IWorksheet.Key(p.Row, p.Col))
+                        For Each p In _clip.Positions(_clip.FirstArea, True).ToList()
+                            If _clip.Sheet IsNot target.Sheet OrElse Not changed.FirstArea.Contains(p.Row, p.Col) Then _clip.Sheet.CellMap.Remove(IWorksheet.Key(p.Row, p.Col))
                         Next
                         _clip.Sheet.Book.Changed()
                         _clip = Nothing
@@ -537,7 +537,7 @@ Namespace SpreadsheetGear.Windows.Controls
             Return Start(RowAxis(), r)
         End Function
         ''' <summary>The right edge of the frozen columns and the bottom of the frozen rows.</summary>
-        Private Function Edge() As Point
+        Private Function FrozenEdge() As Point
             Return New Point(FrozenEnd(ColAxis()), FrozenEnd(RowAxis()))
         End Function
         Private Function Box(x As CellRect) As WRect
@@ -913,7 +913,7 @@ Namespace SpreadsheetGear.Windows.Controls
         End Sub
 
         Private Sub ShowBars()
-            Dim ws = ActiveWorksheet, used = ws.UsedRange.R, sel = ws.Selection
+            Dim ws = ActiveWorksheet, used = ws.UsedRange.FirstArea, sel = ws.Selection
             ShowBar(_vBar, RowAxis(), Math.Max(used.R2, sel.R1), _panel.ActualHeight)
             ShowBar(_hBar, ColAxis(), Math.Max(used.C2, sel.C1), _panel.ActualWidth)
             _vBar.Visibility = If(_book.WindowInfo.DisplayVerticalScrollBar, Visibility.Visible, Visibility.Collapsed)
@@ -1058,7 +1058,7 @@ Namespace SpreadsheetGear.Windows.Controls
         End Sub
 
         Private Sub DrawSheet(dc As DrawingContext, ws As IWorksheet, size As Size)
-            Dim rows = ShownRows(size.Height), cols = ShownCols(size.Width), fr = ws.Freeze.Rows, fc = ws.Freeze.Cols, split = Edge()
+            Dim rows = ShownRows(size.Height), cols = ShownCols(size.Width), fr = ws.Freeze.Rows, fc = ws.Freeze.Cols, split = FrozenEdge()
             For Each frozenRows In {False, True}
                 For Each frozenCols In {False, True}
                     Dim rs = rows.Where(Function(r) (r < fr) = frozenRows).ToList(), cs = cols.Where(Function(c) (c < fc) = frozenCols).ToList()
@@ -1187,7 +1187,7 @@ Namespace SpreadsheetGear.Windows.Controls
         End Sub
 
         Private Sub DrawHeadings(dc As DrawingContext, ws As IWorksheet, rows As List(Of Integer), cols As List(Of Integer), size As Size)
-            Dim s = Scale(), sel = ws.Selection, split = Edge()
+            Dim s = Scale(), sel = ws.Selection, split = FrozenEdge()
             Dim face As New Typeface("Segoe UI")
             Dim back = Brushes.WhiteSmoke, lit = BrushOf(&HFFD3E3D3), line = PenOf(&HFFBBBBBB, 1, LineStyle.Continuous)
             dc.DrawRectangle(back, Nothing, New WRect(0, 0, size.Width, HeaderHeight))
@@ -1244,7 +1244,7 @@ Namespace SpreadsheetGear.Windows.Controls
         ''' them, with the pictures to print at their places over them, from the area's top-left corner.</summary>
         Private Function PrintDrawing() As DrawingVisual
             Dim ws = ActiveWorksheet, keep = Scroll, s = Scale()
-            Dim area = If(ws.Cells(ws.PageSetup.PrintArea)?.Intersect(ws.UsedRange), ws.UsedRange).R
+            Dim area = If(ws.Cells(ws.PageSetup.PrintArea)?.Intersect(ws.UsedRange), ws.UsedRange).FirstArea
             Dim v As New DrawingVisual
             _scroll(ws) = (0, 0)
             Using dc = v.RenderOpen()
