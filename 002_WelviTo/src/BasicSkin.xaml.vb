@@ -161,7 +161,7 @@ Public Class BasicSkin
             CmdB.Parameters.AddWithValue("@SKIN", S)
             If Type = 1 Then CmdB.Parameters.AddWithValue("@UUID", UUID)
             CmdB.CommandType = System.Data.Wpf.Sqlite.DbCommandType.Text
-            CmdB.ExecuteType = 0
+            CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NonQuery
             Dim rev As System.Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
             ' An empty ErrMsg is the only success signal. A reported error shows code E0003, and a
             ' thrown exception shows E0004.

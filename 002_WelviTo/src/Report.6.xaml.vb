@@ -67,7 +67,7 @@ Partial Public Class Report
             ClearCmdB()
             ' Each single quote is doubled so that the IDs stay inside their SQL string literals.
             CmdB.CommandText = "SELECT ID FROM SYS_FLOWDETAIL WHERE RID='" + Replace(RID, "'", "''") + "' AND RRID='" + Replace(ID, "'", "''") + "' AND NT=1 AND PID='起始'"
-            CmdB.CommandType = 0
+            CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.Reader
             Dim ResultB As DbCommandExecuteResult = CmdB.Execute()
             ' When the query reports an error, FDID stays empty and editing continues.

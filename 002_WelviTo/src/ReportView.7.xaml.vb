@@ -259,7 +259,7 @@ Partial Public Class ReportView
                         If c = 1 Then '第一个字段
                             row = 0
                             ' An empty key is no duplicate: the row has no key yet.
-                            rngFind = If(FieldValue = "", Nothing, Range(FieldName).Find(FieldValue, Range(FieldName), CType(1, FindLookIn), CType(1, LookAt), SearchOrder.ByRows, SearchDirection.Next, False))
+                            rngFind = If(FieldValue = "", Nothing, Range(FieldName).Find(FieldValue, Range(FieldName), FindLookIn.Values, LookAt.Whole, SearchOrder.ByRows, SearchDirection.Next, False))
                             RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
                             ' Restores the cell exactly as it was: the formula if it had one,
                             ' otherwise the value read before the placeholder went in.
