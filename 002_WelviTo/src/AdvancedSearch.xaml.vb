@@ -37,7 +37,7 @@ Public Class AdvancedSearch
             Else
                 LoadPB.IsIndeterminate = False
                 LoadPB.Visibility = Windows.Visibility.Collapsed
-                C1.WPF.C1MessageBox.Show(DBCR.ErrMsg, MsgT3 & "E3046", 0, 1)
+                C1.WPF.C1MessageBox.Show(DBCR.ErrMsg, MsgT3 & "E3046", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
                 Return
             End If
         End If
@@ -60,7 +60,7 @@ Public Class AdvancedSearch
         Else
             LoadPB.IsIndeterminate = False
             LoadPB.Visibility = Windows.Visibility.Collapsed
-            C1.WPF.C1MessageBox.Show(DBCR2.ErrMsg, MsgT3 & "E3047", 0, 1)
+            C1.WPF.C1MessageBox.Show(DBCR2.ErrMsg, MsgT3 & "E3047", C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
             Return
         End If
 
@@ -88,7 +88,7 @@ Public Class AdvancedSearch
             ClearCmdB()
             CmdB.CommandText = "A"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = 3
+            CmdB.ExecuteType = DbExecuteType.Transaction
 
             Dim TI As New TransactionItem
             TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "'"
@@ -115,7 +115,7 @@ Public Class AdvancedSearch
 
                     If C1A.SelectedItem.TabIndex = 1 Or C1A.SelectedItem.TabIndex = 2 Then
                         If C1B.SelectedItem.Tag = "LIKE" Or C1B.SelectedItem.Tag = "NOT LIKE" Then
-                            C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search006")), MsgT2, 0, 2)
+                            C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search006")), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                             Exit Sub
                         End If
                         If TB1.Text = "" Then
@@ -123,7 +123,7 @@ Public Class AdvancedSearch
                             JT = F0 + C1B.SelectedItem.Tag + "0 " + C1C.SelectedItem.Tag + " "
                         Else
                             If Not IsNumeric(TB1.Text) Then
-                                C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search001")), MsgT2, 0, 2)
+                                C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search001")), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                                 Exit Sub
                             End If
 
@@ -181,7 +181,7 @@ Public Class AdvancedSearch
             ClearCmdB()
             CmdB.CommandText = "A"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = 3
+            CmdB.ExecuteType = DbExecuteType.Transaction
 
             Dim TI As New TransactionItem
             TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "'"
@@ -200,7 +200,7 @@ Public Class AdvancedSearch
                     CmdB.Transaction.Add(TI)
                     If C1A.SelectedItem.TabIndex = 1 Then
                         If C1B.SelectedItem.Tag = "LIKE" Or C1B.SelectedItem.Tag = "NOT LIKE" Then
-                            C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search006")), MsgT2, 0, 2)
+                            C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search006")), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                             Exit Sub
                         End If
 
@@ -208,7 +208,7 @@ Public Class AdvancedSearch
                             SQL = SQL + F0 + C1B.SelectedItem.Tag + "0 " + C1C.SelectedItem.Tag + " "
                         Else
                             If Not IsNumeric(TB1.Text) Then
-                                C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search001")), MsgT2, 0, 2)
+                                C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search001")), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                                 Exit Sub
                             End If
 
@@ -238,7 +238,7 @@ Public Class AdvancedSearch
             ClearCmdB()
             CmdB.CommandText = "A"
             CmdB.CommandType = DbCommandType.Text
-            CmdB.ExecuteType = 3
+            CmdB.ExecuteType = DbExecuteType.Transaction
 
             Dim TI As New TransactionItem
             TI.CommandText = "DELETE FROM SYS_USER_QUERY WHERE RID='" & SqlText(RID) & "' AND UUID='" & SqlText(UUID) & "'"
@@ -256,7 +256,7 @@ Public Class AdvancedSearch
                     CmdB.Transaction.Add(TI)
                     If C1A.SelectedItem.TabIndex = 1 Then
                         If C1B.SelectedItem.Tag = "LIKE" Or C1B.SelectedItem.Tag = "NOT LIKE" Then
-                            C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search006")), MsgT2, 0, 2)
+                            C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search006")), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                             Exit Sub
                         End If
 
@@ -264,7 +264,7 @@ Public Class AdvancedSearch
                             SQL = SQL + F0 + C1B.SelectedItem.Tag + "0 " + C1C.SelectedItem.Tag + " "
                         Else
                             If Not IsNumeric(TB1.Text) Then
-                                C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search001")), MsgT2, 0, 2)
+                                C1.WPF.C1MessageBox.Show(C1A.SelectedItem.Content + Environment.NewLine + CStr(Application.Current.Resources("C_Search001")), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                                 Exit Sub
                             End If
 
@@ -287,7 +287,7 @@ Public Class AdvancedSearch
             RC = Len(SQL) - Len(Replace(SQL, ")", ""))
 
             If LC <> RC Then
-                C1.WPF.C1MessageBox.Show(Application.Current.Resources("P_Report131"), MsgT2, 0, 2)
+                C1.WPF.C1MessageBox.Show(Application.Current.Resources("P_Report131"), MsgT2, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Warning)
                 Exit Sub
             End If
             CmdB.Execute()

@@ -59,7 +59,7 @@ Partial Public Class BasicSys
                 FindDept(CType(TreeUser.Items(0), C1TreeViewItem), e.AddedRanges.Rows(0).DataItem("DID").ToString)
             End If
         Catch ex As Exception
-            C1MessageBox.Show(ex.Message, MsgT3, 0, 1) : Exit Sub
+            C1MessageBox.Show(ex.Message, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error) : Exit Sub
         End Try
     End Sub
     Sub FindDept(ByVal Tr As C1.WPF.C1TreeViewItem, ByVal DID As String)
@@ -101,8 +101,8 @@ Partial Public Class BasicSys
         ShowInput(3, "导入人员")
     End Sub
     Private Sub B_User_Purview_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_User_Purview.Click
-        If DataUser.SelectedItem Is Nothing Then C1MessageBox.Show("请选择设置权限的用户！", MsgT2, 0, 2) : Exit Sub
-        If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" And T_UserName.Tag = "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then C1MessageBox.Show("不能修改超级管理员权限！", MsgT2, 0, 2) : Exit Sub
+        If DataUser.SelectedItem Is Nothing Then C1MessageBox.Show("请选择设置权限的用户！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Exit Sub
+        If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" And T_UserName.Tag = "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then C1MessageBox.Show("不能修改超级管理员权限！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Exit Sub
         Dim W = New C1.WPF.C1Window, CP = New ChildPurview
         W.Style = Application.Current.Resources("C1WindowStyle") : CP.UGID = DataUser.SelectedItem.Item("UUID").ToString : CP.IsBrUser = B_User_Refresh.Tag
         CP.TYPE = 0 : CP.W = W : W.Content = CP : W.ShowMaximizeButton = False : W.ShowMinimizeButton = False : W.IsResizable = False
@@ -143,12 +143,12 @@ Partial Public Class BasicSys
         If TreeGroup.SelectedItem IsNot Nothing Then LoadGroup(TreeGroup.SelectedItem.Tag)
     End Sub
     Private Sub B_Group_Del_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_Group_Del.Click
-        If DataGroup.SelectedItem Is Nothing Then C1MessageBox.Show("选择需要删除的分组！", MsgT2, 0, 2) : Exit Sub
-        If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" And T_GroupName.Tag <> UUID And B_Group_Refresh.Tag IsNot Nothing Then C1MessageBox.Show("没有权限删除选择的分组！", MsgT2, 0, 2) : Exit Sub
+        If DataGroup.SelectedItem Is Nothing Then C1MessageBox.Show("选择需要删除的分组！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Exit Sub
+        If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" And T_GroupName.Tag <> UUID And B_Group_Refresh.Tag IsNot Nothing Then C1MessageBox.Show("没有权限删除选择的分组！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning) : Exit Sub
         Try
             C1MessageBox.Show("是否要删除选中的分组？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(x) DeleteGroupConfirm(x))
         Catch ex As Exception
-            C1MessageBox.Show(ex.Message, MsgT3 & "E1073", 0, 1)
+            C1MessageBox.Show(ex.Message, MsgT3 & "E1073", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
         GC.Collect()
     End Sub
