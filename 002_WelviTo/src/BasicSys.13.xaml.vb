@@ -12,21 +12,21 @@ Partial Public Class BasicSys
     ''' was confirmed.
     ''' </summary>
     Private Sub TitleImgReturnResult(Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             T_TitleImg.Tag = Nothing
             T_TitleImg.Text = ""
         End If
     End Sub
 
     Private Sub TopImgReturnResult(Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             T_TopImg.Tag = Nothing
             T_TopImg.Text = ""
         End If
     End Sub
 
     Private Sub DeptEditReturnResult(Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             EditDpet()
         End If
     End Sub
@@ -34,7 +34,7 @@ Partial Public Class BasicSys
 #Region "DataUsers操作"
     Private Sub UsersDeleteReturnResult(Type As Integer)
 
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ' A row must be selected; with none, SelectedItem is Nothing and this line throws.
             Dim UUID As String = CType(DataUsers.SelectedItem, Object)("UGID").ToString
             ' Doubling single quotes keeps an ID containing ' a valid SQL string literal.
@@ -86,7 +86,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub UserDeleteReturnResult(Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             Dim UUID As String = CType(DataUser.SelectedItem, Object)("UUID").ToString
             Dim SqlID As String = UUID.Replace("'", "''")
             ClearCmdB()

@@ -12,7 +12,7 @@ Partial Public Class BasicSys
 
     Private Sub DeleteGroupConfirm(ByVal Type As Integer)
         ' Only 6 acts. Any other value returns without touching the database.
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ' PID holds the selected group's own GID. It is matched against SYS_TEMPLATE.GID here
             ' and against SYS_GROUP.PID below to find children.
             Dim PID As String = DataGroup.SelectedItem("GID").ToString
@@ -75,7 +75,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub ResetGroupIcoConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ' CmdB is shared by every operation on this page, so it is reset before each use.
             ClearCmdB()
             ' There is no WHERE clause, so every row in SYS_GROUP gets the same icon. The tree is
@@ -101,7 +101,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub SaveGroupConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ' The chosen parent must not lie below the edited group (T_GroupNumber.Tag), or the
             ' parent links would form a loop. T_GroupParent must have a selection, or
             ' SelectedItem.Tag throws.
@@ -155,7 +155,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub AddGroupConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ClearCmdB()
             CmdB.CommandText = "INSERT INTO SYS_GROUP(GID,PID,GROUPNUMBER,GROUPNAME,REMARK,ISEXPANDED,ICO,MAXID,ISMODULE,ADDUID) " _
             & "VALUES(@GID,@PID,@GROUPNUMBER,@GROUPNAME,@REMARK,@ISEXPANDED,@ICO,@MAXNUM,@ISMODULE,@ADDUID)"
@@ -198,7 +198,7 @@ Partial Public Class BasicSys
 
     Private Sub NewAutoIDConfirm(ByVal Type As Integer)
         Try
-            If Type = 6 Then
+            If Type = MessageBoxResult.Yes Then
                 ClearCmdB()
                 ' The name must be unused before NewAutoID runs. Any exception is reported as
                 ' E1050 instead of propagating.
@@ -224,7 +224,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub SaveAutoIDConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             Try
                 ClearCmdB()
                 ' The row being edited is excluded by its AID, so saving without renaming is not a
@@ -252,7 +252,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub UnlockAllAgainIDConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ClearCmdB()
             CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.NonQuery
@@ -271,7 +271,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub DeleteAllAgainIDConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ClearCmdB()
             CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.NonQuery
@@ -289,7 +289,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub DeleteAgainIDConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             Try
                 ClearCmdB()
                 CmdB.CommandText = "DELETE FROM SYS_AGAINID WHERE AGAINID=@AGAINID"
@@ -312,7 +312,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub UnlockAgainIDConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             Try
                 ClearCmdB()
                 If VerID = 1 Then
@@ -339,7 +339,7 @@ Partial Public Class BasicSys
     End Sub
 
     Private Sub SaveDataTypeConfirm(ByVal Type As Integer)
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ClearCmdB()
             CmdB.CommandText = "UPDATE SYS_DATATYPE SET DATATYPE=@DATATYPE,KEYWORD=@KEYWORD WHERE ID=@ID"
             CmdB.CommandType = DbCommandType.Text

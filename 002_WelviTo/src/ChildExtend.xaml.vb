@@ -390,7 +390,7 @@ Public Class ChildExtend
     Private Sub P02(ByVal Type As Integer)
         ' 6 is the Yes value of the WPF message box result, so any other answer, including No,
         ' deletes nothing.
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             Call ClearCmdB()
             CmdB.CommandText = "A"
             CmdB.CommandType = DbCommandType.Text

@@ -675,9 +675,9 @@ Partial Public Class ChildProperty
     Private Sub B_GA_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_GA.Click
         C1.WPF.C1MessageBox.Show("是否将当前图标应用到所有模板？", MsgT1, C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
             Sub(Type As Integer)
-                ' Only a callback result of 6 runs the update; any other result leaves every
+                ' Only Yes runs the update; any other result leaves every
                 ' template unchanged.
-                If Type = 6 Then
+                If Type = MessageBoxResult.Yes Then
                     ClearCmdB()
                     CmdB.CommandText = "A"
                     CmdB.CommandType = DbCommandType.Text
@@ -726,7 +726,7 @@ Partial Public Class ChildProperty
     Private Sub B_GB_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_GB.Click
         C1.WPF.C1MessageBox.Show("是否将当前图标应用到本分组相同类型的所有模板？", MsgT1, C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
             Sub(Type As Integer)
-                If Type = 6 Then
+                If Type = MessageBoxResult.Yes Then
                     ClearCmdB()
                     If TempType = 1 Then
                         CmdB.CommandText = "UPDATE SYS_TEMPLATE SET ICO=@ICO WHERE GID=@GID"
@@ -846,7 +846,7 @@ Partial Public Class ChildProperty
     Private Sub B_BA_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_BA.Click
         C1.WPF.C1MessageBox.Show("是否将当前图片应用到所有模板？", MsgT1, C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
             Sub(Type As Integer)
-                If Type = 6 Then
+                If Type = MessageBoxResult.Yes Then
                     ClearCmdB()
                     CmdB.CommandText = "UPDATE SYS_TEMPLATE SET BACKIMG=@BACK,BACKOPA=@BACKOPA,BACKFILL=@BACKFILL"
                     CmdB.CommandType = DbCommandType.Text
@@ -911,7 +911,7 @@ Partial Public Class ChildProperty
     Private Sub B_CA_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles B_CA.Click
         C1.WPF.C1MessageBox.Show("是否将外框色应用到所有模板？", MsgT1, C1.WPF.C1MessageBoxButton.YesNoCancel, C1.WPF.C1MessageBoxIcon.Question,
             Sub(Type As Integer)
-                If Type = 6 Then
+                If Type = MessageBoxResult.Yes Then
                     ClearCmdB()
                     CmdB.CommandText = "UPDATE SYS_TEMPLATE SET SELCOLOR=@SELCOLOR"
                     CmdB.CommandType = DbCommandType.Text

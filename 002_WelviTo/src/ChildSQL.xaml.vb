@@ -80,9 +80,9 @@ Partial Public Class ChildSQL
 
 #Region "执行"
     Private Sub ExecSQL(ByVal Type As Integer)
-        ' Only a button result of 6 runs the statement. Any other answer, including closing the
+        ' Only Yes runs the statement. Any other answer, including closing the
         ' prompt, leaves the database untouched.
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             ClearCmdB()
             CmdB.CommandText = T_SQL.Text
             CmdB.ExecuteType = System.Data.Wpf.Sqlite.DbExecuteType.NonQuery

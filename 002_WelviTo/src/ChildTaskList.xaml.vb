@@ -359,7 +359,7 @@ Public Class ChildTaskList
     ''' A task that is done, or that someone holds open, is refused.
     ''' </summary>
     Private Sub UndoNode(Type As Integer)
-        If Type <> 6 Then Exit Sub
+        If Type <> MessageBoxResult.Yes Then Exit Sub
         Dim FDID As String = GridTask.SelectedItem.Item("ID").ToString
         ClearCmdB()
         CmdB.CommandText = "SELECT NT,ISLOCK,USERNAME FROM SYS_FLOWDETAIL LEFT JOIN SYS_USER ON SYS_USER.UUID = SYS_FLOWDETAIL.LUID WHERE ID=@ID"
@@ -414,7 +414,7 @@ Public Class ChildTaskList
     ''' a flow) can be restored; PID is matched as in Home.EditTask.
     ''' </summary>
     Private Sub RedoNode(Type As Integer)
-        If Type <> 6 Then Exit Sub
+        If Type <> MessageBoxResult.Yes Then Exit Sub
         Dim FDID As String = GridTask.SelectedItem.Item("ID").ToString
         ClearCmdB()
         CmdB.CommandText = "SELECT COUNT(ID) FROM SYS_FLOWDETAIL WHERE PID LIKE @PID"

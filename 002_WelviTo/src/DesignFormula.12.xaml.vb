@@ -91,7 +91,7 @@ Partial Public Class DesignFormula
     End Function
     Private Sub YNG(Type As Integer)
         ' Only type 6 starts SQL generation; any other value does nothing.
-        If Type = 6 Then
+        If Type = MessageBoxResult.Yes Then
             GenerateSQL(True)
         End If
     End Sub

@@ -167,10 +167,9 @@ Partial Public Class Report
         End If
         C1MessageBox.Show("是否保存顺序？", MsgT1, C1MessageBoxButton.YesNo, C1MessageBoxIcon.Question, Sub(wpfmessageBoxResult)
                                                                                                   ' The dialog result arrives in this callback after
-                                                                                                  ' SaveSEQ has already returned. 6 is the Yes value
-                                                                                                  ' of MessageBoxResult, so any other answer saves
-                                                                                                  ' nothing.
-                                                                                                  If wpfmessageBoxResult = 6 Then
+                                                                                                  ' SaveSEQ has already returned. Any answer but Yes
+                                                                                                  ' saves nothing.
+                                                                                                  If wpfmessageBoxResult = MessageBoxResult.Yes Then
                                                                                                       ClearCmdB()
                                                                                                       ' The per-row UPDATEs are queued and run as one transaction: if one fails,
                                                                                                       ' none is written and the error is shown.
