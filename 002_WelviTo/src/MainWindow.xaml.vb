@@ -141,9 +141,9 @@ Public Class MainWindow
                                  ' Visibility 0 is Visible and 2 is Collapsed. Settings only
                                  ' appears when user management is on and the language is zh-Hans.
                                  If UserManage AndAlso SysLang = "zh-Hans" Then
-                                     SettingsBtn.Visibility = 0
+                                     SettingsBtn.Visibility = Visibility.Visible
                                  Else
-                                     SettingsBtn.Visibility = 2
+                                     SettingsBtn.Visibility = Visibility.Collapsed
                                  End If
                                  ' This runs after the modal login closes, so UserName and
                                  ' UserDeptName hold the values the login just set.
@@ -185,7 +185,7 @@ Public Class MainWindow
                                      BannerSel(ReportBtn, 1)
                                      MainFrame.Navigate(New Uri("/WelviTo;component/Report.xaml", UriKind.Relative))
                                  End If
-                                 If TaskPop.Visibility = 0 Then
+                                 If TaskPop.Visibility = Visibility.Visible Then
                                      NewTaskPoll()
                                  End If
                              End Sub
@@ -224,10 +224,10 @@ Public Class MainWindow
                             ImgSource.StreamSource = New IO.MemoryStream(ImgData)
                             ImgSource.EndInit()
                             AppImage.Source = ImgSource
-                            AppImage.Visibility = 0
-                            AppTitle.Visibility = 2
+                            AppImage.Visibility = Visibility.Visible
+                            AppTitle.Visibility = Visibility.Collapsed
                         Else
-                            AppLogo.Visibility = 0
+                            AppLogo.Visibility = Visibility.Visible
                         End If
                     End If
                 ElseIf ST.Rows(i - 1)("ID") = 3 Then
@@ -279,7 +279,7 @@ Public Class MainWindow
                         ' current colour: "1" is white, "2" is red.
                         NewTaskTimer.Interval = New TimeSpan(0, 0, 0, 0, 500)
                         AddHandler NewTaskTimer.Tick, New System.EventHandler(Sub(s1, e1)
-                                                                                  If PTB.Visibility = 0 Then
+                                                                                  If PTB.Visibility = Visibility.Visible Then
                                                                                       If TaskPop.Tag = "1" Then
                                                                                           TaskPop.Fill = New SolidColorBrush(Color.FromArgb(255, 255, 0, 0))
                                                                                           TaskPop.Tag = "2"
@@ -298,7 +298,7 @@ Public Class MainWindow
                                                                     ' refreshes the existing one instead of opening
                                                                     ' another.
                                                                     If ChildTL Is Nothing Then
-                                                                        PopTip.Visibility = 2 '关闭信息提醒
+                                                                        PopTip.Visibility = Visibility.Collapsed '关闭信息提醒
                                                                         Dim F As New C1Window
                                                                         F.Style = Application.Current.Resources("C1WindowStyle")
                                                                         ChildTL = New ChildTaskList
@@ -317,7 +317,7 @@ Public Class MainWindow
                                                                         F.Show()
                                                                         NewTaskTimer.Stop()
                                                                     Else
-                                                                        PopTip.Visibility = 2 '关闭信息提醒
+                                                                        PopTip.Visibility = Visibility.Collapsed '关闭信息提醒
                                                                         NewTaskTimer.Stop()
                                                                         ChildTL.B_Refresh_Click(New Button, New RoutedEventArgs)
                                                                     End If
@@ -332,7 +332,7 @@ Public Class MainWindow
                                                                       End Sub)
                         task.Start()
                     Else
-                        TaskPop.Visibility = 2 '隐藏提醒
+                        TaskPop.Visibility = Visibility.Collapsed '隐藏提醒
                     End If
                 ElseIf ST.Rows(i - 1)("ID") = 14 Then
                     NV = True
@@ -416,7 +416,7 @@ Public Class MainWindow
 
     Private Sub SysBtn_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles SettingsBtn.Click
         '取消报表选择
-        If M_Module.Visibility = 0 Then
+        If M_Module.Visibility = Visibility.Visible Then
             ' -1 clears the tab selection, so no module tab looks active while settings are shown.
             M_Module.SelectedIndex = -1
         End If
@@ -431,7 +431,7 @@ Public Class MainWindow
     End Sub
     Private Sub ReportBtn_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles ReportBtn.Click
         '取消模块选择
-        If M_Module.Visibility = 0 Then
+        If M_Module.Visibility = Visibility.Visible Then
             M_Module.SelectedIndex = -1
         End If
         BannerSel(sender, 1)
