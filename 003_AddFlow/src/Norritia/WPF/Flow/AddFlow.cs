@@ -1761,8 +1761,8 @@ namespace Norritia.WPF.Flow
             // scaled diagram width. For a 1000-unit-wide diagram at zoom 0.5 in a 400-pixel
             // viewport, ExtentWidth is 900 and the largest offset is 500. The translate transform
             // stores the negated value, and HorizontalOffset reads it back as positive.
-            double num = System.Math.Max(System.Math.Min(offset, ExtentWidth - ViewportWidth), 0.0);
-            this.offsetTransform.X = -num;
+            double clamped = System.Math.Max(System.Math.Min(offset, ExtentWidth - ViewportWidth), 0.0);
+            this.offsetTransform.X = -clamped;
             if (this.ScrollOwner != null)
             {
                 this.ScrollOwner.InvalidateScrollInfo();
@@ -1783,8 +1783,8 @@ namespace Norritia.WPF.Flow
         {
             // Clamped the same way as the horizontal offset: between 0 and the scaled diagram
             // height.
-            double num = System.Math.Max(System.Math.Min(offset, ExtentHeight - ViewportHeight), 0.0);
-            this.offsetTransform.Y = -num;
+            double clamped = System.Math.Max(System.Math.Min(offset, ExtentHeight - ViewportHeight), 0.0);
+            this.offsetTransform.Y = -clamped;
             if (this.ScrollOwner != null)
             {
                 this.ScrollOwner.InvalidateScrollInfo();

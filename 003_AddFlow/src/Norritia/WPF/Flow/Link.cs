@@ -93,8 +93,7 @@ namespace Norritia.WPF.Flow
             get { return m_Org; }
             set
             {
-                Node value2 = value;
-                if (value2 != m_Org)
+                if (value != m_Org)
                 {
                     // Without an AddFlow, only the field changes. No link-list update, rerouting
                     // or undo happens.
@@ -106,16 +105,16 @@ namespace Norritia.WPF.Flow
                             // restore it.
                             AddFlow.TaskManager.SubmitTask(new LinkOrgChangeTask(this, m_Org));
                         }
-                        ReattachOrg(value2);
+                        ReattachOrg(value);
                     }
-                    else m_Org = value2;
+                    else m_Org = value;
                 }
             }
         }
-        internal void ReattachOrg(Node value2)
+        internal void ReattachOrg(Node newOrg)
         {
             bool RemovedFromOldOrg = m_Org.Links.Remove(this);
-            m_Org = value2;
+            m_Org = newOrg;
             // The link moves from the old node's Links to the new node's.
             m_Org.Links.Add(this);
             if (IsLoop)
@@ -178,8 +177,7 @@ namespace Norritia.WPF.Flow
             }
             set
             {
-                Node value2 = value;
-                if (value2 != m_Dst)
+                if (value != m_Dst)
                 {
                     if (AddFlow != null)
                     {
@@ -187,16 +185,16 @@ namespace Norritia.WPF.Flow
                         {
                             AddFlow.TaskManager.SubmitTask(new LinkDstChangeTask(this, m_Dst));
                         }
-                        ReattachDst(value2);
+                        ReattachDst(value);
                     }
-                    else m_Dst = value2;
+                    else m_Dst = value;
                 }
             }
         }
-        internal void ReattachDst(Node value2)
+        internal void ReattachDst(Node newDst)
         {
             bool RemovedFromOldOrg = m_Dst.Links.Remove(this);
-            m_Dst = value2;
+            m_Dst = newDst;
             m_Dst.Links.Add(this);
             if (IsLoop)
             {
@@ -781,12 +779,12 @@ namespace Norritia.WPF.Flow
             }
             bool ok = Org.Links.Remove(this);
             Dst.Links.Remove(this);
-            Node tmp = Org;
-            Node tmp2 = Dst;
+            Node oldOrg = Org;
+            Node oldDst = Dst;
             // The fields are swapped, not the properties: the setters would move the link between
             // the nodes' Links themselves and record an end change of their own.
-            m_Org = tmp2;
-            m_Dst = tmp;
+            m_Org = oldDst;
+            m_Dst = oldOrg;
             int n = Points.Count;
             // The points are reversed in place. With an odd count the middle point stays where it
             // is.
@@ -797,8 +795,8 @@ namespace Norritia.WPF.Flow
                 Points[n - i - 1] = pt;
             }
             // The link is added back to both nodes' lists after the swap.
-            tmp2.Links.Add(this);
-            tmp.Links.Add(this);
+            oldDst.Links.Add(this);
+            oldOrg.Links.Add(this);
             if (IsHVStyle)
             {
                 AdjustOrthoEnds();
