@@ -340,7 +340,7 @@ CREATE TABLE SYS_FIELD_EV (
     FIELDNAME TEXT DEFAULT ''
 );
 
--- Formulas; order as the INSERT ... SELECT of ReportCopy, ChildShare and DesignFormula.9 list them.
+-- Formulas; order as the INSERT ... SELECT of ReportCopy, ChildShare and DesignFormula.EditorControls list them.
 CREATE TABLE SYS_FORMULA (
     FID TEXT PRIMARY KEY,
     RID TEXT DEFAULT '',
