@@ -810,10 +810,10 @@ namespace Norritia.WPF.Flow
 					}
 
 					caption.Location = ptLocation;
-					// Widths and heights are clamped at zero because WPF's Size rejects negative
-					// values. A negative size arises once the docked captions together take more
-					// than the inner area.
-					caption.Size = new Size(Math.Max(0, sizeSize.Width), Math.Max(0, sizeSize.Height));
+					// The sizes above are clamped at zero as they are built, because WPF's Size rejects
+					// negative values. A negative size arises once the docked captions together take
+					// more than the inner area, or the item is smaller than its stroke.
+					caption.Size = sizeSize;
 				}
 			}
 
