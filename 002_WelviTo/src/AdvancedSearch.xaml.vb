@@ -84,6 +84,7 @@ Public Class AdvancedSearch
             JW = ""
             JF = MN
             JT = ""
+            LS.Rows.Clear()
 
             ClearCmdB()
             CmdB.CommandText = "A"
@@ -136,8 +137,8 @@ Public Class AdvancedSearch
                             JW = JW + F0 + C1B.SelectedItem.Tag + "'" + TB1.Text.Replace("'", "''") + "' " + C1C.SelectedItem.Tag + " "
                             JT = F0 + C1B.SelectedItem.Tag + "'" + TB1.Text.Replace("'", "''") + "' " + C1C.SelectedItem.Tag + " "
                         Else
-                            JW = JW + F0 + C1B.SelectedItem.Tag + "'%" + TB1.Text.Replace("'", "''") + "%' " + C1C.SelectedItem.Tag + " "
-                            JT = F0 + C1B.SelectedItem.Tag + "'%" + TB1.Text.Replace("'", "''") + "%' " + C1C.SelectedItem.Tag + " "
+                            JW = JW + F0 + " " + C1B.SelectedItem.Tag + "'%" + TB1.Text.Replace("'", "''") + "%' " + C1C.SelectedItem.Tag + " "
+                            JT = F0 + " " + C1B.SelectedItem.Tag + "'%" + TB1.Text.Replace("'", "''") + "%' " + C1C.SelectedItem.Tag + " "
                         End If
                     End If
 
