@@ -371,12 +371,15 @@ Partial Public Class BasicSys
                     C1MessageBox.Show("数据库备份完成，附件及附件型图片需要手工在服务器安装目录下ClientBin文件中压缩拷贝备份！", MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
                 Else
                     ' E1038 means the backup file was written but its history row was not.
+                    DataBackup.IsLoading = False
                     C1MessageBox.Show(result.ErrMsg, MsgT3 & "E1038", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
                 End If
             Else
+                DataBackup.IsLoading = False
                 C1MessageBox.Show(result.ErrMsg, MsgT3 & "E1039", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             End If
         Catch ex As Exception
+            DataBackup.IsLoading = False
             C1MessageBox.Show(ex.Message, MsgT3 & "E1040", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
         End Try
     End Sub
