@@ -344,9 +344,8 @@ Partial Public Class BasicSys
 
     Private Sub ViewDeptID_Click(sender As Object, e As RoutedEventArgs) Handles ViewDeptID.Click
         If DataDept.SelectedIndex <> -1 Then
-            ' The row is read from the viewport at SelectedIndex, in the grid's current display
-            ' order.
-            Dim sdr As DataRow = CType(DataDept.Viewport.Rows(DataDept.SelectedIndex).DataItem, Global.System.Data.Wpf.Sqlite.DataRow)
+            ' The row is the data item of the grid's current selection.
+            Dim sdr As DataRow = CType(DataDept.SelectedItem, Global.System.Data.Wpf.Sqlite.DataRow)
             Dim wWindow As New C1.WPF.C1Window
             Dim PromptT As New Prompt
             wWindow.Style = Application.Current.Resources("C1WindowStyle")
