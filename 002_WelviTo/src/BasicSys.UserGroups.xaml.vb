@@ -76,9 +76,10 @@ Partial Public Class BasicSys
             Dim RL As DbCommandExecuteResult
             RL = CmdB.Execute
             If RL.ErrMsg = "" Then
-                T_UserName.Text = ""
-                T_LoginName.Text = ""
                 UserLog("添加用户组", T_UsersName.Text)
+                T_UsersSeq.Text = ""
+                T_UsersName.Text = ""
+                T_UsersRemark.Text = ""
                 LoadUsers()
                 C1MessageBox.Show("添加用户组完成！", MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
             Else
