@@ -128,7 +128,7 @@ Partial Public Class BasicSys
     End Sub
     Private Sub ViewUserID_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles ViewUserID.Click
         If DataUser.SelectedIndex <> -1 Then
-            Dim vw As System.Data.Wpf.Sqlite.DataRow = DataUser.Viewport.Rows(DataUser.SelectedIndex).DataItem
+            Dim vw As System.Data.Wpf.Sqlite.DataRow = DataUser.Rows(DataUser.SelectedIndex).DataItem
             Dim W = New C1.WPF.C1Window, PP As New Prompt
             W.Style = Application.Current.Resources("C1WindowStyle") : W.Header = MsgT1
             PP.W = W : PP.BT = "用户ID:" : PP.NR = vw.Item("UUID") : W.Content = PP
@@ -160,6 +160,7 @@ Partial Public Class BasicSys
     End Sub
     Private Sub DataGroup_SelectionChanged(ByVal sender As Object, ByVal e As C1.WPF.DataGrid.DataGridSelectionChangedEventArgs) Handles DataGroup.SelectionChanged
         Try
+            If e.AddedRanges.Rows.Count = 0 Then Exit Sub
             For i As Integer = 1 To T_GroupParent.Items.Count
                 If e.AddedRanges.Rows(0).DataItem("PID").ToString = T_GroupParent.Items(i - 1).Tag Then T_GroupParent.SelectedIndex = i - 1 : Exit For
             Next
@@ -176,6 +177,7 @@ Partial Public Class BasicSys
             Dim bi As New BitmapImage, br As Byte()
             br = e.AddedRanges.Rows(0).DataItem.Item("ICO") : If br IsNot Nothing Then If br.Length > 1 Then bi.BeginInit() : bi.StreamSource = New IO.MemoryStream(br) : bi.EndInit() : GroupIco.Source = bi : GroupIco.Tag = br
         Catch ex As Exception
+            C1MessageBox.Show(ex.Message, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error) : Exit Sub
         End Try
     End Sub
 End Class
