@@ -20,8 +20,11 @@ Partial Public Class BasicSys
                 bmp.BeginInit()
                 ' Each OpenFile call gives a separate stream. One feeds the displayed bitmap and
                 ' the other supplies the bytes kept in Tag.
-                bmp.StreamSource = FBT.OpenFile
-                bmp.EndInit()
+                Using fs = FBT.OpenFile
+                    bmp.CacheOption = BitmapCacheOption.OnLoad
+                    bmp.StreamSource = fs
+                    bmp.EndInit()
+                End Using
                 Dim ImgStream = StreamToBytes(FBT.OpenFile)
                 GroupIco.Source = bmp
                 ' Tag carries the raw image bytes that B_GP writes to ICO. Nothing means the
@@ -83,8 +86,8 @@ Partial Public Class BasicSys
             C1MessageBox.Show("没有权限编辑选择的分组！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Return
         End If
-        If T_GroupNumber.Text = "" Or T_GroupName.Text = "" Then
-            C1MessageBox.Show("分组编号或名称不能为空！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
+        If T_GroupNumber.Text = "" Or T_GroupName.Text = "" Or T_GroupParent.SelectedIndex = -1 Then
+            C1MessageBox.Show("分组编号或名称及上级分组不能为空！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Return
         End If
         ' Only the direct self-parent case is caught here. A descendant chosen as parent needs the
@@ -133,9 +136,9 @@ Partial Public Class BasicSys
     '显示分组ID
     Private Sub ViewGroupID_Click(sender As Object, e As RoutedEventArgs) Handles ViewGroupID.Click
         If DataGroup.SelectedIndex <> -1 Then
-            ' The row is read from the grid viewport by SelectedIndex, and its GID is shown in a
+            ' The row is read from the grid's rows by SelectedIndex, and its GID is shown in a
             ' modal prompt.
-            Dim rw As System.Data.Wpf.Sqlite.DataRow = DataGroup.Viewport.Rows(DataGroup.SelectedIndex).DataItem
+            Dim rw As System.Data.Wpf.Sqlite.DataRow = DataGroup.Rows(DataGroup.SelectedIndex).DataItem
             Dim cw As New C1Window
             Dim py As Prompt = New Prompt
             cw.Style = Application.Current.Resources("C1WindowStyle")
