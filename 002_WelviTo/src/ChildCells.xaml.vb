@@ -138,6 +138,7 @@ Partial Public Class ChildCells
     ''' </summary>
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles OKButton.Click
         EW.WorkbookSet.GetLock()
+        Try
 
         '设置边框
         Dim b As SpreadsheetGear.IBorder
@@ -310,7 +311,9 @@ Partial Public Class ChildCells
             EW.ActiveWorksheet.WindowInfo.RangeSelection.Orientation = T_WZJD.Value
         End If
 
-        EW.WorkbookSet.ReleaseLock()
+        Finally
+            EW.WorkbookSet.ReleaseLock()
+        End Try
 
         W.Close()
     End Sub
