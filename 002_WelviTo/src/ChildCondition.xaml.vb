@@ -9,6 +9,7 @@ Public Class ChildCondition
             ' The workbook set lock is held while the selection's rules are read, and the OK
             ' handler takes it again before it rewrites them.
             EW.WorkbookSet.GetLock()
+            Try
             ' Rules are read in collection order, and only the first three fill the three rows.
             ' FormatConditions.Item is zero-based, hence i - 1.
             For i As Integer = 1 To EW.ActiveWorksheet.WindowInfo.RangeSelection.FormatConditions.Count
@@ -89,7 +90,9 @@ Public Class ChildCondition
                     End With
                 End If
             Next
-            EW.WorkbookSet.ReleaseLock()
+            Finally
+                EW.WorkbookSet.ReleaseLock()
+            End Try
         Catch ex As Exception
             C1.WPF.C1MessageBox.Show(ex.Message, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
         End Try
@@ -203,6 +206,7 @@ Public Class ChildCondition
     Private Sub OKButton_Click(sender As Object, e As RoutedEventArgs) Handles OKButton.Click
         Try
             EW.WorkbookSet.GetLock()
+            Try
             ' Every existing rule on the selection is removed first, so the three rows replace the
             ' rules instead of adding to them. A row whose type is 0 therefore ends up deleted.
             EW.ActiveWorksheet.WindowInfo.RangeSelection.FormatConditions.Delete()
@@ -279,7 +283,9 @@ Public Class ChildCondition
                     FC3.Interior.Color = SpreadsheetGear.Color.FromArgb(255, T_Back31.SelectedColor.R, T_Back31.SelectedColor.G, T_Back31.SelectedColor.B)
                 End If
             End If
-            EW.WorkbookSet.ReleaseLock()
+            Finally
+                EW.WorkbookSet.ReleaseLock()
+            End Try
         Catch ex As Exception
             C1.WPF.C1MessageBox.Show(ex.Message, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
         End Try
