@@ -89,6 +89,7 @@ Partial Public Class ChildDeptUser
     End Sub
     Private Sub LoadUser(ByVal Tt As C1.WPF.C1TreeViewItem, ByVal DID As String)
         ' Users keep the SEQ order of the query.
+        If DU Is Nothing Then Exit Sub
         Dim Lists = From Row In DU.Rows Where Row("DID") = DID
         For i As Integer = 1 To Lists.Count
             Dim Tr As New C1.WPF.C1TreeViewItem
@@ -132,8 +133,8 @@ Partial Public Class ChildDeptUser
         Dim Rb As New CheckBox
         On Error Resume Next
         For Each Cb As C1.WPF.C1TreeViewItem In Tr.Items
-            Rb = Cb.Header
-            If Rb.IsChecked = True Then T_Warrant.Text = T_Warrant.Text & "," & Cb.Tag.ToString
+            Rb = TryCast(Cb.Header, CheckBox)
+            If Rb IsNot Nothing AndAlso Rb.IsChecked = True Then T_Warrant.Text = T_Warrant.Text & "," & Cb.Tag.ToString
             If Cb.HasItems Then
                 CheckUserID(Cb)
             End If
