@@ -16,6 +16,7 @@ Partial Public Class ChildEV
     Dim U2 As DataTable
     Dim EV As DataTable
     Private Sub OK_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles OKButton.Click
+        If U1 Is Nothing OrElse U2 Is Nothing Then Exit Sub
         ClearCmdB()
         CmdB.CommandText = "A" : CmdB.ExecuteType = DbExecuteType.Transaction
         Dim TR As New TransactionItem
