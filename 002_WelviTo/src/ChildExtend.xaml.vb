@@ -28,7 +28,7 @@ Public Class ChildExtend
                 T.Rows.Remove(ExtRows(0))
             End If
             Me.FormulaList.ItemsSource = T
-            If S < ExtRows.Count Then
+            If S < T.Rows.Count Then
                 Me.FormulaList.SelectedIndex = S
             End If
             R.ReaderResult = Nothing
