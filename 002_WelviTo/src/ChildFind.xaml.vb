@@ -40,6 +40,7 @@ Partial Public Class ChildFind
             sear = SearchOrder.ByColumns
         End If
         EW.WorkbookSet.GetLock()
+        Try
         ' The search starts after the current selection, and each hit is selected, so repeated
         ' clicks step on to the next match.
         C = Range.Find(T_Fild.Text, EW.ActiveWorksheet.WindowInfo.RangeSelection, lkIn, lk, sear, SearchDirection.Next, IsMatch.IsChecked.Value)
@@ -48,7 +49,9 @@ Partial Public Class ChildFind
         Else
             C1MessageBox.Show(CType(Application.Current.Resources("C_Find016"), String), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
         End If
+        Finally
         EW.WorkbookSet.ReleaseLock()
+        End Try
     End Sub
 
     Private Sub B_Fild_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles B_Fild.Loaded
@@ -62,7 +65,7 @@ Partial Public Class ChildFind
             If C IsNot Nothing Then
                 EW.WorkbookSet.GetLock()
                 ' Only the first occurrence is replaced, working on the cell's displayed text.
-                C.Value = Replace(C.Text, T_Fild.Text, T_Replace.Text, 1, 1)
+                C.Value = Replace(C.Text, T_Fild.Text, T_Replace.Text, 1, 1, If(IsMatch.IsChecked.Value, CompareMethod.Binary, CompareMethod.Text))
                 EW.WorkbookSet.ReleaseLock()
             Else
                 C1MessageBox.Show(CType(Application.Current.Resources("C_Find018"), String), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
