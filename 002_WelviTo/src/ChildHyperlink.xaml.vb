@@ -512,6 +512,7 @@ Partial Public Class ChildHyperlink
 
     Private Sub TableName1_SelectedItemChanged(sender As Object, e As C1.WPF.PropertyChangedEventArgs(Of Object)) Handles TableName1.SelectedItemChanged
         FieldName1.Items.Clear()
+        If TableName1.SelectedItem Is Nothing Then Exit Sub
         Try
             Call ClearCmdB()
             ' Fields are filtered by both the row's template RID and its table name, so both combo
