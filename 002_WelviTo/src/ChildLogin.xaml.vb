@@ -124,8 +124,8 @@ Partial Public Class ChildLogin
             End With
             DS = CmdB.Execute
             '判断版本号
-            Dim VN As Integer = DS.ReaderDataSet(0).Rows(0)("MAXID")
             If DS.ErrMsg = "" Then
+                Dim VN As Integer = DS.ReaderDataSet(0).Rows(0)("MAXID")
                 If VN <> VerNum Then
                     Try
                         If VN < VerNum Then
@@ -403,6 +403,7 @@ Partial Public Class ChildLogin
                 W.Tag = "Y"
                 W.Close()
             Else
+                OKButton.IsEnabled = True
                 DS.ErrMsg = GetErrorCode(DS.ErrMsg)
                 If InStr(DS.ErrMsg, "TREEWIDTH") > 0 Then
                     MessageBox.Show(Application.Current.Resources("C_Login016"), MsgT3, MessageBoxButton.OK)
