@@ -377,6 +377,8 @@ Partial Public Class ChildOutput
                 Next
             Next
             OKButton.IsEnabled = True
+        Else
+            C1MessageBox.Show(CmdBER1.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Exclamation)
         End If
         WV.ReleaseLock()
         CmdBER1.ReaderResult = Nothing
@@ -486,6 +488,7 @@ Partial Public Class ChildOutput
             CmdB.ExecuteType = DbExecuteType.Transaction
             For Index = 1 To WV.ActiveWorksheet.UsedRange.RowCount - 1
                 Dim TI As New TransactionItem
+                DeptID = "91c8f637-37a4-4117-992a-d5c425418cd8"
                 For Index1 As Integer = 1 To Dt.Rows.Count
                     If Dt.Rows(Index1 - 1).Item("DEPTNAME") = Cell(Index, 6).Text Then
                         DeptID = Dt.Rows(Index1 - 1).Item("DID").ToString()
@@ -768,6 +771,11 @@ Partial Public Class ChildOutput
             CmdBER.ReaderResult = Nothing
             GC.Collect()
         Catch ex As Exception
+            If WV.ActiveWorkbookSet.HasLock = True Then
+                WV.ReleaseLock()
+            End If
+            PBLoad.IsIndeterminate = False
+            SetButton(True)
             C1MessageBox.Show(ex.Message, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Exclamation)
             Exit Sub
         End Try
