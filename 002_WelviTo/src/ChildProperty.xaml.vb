@@ -137,7 +137,7 @@ Partial Public Class ChildProperty
                     ' OUTPUTSET holds seven 0/1 flags and then the export password, joined by
                     ' commas. It is read only when the split gives exactly 8 fields; any other
                     ' count leaves every output option at its XAML default.
-                    Dim Msg() As String = Split(Ds(0).Rows(0).Item("OUTPUTSET"), ",")
+                    Dim Msg() As String = Split(Ds(0).Rows(0).Item("OUTPUTSET"), ",", 8)
                     If Msg.Length = 8 Then
                         If Msg(0) = "1" Then Me.ISOutLine.IsChecked = True
                         If Msg(1) = "1" Then Me.ISOutHeading.IsChecked = True
@@ -387,6 +387,7 @@ Partial Public Class ChildProperty
             Else
                 C1.WPF.C1MessageBox.Show(Val.ErrMsg, "提示！")
                 Me.W.Close()
+                Exit Sub
             End If
             '处理所选用户
             Me.TUID = ""
@@ -623,7 +624,7 @@ Partial Public Class ChildProperty
         If Me.IsPop.IsChecked = True Then
             If Me.T_H.Value = 0 And Me.T_W.Value = 0 Then Me.T_H.Value = 300 : Me.T_W.Value = 500
         End If
-        If Me.IsSuper.IsChecked OrElse Me.IsPop.IsChecked Then
+        If Me.IsSuper.IsChecked Or Me.T_H.Value <> 0 Or Me.T_W.Value <> 0 Then
             Me.IsHideTool.IsEnabled = True
         Else
             Me.IsHideTool.IsEnabled = False
@@ -647,8 +648,8 @@ Partial Public Class ChildProperty
     End Sub
 
     ''' <summary>
-    ''' OpenFile is called twice so the bitmap and the byte copy each read their own stream from the
-    ''' start. Tag keeps the bytes that are saved; Source is for display only.
+    ''' The file is read once into a byte copy, and the bitmap decodes from that copy. Tag keeps the
+    ''' bytes that are saved; Source is for display only.
     ''' </summary>
     Private Sub TempIco_MouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles TempIco.MouseLeftButtonDown
         Dim OFD As New Microsoft.Win32.OpenFileDialog
@@ -656,11 +657,14 @@ Partial Public Class ChildProperty
         OFD.Multiselect = False
         Try
             If OFD.ShowDialog = True Then
+                Dim B() As Byte
+                Using FS As IO.Stream = OFD.OpenFile
+                    B = StreamToBytes(FS)
+                End Using
                 Dim Bit As New Windows.Media.Imaging.BitmapImage
                 Bit.BeginInit()
-                Bit.StreamSource = OFD.OpenFile
+                Bit.StreamSource = New IO.MemoryStream(B)
                 Bit.EndInit()
-                Dim B() As Byte = StreamToBytes(OFD.OpenFile)
                 Me.TempIco.Source = Bit : Me.TempIco.Tag = B
             End If
         Catch ex As Exception
@@ -817,11 +821,14 @@ Partial Public Class ChildProperty
         OFD.Multiselect = False
         Try
             If OFD.ShowDialog = True Then
+                Dim B() As Byte
+                Using FS As IO.Stream = OFD.OpenFile
+                    B = StreamToBytes(FS)
+                End Using
                 Dim Bit As New Windows.Media.Imaging.BitmapImage
                 Bit.BeginInit()
-                Bit.StreamSource = OFD.OpenFile
+                Bit.StreamSource = New IO.MemoryStream(B)
                 Bit.EndInit()
-                Dim B() As Byte = StreamToBytes(OFD.OpenFile)
                 Me.TempBack.Source = Bit : Me.TempBack.Tag = B
                 B = Nothing
             End If
