@@ -26,6 +26,7 @@ Partial Public Class ChildShape
         ' All shape reads run under the workbook set lock and release it at the end of this
         ' handler.
         EW.WorkbookSet.GetLock()
+        Try
         If SP.FormControlType = FormControlType.Button Then
             T_ForeColor.IsEnabled = False
             IsLine.IsEnabled = False
@@ -77,7 +78,9 @@ Partial Public Class ChildShape
         Me.T_Name.Text = SP.Name
         IsLock.IsChecked = CBool(SP.Locked)
         IsPrint.IsChecked = CBool(SP.PrintObject)
-        EW.WorkbookSet.ReleaseLock()
+        Finally
+            EW.WorkbookSet.ReleaseLock()
+        End Try
     End Sub
 
     Private Sub OKButton_Click(sender As Object, e As RoutedEventArgs) Handles OKButton.Click
@@ -124,8 +127,10 @@ Partial Public Class ChildShape
         SP.Top = Me.T_Top.Value
 
         ' Alpha is always forced to 255, so only the picker's RGB is kept.
-        SP.Fill.ForeColor.RGB = SpreadsheetGear.Color.FromArgb(255, Me.T_ForeColor.SelectedColor.R, Me.T_ForeColor.SelectedColor.G, Me.T_ForeColor.SelectedColor.B)
-        SP.Fill.Solid()
+        If SP.FormControlType = FormControlType.CheckBox OrElse SP.Type = ShapeType.TextBox OrElse SP.Type = ShapeType.AutoShape Then
+            SP.Fill.ForeColor.RGB = SpreadsheetGear.Color.FromArgb(255, Me.T_ForeColor.SelectedColor.R, Me.T_ForeColor.SelectedColor.G, Me.T_ForeColor.SelectedColor.B)
+            SP.Fill.Solid()
+        End If
         SP.Line.Visible = CBool(Me.IsLine.IsChecked)
         SP.Visible = Not Me.IsShapeVisible.IsChecked
         EW.WorkbookSet.ReleaseLock()
