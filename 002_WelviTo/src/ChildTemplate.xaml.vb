@@ -36,6 +36,10 @@ Partial Public Class ChildTemplate
                 GC.Collect()
                 GridTemp.ItemsSource = T.Rows.ToList
                 GetTempCount()
+            Else
+                IsMe.IsEnabled = False
+                SaveButton.IsEnabled = False
+                C1MessageBox.Show(ER.ErrMsg, MsgT3 & "E4014", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             End If
         Catch ex As Exception
             C1MessageBox.Show(ex.Message, MsgT3 & "E4014", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
