@@ -230,6 +230,7 @@ Partial Public Class ChildUser
     '******************************************************************************************************
     Private Sub OKButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles OKButton.Click
         '----------------------------------------------------------------------------------------------------------------------------------------------------------------
+        If DT3 Is Nothing OrElse DT4 Is Nothing Then Exit Sub
         ClearCmdB()
         With CmdB
             .CommandText = "A"
@@ -468,14 +469,14 @@ Partial Public Class ChildUser
                 DataPurview.Columns(4).Visibility = Windows.Visibility.Visible
                 DataPurview.Columns(5).Visibility = Windows.Visibility.Visible
                 DataPurview.Columns(6).Visibility = Windows.Visibility.Visible
-                DataPurview.ItemsSource = DT3.Rows
+                If DT3 IsNot Nothing Then DataPurview.ItemsSource = DT3.Rows
             Else
                 DataPurview.Columns(2).Header = "用户组名称"
                 DataPurview.Columns(3).Header = "备注"
                 DataPurview.Columns(4).Visibility = Windows.Visibility.Collapsed
                 DataPurview.Columns(5).Visibility = Windows.Visibility.Collapsed
                 DataPurview.Columns(6).Visibility = Windows.Visibility.Collapsed
-                DataPurview.ItemsSource = DT4.Rows
+                If DT4 IsNot Nothing Then DataPurview.ItemsSource = DT4.Rows
             End If
         End If
     End Sub
