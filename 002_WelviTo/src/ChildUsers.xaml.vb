@@ -39,6 +39,7 @@ Partial Public Class ChildUsers
         DataPurview.IsLoading = False
     End Sub
     Private Sub OKButton_Click(sender As Object, e As RoutedEventArgs) Handles OKButton.Click
+        If DataPurview.ItemsSource Is Nothing Then Exit Sub
         ClearCmdB()
         CmdB.CommandText = "A"
         CmdB.CommandType = DbCommandType.Text
