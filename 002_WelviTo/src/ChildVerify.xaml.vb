@@ -135,6 +135,7 @@ Public Class ChildVerify
             EW.ActiveWorksheet.WindowInfo.RangeSelection.Validation.Delete()
             EW.WorkbookSet.ReleaseLock()
         Catch ex As Exception
+            If EW.WorkbookSet.HasLock Then EW.WorkbookSet.ReleaseLock()
             C1.WPF.C1MessageBox.Show(ex.Message, MsgT3, C1.WPF.C1MessageBoxButton.OK, C1.WPF.C1MessageBoxIcon.Error)
         End Try
         ' The dialog closes even if clearing failed.
