@@ -174,7 +174,7 @@ Partial Public Class DesignFormula
         If WW = "F3" Then
             ' A selected cell with no presenter is skipped. Cells whose content has no Tag expose
             ' the text box as Header; the others hold it as the first child of an inner panel.
-            If ListGrid.Selection.SelectedCells(0).Presenter IsNot Nothing Then
+            If ListGrid.Selection.SelectedCells.Count > 0 AndAlso ListGrid.Selection.SelectedCells(0).Presenter IsNot Nothing Then
                 Dim T As C1.WPF.C1TextBoxBase
                 If ListGrid.Selection.SelectedCells(0).Presenter.Content.Tag Is Nothing Then
                     T = ListGrid.Selection.SelectedCells(0).Presenter.Content.Header
