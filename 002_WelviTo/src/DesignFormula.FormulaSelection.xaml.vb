@@ -44,6 +44,7 @@ Partial Public Class DesignFormula
                 TQ_FormulaWhere.Text = ""
                 HX_FormulaWhere.Text = ""
                 LB_FormulaWhere.Text = ""
+                SC_FormulaWhere.Text = ""
                 ButtonList.Text = ""
                 T_Remark.Text = ""
                 T_ColumnSort.Text = ""
@@ -121,6 +122,7 @@ Partial Public Class DesignFormula
                     IsDistinct.Content = "验证填报权限"
                     IsProcedure.Content = "执行前选中按钮所在单元格"
                 ElseIf FormulaList.Rows(I).DataItem("FORMULATYPE") = 5 Then
+                    IsDistinct.Content = "重复数据只显示一次"
                     IsProcedure.Content = "执行前选中按钮所在单元格"
                 Else
                     IsDistinct.Content = "重复数据只显示一次"
@@ -147,7 +149,7 @@ Partial Public Class DesignFormula
                         End If
                     Next
                     If FormulaList.Rows(I).DataItem("LISTWC") IsNot Nothing Then
-                        If Ds(0).Rows(I).Item("LISTWC") <> "" Then
+                        If FormulaList.Rows(I).DataItem("LISTWC") <> "" Then
                             ' LISTWC is "W*H", then five required flags and up to three optional
                             ' ones, split on "|". For example "640*480|True|False|True|False|True"
                             ' sets width 640, height 480 and five boxes, and leaves IsListOK,
