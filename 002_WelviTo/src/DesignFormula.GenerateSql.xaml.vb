@@ -254,9 +254,9 @@ Partial Public Class DesignFormula
                             FormulaWhere.Text += FSTR1
                         End If
                     Else
-                        ' A lookup error is shown here, but the function does not return at this
-                        ' point.
+                        ' A lookup error is shown here and the function returns False.
                         C1MessageBox.Show(RES.ErrMsg, MsgT3 + "E4042", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                        Return False
                     End If
                 End If
 
@@ -333,8 +333,8 @@ Partial Public Class DesignFormula
                     Dim TXT As String = Replace((HX_FormulaWhere.Text), " ", "")
                     If TXT <> "" Then
                         ' The join conditions in FSTR start with " AND ", so they are appended
-                        ' directly after the user condition or after 1=1.
-                        FormulaWhere.Text = "WHERE " + HX_FormulaWhere.Text + FSTR
+                        ' directly after the parenthesised user condition or after 1=1.
+                        FormulaWhere.Text = "WHERE (" + HX_FormulaWhere.Text + ")" + FSTR
                     Else
                         FormulaWhere.Text = "WHERE 1=1 " + FSTR
                     End If
@@ -502,7 +502,7 @@ Partial Public Class DesignFormula
                     FormulaContent.Text += "Distinct "
                 End If
                 For I As Integer = 1 To F.Rows.Count
-                    If F.Rows(I - 1)("SOURCE") IsNot Nothing And F.Rows(I - 1)("FILLFIELD") IsNot Nothing And F.Rows(I - 1)("SOURCEALIAS") IsNot Nothing Then
+                    If F.Rows(I - 1)("SOURCE") IsNot Nothing And F.Rows(I - 1)("FILLFIELD") IsNot Nothing And F.Rows(I - 1)("SOURCEALIAS") IsNot Nothing AndAlso F.Rows(I - 1)("SOURCE").ToString.Trim <> "" Then
                         FormulaContent.Text += F.Rows(I - 1)("SOURCE").ToString.Trim + " AS " + F.Rows(I - 1)("SOURCEALIAS").ToString.Trim + ","
                     End If
                     If F.Rows(I - 1)("SOURCE") IsNot Nothing And IsGroup.IsChecked = True Then
@@ -679,9 +679,9 @@ Partial Public Class DesignFormula
                         End If
                     End If
                 Catch ex As Exception
-                    ' Errors in this block are reported under E4041 without leaving the function,
-                    ' which continues to the next block.
+                    ' Errors in this block are reported under E4041 and the function returns False.
                     C1MessageBox.Show(ex.Message, MsgT3 + "E4041", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                    Return False
                 End Try
             End If
 
@@ -765,7 +765,7 @@ Partial Public Class DesignFormula
                 If SC_FormulaWhere.Text <> "" And TXT <> "" Then
                     ' Join conditions are added only when the user gave a condition. Otherwise the
                     ' WHERE is just 1=1.
-                    FormulaWhere.Text = " WHERE 1=1 And " + SC_FormulaWhere.Text + FSTR
+                    FormulaWhere.Text = " WHERE 1=1 And (" + SC_FormulaWhere.Text + ")" + FSTR
                 Else
                     FormulaWhere.Text = " WHERE 1=1 "
                 End If
