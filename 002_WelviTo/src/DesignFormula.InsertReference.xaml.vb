@@ -163,7 +163,7 @@ Partial Public Class DesignFormula
                             Else
                                 FormulaWhere.SelectedText = " [" + CTV.SelectedItem.Header + "] "
                             End If
-                        ElseIf WW = "F2" Then
+                        ElseIf WW = "F2" AndAlso TQ_FieldList.SelectedItem IsNot Nothing Then
                             If CTV.SelectedItem.Tag = "H" Then
                                 ' This appends to the SOURCEFIELD value of the selected row
                                 ' through late binding, and it needs a selected row. Unlike the
@@ -343,7 +343,7 @@ Partial Public Class DesignFormula
                         End If
                         FormulaWhere.Select(FormulaWhere.SelectionStart + FormulaWhere.SelectionLength, 0)
                         FormulaWhere.Focus()
-                    ElseIf WW = "F4" Then
+                    ElseIf WW = "F4" AndAlso HX_FieldList.SelectedIndex >= 0 Then
                         ' This works on column 0 of the selected HX_FieldList row. With no
                         ' presenter, the text is appended to the row's SOURCEFIELD value instead.
                         Dim ss As C1.WPF.DataGrid.DataGridCell = HX_FieldList(HX_FieldList.SelectedIndex, 0)
@@ -526,7 +526,7 @@ Partial Public Class DesignFormula
                             Else
                                 ' Other tags insert the Header without padding, either at the
                                 ' caret or as the whole SOURCE value.
-                                If ss.Presenter IsNot Nothing Then
+                                If ss.Presenter IsNot Nothing AndAlso DirectCast(ss.Presenter, ContentControl).Content.GetType().ToString() <> "System.Windows.Controls.TextBlock" Then
                                     Dim bj As TextBox
                                     If DirectCast(ss.Presenter, ContentControl).Content.Tag Is Nothing Then
                                         bj = DirectCast(ss.Presenter, ContentControl).Content.Header
@@ -593,6 +593,8 @@ Partial Public Class DesignFormula
                         Else
                             FormulaContent.SelectedText = " " + CTV.SelectedItem.Header + " As "
                         End If
+                        FormulaContent.Select(FormulaContent.SelectionStart + FormulaContent.SelectionLength, 0)
+                        FormulaContent.Focus()
                     End If
                 End If
             End If
@@ -708,7 +710,7 @@ Partial Public Class DesignFormula
                         End If
                         FormulaWhere.Select(FormulaWhere.SelectionStart + FormulaWhere.SelectionLength, 0)
                         FormulaWhere.Focus()
-                    ElseIf WW = "F5" Then
+                    ElseIf WW = "F5" AndAlso CD_FieldList.SelectedIndex >= 0 Then
                         ' F5 takes the TextBox directly from the presenter Content, unlike the
                         ' nested layouts used by F4 and F3.
                         Dim ss As C1.WPF.DataGrid.DataGridCell = CD_FieldList(CD_FieldList.SelectedIndex, 0)
