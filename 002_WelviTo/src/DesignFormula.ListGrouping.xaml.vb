@@ -255,9 +255,9 @@ Partial Public Class DesignFormula
         If FormulaList.SelectedIndex = -1 Then
             Return
         End If
-        ' The row is read through the viewport at the selected index, and its FID is the value
+        ' The row is read from the grid's rows at the selected index, and its FID is the value
         ' displayed.
-        Dim GGR As DataRow = FormulaList.Viewport.Rows(FormulaList.SelectedIndex).DataItem
+        Dim GGR As DataRow = FormulaList.Rows(FormulaList.SelectedIndex).DataItem
         Dim CW As New C1Window
         Dim PP As New Prompt
         CW.Style = CType(Application.Current.Resources("C1WindowStyle"), Style)
@@ -322,7 +322,7 @@ Partial Public Class DesignFormula
         C_ListType.IsDropDownOpen = False
     End Sub
 
-    Private Sub IsListSet_Checked(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles IsListSet.Checked
+    Private Sub IsListSet_Checked(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles IsListSet.Checked, IsListSet.Unchecked
         If IsListSet.IsChecked = False Then
             T_ListW.Value = T_ListW.Maximum
             T_ListH.Value = T_ListH.Maximum
