@@ -11,9 +11,9 @@ Partial Public Class DesignFormula
         ' The sender must be a C1DropDown placed directly in a grid cell. Its presenter gives the
         ' row the drop-down belongs to.
         Dim DdBj003 = DirectCast(DirectCast(sender, C1DropDown).Parent, DataGridCellPresenter)
-        ' Selection moves only when the row differs from GIX2, so refocusing a drop-down on the
-        ' tracked row leaves the selection as is.
-        If GIX2 <> DdBj003.Row.Index Then HX_FieldList.SelectedIndex = DdBj003.Row.Index
+        ' Selection moves only when the row differs from the current selection, so refocusing a
+        ' drop-down on the selected row leaves the selection as is.
+        If HX_FieldList.SelectedIndex <> DdBj003.Row.Index Then HX_FieldList.SelectedIndex = DdBj003.Row.Index
     End Sub
     Private Sub ListGridDD_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim DdBj003 = DirectCast(DirectCast(sender, C1DropDown).Parent, DataGridCellPresenter)
