@@ -433,8 +433,8 @@ Partial Public Class DesignFormula
             F = CR.ReaderResult
             CR.ReaderResult = Nothing
             GC.Collect()
-            ' An empty grid gets ten blank mapping rows with the defaults a new row starts with.
-            If ListGrid.Rows.Count = 0 Then
+            ' A formula with no saved list rows gets ten blank mapping rows with the defaults a new row starts with.
+            If F.Rows.Count = 0 Then
 
                 ListGrid.ItemsSource = Nothing
                 For tN As Integer = 1 To 10
