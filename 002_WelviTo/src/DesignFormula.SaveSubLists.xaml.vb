@@ -82,7 +82,7 @@ Partial Public Class DesignFormula
             End If
         Next
         For n = 1 To F.Rows.Count
-            If F.Rows(n - 1)("SOURCE") IsNot Nothing And F.Rows(n - 1)("FILLFIELD") IsNot Nothing And F.Rows(n - 1)("SOURCEALIAS") IsNot Nothing Then
+            If F.Rows(n - 1)("SOURCE") IsNot Nothing And F.Rows(n - 1)("FILLFIELD") IsNot Nothing And F.Rows(n - 1)("SOURCEALIAS") IsNot Nothing AndAlso F.Rows(n - 1)("SOURCE").ToString.Trim <> "" Then
                 TS = New TransactionItem
                 TS.Parameters.Clear()
                 TS.CommandText = "INSERT INTO SYS_FORMULA_LIST(RID,FID,SOURCE,SOURCEALIAS,ORDERBY,FILLFIELD,CHAGEFIELD,HIDEFIELD,DEFAULTRETURN,ISBOOL,ISIMAGE,FIELDFORMAT) VALUES(@RID,@FID,@SOURCE,@SOURCEALIAS,@ORDERBY,@FILLFIELD,@CHAGEFIELD,@HIDEFIELD,@DEFAULTRETURN,@ISBOOL,@ISIMAGE,@FIELDFORMAT)"
@@ -131,7 +131,7 @@ Partial Public Class DesignFormula
         TS.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(TS)
         For n = 1 To TQ.Rows.Count
-            If TQ.Rows(n - 1)("SOURCEFIELD") IsNot Nothing Then
+            If TQ.Rows(n - 1)("SOURCEFIELD") IsNot Nothing AndAlso TQ.Rows(n - 1)("SOURCEFIELD").ToString.Trim <> "" Then
                 TS = New TransactionItem
                 TS.Parameters.Clear()
                 ' On SQLite, the ID is computed inline as MAX(ID)+1, or 1 on an empty table. The
@@ -184,7 +184,7 @@ Partial Public Class DesignFormula
         TS.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(TS)
         For n = 1 To HX.Rows.Count
-            If HX.Rows(n - 1)("SOURCEFIELD") IsNot Nothing Then
+            If HX.Rows(n - 1)("SOURCEFIELD") IsNot Nothing AndAlso HX.Rows(n - 1)("SOURCEFIELD").ToString.Trim <> "" Then
                 TS = New TransactionItem
                 TS.Parameters.Clear()
                 ' The ID is computed per insert as the inserts run in turn. With MAX(ID) = 7, rows
@@ -232,7 +232,7 @@ Partial Public Class DesignFormula
         TS.CommandType = DbCommandType.Text
         CmdB.Transaction.Add(TS)
         For n = 1 To HX.Rows.Count
-            If HX.Rows(n - 1)("SOURCEFIELD") IsNot Nothing Then
+            If HX.Rows(n - 1)("SOURCEFIELD") IsNot Nothing AndAlso HX.Rows(n - 1)("SOURCEFIELD").ToString.Trim <> "" Then
                 TS = New TransactionItem
                 TS.Parameters.Clear()
                 ' This insert leaves ID out of the column list.
