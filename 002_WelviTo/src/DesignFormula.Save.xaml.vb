@@ -108,7 +108,7 @@ Partial Public Class DesignFormula
         CmdB.Parameters.AddWithValue("@FORMULANAME", T_Name.Text)
         CmdB.Parameters.AddWithValue("@FORMULACONTENT", FormulaContent.Text)
         CmdB.Parameters.AddWithValue("@FORMULAWHERE", FormulaWhere.Text)
-        If FormulaType1.IsChecked = True Then
+        If FormulaType1.IsChecked = True And T_FillTable.SelectedItem Is Nothing = False Then
             CmdB.Parameters.AddWithValue("@FILLTABLE", T_FillTable.SelectedItem.TAG)
         ElseIf FormulaType5.IsChecked = True And T_FillListTable.SelectedItem Is Nothing = False Then
             CmdB.Parameters.AddWithValue("@FILLTABLE", T_FillListTable.SelectedItem.TAG)
