@@ -216,6 +216,8 @@ Public Class Dictionary
                     If RSs7(i - 1)("TITLECOLOR") <> "" Then
                         Dim Bgs() As String = Split(RSs7(i - 1)("TITLECOLOR"), ",")
                         TBL_TXT_P.Foreground = New SolidColorBrush(Color.FromArgb(Bgs(0), Bgs(1), Bgs(2), Bgs(3)))
+                    Else
+                        TBL_TXT_P.Foreground = As_Color1
                     End If
 
                 Else
@@ -331,6 +333,8 @@ Public Class Dictionary
         Try
             GridTable.ItemsSource = Nothing
             GridField.ItemsSource = Nothing
+            TT = Nothing
+            TF = Nothing
             ClearCmdB()
 
             Dim GID As String = Left(CStr(TreeGroup.SelectedItem.Tag), CInt(TreeGroup.SelectedItem.Tag.Length - 1))
@@ -350,6 +354,8 @@ Public Class Dictionary
                 TT = Rs.ReaderResult
                 GridTable.ItemsSource = TT.Rows
                 Rs.ReaderResult = Nothing
+            Else
+                C1MessageBox.Show(Rs.ErrMsg, MsgT3 & "E0014", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             End If
 
         Catch ex As Exception
@@ -396,6 +402,9 @@ Public Class Dictionary
                 If Rs.ErrMsg = "" Then
                     TF = Rs.ReaderResult
                     GridField.ItemsSource = TF.Rows
+                Else
+                    TF = Nothing
+                    C1MessageBox.Show(Rs.ErrMsg, MsgT3 & "E0015", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
                 End If
 
                 Rs.ReaderResult = Nothing
