@@ -49,11 +49,11 @@ Partial Public Class Report
                 End If
                 If Not D Then
                     ' Columns are built only once per grid. When the target grid already has
-                    ' columns, the function returns here, before the item source and row count
+                    ' columns, column building is skipped and only the item source and row count
                     ' below are set.
-                    If DV.DataView.Columns.Count > 0 Then Return True
+                    If DV.DataView.Columns.Count > 0 Then GoTo SetSource
                 Else
-                    If DV.DataDetails.Columns.Count > 0 Then Return True
+                    If DV.DataDetails.Columns.Count > 0 Then GoTo SetSource
                 End If
                 For I = 1 To Ds.Tables("T_DATA").Columns.Count
                     Dim CN As String = Ds.Tables("T_DATA").Columns(I - 1).ColumnName
@@ -84,10 +84,9 @@ Partial Public Class Report
                         Dim IC As New DataGridImageColumn
                         IC.Header = Ds.Tables("T_DATA").Columns(I - 1).ColumnName
                         IC.CanUserSort = True
-                        ' The default width of 100 applies only when both IMAGEW and IMAGEH are 0.
-                        ' Otherwise IMAGEW alone sets the width, so IMAGEW 0 with IMAGEH 80 gives
-                        ' width 0.
-                        If Bh = 0 And Bw = 0 Then
+                        ' The default width of 100 applies whenever IMAGEW is 0.
+                        ' Otherwise IMAGEW alone sets the width.
+                        If Bw = 0 Then
                             '默认宽度为100
                             IC.Width = New DataGridLength(100)
                         Else
@@ -232,6 +231,7 @@ Partial Public Class Report
                         CC = Nothing
                     End If
                 Next
+SetSource:
                 If Not D Then
                     ' The frozen count is applied only when the grid has more columns than FCC.
                     ' With FCC 3 and 3 columns, the grid keeps its previous frozen count.
