@@ -200,9 +200,9 @@ Partial Public Class Report
     Private Sub ViewID()
         Dim mDV As SCDataView = GridQY.Children(0)
         If mDV.DataView.SelectedIndex = -1 Then Exit Sub
-        ' SelectedIndex is used as a position in Viewport.Rows; -1 means no selection and returns
+        ' SelectedIndex is used as a position in Rows; -1 means no selection and returns
         ' above.
-        Dim R As DataRow = mDV.DataView.Viewport.Rows(mDV.DataView.SelectedIndex).DataItem
+        Dim R As DataRow = mDV.DataView.Rows(mDV.DataView.SelectedIndex).DataItem
         Dim W As New C1Window
         Dim M As New Prompt
         W.Style = Application.Current.Resources("C1WindowStyle")
