@@ -70,8 +70,11 @@ Partial Public Class Report
             CmdB.CommandType = DbCommandType.Text
             CmdB.ExecuteType = DbExecuteType.Reader
             Dim ResultB As DbCommandExecuteResult = CmdB.Execute()
-            ' When the query reports an error, FDID stays empty and editing continues.
-            If ResultB.ErrMsg = "" Then
+            ' When the query reports an error, the error is shown and editing stops.
+            If ResultB.ErrMsg <> "" Then
+                C1MessageBox.Show(ResultB.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                Exit Sub
+            Else
                 If ResultB.ReaderResult.Rows.Count = 0 Then
                     C1MessageBox.Show(Application.Current.Resources("C_Report041"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
                     Exit Sub
