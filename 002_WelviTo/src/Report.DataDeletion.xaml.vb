@@ -96,7 +96,10 @@ Partial Public Class Report
                     ElseIf DelPur = 1 And Dvl(i - 1).Item("CDID").ToString = UserDeptID And IsB = False Then
                         If Ds.Tables("SYS_FORMULA_AUTO").Rows.Count > 0 AndAlso Not ExecAgain(RID, Dvl(i - 1).Item("ID")) Then Return
                         If Ds.Tables("SYS_FORMULA").Rows.Count > 0 AndAlso Not ExecDelFormula(RID, "'" + Dvl(i - 1).Item("ID") + "'") Then Return
-                    ElseIf DelPur = 2 And Dvl(i - 1).Item("CUID").ToString = UUID And IsB = False Then
+                    ElseIf DelPur = 2 And (InStr(LowerDeptID, Dvl(i - 1).Item("CDID").ToString) > 0 Or UserDeptID = "91c8f637-37a4-4117-992a-d5c425418cd8") And IsB = False Then
+                        If Ds.Tables("SYS_FORMULA_AUTO").Rows.Count > 0 AndAlso Not ExecAgain(RID, Dvl(i - 1).Item("ID").ToString) Then Return
+                        If Ds.Tables("SYS_FORMULA").Rows.Count > 0 AndAlso Not ExecDelFormula(RID, "'" + Dvl(i - 1).Item("ID") + "'") Then Return
+                    ElseIf DelPur = 3 And Dvl(i - 1).Item("CUID").ToString = UUID And IsB = False Then
                         If Ds.Tables("SYS_FORMULA_AUTO").Rows.Count > 0 AndAlso Not ExecAgain(RID, Dvl(i - 1).Item("ID").ToString) Then Return
                         If Ds.Tables("SYS_FORMULA").Rows.Count > 0 AndAlso Not ExecDelFormula(RID, "'" + Dvl(i - 1).Item("ID") + "'") Then Return
                     Else
@@ -159,7 +162,7 @@ Partial Public Class Report
                                             If Rs.Count > 0 Then
                                                 TableName = (Rs(0)("TABLENAME")).ToString
                                                 TheDataTypeID = Rs(0)("DATATYPEID")
-                                                If InStr(ID, "'A'") = 0 Then ID = "'" + ID + "'"
+                                                If InStr(ID, "'A'") = 0 AndAlso Not ID.StartsWith("'") Then ID = "'" + ID + "'"
                                                 If TheDataTypeID = 0 Or TheDataTypeID = 1 Or TheDataTypeID = 2 Or TheDataTypeID = 3 Or TheDataTypeID = 5 Then
                                                     ClearCmdB()
                                                     If TheDataTypeID = 1 Or TheDataTypeID = 2 Then
