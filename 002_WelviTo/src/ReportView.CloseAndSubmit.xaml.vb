@@ -270,11 +270,13 @@ Partial Public Class ReportView
                         ExcelView.ReleaseLock()
                     Catch ex As Exception
                         ' If reading a field fails, the workbook lock is released only if it is
-                        ' still held, saving is disabled, and the loop moves on to the next field.
+                        ' still held, saving is disabled, and the field keeps an empty place in DP
+                        ' before the loop moves on to the next field.
                         If ExcelView.ActiveWorkbookSet.HasLock Then
                             ExcelView.ReleaseLock()
                         End If
                         B_Save.IsEnabled = False
+                        DP = DP & ","
                     End Try
                 Next
                 If DP.Length > 0 Then
@@ -323,10 +325,12 @@ Partial Public Class ReportView
             ' Insert errors arrive in ErrMsg rather than as an exception.
             If Res.ErrMsg <> "" Then
                 C1.WPF.C1MessageBox.Show(CStr(Application.Current.Resources("C_Add071")) & Res.ErrMsg, MsgT3 & "E2064", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                RRID = ""
                 Return False
             End If
         Catch ex As Exception
             C1.WPF.C1MessageBox.Show(ex.Message, MsgT3 & "E2063", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+            RRID = ""
             Return False
         End Try
         Return True
