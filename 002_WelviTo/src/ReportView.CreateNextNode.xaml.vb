@@ -83,6 +83,7 @@ Partial Public Class ReportView : Inherits UserControl
                                 ExcelView.ReleaseLock()
                             Catch ex As Exception
                                 If ExcelView.ActiveWorkbookSet.HasLock Then ExcelView.ReleaseLock()
+                                Str6 += ","
                             End Try
                         Next
                         If Str6.Length > 0 Then Str6 = Microsoft.VisualBasic.Left(Str6, Str6.Length - 1)
