@@ -145,6 +145,7 @@ Partial Public Class ReportView
                 ElseIf T = 5 Then
                     If ExecLBFormula(RI - 1, T, E, A, ChangeAddress, Rs) Then
                     Else
+                        LoadPB.IsIndeterminate = False
                         Return False
                     End If
                 End If
