@@ -126,14 +126,14 @@ Partial Public Class ReportView
             '处理Distinct关键字的SQL语句
             If InStr(1, FormulaContent, "Distinct", CompareMethod.Text) > 0 Or InStr(1, FormulaContent, "DISTINCT", CompareMethod.Text) > 0 Then
                 If IsTop > 0 Then
+                    FormulaContent = Replace(FormulaContent, "SELECT DISTINCT", "SELECT DISTINCT TOP " + IsTop.ToString + " ")
                     FormulaContent = Replace(FormulaContent, "Select Distinct", "SELECT DISTINCT TOP " + IsTop.ToString + " ")
                     FormulaContent = Replace(FormulaContent, "Select DISTINCT", "SELECT DISTINCT TOP " + IsTop.ToString + " ")
-                    FormulaContent = Replace(FormulaContent, "SELECT DISTINCT", "SELECT DISTINCT TOP " + IsTop.ToString + " ")
                 End If
             Else
                 If IsTop > 0 Then
-                    FormulaContent = Replace(FormulaContent, "Select ", "SELECT TOP " + IsTop.ToString + " ")
                     FormulaContent = Replace(FormulaContent, "SELECT ", "SELECT TOP " + IsTop.ToString + " ")
+                    FormulaContent = Replace(FormulaContent, "Select ", "SELECT TOP " + IsTop.ToString + " ")
                 End If
             End If
             If VerID = 2 Then
@@ -495,6 +495,11 @@ Partial Public Class ReportView
                         If FRows.Count > 0 Then
                             FillTable = FRows(0)("FIELDNAME")
                         Else
+                            ExcelView.ReleaseLock()
+                            ExcelView.ActiveWorkbookSet.Calculation = Calculation.Automatic
+                            RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
+                            MergeField(ExcelView.ActiveWorkbook, MbList)
+                            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
                             Return False
                         End If
                     End If
@@ -718,10 +723,10 @@ Partial Public Class ReportView
                                                     End If
                                                     ExcelView.GetLock()
                                                     FileName = ResultDT.Rows(I1 - 1)(I - 1)
-                                                    Range(FieldPart(0)).Cells(I1 - 1, 0).Value = FileName
-                                                    Range(FieldPart(0)).Cells(I1 - 1, 0).NumberFormat = ";;;"
+                                                    Range(FieldPart(0)).Cells(I1 - 1 + GetRowCount(FillTable), 0).Value = FileName
+                                                    Range(FieldPart(0)).Cells(I1 - 1 + GetRowCount(FillTable), 0).NumberFormat = ";;;"
                                                     ExcelView.ReleaseLock()
-                                                    FileImg(ExcelView.ActiveWorkbook, Me.Range, FieldPart(0), FieldPart(1), FileName, I1 - 1, Ds.Tables("SYS_IMAGE"), Me.TYPE, Me.IsWF, Me.WFEF, Me.IsProtect)
+                                                    FileImg(ExcelView.ActiveWorkbook, Me.Range, FieldPart(0), FieldPart(1), FileName, I1 - 1 + GetRowCount(FillTable), Ds.Tables("SYS_IMAGE"), Me.TYPE, Me.IsWF, Me.WFEF, Me.IsProtect)
                                                 End If
                                             ElseIf Me.ImgList.Contains(FieldPart(0)) AndAlso ResultDT.Rows(I1 - 1)(I - 1).GetType().ToString = "System.Byte[]" Then
                                                 Dim base() As Byte = ResultDT.Rows(I1 - 1)(I - 1)
@@ -752,6 +757,9 @@ Partial Public Class ReportView
                                                         ImgRow("IMGDATA") = base
                                                         Ds.Tables("SYS_IMAGE").Rows.Add(ImgRow)
                                                     Catch ex As Exception
+                                                        If ExcelView.ActiveWorkbookSet.HasLock = True Then
+                                                            ExcelView.ReleaseLock()
+                                                        End If
 
                                                     End Try
                                                 End If
@@ -778,7 +786,7 @@ Partial Public Class ReportView
                                                 Range(FieldPart(0)).Cells(I1 - 1 + GetRowCount(FillTable), 0).Value = ValueList(I1 - 1)
                                             End If
                                             If FieldPart(1) = "AL" Then
-                                                Range(FieldPart(0)).Cells(I1 - 1, 0).Locked = True
+                                                Range(FieldPart(0)).Cells(I1 - 1 + GetRowCount(FillTable), 0).Locked = True
                                             End If
                                         End If
                                         If T = 1 And E = 6 Then
@@ -791,14 +799,14 @@ Partial Public Class ReportView
                                                     Dim Value As String
                                                     Value = ResultDT.Rows(0)(I - 1).ToString
                                                     ValueList = Split(GetAutoID(Value, RowDataCount), ",")
+                                                    If RowList.Contains(FillTable) Then
+                                                        Dim X As Integer = RowList(FillTable)
+                                                        RowList.Remove(FillTable)
+                                                        RowList.Add(X - ResultDT.Rows.Count, FillTable)
+                                                    Else
+                                                        RowList.Add(0 - ResultDT.Rows.Count, FillTable)
+                                                    End If
                                                     For I1_1 = 1 To Range(FieldPart(0)).RowCount
-                                                        If RowList.Contains(FillTable) Then
-                                                            Dim X As Integer = RowList(FillTable)
-                                                            RowList.Remove(FillTable)
-                                                            RowList.Add(X - ResultDT.Rows.Count, FillTable)
-                                                        Else
-                                                            RowList.Add(0 - ResultDT.Rows.Count, FillTable)
-                                                        End If
                                                         If GetRowData(FillTable, I1_1 - 1) AndAlso Range(FieldPart(0)).Cells(I1_1 - 1, 0).Text = "" Then
                                                             If ValueList.Length > 0 Then
                                                                 If IsProtect Then
@@ -829,14 +837,14 @@ Partial Public Class ReportView
                                                     Dim Value As String
                                                     Value = ResultDT.Rows(0)(I - 1).ToString
                                                     ValueList = Split(GetAutoID(Value, RowDataCount), ",")
+                                                    If RowList.Contains(FillTable) Then
+                                                        Dim X As Integer = RowList(FillTable)
+                                                        RowList.Remove(FillTable)
+                                                        RowList.Add(X - ResultDT.Rows.Count, FillTable)
+                                                    Else
+                                                        RowList.Add(0 - ResultDT.Rows.Count, FillTable)
+                                                    End If
                                                     For I1_1 = 1 To Range(FieldPart(0)).RowCount
-                                                        If RowList.Contains(FillTable) Then
-                                                            Dim X As Integer = RowList(FillTable)
-                                                            RowList.Remove(FillTable)
-                                                            RowList.Add(X - ResultDT.Rows.Count, FillTable)
-                                                        Else
-                                                            RowList.Add(0 - ResultDT.Rows.Count, FillTable)
-                                                        End If
                                                         If GetRowData(FillTable, I1_1 - 1) AndAlso Range(FieldPart(0)).Cells(I1_1 - 1, 0).Text = "" Then
                                                             If ValueList.Length > 0 Then
                                                                 If IsProtect Then
