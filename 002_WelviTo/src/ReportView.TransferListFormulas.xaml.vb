@@ -148,6 +148,7 @@ Partial Public Class ReportView
                                 Dim Mivabex As String
 
                                 ExcelView.GetLock()
+                                Try
                                 Mivabex = Replace(Formula2(1), " ", "")
                                 Mivabex = Replace(Mivabex, "本报表.", "")
                                 Mivabex = Replace(Mivabex, "[", "")
@@ -185,7 +186,9 @@ Partial Public Class ReportView
                                 Else
                                     SQLTC = SQLTC & Replace(Formula2(0), " ", "") & "=" & Mivabex & ","
                                 End If
-                                ExcelView.ReleaseLock()
+                                Finally
+                                    ExcelView.ReleaseLock()
+                                End Try
                             End If
                         Next
 
@@ -213,6 +216,9 @@ Partial Public Class ReportView
                     Else
                         C1MessageBox.Show(Application.Current.Resources("C_Add055").ToString, MsgT2, 0, C1MessageBoxIcon.Alert)
                     End If
+                Else
+                    C1MessageBox.Show(Result.ErrMsg, MsgT3 & "E2094", 0, C1MessageBoxIcon.Error)
+                    Return False
                 End If
             End If
         Catch ex As Exception
@@ -297,7 +303,7 @@ Partial Public Class ReportView
             If Not IsDate(e.Text) Then
                 C1MessageBox.Show("日期格式不正确！", MsgT2, 0, C1MessageBoxIcon.Alert)
             Else
-                CType(sender, C1TimeEditor).Value = New TimeSpan(Integer.Parse(e.Text), 0, 0)
+                CType(sender, C1TimeEditor).Value = CDate(e.Text).TimeOfDay
             End If
         End If
     End Sub
