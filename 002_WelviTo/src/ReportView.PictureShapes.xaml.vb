@@ -106,9 +106,13 @@ Partial Public Class ReportView
                     End If
                 End If
             Next
-            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
         Catch Ex As Exception
             C1.WPF.C1MessageBox.Show(Ex.Message, MsgT3 + "E2016")
+            If ExcelView.ActiveWorkbookSet.HasLock Then
+                ExcelView.ReleaseLock()
+            End If
+        Finally
+            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
         End Try
 
     End Sub
