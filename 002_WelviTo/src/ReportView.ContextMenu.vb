@@ -156,7 +156,9 @@ Partial Public Class ReportView
             Dim R = (From row As DataRow In Ds.Tables("SYS_TABLEFIELD").Rows Where row.Item("FIELDNAME").ToString = W)
             If R.Count > 0 Then
                 If R(0).Item("TABLETYPE") = 1 Then
-                    UserList = UserList & "'" & Replace(Range(W).Cells(0, 0).Value.ToString, "'", "''") & "',"
+                    If Range(W).Cells(0, 0).Value IsNot Nothing Then
+                        UserList = UserList & "'" & Replace(Range(W).Cells(0, 0).Value.ToString, "'", "''") & "',"
+                    End If
                 Else
                     For II = 1 To Range(W).RowCount
                         If Range(W).Cells(II - 1, 0).Value IsNot Nothing Then
@@ -412,7 +414,9 @@ Partial Public Class ReportView
     Private Sub ExeChange(C As Collection)
         Dim UnRepeat As New Collection
         For I = 1 To C.Count
-            UnRepeat.Add(C(I), C(I))
+            If UnRepeat.Contains(C(I)) = False Then
+                UnRepeat.Add(C(I), C(I))
+            End If
         Next
         ChangeList.Clear()
         If UnRepeat.Count <> 0 Then
