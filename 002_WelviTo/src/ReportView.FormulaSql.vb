@@ -55,6 +55,7 @@ Partial Public Class ReportView
         ATF = Ds.Tables("SYS_TABLEFIELD")
         '替换本表单字段
         ExcelView.GetLock()
+        Try
         For i = 1 To ATF.Rows.Count
             FN = ATF.Rows(i - 1).Item("FIELDNAME").ToString
 
@@ -72,10 +73,10 @@ Partial Public Class ReportView
             FW = Replace(FW, "本报表.[ID]", "'" & ID & "'")
             If (DataType = "整数型" Or DataType = "小数型") And TableType = 1 Then
                 If Range(FN).Cells(0, 0).Value Is Nothing Then
-                    FW = Replace(FW, "本报表[" & TableName & "].[" & FN & "]", 0)
+                    FW = Replace(FW, "本报表.[" & TableName & "].[" & FN & "]", 0)
                     FW = Replace(FW, "本报表.[" & FN & "]", 0)
                 Else
-                    FW = Replace(FW, "本报表[" & TableName & "].[" & FN & "]", NumericLiteral(Range(FN).Cells(0, 0).Value))
+                    FW = Replace(FW, "本报表.[" & TableName & "].[" & FN & "]", NumericLiteral(Range(FN).Cells(0, 0).Value))
                     FW = Replace(FW, "本报表.[" & FN & "]", NumericLiteral(Range(FN).Cells(0, 0).Value))
                 End If
             ElseIf DataType = "日期型" And TableType = 1 Then
@@ -192,7 +193,9 @@ Partial Public Class ReportView
                 End If
             End If
         Next
-        ExcelView.ReleaseLock()
+        Finally
+            ExcelView.ReleaseLock()
+        End Try
         '处理函数
         FW = Replace(FW, "DATEPART(WK,", "strftime('%W',")
         ' strftime returns text, zero-padded, for example '03' for March, not a number.
@@ -393,6 +396,7 @@ Partial Public Class ReportView
         Dim r As Integer
         Dim c As Integer
         ExcelView.GetLock()
+        Try
         For r = 1 To Range(TableName).RowCount
             For c = 1 To Range(TableName).ColumnCount
                 If Not Range(TableName).Cells(r - 1, c - 1).Value Is Nothing Then
@@ -403,7 +407,9 @@ Partial Public Class ReportView
                 End If
             Next
         Next
-        ExcelView.ReleaseLock()
+        Finally
+            ExcelView.ReleaseLock()
+        End Try
         Return GetRowDataCount
     End Function
     ''' <summary>
