@@ -92,6 +92,7 @@ Partial Public Class ReportView
         If InStr(FormulaValue.ToUpper, "=HYPERLINK") > 0 AndAlso InStr(FormulaValue.ToUpper, """HTTP") > 0 Then
             StartIndex = InStr(FormulaValue.ToUpper, "=HYPERLINK(") + 11
             EndIndex = InStr(StartIndex, FormulaValue.ToUpper, ",""")
+            If EndIndex > StartIndex Then
             Dim HttpAddress As String = Mid(FormulaValue, StartIndex, EndIndex - StartIndex)
             ExcelView.GetLock()
             HttpAddress = ExcelView.ActiveWorksheet.EvaluateValue(HttpAddress).ToString
@@ -101,6 +102,7 @@ Partial Public Class ReportView
                 If Uri.TryCreate(HttpAddress, UriKind.Absolute, HttpUri) AndAlso (HttpUri.Scheme = Uri.UriSchemeHttp OrElse HttpUri.Scheme = Uri.UriSchemeHttps) Then
                     Process.Start(HttpUri.AbsoluteUri)
                 End If
+            End If
             End If
         End If
         ExcelView.GetLock()
@@ -270,7 +272,7 @@ Partial Public Class ReportView
             ExcelView.GetLock()
             Dim vNF As String = ExcelView.RangeSelection.NumberFormat
             If DateTimePicker.EditMode = C1.WPF.DateTimeEditors.C1DateTimePickerEditMode.Date Then
-                ExcelView.RangeSelection.Cells(0, 0).Value = Format(DateTimePicker.DateTime, "yyyy-MM-dd")
+                ExcelView.RangeSelection.Cells(0, 0).Value = DateTimePicker.DateTime.Value.Date
             Else
                 ExcelView.RangeSelection.Cells(0, 0).Value = DateTimePicker.DateTime.Value
             End If
@@ -282,6 +284,7 @@ Partial Public Class ReportView
             If ExcelView.ActiveWorkbookSet.HasLock Then
                 ExcelView.ReleaseLock()
             End If
+            C1MessageBox.Show(ex.Message, MsgT3)
         End Try
     End Sub
     Private Sub ComboEnter_Click(sender As Object, e As RoutedEventArgs) Handles ComboEnter.Click
@@ -330,6 +333,10 @@ Partial Public Class ReportView
             If ExcelView.ActiveWorkbookSet.HasLock Then
                 ExcelView.ReleaseLock()
             End If
+            If IsProtect Then
+                ProtectExcel(True, Workbook)
+            End If
+            C1MessageBox.Show(ex.Message, MsgT3)
         End Try
     End Sub
     Private Sub ComboClose_Click(sender As Object, e As RoutedEventArgs) Handles ComboClose.Click
