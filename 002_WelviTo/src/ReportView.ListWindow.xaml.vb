@@ -143,6 +143,8 @@ Partial Public Class ReportView
                             ' panel below is then skipped.
                             Exit Sub
                         End If
+                    Else
+                        ExcelView.ReleaseLock()
                     End If
                 End If
                 If [TYPE] = 2 And Ds.Tables("SYS_VIEW_FORMULA_LIST").Rows(H - 1)("EXECEDIT") = 1 Then
@@ -223,6 +225,8 @@ Partial Public Class ReportView
                             ExcelView.EndEdit()
                             Exit Sub
                         End If
+                    Else
+                        ExcelView.ReleaseLock()
                     End If
                 End If
             Next
@@ -261,7 +265,7 @@ Partial Public Class ReportView
                     T_Find.Tag = Nothing
                     T_Find.Text = ""
                     FD1 = ""
-                    Dim IS4 As Boolean
+                    Dim IS4 As Boolean = False
                     If IsWF = True Then
                         FD1 = GetTaskFieldList("Edit")
                     End If
