@@ -320,7 +320,7 @@ Partial Public Class ReportView
                                         Dim ds1 As DateTime
                                         If Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value IsNot Nothing Then
                                             If Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value.ToString <> "" Then
-                                                If Range(FN).Cells(k - 1, 0).ValueType = ValueType.Number Then
+                                                If Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).ValueType = ValueType.Number Then
                                                     ds1 = ExcelView.ActiveWorkbook.NumberToDateTime(Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value)
                                                 Else
                                                     ds1 = FormatDateTime(Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value, vbGeneralDate)
@@ -352,7 +352,7 @@ Partial Public Class ReportView
                                         sValue = sValue & "@" & FN & k.ToString & ","
                                     ElseIf DT = "整数型" Or DT = "小数型" Then
                                         Dim dsNum As Double
-                                        If Range(FN).Cells(k - 1, 0).Value Is Nothing Then
+                                        If Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value Is Nothing Then
                                             ' As in the header table, an empty number in a
                                             ' workflow is left out unless the field is in the
                                             ' task's Edit list. Here that drops both its column
@@ -366,7 +366,7 @@ Partial Public Class ReportView
                                             Else
                                                 dsNum = 0
                                             End If
-                                        ElseIf Range(FN).Cells(k - 1, 0).Value.ToString = "" Then
+                                        ElseIf Range(FN).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value.ToString = "" Then
                                             If IsWF Then
                                                 If GetTaskFieldList("Edit").IndexOf(FN) <> -1 Then
                                                     dsNum = 0
@@ -446,12 +446,14 @@ Partial Public Class ReportView
                     Dim TN As String = DtT.Rows(i - 1).Item("TABLENAME").ToString
                     Dim IsSta As Boolean = DtT.Rows(i - 1).Item("ISCONST")
 
-                    ' FY is the FIELDNAME of the first row with FIELDXY 3, searched over every row
-                    ' of SYS_TABLEFIELD. Its workbook range fixes the grid size.
+                    ' FY is the FIELDNAME of the first row with FIELDXY 3, searched over this
+                    ' table's rows of SYS_TABLEFIELD. Its workbook range fixes the grid size.
                     Dim DrFy = From row In DtF.Rows
-                               Where row("FIELDXY") = 3
+                               Where row("TID") = TID And row("FIELDXY") = 3
+                    Dim bReqY As Boolean = False
                     If DrFy.Count > 0 Then
                         FY = DrFy(0).Item("FIELDNAME")
+                        bReqY = DrFy(0).Item("ISREQUIRED")
                     End If
                     ExcelView.GetLock()
                     Dim irow As Integer
@@ -704,12 +706,11 @@ Partial Public Class ReportView
                                     Next
                                 Else
                                     ' Reached only for empty data cells outside the first row and
-                                    ' column. bReq here still holds the ISREQUIRED flag of the
-                                    ' last field read for an earlier written cell, or False if
-                                    ' none was read yet. Whether this stops the save therefore
-                                    ' depends on that flag and on the merged block's top-left
-                                    ' value.
-                                    If bReq And Range(FY).Cells(k - 1, b - 1).MergeArea.Cells(0, 0).Value Is Nothing Then
+                                    ' column. bReqY holds the ISREQUIRED flag of the FY data
+                                    ' field, or False if there is none. Whether this stops the
+                                    ' save therefore depends on that flag and on the merged
+                                    ' block's top-left value.
+                                    If bReqY And Range(FY).Cells(k - 1, b - 1).MergeArea.Cells(0, 0).Value Is Nothing Then
                                         ID = ""
                                         LoadPB.IsIndeterminate = False
                                         Dim sMSG As String = Application.Current.Resources("C_Add038")
