@@ -36,6 +36,9 @@ Partial Public Class ReportView
         ' Writes made while loading must not trigger the change handler. It is re-attached only
         ' when the load reaches the end.
         RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
+        ExcelView.GetLock()
+        Dim StartSheet As ISheet = ExcelView.ActiveSheet
+        ExcelView.ReleaseLock()
         Try
             WFEF = ""
             If IsWF = True Then
@@ -257,7 +260,7 @@ Partial Public Class ReportView
                                     End Try
                                 Else
                                     If Range(Field).Cells(i - 1, 0).HasFormula = False Or IsFC = True Or IsF = True Then
-                                        If Datatype = 3 Then
+                                        If Datatype = 3 AndAlso IsDate(DT.Rows(i - 1)(Field)) Then
                                             Dim NF As String = Range(Field).Cells(i - 1, 0).NumberFormat
                                             Range(Field).Cells(i - 1, 0).Value = Replace(Replace(Format(CDate(DT.Rows(i - 1)(Field)), "yyyy-MM-dd HH:mm:ss"), "1900-01-01 00:00:00", ""), "1899-12-31", "")
                                             Range(Field).Cells(i - 1, 0).NumberFormat = NF
@@ -377,7 +380,17 @@ Partial Public Class ReportView
             Else
                 C1MessageBox.Show(ex.Message, MsgT3 & "E2092", C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
             End If
-            If ExcelView.ActiveWorkbookSet.HasLock Then ExcelView.ReleaseLock()
+            ExcelView.GetLock()
+            If StartSheet IsNot Nothing AndAlso ExcelView.ActiveSheet IsNot StartSheet Then
+                ExcelView.ActiveSheet = StartSheet
+                Range = ExcelView.ActiveWorksheet.Range
+            End If
+            If ExcelView.ActiveWorkbookSet.Calculation = Calculation.Manual Then
+                ExcelView.ActiveWorkbookSet.Calculation = Calculation.Automatic
+            End If
+            While ExcelView.ActiveWorkbookSet.HasLock
+                ExcelView.ReleaseLock()
+            End While
             Return False
         End Try
         ExcelView.GetLock()
