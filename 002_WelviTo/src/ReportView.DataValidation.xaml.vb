@@ -32,9 +32,9 @@ Partial Public Class ReportView
         Dim FiledValue As String = ""
 
         Dim dt = Ds.Tables("SYS_TABLEFIELD")
-        ' The lock is held for all reads, and every Exit For below leads to the ReleaseLock at the
-        ' end, so an early Return inside the loop would leave the lock held.
+        ' The lock is held for all reads and is released in the Finally block at the end.
         ExcelView.GetLock()
+        Try
 
         For r = 1 To dt.Rows.Count
             ' TABLETYPE 1 is a header field held in one cell, read at Cells(0, 0); TABLETYPE 2 is
@@ -223,7 +223,9 @@ Partial Public Class ReportView
             End If
         Next
 
-        ExcelView.ReleaseLock()
+        Finally
+            ExcelView.ReleaseLock()
+        End Try
         Return StrList
     End Function
 
@@ -330,6 +332,8 @@ Partial Public Class ReportView
             If ExcelView.ActiveWorkbookSet.HasLock = True Then
                 ExcelView.ReleaseLock()
             End If
+            RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
+            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
             EditArea = False
         End Try
     End Function
@@ -409,6 +413,8 @@ Partial Public Class ReportView
             If ExcelView.ActiveWorkbookSet.HasLock = True Then
                 ExcelView.ReleaseLock()
             End If
+            RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
+            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
             DIMArea = False
             Exit Function
         End Try
