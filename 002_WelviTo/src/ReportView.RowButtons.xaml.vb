@@ -69,7 +69,7 @@ Partial Public Class ReportView
         If IsWF = True Then
             Dim S1 As String = GetTaskFieldList("Edit")
             ' When the edit list contains "全部," every field passes the workflow check.
-            If InStr(S1, "全部,", CompareMethod.Binary) = 0 And InStr(S1, rt, CompareMethod.Binary) = 0 Then
+            If InStr(S1, "全部,", CompareMethod.Binary) = 0 And InStr(S1, rt + ",", CompareMethod.Binary) = 0 Then
                 FR = False
             End If
         End If
@@ -251,6 +251,9 @@ Partial Public Class ReportView
             AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
             ExcelView.ReleaseLock()
         Catch ex As Exception
+            If IsProtect = True Then ProtectExcel(True, ExcelView.ActiveWorkbook)
+            RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
+            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
             ' Release is conditional because the exception may be raised before the lock is taken
             ' or after it is released.
             If ExcelView.ActiveWorkbookSet.HasLock = True Then ExcelView.ReleaseLock()
@@ -334,6 +337,9 @@ Partial Public Class ReportView
             AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
             ExcelView.ReleaseLock()
         Catch ex As Exception
+            If IsProtect = True Then ProtectExcel(True, ExcelView.ActiveWorkbook)
+            RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
+            AddHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
             If ExcelView.ActiveWorkbookSet.HasLock = True Then ExcelView.ReleaseLock()
             If InStr(ex.Message, "Operation is not valid for a partial merged cell", CompareMethod.Binary) > 0 Then
                 C1MessageBox.Show("明细表区域前后存在合并区域，请在管理数据表中指定此合并单元格地址。", MsgT3 + "E2082", C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
