@@ -291,7 +291,7 @@ Partial Public Class ReportView
                                                 Else
                                                     DateX = FormatDateTime(Range(FL).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value, DateFormat.GeneralDate)
                                                 End If
-                                                V2 = V2 & "'" & DateX & "',"
+                                                V2 = V2 & "'" & Format(DateX, "yyyy-MM-dd HH:mm:ss") & "',"
                                             Else
                                                 V2 = V2 & "null,"
                                             End If
@@ -320,7 +320,7 @@ Partial Public Class ReportView
                                         V2 = V2 & "@" & FL & k.ToString & ","
                                     ElseIf DType = "整数型" Or DType = "小数型" Then
                                         Dim DVX As Double
-                                        If Range(FL).Cells(k - 1, 0).Value Is Nothing Then
+                                        If Range(FL).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value Is Nothing Then
                                             If IsWF = True Then
                                                 If GetTaskFieldList("Edit").IndexOf(FL) <> -1 Then
                                                     DVX = 0
@@ -331,7 +331,7 @@ Partial Public Class ReportView
                                                 DVX = 0
                                             End If
                                         Else
-                                            If Range(FL).Cells(k - 1, 0).Value.ToString = "" Then
+                                            If Range(FL).Cells(k - 1, 0).MergeArea.Cells(0, 0).Value.ToString = "" Then
                                                 If IsWF = True Then
                                                     If GetTaskFieldList("Edit").IndexOf(FL) <> -1 Then
                                                         DVX = 0
@@ -420,9 +420,9 @@ Partial Public Class ReportView
                     Dim Tfn As String = DbTable.Rows(j - 1)("TABLENAME").ToString '表名
                     Dim Isconst As Boolean = DbTable.Rows(j - 1)("ISCONST") '是否常量
 
-                    ' The area name comes from the first SYS_TABLEFIELD row with FIELDXY 3,
-                    ' whichever TID that row has.
-                    Dim DrP = From Row In DbField.Rows Where Row("FIELDXY") = 3
+                    ' The area name comes from the first SYS_TABLEFIELD row with FIELDXY 3
+                    ' that belongs to this table.
+                    Dim DrP = From Row In DbField.Rows Where Row("FIELDXY") = 3 And Row("TID") = Tfm
                     If DrP.Count > 0 Then
                         Rpn = DrP(0)("FIELDNAME")
                     End If
@@ -683,7 +683,7 @@ Partial Public Class ReportView
                                         End If
                                     Next
                                 Else
-                                    If DLink Then
+                                    If DrP.Count > 0 AndAlso CBool(DrP(0)("ISREQUIRED")) Then
                                         LoadPB.IsIndeterminate = False
                                         C1MessageBox.Show(Application.Current.Resources.Item("C_Add038"), MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
                                         Range(Rpn).Cells(k - 1, k2 - 1).Select()
