@@ -253,6 +253,7 @@ Partial Public Class Report
                     Dim TT = From Row In TableField.Rows Where Row.Item("FID") = JudStr
                     If Ds.Tables("SYS_VIEW_TABLEFIELD").Rows(i - 1).Item("DATATYPE").ToString <> "附件型" And TT.Count = 0 Then
                         If Ds.Tables("SYS_VIEW_TABLEFIELD").Rows(i - 1).Item("FIELDFORMULA") = "" Then
+                            SQL2 = ""
                             If Ds.Tables("SYS_VIEW_TABLEFIELD").Rows(i - 1).Item("DATATYPE").ToString = "日期型" Then
                                 SQL &= " " & TFN & " As " & TFA & ","
                             Else
@@ -262,8 +263,8 @@ Partial Public Class Report
                             SQL2 = Ds.Tables("SYS_VIEW_TABLEFIELD").Rows(i - 1).Item("FIELDFORMULA")
                             SQL2 = Replace(SQL2, "转换拼音码(", "dbo.GetPYM(")
                             SQL2 = ReplaceFieldName(SQL2)
-                            SQL2 = KBModule.GetVar(SQL2, "", "", "") & " As " & TFA
-                            SQL &= "" & SQL2 & ","
+                            SQL2 = KBModule.GetVar(SQL2, "", "", "")
+                            SQL &= "" & SQL2 & " As " & TFA & ","
                         End If
                         If TFA = "锁" _
                             Or TFA = "LOCK" Then
@@ -281,6 +282,10 @@ Partial Public Class Report
             Next
             '用户字段
             Dim ATR = From Row In Ds.Tables("SYS_VIEW_TEMPLATE").Rows Where Row.Item("RID") = RID
+            If ATR.Count = 0 Then
+                SV.DataView.IsLoading = False
+                Return False
+            End If
             For a = 1 To ATR.Count
                 If Ds.Tables("SYS_VIEW_TABLEFIELD").Rows.Count > 0 Then
                     If TID = "" Then
@@ -326,6 +331,7 @@ Partial Public Class Report
                     End If
                     DataGroup(RID)
                 End If
+                Exit For
             Next
         Catch ex As Exception
             SV.DataView.IsLoading = False
