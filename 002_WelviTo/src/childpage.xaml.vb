@@ -122,8 +122,10 @@ Partial Public Class ChildPage : Inherits UserControl
             ' chosen.
             If IsZ1.IsChecked = True Then
                 ' CInt rounds half to even, so a value of 2.5 becomes 2.
+                EW.ActiveWorksheet.PageSetup.FitToPages = False
                 EW.ActiveWorksheet.PageSetup.Zoom = CInt(T_Zoom.Value)
             Else
+                EW.ActiveWorksheet.PageSetup.FitToPages = True
                 EW.ActiveWorksheet.PageSetup.FitToPagesWide = CInt(T_FTPW.Value)
                 EW.ActiveWorksheet.PageSetup.FitToPagesTall = CInt(T_FTPT.Value)
             End If

@@ -496,7 +496,7 @@ Namespace SpreadsheetGear
         Public Property PrintHeadings As Boolean
         Private _zoom As Object = 100, _wide As Object = 1, _tall As Object = 1
         ''' <summary>True when the pages are fitted (FitToPagesWide/Tall) rather than zoomed.</summary>
-        Public ReadOnly Property FitToPages As Boolean
+        Public Property FitToPages As Boolean
         ''' <summary>A percentage, or False when fitting to pages.</summary>
         Public Property Zoom As Object
             Get
