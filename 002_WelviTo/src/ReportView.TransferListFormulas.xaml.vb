@@ -50,7 +50,7 @@ Partial Public Class ReportView
             End If
 
             If SQLVerify(11, Formula) Then
-                C1MessageBox.Show(Application.Current.Resources("C_Dict028").ToString, MsgT2, 0, C1MessageBoxIcon.Alert)
+                C1MessageBox.Show(Application.Current.Resources("C_Dict028").ToString, MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Alert)
                 Return False
             End If
 
@@ -87,7 +87,7 @@ Partial Public Class ReportView
                             Dim Result1 As System.Data.Wpf.Sqlite.DbCommandExecuteResult = CmdB.Execute()
                             If Result1.ErrMsg = "" Then
                                 If Result1.ReaderResult.Rows.Count = 0 Then
-                                    C1MessageBox.Show(Application.Current.Resources("C_Add054").ToString, MsgT2, 0, C1MessageBoxIcon.Alert)
+                                    C1MessageBox.Show(Application.Current.Resources("C_Add054").ToString, MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Alert)
                                     Return False
                                 End If
                             End If
@@ -125,7 +125,7 @@ Partial Public Class ReportView
                             If ResultC.ErrMsg = "" Then
                                 If ResultC.ReaderResult.Rows.Count = 0 Then
                                     If VM <> "" Then
-                                        C1MessageBox.Show(VM, MsgT1, 0, C1MessageBoxIcon.Exclamation)
+                                        C1MessageBox.Show(VM, MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Exclamation)
                                     End If
                                     If VN Then
                                         Return True
@@ -134,7 +134,7 @@ Partial Public Class ReportView
                                     End If
                                 End If
                             Else
-                                C1MessageBox.Show(ResultC.ErrMsg, MsgT3 & "E2098", 0, C1MessageBoxIcon.Error)
+                                C1MessageBox.Show(ResultC.ErrMsg, MsgT3 & "E2098", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
                                 Return False
                             End If
                             ResultC = Nothing
@@ -214,10 +214,10 @@ Partial Public Class ReportView
                         AddHandler DW.Closed, AddressOf MTBClosed
                         DW.Show()
                     Else
-                        C1MessageBox.Show(Application.Current.Resources("C_Add055").ToString, MsgT2, 0, C1MessageBoxIcon.Alert)
+                        C1MessageBox.Show(Application.Current.Resources("C_Add055").ToString, MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Alert)
                     End If
                 Else
-                    C1MessageBox.Show(Result.ErrMsg, MsgT3 & "E2094", 0, C1MessageBoxIcon.Error)
+                    C1MessageBox.Show(Result.ErrMsg, MsgT3 & "E2094", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
                     Return False
                 End If
             End If
@@ -292,7 +292,7 @@ Partial Public Class ReportView
             End If
         Catch ex As Exception
             LoadPB.IsIndeterminate = False
-            C1MessageBox.Show(ex.Message, MsgT3 & "E2095", 0, C1MessageBoxIcon.Error)
+            C1MessageBox.Show(ex.Message, MsgT3 & "E2095", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             Return False
         End Try
         Return True
@@ -301,7 +301,7 @@ Partial Public Class ReportView
     Private Sub DateTimePicker_DateValidationError(ByVal sender As Object, ByVal e As System.Windows.Controls.DatePickerDateValidationErrorEventArgs) Handles DateTimePicker.DateValidationError
         If sender.GetType.ToString = "C1.Wpf.DateTimeEditors.C1TimeEditor" Then
             If Not IsDate(e.Text) Then
-                C1MessageBox.Show("日期格式不正确！", MsgT2, 0, C1MessageBoxIcon.Alert)
+                C1MessageBox.Show("日期格式不正确！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Alert)
             Else
                 CType(sender, C1TimeEditor).Value = CDate(e.Text).TimeOfDay
             End If
