@@ -297,7 +297,7 @@ Partial Public Class ChildOutput
                 Else
                     SelectUCWhere = " AND ID IN (SELECT ID FROM " & MT & " WHERE CUID='" & UUID & "')"
                 End If
-            ElseIf PurviewView = 4 Then
+            ElseIf PurviewView >= 4 Then ' 4 is no right; 5, no row that grants one
                 SelectUCWhere = " AND 1=2"
             End If
         End If
