@@ -346,10 +346,10 @@ Partial Public Class ChildPurview
                         IsDesign.IsChecked = CER.ReaderResult.Rows(0).Item("ISDESIGN")
                         IsBulletin.IsChecked = CER.ReaderResult.Rows(0).Item("ISBULLETIN")
                     End If
-                    ' When the current UUID is not the fixed UUID but the edited user UGID is,
-                    ' management, bulletin and the advanced tab are hidden. In every other case
-                    ' those three and design are all shown.
-                    If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" AndAlso UGID = "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then
+                    ' When the current UUID is not the fixed UUID, management, bulletin and the
+                    ' advanced tab are hidden, whoever UGID is. Only the fixed UUID sees those
+                    ' three and design in every case.
+                    If UUID <> "0e6c2110-37a6-40e0-8fd9-a82edad11bae" Then
                         IsManage.Visibility = System.Windows.Visibility.Collapsed
                         IsBulletin.Visibility = System.Windows.Visibility.Collapsed
                         TI2.Visibility = System.Windows.Visibility.Collapsed
