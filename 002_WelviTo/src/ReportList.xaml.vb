@@ -407,7 +407,7 @@ Partial Public Class ReportList
             TT = DT.Rows(I - 1)("TABLETYPE")
             FW = Replace(FW, "本报表." & TN & "." & CN, "本报表.[" & CN & "]")
             FW = Replace(FW, "本报表.[" & TN & "].[" & CN & "]", "本报表.[" & CN & "]")
-            If TT = 1 And SQ = "整数型" Or SQ = "小数型" Then
+            If TT = 1 And (SQ = "整数型" Or SQ = "小数型") Then
                 If Range(CN).Cells(0, 0).Value Is Nothing Then
                     FW = Replace(FW, "本报表.[" & CN & "]", 0)
                 ElseIf Range(CN).Cells(0, 0).ValueType = SpreadsheetGear.ValueType.Number Then
