@@ -235,6 +235,7 @@ Partial Public Class ReportView
                     For c As Integer = 1 To col.Count
                         FieldName = dtTableField.Rows(col(c)).Item("FIELDNAME").ToString
                         FieldAlias = dtTableField.Rows(col(c)).Item("FIELDALIAS").ToString
+                        Dim CellValue As Object = Range(FieldName).Cells(r - 1, 0).Value
                         If Range(FieldName).Cells(r - 1, 0).Value Is Nothing Then
                             FieldValue = ""
                             FieldText = ""
@@ -262,9 +263,10 @@ Partial Public Class ReportView
                             rngFind = If(FieldValue = "", Nothing, Range(FieldName).Find(FieldValue, Range(FieldName), FindLookIn.Values, LookAt.Whole, SearchOrder.ByRows, SearchDirection.Next, False))
                             RemoveHandler ExcelView.RangeChanged, AddressOf ExcelView_RangeChanged
                             ' Restores the cell exactly as it was: the formula if it had one,
-                            ' otherwise the value read before the placeholder went in.
+                            ' otherwise the value, number or date as it was, read before the
+                            ' placeholder went in.
                             If FieldText = "" Then
-                                Range(FieldName).Cells(r - 1, 0).Value = FieldValue
+                                Range(FieldName).Cells(r - 1, 0).Value = CellValue
                             Else
                                 Range(FieldName).Cells(r - 1, 0).Formula = FieldText
                             End If
