@@ -285,7 +285,7 @@ Partial Public Class DesignFormula
                             Else
                                 FormulaWhere.SelectedText = " [" + CTV.SelectedItem.Header + "] "
                             End If
-                        ElseIf WW = "F4" Then
+                        ElseIf WW = "F4" AndAlso HX_FieldList.SelectedItem IsNot Nothing Then
                             ' Top-level entries append to SOURCEFIELD, keeping earlier references
                             ' in the row.
                             If CTV.SelectedItem.Tag = "H" Then
@@ -439,7 +439,7 @@ Partial Public Class DesignFormula
                             Else
                                 FormulaWhere.SelectedText = " [" + CTV.SelectedItem.Header + "] "
                             End If
-                        ElseIf WW = "F4" Then
+                        ElseIf WW = "F4" AndAlso HX_FieldList.SelectedItem IsNot Nothing Then
                             If CTV.SelectedItem.Tag = "H" Then
                                 HX_FieldList.SelectedItem.ITEM("SOURCEFIELD") = HX_FieldList.SelectedItem.ITEM("SOURCEFIELD") + " [" + CTV.SelectedItem.Uid + "] "
                             Else
@@ -795,7 +795,7 @@ Partial Public Class DesignFormula
                             FormulaContent.SelectedText = " [" + CTV.SelectedItem.Header + "] "
                         ElseIf WW = "W1" Then
                             FormulaWhere.SelectedText = " [" + CTV.SelectedItem.Header + "] "
-                        ElseIf WW = "F5" Then
+                        ElseIf WW = "F5" AndAlso CD_FieldList.SelectedItem IsNot Nothing Then
                             ' Unlike the child-entry path above, this appends to SOURCEFIELD
                             ' instead of replacing it.
                             CD_FieldList.SelectedItem.ITEM("SOURCEFIELD") = CD_FieldList.SelectedItem.ITEM("SOURCEFIELD") + " [" + CTV.SelectedItem.Header + "] "
