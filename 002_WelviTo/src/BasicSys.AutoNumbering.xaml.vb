@@ -104,7 +104,7 @@ Partial Public Class BasicSys
     End Sub
     '添加分组
     Private Sub B_Group_Add_Click(sender As Object, e As RoutedEventArgs) Handles B_Group_Add.Click
-        ' Adding needs a parent selection. Editing checks only number and name.
+        ' Adding needs a parent selection, as editing does.
         If T_GroupNumber.Text = "" Or T_GroupName.Text = "" Or T_GroupParent.SelectedIndex = -1 Then
             C1MessageBox.Show("分组编号或名称及上级分组不能为空！", MsgT2, C1MessageBoxButton.OK, C1MessageBoxIcon.Warning)
             Return
