@@ -22,6 +22,7 @@ Partial Public Class ReportView
         ' The comma appended to the edit list lets its last name match a "NAME," search too.
         If IsWF Then TaskFields = GetTaskFieldList("Edit") & "," '获取已定义的可编辑字段（逗号分隔）2013-8-16
         ExcelView.GetLock()
+        Try
         For i As Integer = 1 To dtTable.Rows.Count
             If IsWF Then
                 ' In workflow mode only fields listed as editable for the task are checked, or
@@ -192,9 +193,11 @@ Partial Public Class ReportView
             End If
             If VerifyRequired <> "" Then Exit For
         Next
-        ' Every Exit For in the loop lands before this point, so the lock taken above is always
-        ' released on return.
-        ExcelView.ReleaseLock()
+        ' The lock taken above is released on return, and also when a read throws (a flag text
+        ' that is no Boolean).
+        Finally
+            ExcelView.ReleaseLock()
+        End Try
     End Function
 
     ''' <summary>
