@@ -249,8 +249,9 @@ Public Class ChildManage
         If Type = MessageBoxResult.Yes Then
             Dim AddressStr As String
             ' The workbook lock is held for the whole scan of every non-主表 table and released only
-            ' after the loop.
+            ' after the loop, or when the scan throws (a missing sheet or named range).
             EW.WorkbookSet.GetLock()
+            Try
             For I = 1 To Ds.Tables("T").Rows.Count
                 If Ds.Tables("T").Rows(I - 1).Item("TABLETYPE") <> "主表" Then
                     '获取明细表、交叉表的名称、区域、名称、字段地址
@@ -300,7 +301,9 @@ Public Class ChildManage
                     End If
                 End If
             Next
-            EW.WorkbookSet.ReleaseLock()
+            Finally
+                EW.WorkbookSet.ReleaseLock()
+            End Try
             C1MessageBox.Show("识别明细表合并区域完成！", MsgT1, C1MessageBoxButton.OK, C1MessageBoxIcon.Information)
         End If
     End Sub
