@@ -754,7 +754,11 @@ Public Class ChildManage
                         If EW.WorkbookSet.HasLock Then EW.WorkbookSet.ReleaseLock()
                     End Try
                 Next
-                CmdB.Execute()
+                RET1 = CmdB.Execute()
+                If RET1.ErrMsg <> "" Then
+                    C1MessageBox.Show(RET1.ErrMsg, MsgT3, C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
+                    Exit Sub
+                End If
                 ClearCmdB()
                 CmdB.CommandText = "A"
                 CmdB.ExecuteType = DbExecuteType.Transaction
