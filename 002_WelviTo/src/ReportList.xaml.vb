@@ -820,6 +820,8 @@ Partial Public Class ReportList
             If EW.ActiveWorkbookSet.HasLock Then
                 EW.ReleaseLock()
             End If
+            RemoveHandler EW.RangeChanged, AddressOf RP.ExcelView_RangeChanged
+            AddHandler EW.RangeChanged, AddressOf RP.ExcelView_RangeChanged
             If InStr(ex.Message, "Invalid range reference") > 0 Then
                 C1MessageBox.Show("模板格式中不存在[" & F & "]别名，请管理员重新保存管理数据表！", MsgT3 & "E2022", C1MessageBoxButton.OK, C1MessageBoxIcon.Error)
             Else
