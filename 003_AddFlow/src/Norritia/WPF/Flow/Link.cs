@@ -2030,7 +2030,7 @@ namespace Norritia.WPF.Flow
                         else
                         {
                             Points[count - 3] = new Point(pt.X, Points[count - 3].Y);
-                            Points[count - 2] = new Point(Points[count - 2].X, pt.Y);
+                            Points[count - 2] = new Point(pt.X, Points[count - 2].Y);
                         }
                     }
                     else
