@@ -197,9 +197,10 @@ Public Module KBModule
 
     ''' <summary>
     ''' Rewrites YEAR(x), MONTH(x) and DAY(x) as strftime('%Y', x), ('%m', x), ('%d', x): four-digit
-    ''' year, two-digit month and day text, as the callers compare them ('2024', '03').
+    ''' year, two-digit month and day text, as the callers compare them ('2024', '03'). AsNumber casts
+    ''' each to INTEGER (2024, 3), as SQL Server's functions give them to a report formula.
     ''' </summary>
-    Public Function GetYMD(ByVal Text As String) As String
+    Public Function GetYMD(ByVal Text As String, Optional ByVal AsNumber As Boolean = False) As String
         If Text Is Nothing Then Return ""
         Dim Parts() As String = {"YEAR", "%Y", "MONTH", "%m", "DAY", "%d"}
         For P As Integer = 0 To Parts.Length - 1 Step 2
@@ -224,6 +225,7 @@ Public Module KBModule
                 If Close < 0 Then Exit Do
                 Dim Arg As String = Text.Substring(Open + 1, Close - Open - 1)
                 Dim Repl As String = "strftime('" & Parts(P + 1) & "'," & Arg & ")"
+                If AsNumber Then Repl = "CAST(" & Repl & " AS INTEGER)"
                 Text = Text.Substring(0, At) & Repl & Text.Substring(Close + 1)
                 Start = At + 1
             Loop

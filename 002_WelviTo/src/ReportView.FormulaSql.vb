@@ -198,10 +198,8 @@ Partial Public Class ReportView
         End Try
         '处理函数
         FW = Replace(FW, "DATEPART(WK,", "strftime('%W',")
-        ' strftime returns text, zero-padded, for example '03' for March, not a number.
-        FW = Replace(FW, "YEAR(", "strftime('%Y',")
-        FW = Replace(FW, "MONTH(", "strftime('%m',")
-        FW = Replace(FW, "DAY(", "strftime('%d',")
+        ' YEAR, MONTH and DAY give numbers, so MONTH(x)=3 matches March.
+        FW = GetYMD(FW, True)
         FW = Replace(FW, "DateAdd(d,", "DATEAS(")
         FW = Replace(FW, "DateAdd(m,", "DATEAM(")
         FW = Replace(FW, "DateAdd(yy,", "DATEAY(")
@@ -330,8 +328,7 @@ Partial Public Class ReportView
         Next
         '处理函数
         FF = Replace(FF, "DATEPART(WK,", "strftime('%W',")
-        FF = Replace(FF, "YEAR(", "strftime('%Y',")
-        FF = Replace(FF, "MONTH(", "strftime('%m',")
+        FF = GetYMD(FF, True)
         FF = Replace(FF, "DateAdd(d,", "DATEAS(")
         FF = Replace(FF, "LEFT(", "LEFTS(")
         FF = Replace(FF, "Convert(Varchar(100),", "CONVERTS(")
