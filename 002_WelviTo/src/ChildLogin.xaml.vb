@@ -54,7 +54,7 @@ Partial Public Class ChildLogin
                 Exit Sub
             End If
             '登录名非法字符验证
-            If T_LoginName.Text.IndexOf("'") >= 0 Or T_LoginName.Text.IndexOf("=") >= 0 Or T_LoginName.Text.IndexOf("(") >= 0 Or T_LoginName.Text.IndexOf(")") >= 0 Or T_LoginName.Text.ToUpper.IndexOf("OR") >= 0 Then
+            If T_LoginName.Text.IndexOf("'") >= 0 Or T_LoginName.Text.IndexOf("=") >= 0 Or T_LoginName.Text.IndexOf("(") >= 0 Or T_LoginName.Text.IndexOf(")") >= 0 Or T_LoginName.Text.ToUpper.IndexOf(" OR ") >= 0 Then
                 T_State.Text = Application.Current.Resources("C_Login027")
                 OKButton.IsEnabled = True
                 Exit Sub
