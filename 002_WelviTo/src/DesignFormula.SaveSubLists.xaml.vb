@@ -187,9 +187,14 @@ Partial Public Class DesignFormula
             If HX.Rows(n - 1)("SOURCEFIELD") IsNot Nothing AndAlso HX.Rows(n - 1)("SOURCEFIELD").ToString.Trim <> "" Then
                 TS = New TransactionItem
                 TS.Parameters.Clear()
-                ' The ID is computed per insert as the inserts run in turn. With MAX(ID) = 7, rows
-                ' get 8, 9 and so on; an empty table starts at 1.
+                ' On SQLite, the ID is computed per insert as the inserts run in turn. With MAX(ID) = 7,
+                ' rows get 8, 9 and so on; an empty table starts at 1. The SQL Server statement leaves
+                ' ID out of the column list.
+                If VerID = LicVer.Sqlite Then
                 TS.CommandText = "INSERT INTO SYS_FORMULA_FILL(ID,RID,FID,SOURCEALIAS,FILLTYPE,FILLFIELD,FILLALIAS,ISLOCK,ORDERBY) VALUES((SELECT CASE WHEN MAX(ID) IS NULL THEN 1 ELSE MAX(ID) +1 END FROM SYS_FORMULA_FILL),@RID,@FID,@SOURCEALIAS,@FILLTYPE,@FILLFIELD,@FILLALIAS,@ISLOCK,@ORDERBY)"
+                ElseIf VerID = LicVer.Sqlserver Then
+                    TS.CommandText = "INSERT INTO SYS_FORMULA_FILL(RID,FID,SOURCEALIAS,FILLTYPE,FILLFIELD,FILLALIAS,ISLOCK,ORDERBY) VALUES(@RID,@FID,@SOURCEALIAS,@FILLTYPE,@FILLFIELD,@FILLALIAS,@ISLOCK,@ORDERBY)"
+                End If
                 TS.Parameters.AddWithValue("@RID", Tag)
                 TS.Parameters.AddWithValue("@FID", T_Name.Tag)
                 TS.Parameters.AddWithValue("@SOURCEALIAS", HX.Rows(n - 1)("SOURCEFIELD").ToString.Trim)
