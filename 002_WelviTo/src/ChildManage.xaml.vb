@@ -667,8 +667,8 @@ Public Class ChildManage
 
                         Ama = New TransactionItem
                         ' The old table is renamed, not dropped. The suffix is the current time to
-                        ' the millisecond, plus I ms so that two fields of one table give two names,
-                        ' so TA becomes TA_old_ followed by 17 digits.
+                        ' the millisecond plus I ms, so TA becomes TA_old_ followed by 17 digits and
+                        ' two deleted fields of one table give two names.
                         Ama.CommandText = "ALTER TABLE '" + FL3.Item(I) + "' RENAME TO '" + FL3.Item(I) + "_old_" + Format(Now().AddMilliseconds(I), "yyyyMMddHHmmssfff") + "'"
                         Ama.CommandType = DbCommandType.Text
                         CmdB.Transaction.Add(Ama)
