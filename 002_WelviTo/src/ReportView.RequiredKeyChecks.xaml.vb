@@ -258,7 +258,7 @@ Partial Public Class ReportView
                             End If
                         End If
                         ' The first key field locates a candidate row. Each later key field must
-                        ' hold the same text on that row, and a duplicate is reported only when
+                        ' hold the same value on that row, and a duplicate is reported only when
                         ' the last key field also matches.
                         If c = 1 Then '第一个字段
                             row = 0
@@ -292,7 +292,7 @@ Partial Public Class ReportView
                             ' get an offset into the field column. For example, a table starting
                             ' on row 5 with a match on row 8 gives offset 3. This expects the
                             ' field column to start on the table's top row.
-                            If Range(FieldName).Cells(row - Range(TableName).Row, 0).Text = FieldValue Then
+                            If CStr(Range(FieldName).Cells(row - Range(TableName).Row, 0).Value) = FieldValue Then
                                 If c = col.Count Then
                                     ' Joined key values without the trailing comma, e.g. "A,01,"
                                     ' is shown as "[A,01]".
