@@ -881,7 +881,7 @@ Partial Public Class ReportList
             Dim entity As T = Activator.CreateInstance(Of T)
             For Each pi As PropertyInfo In entityPis
                 If table.Columns.Contains(pi.Name) Then
-                    If Not row(pi.Name) Then
+                    If Not row(pi.Name) Is Nothing Then
                         pi.SetValue(entity, row(pi.Name), Nothing)
                     End If
                 End If
